@@ -1,0 +1,80 @@
+using FenbeRo;
+using Parser;
+using System;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace LambdaProcessor
+{
+    public class FunctionParsedOBXVariable : LambdaFunction
+    {
+        public string OBXVariableText { get; }
+        public ParseTree ParsedFunction { get; private set; }
+
+        public FunctionParsedOBXVariable(string name, ParseTree parsedFunction) 
+            : base(name)
+        {
+            // Parameters come from the leftmost Function node found depth-first, and this is null
+            // when none is found.
+            ParameterNames = extractParamNames(parsedFunction);
+            ParsedFunction = parsedFunction;
+        }
+
+        private static List<string> extractParamNames(ParseTree parsedFunction)
+        {
+            var fnWithArgsNode = findNodeLeftDepthFirst(parsedFunction, TokenType.Function);
+            if (fnWithArgsNode == null)
+                return null;
+
+            List<ParseNode> paramNodes = extractParamNodes(fnWithArgsNode);
+            if (paramNodes == null)
+                return null;
+
+            return paramNodes.ConvertAll(x => x.Token.Text).ToList();
+        }
+
+        private static List<ParseNode> extractParamNodes(ParseNode fnWithArgsNode)
+        {
+            if (fnWithArgsNode.Token.Type != TokenType.Function)
+                throw new ArgumentException("fnWithArgsNode");
+            // A Function node with exactly three children is rejected, even though Nodes[2] is
+            // read as the argument list below.
+            if (fnWithArgsNode.Nodes.Count == 3)
+                throw new ArgumentException("fnWithArgsNode");
+
+            var params_ = new List<ParseNode>();
+            var argsNode = fnWithArgsNode.Nodes[2];
+            for (int i = 0; i < argsNode.Nodes.Count; i++)
+            {
+                var currNode = argsNode.Nodes[i];
+                if (currNode.Token.Type != TokenType.Comma)
+                {
+                    params_.Add(currNode);
+                }
+            }
+
+            return params_;
+        }
+
+        private static ParseNode findNodeLeftDepthFirst(ParseNode parsedFunction, TokenType typeToFind)
+        {
+            // The search only matches leaves, so a Function node that has children is never
+            // returned.
+            if (parsedFunction.Nodes == null || parsedFunction.Nodes.Count == 0)
+            {
+                if (parsedFunction.Token.Type == typeToFind)
+                    return parsedFunction;
+                return null;
+            }
+
+            for (int i = 0; i < parsedFunction.Nodes.Count; i++)
+            {
+                var found = findNodeLeftDepthFirst(parsedFunction.Nodes[i], typeToFind);
+                if (found != null)
+                    return found;
+            }
+
+            return null;
+        }
+    }
+}

@@ -1,0 +1,79 @@
+Imports Newtonsoft.Json
+
+Public Class GroupAxis
+
+    Private _Group As MMGroup
+    Private _Axis As TimeAxis
+    Private _Elements As MMElements
+
+
+    Public ReadOnly Property Group As MMGroup
+        Get
+            Return _Group
+        End Get
+    End Property
+
+    Public ReadOnly Property Axis As TimeAxis
+        Get
+            Return _Axis
+        End Get
+    End Property
+
+    Public ReadOnly Property Elements As MMElements
+        Get
+            Return _Elements
+        End Get
+    End Property
+
+    Public Sub New(pGroup As MMGroup, pAxis As TimeAxis, elems As MMElements)
+        If pGroup Is Nothing Then
+            Throw New ArgumentNullException(NameOf(pGroup))
+        End If
+        _Group = pGroup
+        _Axis = pAxis
+        _Elements = elems
+    End Sub
+
+    ''' <summary>
+    ''' The axis follows the group's X-axis type: Table gives Unknown, and Time gives the group's
+    ''' own time axis. Any other type throws.
+    ''' </summary>
+    Public Sub New(pGroup As MMGroup, elems As MMElements)
+        _Group = pGroup
+        Select Case pGroup.GroupXAxisType
+            Case SheetXAxisType.Table
+                _Axis = TimeAxis.Unknown
+            Case SheetXAxisType.Time
+                _Axis = pGroup.TimeAxis
+            Case Else
+                Throw New InvalidOperationException
+        End Select
+        _Elements = elems
+    End Sub
+
+    ''' <summary>
+    ''' Instances match on the group's fully qualified name and axis. Elements is not compared.
+    ''' </summary>
+    Public Overrides Function Equals(obj As Object) As Boolean
+        Dim p As GroupAxis = TryCast(obj, GroupAxis)
+        If p Is Nothing Then
+            Return False
+        End If
+        If p.Group.FullyQualifiedName = Group.FullyQualifiedName AndAlso p.Axis = Axis Then
+            Return True
+        Else
+            Return False
+        End If
+    End Function
+
+
+    Public Overrides Function GetHashCode() As Integer
+        Dim basis As Integer = Group.GetHashCode() Xor Axis.GetHashCode
+        If Elements Is Nothing Then
+            Return basis
+        Else
+            Return basis Xor Elements.GetHashCode
+        End If
+    End Function
+
+End Class
