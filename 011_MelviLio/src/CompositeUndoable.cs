@@ -1,6 +1,6 @@
 using System.Collections.Generic;
 
-namespace MelviLio
+namespace ModelMaker
 {
     /// <summary>
     /// A group of steps that undo and redo as one.

@@ -1,4 +1,4 @@
-namespace MelviLio
+namespace ModelMaker
 {
     /// <summary>
     /// One reversible step in the history.

@@ -2,7 +2,7 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using GalaSoft.MvvmLight;
 
-namespace MelviLio
+namespace ModelMaker
 {
     /// <summary>
     /// A global flag that UndoManager sets while undoing, so that other code can suppress updates

@@ -2,7 +2,7 @@ using System;
 using System.Diagnostics;
 using GalaSoft.MvvmLight;
 
-namespace MelviLio
+namespace ModelMaker
 {
     /// <summary>
     /// A stateless step that only holds two parameterless callbacks. Subclasses store typed actions

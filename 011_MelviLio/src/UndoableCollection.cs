@@ -3,7 +3,7 @@ using System.Collections.ObjectModel;
 using System.Collections.Generic;
 using System.Linq;
 
-namespace MelviLio
+namespace ModelMaker
 {
     /// <summary>
     /// Snapshot of one list edit: the item and the indexes it had before and after the change.

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Specialized;
 using GalaSoft.MvvmLight;
 
-namespace MelviLio
+namespace ModelMaker
 {
     /// <summary>
     /// Observable base whose Set overload records each effective property change as an undoable

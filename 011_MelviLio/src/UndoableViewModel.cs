@@ -1,7 +1,7 @@
 using System;
 using GalaSoft.MvvmLight;
 
-namespace MelviLio
+namespace ModelMaker
 {
     /// <summary>
     /// The view-model variant of the undoable Set, with the same recording rules as UndoableObject.
