@@ -1,7 +1,9 @@
 using System;
 using BrateLix.Core.Abstractions;
 using BrateLix.Core.Mock;
+#if REAL_ENGINE
 using BrateLix.Engine;
+#endif
 
 namespace BrateLix.Cli
 {
@@ -20,7 +22,15 @@ namespace BrateLix.Cli
             {
                 return new MockEngine();
             }
+#if REAL_ENGINE
             return new RealEngine();
+#else
+            // The real engine (016) waits for 010 ModelMaker to build; until then a build without
+            // it says so instead of answering for a model it cannot read.
+            throw new OpenboxEngineException(ErrorCode.Internal,
+                "this build of bratelix has no real engine (016 BrateLix.Engine waits for 010 ModelMaker); set "
+                + EngineVar + "=" + MockEngineName + " for the bundled test engine");
+#endif
         }
     }
 }

@@ -8,7 +8,7 @@ using ModelMaker;
 using FenbeRo;
 using BrateLix.Core.Dto;
 using BrateLix.Core.Tools;
-using BrateLix.Engine.Commands;
+using Commands;
 
 namespace BrateLix.Engine
 {

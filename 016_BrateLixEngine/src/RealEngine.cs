@@ -11,7 +11,7 @@ using BrateLix.Core.Tools;
 namespace BrateLix.Engine
 {
     /// <summary>The real engine: opens a model with the real loader and walks the model tree into a snapshot.</summary>
-    public sealed class RealEngine : ICalmetoEngine
+    public sealed class RealEngine : IOpenboxEngine
     {
         // A snapshot is a full tree walk; cache by (path, mtime, size) with a small bound. A save (new mtime)
         // invalidates cleanly, so stale data is never served silently.
@@ -89,7 +89,7 @@ namespace BrateLix.Engine
                     _cache[key] = new CacheEntry { LastWriteUtc = info.LastWriteTimeUtc, Length = info.Length, Snapshot = snapshot };
                     return snapshot;
                 }
-                catch (CalmetoEngineException)
+                catch (OpenboxEngineException)
                 {
                     // Engine errors pass through unchanged so their codes survive; any other
                     // exception becomes InternalError.
@@ -97,7 +97,7 @@ namespace BrateLix.Engine
                 }
                 catch (Exception ex)
                 {
-                    throw new CalmetoEngineException(ErrorCode.InternalError,
+                    throw new OpenboxEngineException(ErrorCode.Internal,
                         "Failed to validate/snapshot model: " + ex.Message, ex.ToString());
                 }
             }
@@ -113,12 +113,12 @@ namespace BrateLix.Engine
                 string format;
                 string text;
                 try { text = ProjectLoader.ReadModelMarkup(modelPath, warnings, out format); }
-                catch (CalmetoEngineException) { throw; }
+                catch (OpenboxEngineException) { throw; }
                 catch (Exception ex)
                 {
                     // Any failure to read the file is reported as FormatNotSupported rather than
                     // InternalError.
-                    throw new CalmetoEngineException(ErrorCode.FormatNotSupported,
+                    throw new OpenboxEngineException(ErrorCode.FormatNotSupported,
                         "Failed to read model file: " + ex.Message, ex.ToString());
                 }
                 return new ModelMarkup { Text = text, Warnings = warnings };
@@ -147,13 +147,13 @@ namespace BrateLix.Engine
                     var copyFormulas = new Commands.CopyFormulasCommand(project);
                     return new ModelMarkup { Text = copyFormulas.GenerateText(), Warnings = notes };
                 }
-                catch (CalmetoEngineException)
+                catch (OpenboxEngineException)
                 {
                     throw;
                 }
                 catch (Exception ex)
                 {
-                    throw new CalmetoEngineException(ErrorCode.InternalError,
+                    throw new OpenboxEngineException(ErrorCode.Internal,
                         "Failed to write the model as text: " + ex.Message, ex.ToString());
                 }
             }
@@ -169,10 +169,10 @@ namespace BrateLix.Engine
             {
                 HeadlessHost.EnsureInitialized();
                 try { return ModelEditor.Edit(request); }
-                catch (CalmetoEngineException) { throw; }
+                catch (OpenboxEngineException) { throw; }
                 catch (Exception ex)
                 {
-                    throw new CalmetoEngineException(ErrorCode.InternalError,
+                    throw new OpenboxEngineException(ErrorCode.Internal,
                         "Failed to edit the model: " + ex.Message, ex.ToString());
                 }
             }
@@ -182,10 +182,10 @@ namespace BrateLix.Engine
         {
             ProjectLoader.EnsureFileExists(modelPath);
             if (string.IsNullOrEmpty(outputPath))
-                throw new CalmetoEngineException(ErrorCode.InvalidArgument, "no output path supplied", null);
+                throw new OpenboxEngineException(ErrorCode.InvalidArgument, "no output path supplied", null);
             // Checked before the lock, so a bad request never waits for the engine.
             if (!outputPath.EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase))
-                throw new CalmetoEngineException(ErrorCode.InvalidArgument,
+                throw new OpenboxEngineException(ErrorCode.InvalidArgument,
                     "headless compile writes .xlsx only; requested '" + Path.GetExtension(outputPath) + "'", null);
 
             var warnings = new List<string>();
@@ -198,7 +198,7 @@ namespace BrateLix.Engine
                 if (File.Exists(outputPath))
                 {
                     if (!overwrite)
-                        throw new CalmetoEngineException(ErrorCode.InvalidArgument,
+                        throw new OpenboxEngineException(ErrorCode.InvalidArgument,
                             "output file already exists (pass overwrite=true): " + outputPath, null);
                     File.Delete(outputPath);
                 }
@@ -239,7 +239,7 @@ namespace BrateLix.Engine
                     if (!computed.ByName.TryGetValue(name, out matches))
                     {
                         string near = NameSuggester.Suggest(name, computed.ByName.Keys);
-                        throw new CalmetoEngineException(ErrorCode.NameNotFound,
+                        throw new OpenboxEngineException(ErrorCode.NameNotFound,
                             "Name not found: " + name,
                             near == null ? null : "Did you mean [" + near + "]?");
                     }

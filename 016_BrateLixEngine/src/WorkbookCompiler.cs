@@ -90,7 +90,7 @@ namespace BrateLix.Engine
             }
             catch (Exception ex)
             {
-                throw new CalmetoEngineException(ErrorCode.ModelCompileFailed,
+                throw new OpenboxEngineException(ErrorCode.CompileFailed,
                     "pre-compile validation failed: " + ex.Message, ex.ToString());
             }
             // Only critical problems stop the compile; the exception message names the first, and
@@ -99,7 +99,7 @@ namespace BrateLix.Engine
             if (criticals.Count > 0)
             {
                 var first = criticals[0];
-                throw new CalmetoEngineException(ErrorCode.ModelCompileFailed,
+                throw new OpenboxEngineException(ErrorCode.CompileFailed,
                     "the model has critical validation errors: " + first.Message + " @ " + SafeWhere(first),
                     string.Join("\n", criticals.Select(p => "critical: " + p.Message + " @ " + SafeWhere(p))));
             }
@@ -120,18 +120,18 @@ namespace BrateLix.Engine
                 using (FormulaConstancy.Use(localization))
                     build = HeadlessWorkbookBuilder.BuildWorkbook(project, outputPath, false);
             }
-            catch (CalmetoEngineException)
+            catch (OpenboxEngineException)
             {
                 throw;
             }
             catch (Exception ex)
             {
-                throw new CalmetoEngineException(ErrorCode.ModelCompileFailed,
+                throw new OpenboxEngineException(ErrorCode.CompileFailed,
                     "workbook build failed: " + ex.Message, ex.ToString());
             }
 
             if (build.FailureReason != null)
-                throw new CalmetoEngineException(ErrorCode.ModelCompileFailed, build.FailureReason, null);
+                throw new OpenboxEngineException(ErrorCode.CompileFailed, build.FailureReason, null);
 
             warnings.AddRange(build.Warnings);
             warnings.Add("cell comments are not written by headless compile");

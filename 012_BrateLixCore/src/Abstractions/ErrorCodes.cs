@@ -10,7 +10,10 @@ namespace BrateLix.Core.Abstractions
         NameNotFound,
         ExcelUnavailable,
         Busy,
-        Internal
+        Internal,
+        // The engine (016) tells these two apart from the rest.
+        FormatNotSupported,
+        InvalidArgument
     }
 
     public static class ErrorCodes
@@ -30,6 +33,8 @@ namespace BrateLix.Core.Abstractions
                 case ErrorCode.ExcelUnavailable: return "excel_unavailable";
                 case ErrorCode.Busy: return "busy";
                 case ErrorCode.Internal: return "internal";
+                case ErrorCode.FormatNotSupported: return "format_not_supported";
+                case ErrorCode.InvalidArgument: return "invalid_argument";
                 // A value outside the declared members, such as a cast integer, throws rather than
                 // sending an unknown name.
                 default: throw new ArgumentOutOfRangeException(nameof(code), code, "Unknown ErrorCode value.");

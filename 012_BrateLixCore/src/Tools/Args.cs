@@ -66,7 +66,7 @@ namespace BrateLix.Core.Tools
             catch (Exception) { throw new ToolArgumentException("Parameter '" + name + "' must be an integer."); }
         }
 
-        public static bool OptionalBool(JObject args, string name, bool defaultValue)
+        public static bool OptionalBool(JObject args, string name, bool defaultValue = false)
         {
             JToken t;
             if (args == null || !args.TryGetValue(name, out t) || t.Type == JTokenType.Null)

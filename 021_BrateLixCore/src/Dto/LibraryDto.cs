@@ -23,5 +23,6 @@ namespace BrateLix.Core.Dto
     public class LibrarySearchResult
     {
         public List<LibraryEntryDto> Results { get; set; } = new List<LibraryEntryDto>();
+        public List<string> Warnings { get; set; } = new List<string>();
     }
 }

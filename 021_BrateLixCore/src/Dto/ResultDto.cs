@@ -40,17 +40,4 @@ namespace BrateLix.Core.Dto
         public string Before { get; set; }
         public string After { get; set; }
     }
-
-    public class MovedItemDto
-    {
-        public string Name { get; set; }
-        public string From { get; set; }
-        public string To { get; set; }
-    }
-
-    public class ReportChangeDto
-    {
-        public string Section { get; set; }
-        public string Change { get; set; }
-    }
 }
