@@ -29,6 +29,11 @@ namespace BrimeRix.Acad.Tools
         {
             // ReSharper disable once InconsistentNaming
             None = 0,
+            /// <summary>
+            /// Shares the value 0 with None: the live preview starts with no mode, until a button or
+            /// the rotate box of the dialog chooses Move or MoveAndRotate.
+            /// </summary>
+            Inside = 0,
             Move = 1,
             Rotate = 2,
             MoveAndRotate = 3

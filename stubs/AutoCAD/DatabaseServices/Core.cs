@@ -48,7 +48,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public Database Database => Target?.Database;
         public RXClass ObjectClass => Target == null ? null : RXClass.GetClass(Target.GetType());
         public IntPtr OldIdPtr => m_id;
-        public DBObject GetObject(OpenMode mode) => Target;
+        /// <summary>Opens the object in the drawing's top transaction.</summary>
+        public DBObject GetObject(OpenMode mode) { var o = Target; o?.Database?.TransactionManager.TopTransaction?.Track(o); return o; }
         public DBObject Open(OpenMode mode) => Target;
         public static bool operator ==(ObjectId a, ObjectId b) => a.m_id == b.m_id;
         public static bool operator !=(ObjectId a, ObjectId b) => a.m_id != b.m_id;
@@ -69,19 +70,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public void Dispose() { }
     }
 
-    public abstract class DisposableWrapper : IDisposable
-    {
-        public bool IsDisposed { get; private set; }
-        public IntPtr UnmanagedObject { get; protected set; }
-        public bool AutoDelete { get; protected set; }
-        public void Dispose() { IsDisposed = true; }
-    }
-
-    public abstract class RXObject : DisposableWrapper
-    {
-        public virtual object Clone() => MemberwiseClone();
-    }
-
     public class DBObject : GraphicsInterface.Drawable
     {
         private bool _erased;
@@ -98,7 +86,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public ObjectId ExtensionDictionary { get; private set; }
         public void Erase() => Erase(true);
         public virtual void Erase(bool erasing) { _erased = erasing; }
-        public void UpgradeOpen() { }
+        public void UpgradeOpen() => Database?.TransactionManager.TopTransaction?.Track(this);
         public void DowngradeOpen() { }
         public void CreateExtensionDictionary()
         {
@@ -155,25 +143,42 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
         internal virtual void CloneChildren() { }
         internal virtual void OnAddedToDatabase() { }
-    }
 
-    public class RXClass
-    {
-        private static readonly Dictionary<Type, RXClass> _classes = new Dictionary<Type, RXClass>();
-        private readonly Type _type;
-        private RXClass(Type type) { _type = type; }
-        public static RXClass GetClass(Type type)
+        /// <summary>Objects whose state goes with this one's when a transaction takes a snapshot (a polyline's vertices, a block reference's attributes).</summary>
+        internal virtual IEnumerable<DBObject> Dependents => Enumerable.Empty<DBObject>();
+
+        /// <summary>A copy of this object's state (its collections copied too) for rolling a transaction back.</summary>
+        internal DBObject Snapshot()
         {
-            lock (_classes)
+            var snap = (DBObject)MemberwiseClone();
+            foreach (var f in Fields(GetType()))
             {
-                if (!_classes.TryGetValue(type, out var c)) _classes[type] = c = new RXClass(type);
-                return c;
+                var v = f.GetValue(snap);
+                if (v == null || v is string || v.GetType().IsValueType || v is DBObject) continue;
+                var t = v.GetType();
+                if (!t.IsGenericType) continue;
+                var def = t.GetGenericTypeDefinition();
+                if (def == typeof(List<>)) f.SetValue(snap, Activator.CreateInstance(t, v));
+                else if (def == typeof(Dictionary<,>) || def == typeof(SortedDictionary<,>)) f.SetValue(snap, Activator.CreateInstance(t, v, t.GetProperty("Comparer").GetValue(v)));
             }
+            SnapshotChildren(snap);
+            return snap;
         }
-        public string Name => "AcDb" + _type.Name;
-        public string DxfName => _type.Name.ToUpperInvariant();
-        public bool IsDerivedFrom(RXClass other) => other._type.IsAssignableFrom(_type);
-        public override string ToString() => Name;
+
+        internal virtual void SnapshotChildren(DBObject snap) { }
+
+        /// <summary>Puts the state of the snapshot back.</summary>
+        internal void RestoreFrom(DBObject snap)
+        {
+            foreach (var f in Fields(GetType())) f.SetValue(this, f.GetValue(snap));
+        }
+
+        private static IEnumerable<System.Reflection.FieldInfo> Fields(Type t)
+        {
+            for (; t != null && t != typeof(object); t = t.BaseType)
+                foreach (var f in t.GetFields(System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.DeclaredOnly))
+                    yield return f;
+        }
     }
 
     public struct TypedValue
@@ -226,9 +231,16 @@ namespace Autodesk.AutoCAD.DatabaseServices
         }
     }
 
+    /// <summary>
+    /// A transaction: the objects it opens are kept as they were, so Abort (or Dispose without Commit) puts them back
+    /// and erases the objects added in it, as AutoCAD does. A committed inner transaction hands its records to the outer one.
+    /// </summary>
     public class Transaction : DisposableWrapper
     {
         private readonly TransactionManager _tm;
+        private bool _ended;
+        internal readonly Dictionary<DBObject, DBObject> Snapshots = new Dictionary<DBObject, DBObject>();
+        internal readonly List<DBObject> Added = new List<DBObject>();
         internal Transaction(TransactionManager tm) { _tm = tm; }
         public TransactionManager TransactionManager => _tm;
         public DBObject GetObject(ObjectId id, OpenMode mode) => GetObject(id, mode, false, false);
@@ -237,12 +249,38 @@ namespace Autodesk.AutoCAD.DatabaseServices
         {
             if (id.IsNull) throw new Runtime.Exception(ErrorStatus.NullObjectId);
             if (id.IsErased && !openErased) throw new Runtime.Exception(ErrorStatus.WasErased);
-            return id.Target;
+            var o = id.Target;
+            Track(o);
+            return o;
+        }
+        internal void Track(DBObject o)
+        {
+            if (_ended || o == null || Snapshots.ContainsKey(o)) return;
+            Snapshots[o] = o.Snapshot();
+            foreach (var d in o.Dependents) Track(d);
         }
         public void AddNewlyCreatedDBObject(DBObject obj, bool add) { if (!add) obj.Erase(); }
-        public void Commit() { _tm.End(this); }
-        public void Abort() { _tm.End(this); }
-        public new void Dispose() { _tm.End(this); base.Dispose(); }
+        public void Commit()
+        {
+            if (_ended) return;
+            var outer = _tm.Below(this);
+            if (outer != null)
+            {
+                foreach (var kv in Snapshots) if (!outer.Snapshots.ContainsKey(kv.Key)) outer.Snapshots[kv.Key] = kv.Value;
+                outer.Added.AddRange(Added);
+            }
+            _ended = true;
+            _tm.End(this);
+        }
+        public void Abort()
+        {
+            if (_ended) return;
+            _ended = true;
+            foreach (var kv in Snapshots) kv.Key.RestoreFrom(kv.Value);
+            foreach (var o in Added) o.Erase();
+            _tm.End(this);
+        }
+        protected override void DeleteUnmanagedObject() => Abort();
     }
 
     public class OpenCloseTransaction : Transaction
@@ -259,12 +297,17 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public OpenCloseTransaction StartOpenCloseTransaction() { var t = new OpenCloseTransaction(this); _open.Push(t); return t; }
         public Transaction TopTransaction => _open.Count > 0 ? _open.Peek() : null;
         public int NumberOfActiveTransactions => _open.Count;
-        public DBObject GetObject(ObjectId id, OpenMode mode) => id.Target;
-        public DBObject GetObject(ObjectId id, OpenMode mode, bool openErased) => id.Target;
+        public DBObject GetObject(ObjectId id, OpenMode mode) => id.GetObject(mode);
+        public DBObject GetObject(ObjectId id, OpenMode mode, bool openErased) => id.GetObject(mode);
         public void AddNewlyCreatedDBObject(DBObject obj, bool add) { if (!add) obj.Erase(); }
         public void QueueForGraphicsFlush() { }
         public void FlushGraphics() { }
         public void EnableGraphicsFlush(bool enable) { }
+        internal Transaction Below(Transaction t)
+        {
+            var list = _open.ToList(); var i = list.IndexOf(t);
+            return i >= 0 && i + 1 < list.Count ? list[i + 1] : null;
+        }
         internal void End(Transaction t)
         {
             if (_open.Contains(t)) { while (_open.Count > 0 && _open.Pop() != t) { } }
@@ -276,4 +319,55 @@ namespace Autodesk.AutoCAD.DatabaseServices.Filters
 {
     /// <summary>Base of AutoCAD's block filters (spatial and layer filters of clipped references); none is applied here.</summary>
     public abstract class Filter : DBObject { }
+}
+
+namespace Autodesk.AutoCAD.Runtime
+{
+    using System;
+    using System.Collections.Generic;
+
+    public abstract class DisposableWrapper : IDisposable
+    {
+        public bool IsDisposed { get; private set; }
+        public IntPtr UnmanagedObject { get; protected set; }
+        public bool AutoDelete { get; protected set; }
+        public void Dispose()
+        {
+            if (IsDisposed) return;
+            IsDisposed = true;
+            DeleteUnmanagedObject();
+        }
+        protected virtual void DeleteUnmanagedObject() { }
+    }
+
+    public abstract class RXObject : DisposableWrapper
+    {
+        public virtual object Clone() => MemberwiseClone();
+    }
+
+    public class RXClass
+    {
+        private static readonly Dictionary<Type, RXClass> _classes = new Dictionary<Type, RXClass>();
+        private readonly Type _type;
+        private RXClass(Type type) { _type = type; }
+        public static RXClass GetClass(Type type)
+        {
+            lock (_classes)
+            {
+                if (!_classes.TryGetValue(type, out var c)) _classes[type] = c = new RXClass(type);
+                return c;
+            }
+        }
+        private static readonly Dictionary<string, string> _names = new Dictionary<string, string>
+        {
+            ["DBText"] = "AcDbText", ["Polyline"] = "AcDbPolyline", ["Polyline3d"] = "AcDb3dPolyline", ["Polyline2d"] = "AcDb2dPolyline",
+            ["PolylineVertex3d"] = "AcDb3dPolylineVertex", ["Vertex2d"] = "AcDb2dVertex", ["DBPoint"] = "AcDbPoint", ["DBDictionary"] = "AcDbDictionary",
+            ["AttributeReference"] = "AcDbAttribute", ["Wipeout"] = "AcDbWipeout", ["Xline"] = "AcDbXline"
+        };
+        public string Name => _names.TryGetValue(_type.Name, out var n) ? n : "AcDb" + _type.Name;
+        public string DxfName => _type.Name.ToUpperInvariant();
+        public bool IsDerivedFrom(RXClass other) => other._type.IsAssignableFrom(_type);
+        public override string ToString() => Name;
+    }
+
 }

@@ -58,6 +58,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
             obj.OwnerId = owner;
             obj.IsNewObject = true;
             _objects[obj.Handle.Value] = obj;
+            TransactionManager?.TopTransaction?.Added.Add(obj);
             obj.OnAddedToDatabase();
             return obj.ObjectId;
         }
@@ -106,8 +107,17 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal IEnumerable<DBObject> Objects => _objects.Values.Where(o => !o.IsErased);
 
         public void SaveAs(string fileName, DwgVersion version) { Filename = fileName; System.IO.File.WriteAllText(fileName, "in-memory drawing of the AutoCAD stand-in\n"); }
-        public void ReadDwgFile(string fileName, FileOpenMode mode, bool allowCPConversion, string password) => Filename = fileName;
-        public void ReadDwgFile(string fileName, System.IO.FileShare share, bool allowCPConversion, string password) => Filename = fileName;
+        /// <summary>
+        /// Opens a drawing file. The stand-in cannot read AutoCAD's DWG format: the file must exist, and the drawing
+        /// read from it is empty. Windows paths (with \) are taken as paths of this machine.
+        /// </summary>
+        public void ReadDwgFile(string fileName, FileOpenMode mode, bool allowCPConversion, string password)
+        {
+            fileName = fileName.Replace('\\', System.IO.Path.DirectorySeparatorChar);
+            if (!System.IO.File.Exists(fileName)) throw new Runtime.Exception(ErrorStatus.FileNotFound, "File not found: " + fileName);
+            Filename = fileName;
+        }
+        public void ReadDwgFile(string fileName, System.IO.FileShare share, bool allowCPConversion, string password) => ReadDwgFile(fileName, FileOpenMode.OpenForReadAndAllShare, allowCPConversion, password);
         public void CloseInput(bool closeFile) { }
 
         public ObjectContextManager ObjectContextManager { get; } = new ObjectContextManager();

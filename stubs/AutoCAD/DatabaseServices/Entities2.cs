@@ -53,6 +53,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
             if (_v.Count > 0) Elevation = new Point3d(0, 0, Elevation).TransformBy(m).Z;
         }
         internal override void CloneChildren() { _v = _v.Select(v => new V { P = v.P, Bulge = v.Bulge, Sw = v.Sw, Ew = v.Ew }).ToList(); }
+        internal override void SnapshotChildren(DBObject snap) => ((Polyline)snap).CloneChildren();
 
         /// <summary>Straight pieces moved sideways and joined at their crossings; arcs change radius.</summary>
         public override DBObjectCollection GetOffsetCurves(double d)
@@ -151,6 +152,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public override void TransformBy(Matrix3d m) { foreach (var v in Vertices) v.TransformBy(m); }
         internal override void CloneChildren() { Vertices = Vertices.Where(v => !v.IsErased).Select(v => (TV)v.Clone()).ToList(); }
         internal override void OnAddedToDatabase() { foreach (var v in Vertices) if (v.ObjectId.IsNull) Database.AddObject(v, ObjectId); }
+        internal override IEnumerable<DBObject> Dependents => Vertices;
         public override void Erase(bool erasing) { base.Erase(erasing); }
         public override void Explode(DBObjectCollection entitySet) { foreach (var s in Segments()) entitySet.Add(new Line(s.A, s.B) { LayerName = LayerName }); }
     }
@@ -307,6 +309,13 @@ namespace Autodesk.AutoCAD.DatabaseServices
         }
         public override void Explode(DBObjectCollection entitySet) { foreach (var e in BlockEntities) entitySet.Add(e.GetTransformedCopy(BlockTransform)); }
         internal override void CloneChildren() { AttributeCollection = new AttributeCollection(this); }
+        internal override IEnumerable<DBObject> Dependents => AttributeCollection.Ids.Select(i => i.Target);
+        internal override void SnapshotChildren(DBObject snap)
+        {
+            var b = (BlockReference)snap;
+            b.AttributeCollection = new AttributeCollection(this);
+            b.AttributeCollection.Ids.AddRange(AttributeCollection.Ids);
+        }
     }
 
     public class Viewport : Entity

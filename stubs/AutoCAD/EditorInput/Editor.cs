@@ -75,7 +75,11 @@ namespace Autodesk.AutoCAD.EditorInput
         {
             var a = Next(o.Text);
             if (AsStatus(a) is PromptStatus st) return new PromptPointResult(st, Point3d.Origin);
-            if (a == null) return new PromptPointResult(allowNone ? PromptStatus.None : PromptStatus.Cancel, Point3d.Origin);
+            if (a == null)
+            {
+                if (keywords.Default != null) return new PromptPointResult(PromptStatus.Keyword, Point3d.Origin, keywords.Default);
+                return new PromptPointResult(allowNone ? PromptStatus.None : PromptStatus.Cancel, Point3d.Origin);
+            }
             if (a is string s)
             {
                 var kw = keywords.Match(s);
@@ -99,6 +103,7 @@ namespace Autodesk.AutoCAD.EditorInput
                 if (AsStatus(a) is PromptStatus st) return new PromptDoubleResult(st, 0);
                 if (a == null)
                 {
+                    if (keywords.Default != null) return new PromptDoubleResult(PromptStatus.Keyword, 0, keywords.Default);
                     if (useDefault) return new PromptDoubleResult(PromptStatus.OK, defaultValue);
                     return new PromptDoubleResult(allowNone ? PromptStatus.None : PromptStatus.Cancel, 0);
                 }

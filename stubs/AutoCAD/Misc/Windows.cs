@@ -24,6 +24,25 @@ namespace Autodesk.AutoCAD.Windows
     }
 }
 
+namespace Autodesk.AutoCAD.Windows
+{
+    /// <summary>AutoCAD's colour dialog: the WinForms one, giving the chosen colour as a true colour.</summary>
+    public class ColorDialog : IDisposable
+    {
+        private readonly System.Windows.Forms.ColorDialog _dlg = new System.Windows.Forms.ColorDialog();
+        public Colors.Color Color { get; set; } = Colors.Color.FromColorIndex(Colors.ColorMethod.ByAci, 7);
+        public bool IncludeByBlockByLayer { get; set; }
+        public DialogResult ShowDialog()
+        {
+            _dlg.Color = Color.ColorValue;
+            var r = _dlg.ShowDialog();
+            if (r == DialogResult.OK) Color = Colors.Color.FromColor(_dlg.Color);
+            return r;
+        }
+        public void Dispose() => _dlg.Dispose();
+    }
+}
+
 namespace Autodesk.AutoCAD.Internal
 {
     public static class Utils
@@ -37,6 +56,8 @@ namespace Autodesk.AutoCAD.Internal
     {
         public Colors.Color Color { get; set; } = Colors.Color.FromColorIndex(Colors.ColorMethod.ByAci, 7);
         public event EventHandler ColorChanged;
+        public event EventHandler SelectionChanged;
+        protected override void OnSelectedIndexChanged(EventArgs e) { base.OnSelectedIndexChanged(e); SelectionChanged?.Invoke(this, e); }
         public Colors.Color GetCurrentItemColor() => Color;
         public void SetCurrentByColor(Colors.Color color) { Color = color; ColorChanged?.Invoke(this, EventArgs.Empty); }
     }

@@ -35,7 +35,7 @@ namespace Autodesk.AutoCAD.Runtime
 
     public enum ErrorStatus
     {
-        OK = 0, NotImplementedYet = 1, NotApplicable = 2, InvalidInput = 3, InvalidExtents = 18, KeyNotFound = 26, DuplicateRecordName = 54,
+        OK = 0, NotImplementedYet = 1, FileNotFound = 6, NotApplicable = 2, InvalidInput = 3, InvalidExtents = 18, KeyNotFound = 26, DuplicateRecordName = 54,
         NullObjectId = 61, WasErased = 84, NotInDatabase = 91, WrongDatabase = 100, UnknownHandle = 111, PointNotOnEntity = 98,
         RegappIdNotFound = 113, NoDatabase = 120, UserBreak = 128, InvalidIndex = 160, NotThatKindOfClass = 162, CannotScaleNonUniformly = 170
     }

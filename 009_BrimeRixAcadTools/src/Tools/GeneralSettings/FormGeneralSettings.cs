@@ -2,7 +2,7 @@ using System;
 using System.Windows;
 using Mitero.Translations;
 using BrimeRix.ACADLib;
-using static BrimeRix.Acad.Tools.Tools.ElevationEditor.ElevationEditorEngine;
+using static BrimeRix.Acad.Tools.ElevationEditorEngine;
 
 namespace BrimeRix.Acad.Tools.Tools.GeneralSettings
 {

@@ -11,7 +11,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Windows;
 using Mitero.Translations;
-using BrimeRix.Acad.Tools.Kernel.Settings;
 using Autodesk.AutoCAD.ApplicationServices;
 using Application = Autodesk.AutoCAD.ApplicationServices.Application;
 using OpenFileDialog = Autodesk.AutoCAD.Windows.OpenFileDialog;
