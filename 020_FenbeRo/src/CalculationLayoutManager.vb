@@ -162,9 +162,9 @@ Class CalculationLayoutManager
         If tGroup.HasVariableAsChild(True, True, True, elemComb) = False Then Return startCell
         Dim hasGroupSection As Boolean
 
-        ' Top-level groups get a heading only in the separate-paragraph layout. Depth 0 titles are
+        ' Top-level groups get a heading only in the one-sheet layout, where they share a sheet. Depth 0 titles are
         ' upper-cased.
-        If tGroup.Parent IsNot Nothing OrElse ModelMakerOptions.Instance.CalcSheetLayout = CalcSheetLayoutMode.SeparateParagraphForBlocks Then
+        If tGroup.Parent IsNot Nothing OrElse ModelMakerOptions.Instance.CalcSheetLayout = LayoutOption.OneSheet Then
             nextCell = addGroupHeading(destSheet, tGroup, tGroup.NestingDepth - 1, 0)
 
             If _groupSections Then

@@ -204,7 +204,7 @@ Public NotInheritable Class ContentsPageHandler
         ' The top-of-sheet name is added for every sheet, but a contents line is written only if
         ' the group holds calculations.
         addNameToTopOfSheet(ssBook.Workbook, thisGroup, tSheet)
-        If thisGroup.ContainsCalculations(includeFillerObjects:=True) Then
+        If thisGroup.ContainsCalculations(includeChildGroups:=True) Then
             Dim prefix As String
             If numberItems Then
                 ' An index of 3 gives the prefix "3.".
@@ -346,7 +346,7 @@ Public NotInheritable Class ContentsPageHandler
             If sheetName = "InpC" Then
                 Return tGroup.HasInputOrPlaceholderAsChild(True, True, False, TimeAxis.Primary)
             Else
-                If ModelMakerOptions.Instance.InputSheetLayout = ModelMakerOptions.EnumInputSheetLayout.byTimeAndElement Then
+                If ModelMakerOptions.Instance.InputSheetLayout = LayoutOption.OneSheetPerElementKeyDimension Then
                     Return tGroup.HasInputOrPlaceholderAsChild(True, True, True, TimeAxis.Primary)
                 Else
                     Return tGroup.HasInputOrPlaceholderAsChild(True, False, True, TimeAxis.Primary)
@@ -354,7 +354,7 @@ Public NotInheritable Class ContentsPageHandler
             End If
 
         Else            'this is a calculations group. Include it if it contains any calculations
-            Return tGroup.ContainsCalculations(includeFillerObjects:=True)
+            Return tGroup.ContainsCalculations(includeChildGroups:=True)
         End If
 
     End Function

@@ -109,7 +109,7 @@ Public Class SheetHeader
                 lWhereInExcel = "<multiple values>"
             Else
                 lWhereInExcel &=
-                    ExcelFormulaMaker.WorkbookLevelAddress(
+                    ExcelLocationHelper.WorkbookLevelAddress(
                         varToCrossRef.GetWhereInExcel(Nothing, True, axis), lCellForCrossRefHeader, True, varToCrossRef.IsConstant)
             End If
 

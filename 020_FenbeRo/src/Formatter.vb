@@ -39,7 +39,7 @@ Friend Class Formatter
     Friend Sub FormatSubscriptColumns(pSheets As WorksheetsExtended)
         For Each mySheet As WorksheetExtended In pSheets
             ' Overview and input sheets keep their dimension column unformatted.
-            If mySheet.Type <> MMSheetType.ModelOverview AndAlso mySheet.Type <> MMSheetType.InputSheet Then
+            If mySheet.Type <> MMSheetType.CoverSheet AndAlso mySheet.Type <> MMSheetType.InputSheet Then
                 Me.FormatSubscriptColumn(mySheet)
             End If
 

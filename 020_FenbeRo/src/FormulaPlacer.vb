@@ -138,7 +138,7 @@ Partial Friend MustInherit Class FormulaPlacer
                 Else
                     ColDiff = _inputNameColumn - _defaultFirstTimeColumn - 1
                 End If
-                For Each loc In newInflow.Locations.AllLocations
+                For Each loc As IRange In newInflow.Locations.AllLocations
                     loc.Offset(0, ColDiff).Value = "plus"
                 Next
                 markRowForConversionToLocalPlaceholderIfNecessary(_showPlaceholdersInPlace, newInflow, _myBook)
@@ -154,7 +154,7 @@ Partial Friend MustInherit Class FormulaPlacer
                 Else
                     ColDiff = _inputNameColumn - _defaultFirstTimeColumn - 1
                 End If
-                For Each loc In newInflow.Locations.AllLocations
+                For Each loc As IRange In newInflow.Locations.AllLocations
                     loc.Offset(0, ColDiff).Value = "less"
                 Next
                 markRowForConversionToLocalPlaceholderIfNecessary(_showPlaceholdersInPlace, newInflow, _myBook)
@@ -252,7 +252,7 @@ Partial Friend MustInherit Class FormulaPlacer
                 Else
                     ColDiff = _inputNameColumn - _defaultFirstTimeColumn - 1
                 End If
-                For Each loc In newInflow.Locations.AllLocations
+                For Each loc As IRange In newInflow.Locations.AllLocations
                     loc.Offset(0, ColDiff).Value = "plus"
                 Next
                 markRowForConversionToLocalPlaceholderIfNecessary(_showPlaceholdersInPlace, newInflow, _myBook)
@@ -272,7 +272,7 @@ Partial Friend MustInherit Class FormulaPlacer
                 Else
                     ColDiff = _inputNameColumn - _defaultFirstTimeColumn - 1
                 End If
-                For Each loc In newOutflow.Locations.AllLocations
+                For Each loc As IRange In newOutflow.Locations.AllLocations
                     loc.Offset(0, ColDiff).Value = "less"
                 Next
                 markRowForConversionToLocalPlaceholderIfNecessary(_showPlaceholdersInPlace, newOutflow, _myBook)

@@ -238,8 +238,10 @@ Friend Class FormulaPopulator
 	''' </summary>
 	Friend Shared Function PopulateFormula(ByVal baseFunction As ISourceModelVariable, ByVal subscriptElementsLhs As MMElements,
 										   destCell As SpreadsheetGear.IRange, destSheet As SpreadsheetGear.IWorksheet,
-										   ByVal openingFormula As Boolean, ByVal anchorRows As Boolean, FASTSpacingInFormula As Boolean,
-										   mainAxis As TimeAxis, useNamedRangesForRefsIfTheyExist As Boolean, periodNumberVar As ISourceModelVariable) As String
+										   Optional ByVal openingFormula As Boolean = False, Optional ByVal anchorRows As Boolean = False, Optional FASTSpacingInFormula As Boolean = False,
+										   Optional mainAxis As TimeAxis = TimeAxis.Main, Optional useNamedRangesForRefsIfTheyExist As Boolean = False, Optional periodNumberVar As ISourceModelVariable = Nothing) As String
+		' Inputs are written without the tree at hand, so they use the period variable the placers share.
+		If periodNumberVar Is Nothing Then periodNumberVar = ExcelLocationHelper.ModelPeriodVariable
 		If baseFunction.IsData Then
 			Return "NA()"
 		End If

@@ -7,4 +7,5 @@ Public Interface ISmartNode
     ReadOnly Property Group() As String
     ReadOnly Property Children() As List(Of ISmartNode)
     ReadOnly Property IsConstant As Boolean
+    ReadOnly Property IsTerminalValue As Boolean
 End Interface

@@ -335,6 +335,24 @@ Public Interface ISourceModelVariable
     ''' This is a live range into a workbook.
     ''' </summary>
     Property TableHeadingRange As SpreadsheetGear.IRange
+    Property Name As String
+    Property Group As MMGroup
+    ReadOnly Property Type As MMSheetType
+    Property IsSumOfAbove As Boolean
+    Property IsRowTotal As Boolean
+    ReadOnly Property IsFlag As Boolean
+    ReadOnly Property IsFactor As Boolean
+    ReadOnly Property IsDate As Boolean
+    ReadOnly Property IsDimensionless As Boolean
+    ReadOnly Property HasCurrencyUnits As Boolean
+    ReadOnly Property IsOptimisationVariable As Boolean
+    ReadOnly Property IsCorkscrewWithNoFlows As Boolean
+    ReadOnly Property NumberOfFlows As Integer
+    Property IsTerminalValue As Boolean
+    ReadOnly Property OriginalVariableOfLocalClone As ISourceModelVariable
+    ReadOnly Property UsedFunctionsOpening As SourceModelVariables
+    Property UseNamedRangeInsteadOfCellRef As Boolean
+    ReadOnly Property IsConstant As Boolean
 
 
 #End Region

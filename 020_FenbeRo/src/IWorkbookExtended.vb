@@ -65,5 +65,11 @@ Public Interface IWorkbookExtended
 
 
     Function Worksheet(name As String) As WorksheetExtended
+    ReadOnly Property WorksheetsExtended As WorksheetsExtended
+    ReadOnly Property Names As INames
+    ReadOnly Property WorkbookSet As IWorkbookSet
+    ReadOnly Property UnderlyingBook As IWorkbook
+    ReadOnly Property FirstInputColumnDefault As Integer
+    Property EnableEvents As Boolean
     Function WorksheetByFullName(FullName As String) As WorksheetExtended
 End Interface

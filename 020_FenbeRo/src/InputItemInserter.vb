@@ -102,13 +102,13 @@ Friend Class InputItemInserter
         ' No recorded position means a new input goes on the row after the current one and spacing
         ' rows are skipped afterwards. An existing position reuses its row and skips nothing.
         ' thisRowInExcel is one-based, hence the -1 in every Cells call.
-        Dim templ As SpreadsheetGear.IRange = inputdetails.GetWhereInExcel(subscriptElements, , axis)
+        Dim templ As SpreadsheetGear.IRange = inputdetails.GetWhereInExcel(subscriptElements, False, axis)
         If templ Is Nothing Then
             insertingSingleInput = True
             thisRowInExcel = ws.CurrentRowZeroBased + 1
         Else
             insertingSingleInput = False
-            Dim rngTemplate As SpreadsheetGear.IRange = inputdetails.GetWhereInExcel(subscriptElements, , axis)
+            Dim rngTemplate As SpreadsheetGear.IRange = inputdetails.GetWhereInExcel(subscriptElements, False, axis)
             If (rngTemplate Is Nothing) Then Throw New InvalidOperationException("Could not find " & inputdetails.Name & " in the Excel book")
             thisRowInExcel = rngTemplate.Row + 1
         End If
@@ -198,7 +198,7 @@ Friend Class InputItemInserter
             Dim lastDataCol As SpreadsheetGear.IRange = .Cells(thisRowInExcel - 1, lastSensitivityCol + 1)
 
             'Enter name for the item (display error if it already exists)
-            If inputdetails.GetWhereInExcel(subscriptElements, , axis) Is Nothing Then inputdetails.InitialisePositionInExcel(.Cells(thisRowInExcel - 1, _inputConstantsColumn - 1), subscriptElements, axis)
+            If inputdetails.GetWhereInExcel(subscriptElements, False, axis) Is Nothing Then inputdetails.InitialisePositionInExcel(.Cells(thisRowInExcel - 1, _inputConstantsColumn - 1), subscriptElements, axis)
             ' Position 1 of the lookup row is the column just left of the scenario pointer column.
             ' The row runs past the scenario columns by the width of the sensitivity range plus
             ' one.
@@ -400,14 +400,14 @@ Friend Class InputItemInserter
         ' The last period column is inclusive. A first time column of 5 with 12 periods gives 16.
         Dim lastTimeColumn As Integer = firstTimeColumn + _numberOfPeriods(inputDetails.MainAxis) - 1
 
-        Dim templ As SpreadsheetGear.IRange = inputDetails.GetWhereInExcel(subscriptElements, , axis)
+        Dim templ As SpreadsheetGear.IRange = inputDetails.GetWhereInExcel(subscriptElements, False, axis)
 
         If templ Is Nothing Then
             insertingSingleInput = True
             firstRowOfBlock = inputSheet.CurrentRowZeroBased + 1
         Else
             insertingSingleInput = False
-            firstRowOfBlock = inputDetails.GetWhereInExcel(subscriptElements, , axis).Row + 1
+            firstRowOfBlock = inputDetails.GetWhereInExcel(subscriptElements, False, axis).Row + 1
         End If
 
         Dim thisIsInput As Boolean = inputDetails.IsInput
@@ -431,7 +431,7 @@ Friend Class InputItemInserter
                 End If
 
                 'Enter name for the item (display error if it already exists)
-                If inputDetails.GetWhereInExcel(subscriptElements, , inputDetails.MainAxis) Is Nothing Then
+                If inputDetails.GetWhereInExcel(subscriptElements, False, inputDetails.MainAxis) Is Nothing Then
                     inputDetails.InitialisePositionInExcel(targetCell, subscriptElements, inputDetails.MainAxis)
                     ' Named ranges are made only on first placement, and only for constants in the
                     ' in-model fixed-constants group.
@@ -461,7 +461,7 @@ Friend Class InputItemInserter
                 Dim whereFirstCellInExcel As SpreadsheetGear.IRange = .Cells(firstRowOfBlock - 1, firstTimeColumn - 1)
 
                 'Enter name for the item (display error if it already exists)
-                If inputDetails.GetWhereInExcel(subscriptElements, , inputDetails.MainAxis) Is Nothing Then
+                If inputDetails.GetWhereInExcel(subscriptElements, False, inputDetails.MainAxis) Is Nothing Then
                     inputDetails.InitialisePositionInExcel(whereFirstCellInExcel, subscriptElements, inputDetails.MainAxis)
                 End If
 

@@ -535,13 +535,13 @@ Friend Class InputLayoutManager
     Private Sub insertScenarioSelectorDependent(sheetToPopulate As WorksheetExtended, mainAxis As TimeAxis, scenarioSelectorDependentName As String)
 
         ' SingleOrDefault throws if more than one formula has this name. No selector is placed
-        ' when none matches, or when the matching formula has no used sheets.
+        ' when none matches, or when the matching formula uses no other formula.
         Dim varSelDependent As ISourceModelVariable = _formulasNotReportLines.SingleOrDefault(Function(x) x.Name = scenarioSelectorDependentName)
         If varSelDependent IsNot Nothing AndAlso varSelDependent.UsedFunctions.Any Then
-            Dim xx1 As KeyValuePair(Of TimeAxis, WorksheetExtended) = varSelDependent.UsedFunctions.First
+            Dim xx1 As KeyValuePair(Of VariableNameAndType, ISourceModelVariable) = varSelDependent.UsedFunctions.First
             Dim lastRow As Integer = xx1.Value.LastRowInExcel
-            ' The selector goes one row below the last row of the first sheet that uses the
-            ' dependent formula. The cursor then moves to the row after the selector.
+            ' The selector goes one row below the last row of the first formula that the
+            ' dependent formula uses. The cursor then moves to the row after the selector.
             Dim rInsert As SpreadsheetGear.IRange = sheetToPopulate.Cells(lastRow + 1, 0)
             _ssPopulator.PlaceScenarioSelector(rInsert, mainAxis, Nothing, False, New List(Of MMElements), varSelDependent)
             sheetToPopulate.SetRow(rInsert.Row + 1)

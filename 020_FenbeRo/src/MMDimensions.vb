@@ -112,7 +112,7 @@ Public NotInheritable Class MMDimensions
     ''' </summary>
     Public Shared Function GetListOfAllDimensionsUsedInModel(project As IProject) As MMDimensions
         Dim returnList As New MMDimensions
-        For Each item In project.EquationNodes()
+        For Each item As IEquationNode In project.EquationNodes()
             If item.HasDimensions Then
                 For index2 = 0 To item.Dimensions.Count - 1
                     Dim [dim] = item.Dimensions(index2)
@@ -271,7 +271,7 @@ Public NotInheritable Class MMDimensions
         Set(value As IList(Of MMDimension))
             ' Replaces the whole contents, keeping the order of value.
             MyBase.Clear()
-            For Each item In value
+            For Each item As MMDimension In value
                 MyBase.Add(item)
             Next
         End Set

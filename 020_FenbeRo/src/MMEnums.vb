@@ -98,6 +98,7 @@ Public Enum TimeAxis
     Main = -1
     Report = -2
     Unknown = -3
+    None = -4 'the axis of report lines, which have none of their own
 End Enum
 
 ''' <summary>
@@ -116,6 +117,15 @@ Public Enum MMSheetType
     PowerBISheet = 8
     Undefined = -1
     NamedRangeTableSheet = 9
+    Composite = 10 'a sheet made of other sheets' blocks; it has no time header of its own
+    VariablesOnCalcSheet = 11
+    VariablesOnReportSheet = 12
+    Income = 13
+    Balance = 14
+    CAlloc = 15
+    Cashflow = 16
+    Equity = 17
+    Memo = 18
 End Enum
 
 Public Enum LayoutOption

@@ -268,7 +268,7 @@ Public Class ModelMakerOptions
     ''' Compute the default location for component libraries:
     '''   1. My Documents / "OBX components"
     '''   2. The user's home directory / "OBX components"
-    ''' Raises OpenboxReportException only when neither location is usable.
+    ''' Raises CalmetoReportException only when neither location is usable.
     ''' </summary>
     Public Shared Function DefaultLibraryLocation() As String
         ' Only returns a path; the "OBX components" folder itself is neither created nor checked.
@@ -285,7 +285,7 @@ Public Class ModelMakerOptions
             Return Path.Combine(userHome, "OBX components")
         End If
 
-        Throw New OpenboxReportException("Can't find the default location for the components library")
+        Throw New CalmetoReportException("Can't find the default location for the components library")
     End Function
 
     Public Const DefaultExcelTemplateName As String = "Gridlines template.xlsx"
@@ -294,13 +294,20 @@ Public Class ModelMakerOptions
         Get
             ' The default is the template file inside the library folder, so changing
             ' LibraryLocation also moves the default template unless a template location is
-            ' stored.
-            Return getSharedSetting("ExcelTemplateLocation", Path.Combine(LibraryLocation, DefaultExcelTemplateName))
+            ' stored. Without one there, the template shipped beside this assembly is used.
+            Return getSharedSetting("ExcelTemplateLocation", defaultExcelTemplateLocation())
         End Get
         Set(value As String)
             writeOneLineToRegistry("ExcelTemplateLocation", value)
         End Set
     End Property
+
+    Private Shared Function defaultExcelTemplateLocation() As String
+        Dim inLibrary As String = Path.Combine(LibraryLocation, DefaultExcelTemplateName)
+        If File.Exists(inLibrary) Then Return inLibrary
+        ' CodeBase is where the assembly was loaded from, even when it runs from a shadow copy.
+        Return Path.Combine(Path.GetDirectoryName(New Uri(GetType(ModelMakerOptions).Assembly.CodeBase).LocalPath), "Templates", DefaultExcelTemplateName)
+    End Function
     Public Shared Property DefaultTemplateName As String
         Get
             'by default use the basic fcf model
@@ -393,7 +400,7 @@ Public Class ModelMakerOptions
             If _templateBook Is Nothing Then
                 Return New List(Of String)
             Else
-                Return _templateBook.ExpectedHeaders
+                Return _templateBook.HeadingNames
             End If
         End Get
     End Property

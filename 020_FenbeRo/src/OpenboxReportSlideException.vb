@@ -1,4 +1,4 @@
-Public Class OpenboxFormulaException
+Public Class CalmetoFormulaException
     Inherits Exception
 
     Private _problemVar As ISourceModelVariable
@@ -23,7 +23,7 @@ Public Class OpenboxFormulaException
 
 End Class
 <Serializable>
-Public Class OpenboxReportException
+Public Class CalmetoReportException
     Inherits Exception
 
     Private _locationNode As INode

@@ -28,9 +28,9 @@ Friend Class ReportSheetCreator
     ''' <remarks></remarks>
     Public Function ReportSheetLinks() As ReportSheets
         Dim RterReport As ReportSheets
-        ' Any layout other than OneSheetAllReports gets one sheet per report.
+        ' Any layout other than OneSheet gets one sheet per report.
         Select Case _myOptions.ResultSheetLayout
-            Case LayoutOption.OneSheetAllReports
+            Case LayoutOption.OneSheet
                 RterReport = reportSheetLinksOneSheetAllReports()
             Case Else
                 RterReport = reportSheetLinksOneSheetPerReport()

@@ -5,6 +5,9 @@ Friend Class Review
     ''' The review cell is always column A of destCell's row. Nothing is written unless reviewColumn
     ''' is True and the variable is not SourceModelInternal.
     ''' </summary>
+    Friend Shared Sub insertReviewColumnIfNeeded(destCell As SpreadsheetGear.IRange, variableDefn As ISourceModelVariable, ByVal subscripts As MMElements)
+        insertReviewColumnIfNeeded(destCell, variableDefn, subscripts, ModelMakerOptions.Instance.ReviewColumn)
+    End Sub
     Friend Shared Sub insertReviewColumnIfNeeded(destCell As SpreadsheetGear.IRange, variableDefn As ISourceModelVariable, ByVal subscripts As MMElements, reviewColumn As Boolean)
         If reviewColumn Then
             If variableDefn.SourceModelInternal = False Then
@@ -64,7 +67,7 @@ Friend Class Review
             For Each ws As WorksheetExtended In _myBook.WorksheetsExtended
                 ' The count and the writing loop below must use the same filter, or the inserted
                 ' rows will not match the rows filled.
-                If ws.Type <> WorksheetType.UnallocatedSheet Then
+                If ws.Type <> MMSheetType.Undefined Then
                     iCount += 1
                 End If
             Next
@@ -75,7 +78,7 @@ Friend Class Review
             Next
             Dim lRowOffset As Integer = 0
             For Each ws As WorksheetExtended In _myBook.WorksheetsExtended
-                If ws.Type <> WorksheetType.UnallocatedSheet Then
+                If ws.Type <> MMSheetType.Undefined Then
                     ' The sheet name goes one column left of the named cell.
                     sheetNames.Offset(lRowOffset, -1).Value = ws.Name
                     ' The first row's five cells are copied down as the template for each row. On

@@ -3,6 +3,7 @@ Partial Friend Class ScenarioInputSheets
     Dim _inputSheetLayout As LayoutOption
     Dim _scenarioHeading As String
     Dim _useChooseFunction As Boolean
+    Dim _mybook As WorkbookExtended
     ''' <summary>
     ''' Book is kept as the workbook that both AddScenarioInputSheets and the copies operate on; the
     ''' remaining flags fix the layout, heading text and formula style for every later call.

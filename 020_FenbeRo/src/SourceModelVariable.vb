@@ -81,19 +81,19 @@ Public MustInherit Class SourceModelVariable
         End Get
     End Property
 
-    Public ReadOnly Property CollapsedDimensions As MMDimensions
+    Public ReadOnly Property CollapsedDimensions As MMDimensions Implements ISourceModelVariable.CollapsedDimensions
         Get
             Return _sourceFunctionTranslator.CollapsedDimensions
         End Get
     End Property
 
-    Public ReadOnly Property ExpandedDimensions As MMDimensions
+    Public ReadOnly Property ExpandedDimensions As MMDimensions Implements ISourceModelVariable.ExpandedDimensions
         Get
             Return _sourceFunctionTranslator.ExpandedDimensions
         End Get
     End Property
 
-    Public ReadOnly Property AllDimensionsCollapsed As Boolean
+    Public ReadOnly Property AllDimensionsCollapsed As Boolean Implements ISourceModelVariable.AllDimensionsCollapsed
         Get
             Return _sourceFunctionTranslator.AllDimensionsCollapsed
         End Get
@@ -131,13 +131,13 @@ Public MustInherit Class SourceModelVariable
 
     Public Property StandardNumberFormatToApply As NamedNumberFormat Implements ISourceModelVariable.StandardNumberFormatToApply
 
-    Public ReadOnly Property IsRatio As Boolean
+    Public ReadOnly Property IsRatio As Boolean Implements ISourceModelVariable.IsRatio
         Get
             If _unit Is Nothing Then Return False
             Return _unit.IsRatio
         End Get
     End Property
-    Public Overridable ReadOnly Property AutoSetsPrecedents As Boolean
+    Public Overridable ReadOnly Property AutoSetsPrecedents As Boolean Implements ISourceModelVariable.AutoSetsPrecedents
         'Relevant for OptimisationRangeVariable and OptimisationConstraintVariable and SalesForecastVariable
         Get
             Return False
@@ -191,7 +191,7 @@ Public MustInherit Class SourceModelVariable
             Return inAlertsGroup(pGroup.Parent)
         End If
     End Function
-    Public ReadOnly Property IsCounter As Boolean
+    Public ReadOnly Property IsCounter As Boolean Implements ISourceModelVariable.IsCounter
         Get
             ' A variable without units has an empty unit text, so it is never a counter.
             Return UnitsSource.ToLower = "counter"
@@ -240,6 +240,7 @@ Public MustInherit Class SourceModelVariable
     Public MustOverride ReadOnly Property IsInputExpression As Boolean Implements ISourceModelVariable.IsInputExpression
 
     Public MustOverride ReadOnly Property IsLocalCloneOfSumAbove As Boolean Implements ISourceModelVariable.IsLocalCloneOfSumAbove
+    Public MustOverride ReadOnly Property HasPivotDataFunction As Boolean
 
     Public MustOverride Function MakeReportVariableFromMe(report As IReport) As ISourceModelVariable Implements ISourceModelVariable.MakeReportVariableFromMe
 
@@ -420,7 +421,7 @@ Public MustInherit Class SourceModelVariable
         End If
     End Function
 
-    Public Function HasAssociatedNamedRange(visibleOnly As Boolean) As Boolean
+    Public Function HasAssociatedNamedRange(visibleOnly As Boolean) As Boolean Implements ISourceModelVariable.HasAssociatedNamedRange
         Dim nmdRange As IName
 
         nmdRange = Locations.NamedRange(Nothing, False)
@@ -587,7 +588,7 @@ Public MustInherit Class SourceModelVariable
         End Get
     End Property
 
-    Public Property YCoordinate As Integer
+    Public Property YCoordinate As Integer Implements ISourceModelVariable.YCoordinate
         Get
             Return _yCoord
         End Get
@@ -781,9 +782,9 @@ Public MustInherit Class SourceModelVariable
     ''' <summary>
     ''' This is the ISmartNode notion of constant: no used functions at all. It is independent of
     ''' the _isConstant flag passed to the constructor, and a sum-of-above line is never constant
-    ''' here even though it has no used functions.
+    ''' here even though it has no used functions. A subclass may work it out more fully.
     ''' </summary>
-    Private ReadOnly Property IsConstant As Boolean Implements ISmartNode.IsConstant
+    Public Overridable ReadOnly Property IsConstant As Boolean Implements ISmartNode.IsConstant, ISourceModelVariable.IsConstant
         Get
             If _isSumOfAbove Then
                 Return False
@@ -1005,7 +1006,7 @@ Public MustInherit Class SourceModelVariable
     ''' all-names option force one; otherwise any one of the three narrower options is enough. The
     ''' answer is cached on first read, so later option changes apply only through the setter.
     ''' </summary>
-    Public Property ShouldHaveVisibleName As Boolean
+    Public Property ShouldHaveVisibleName As Boolean Implements ISourceModelVariable.ShouldHaveVisibleName
         Get
             If Not _hasVis.HasValue Then
                 If IsLocalClone Then
@@ -1112,7 +1113,7 @@ Public MustInherit Class SourceModelVariable
     ''' <summary>
     ''' A local clone reads the cell of its first used function, always with exact matching.
     ''' </summary>
-    Public Function OriginalExcelRange(subscriptElements As MMElements, axis As TimeAxis) As IRange
+    Public Function OriginalExcelRange(subscriptElements As MMElements, axis As TimeAxis) As IRange Implements ISourceModelVariable.OriginalExcelRange
         If _isLocalClone Then
             Return CType(_sourceFunctionTranslator.UsedFunctions.First.Value, SourceModelVariable).GetWhereInExcel(subscriptElements, True, axis)
         Else
@@ -1207,7 +1208,7 @@ Public MustInherit Class SourceModelVariable
         End Get
     End Property
 
-    Public ReadOnly Property XLFunctionOpening As String()
+    Public ReadOnly Property XLFunctionOpening As String() Implements ISourceModelVariable.XLFunctionOpening
         Get
             Return _sourceFunctionTranslator.XlFunctionOpening
         End Get
@@ -1798,7 +1799,7 @@ Public MustInherit Class SourceModelVariable
     Public Sub DeleteFromExcel() Implements ISourceModelVariable.DeleteFromExcel
         GetWhereInExcel(Nothing, False).Worksheet.Range(FirstRowInExcel, 0, LastRowInExcel, 0).EntireRow.Delete()
     End Sub
-    Public Sub ExtendVisibleNamedRanges(timeperiods As Dictionary(Of TimeAxis, TimePeriod))
+    Public Sub ExtendVisibleNamedRanges(timeperiods As Dictionary(Of TimeAxis, TimePeriod)) Implements ISourceModelVariable.ExtendVisibleNamedRanges
         Dim numPds As Integer
         If IsConstant Then
             'If the variable is constant, then never need to extend it
@@ -1842,14 +1843,14 @@ Public MustInherit Class SourceModelVariable
     Public Property HasDependents As Boolean Implements ISourceModelVariable.HasDependents
 
     Public Property StandardName As StandardNameEnum Implements ISourceModelVariable.StandardName
-    Public ReadOnly Property IsStandardName As Boolean
+    Public ReadOnly Property IsStandardName As Boolean Implements ISourceModelVariable.IsStandardName
         Get
             Return StandardName <> StandardNameEnum.None
         End Get
     End Property
 
     Public Property WarnMessage As String Implements ISourceModelVariable.WarnMessage
-    Public ReadOnly Property IsLocalCloneOfTableInput As Boolean
+    Public ReadOnly Property IsLocalCloneOfTableInput As Boolean Implements ISourceModelVariable.IsLocalCloneOfTableInput
         Get
             If IsLocalClone AndAlso OriginalVariableOfLocalClone.IsInput Then
                 Return IsOnTableSheet
@@ -1863,7 +1864,7 @@ Public MustInherit Class SourceModelVariable
     ''' A variable in an inputs group uses its own group's layout; any other variable uses its
     ''' top-level group's layout.
     ''' </summary>
-    Public ReadOnly Property IsOnTableSheet As Boolean
+    Public ReadOnly Property IsOnTableSheet As Boolean Implements ISourceModelVariable.IsOnTableSheet
         Get
             'Careful - could be recursive if model is circular
             If Group Is Nothing Then Return False

@@ -20,6 +20,7 @@ Partial Public Class SpreadsheetStructureAdder
     Private _numberOfPeriods As Dictionary(Of TimeAxis, Integer)
     Private _previousFormulaWas1D As Boolean
     Private _myOptions As ModelMakerOptions
+    Private _myBook As WorkbookExtended
     Private _dimensionsInSeparateColumn As Boolean
     Private _saveFormat As FileFormat
     Private _groupBlocks As Boolean
@@ -491,7 +492,7 @@ Partial Public Class SpreadsheetStructureAdder
                     Dim pName As IName = pSheet.Names("MasterALERT")
                     If pName IsNot Nothing Then
                         Dim pRange As IRange = pName.RefersToRange
-                        SetFormula(pRange, "= " & ExcelLocationHelper.WorkbookLevelAddress(masterAlertRng, pRange))
+                        FormulaPutter.SetFormula(pRange, "= " & ExcelLocationHelper.WorkbookLevelAddress(masterAlertRng, pRange))
                     End If
 
                 Catch ex As Exception
@@ -511,7 +512,7 @@ Partial Public Class SpreadsheetStructureAdder
                     Dim pName As IName = pSheet.Names("MasterCHK")
                     If pName IsNot Nothing Then
                         Dim pRange As IRange = pName.RefersToRange
-                        SetFormula(pRange, "= " & ExcelLocationHelper.WorkbookLevelAddress(masterCheckRng, pRange))
+                        FormulaPutter.SetFormula(pRange, "= " & ExcelLocationHelper.WorkbookLevelAddress(masterCheckRng, pRange))
                     End If
 
                 Catch ex As Exception
@@ -623,7 +624,7 @@ Partial Public Class SpreadsheetStructureAdder
     End Property
 
     Private Sub setOptions(ByVal myOpt As ModelMakerOptions, ByVal baseFile As IWorkbook)
-        Dim pTemplate As WorkbookExtended
+        Dim pTemplate As XLTemplateBook
         If baseFile Is Nothing Then
             pTemplate = myOpt.TemplateBook
         End If
@@ -803,20 +804,20 @@ Partial Public Class SpreadsheetStructureAdder
         If Not varToCopy.IsConstant AndAlso Not varToCopy.IsMultiValueInput AndAlso _numberOfPeriods.ContainsKey(axis) Then
             copyRangeRight(varToCopy.GetWhereInExcel(subscriptCombo, True, axis), _numberOfPeriods(axis))
             If copyLeftToo Then
-                copyRangeLeft(varToCopy.GetWhereInExcel(subscriptCombo, True, axis))
+                StyleApplier.copyRangeLeft(varToCopy.GetWhereInExcel(subscriptCombo, True, axis))
             End If
             If varToCopy.IsBalance Then
                 Dim pRng As IRange = varToCopy.GetWhereClosingInExcel(subscriptCombo, True, axis)
                 If pRng IsNot Nothing Then
                     copyRangeRight(pRng, _numberOfPeriods(axis))
                     If copyLeftToo Then
-                        copyRangeLeft(pRng)
+                        StyleApplier.copyRangeLeft(pRng)
                     Else
                         ' Period-0 balances also copy the closing row one column left. The
                         ' single-space number format on that extra cell keeps its value from
                         ' showing.
                         If ModelMakerOptions.Instance.BalancesStartPeriod0 Then
-                            copyRangeLeft(pRng, 1)
+                            StyleApplier.copyRangeLeft(pRng, 1)
                             pRng.Offset(0, -1).NumberFormat = " "
                         End If
                     End If
@@ -826,7 +827,7 @@ Partial Public Class SpreadsheetStructureAdder
                         copyRangeRight(pInnerVar.GetWhereInExcel(subscriptCombo, True, axis), _numberOfPeriods(axis))
                     End If
                     If copyLeftToo Then
-                        copyRangeLeft(pInnerVar.GetWhereInExcel(subscriptCombo, True, axis))
+                        StyleApplier.copyRangeLeft(pInnerVar.GetWhereInExcel(subscriptCombo, True, axis))
                     End If
                 Next
             End If
@@ -910,7 +911,7 @@ Partial Public Class SpreadsheetStructureAdder
         ' current row.
         If isConstant Then
             Dim pCurrentCell As IRange = summarySheet.Cells(summarySheet.CurrentRowZeroBased - 1, _myOptions.ConstantsColumn - 1)
-            SetFormula(pCurrentCell, "=" & pSumOfStr & ExcelLocationHelper.WorkbookLevelAddress(locationOfExisting, pCurrentCell))
+            FormulaPutter.SetFormula(pCurrentCell, "=" & pSumOfStr & ExcelLocationHelper.WorkbookLevelAddress(locationOfExisting, pCurrentCell))
             Return pCurrentCell
         Else
             Return insertPointerOverTime(summarySheet, locationOfExisting, sizeOfStep, columns, useFinalValue)
@@ -947,7 +948,7 @@ Partial Public Class SpreadsheetStructureAdder
             Else
                 pFormulaString = "=" & pSumOfStr & "SUM(" & pSumOfStr & ExcelLocationHelper.WorkbookLevelAddress(locationOfExisting.Offset(0, sizeOfStep * iColumn), pFinalCell) & ":" & locationOfExisting.Offset(0, sizeOfStep * (iColumn + 1) - 1).GetAddress(True, True, ReferenceStyle.R1C1, False, Nothing) & pSumOfStr & ")"
             End If
-            SetFormula(pFinalCell, pFormulaString)
+            FormulaPutter.SetFormula(pFinalCell, pFormulaString)
             pFinalCell = pFinalCell.Offset(0, 1)
         Next
         ' The first pointer's formats are pasted along the row so the pointer cells match it.

@@ -143,8 +143,8 @@ Public Class TimePeriod
     End Function
     Public Shared Function IsBuiltInTimeVariable(var As StandardNameEnum) As Boolean
         Select Case var
-            Case StandardNameEnum.StartDate, StandardNameEnum.EndDate, StandardNameEnum.LastDate,
-                StandardNameEnum.SummaryStartDate, StandardNameEnum.SummaryEndDate, StandardNameEnum.LastInputDate
+            Case StandardNameEnum.StartDate, StandardNameEnum.ModelPeriodStart, StandardNameEnum.ModelPeriodEnd,
+                StandardNameEnum.LastActualsDate
                 Return True
             Case StandardNameEnum.LastSecondaryAxisDate
                 Return True

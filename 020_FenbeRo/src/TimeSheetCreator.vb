@@ -9,9 +9,9 @@ Friend Class TimeSheetCreator
         ' Only the first time group is used. Having none is an error.
         Dim tGroup = groups.Where(Function(x) x.IsTimeGroup).FirstOrDefault
         If tGroup Is Nothing Then Throw New InvalidOperationException("Could not find the time group")
-        ' The combined layout adds no sheet. It returns a single "Calculations" entry on the
+        ' The one-sheet layout adds no sheet. It returns a single "Calculations" entry on the
         ' primary axis.
-        If ModelMakerOptions.Instance.CalcSheetLayout = SheetLayoutOptionEnum.AllTimeLinesAdjacentCombinedNames Then
+        If ModelMakerOptions.Instance.CalcSheetLayout = LayoutOption.OneSheet Then
             tReturn.Add(New SheetNameAxisElements("Calculations", TimeAxis.Primary), tGroup)
         Else
             For Each axis In noOfPeriods.Keys

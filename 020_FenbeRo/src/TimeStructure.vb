@@ -64,7 +64,7 @@ Friend Class TimeStructure
         ' Workbook events are turned off only while screen updating is on, so the cell writes
         ' below do not fire event handlers.
         If Globals.ScreenUpdating Then
-            _myBook.SpreadSheetGearBook.EnableEvents = False
+            _myBook.EnableEvents = False
         End If
 
         Dim reportHeader As IEnumerable(Of ISourceModelVariable) = reportHeaderVars(New TimeCompressionFactorPair(primaryPeriod, primaryPeriod, True, _standardTimeFunctions))

@@ -7,6 +7,7 @@ Partial Public Class WorksheetExtended
 
 
     Private _underlyingSheet As IWorksheet
+    Private _parentHandler As WorkbookExtended
     Private _fullName As String
     Private _myMelviLioSheetType As MMSheetType = MMSheetType.Undefined
     Private _associatedTopLevelGroup As MMGroup

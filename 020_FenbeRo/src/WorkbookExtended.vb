@@ -11,7 +11,7 @@ Imports SpreadsheetGear.Calculation
 ''' </summary>
 Friend Class WorkbookExtended
     Implements SpreadsheetGear.IWorkbook, IWorkbookExtended
-    Private _options As MelviLioOptions
+    Private _options As ModelMakerOptions
     ''' <summary>
     ''' Only input and calculation sheets are checked. A sheet whose TimeAxis throws is left out of
     ''' the list rather than failing the whole property.
@@ -35,6 +35,11 @@ Friend Class WorkbookExtended
             Return result
         End Get
     End Property
+    ''' <summary>
+    ''' Whether the book's event handlers may run; the writer turns them off while it fills in
+    ''' headers. The SpreadsheetGear book raises no events of its own, so this is only recorded.
+    ''' </summary>
+    Public Property EnableEvents As Boolean = True Implements IWorkbookExtended.EnableEvents
     Private _rowsToConvertToLocalPlaceholders As New List(Of ISourceModelVariable)
     Public Sub MarkRowForConversionToLocalPlaceholder(var As ISourceModelVariable) Implements IWorkbookExtended.MarkRowForConversionToLocalPlaceholder
         _rowsToConvertToLocalPlaceholders.Add(var)
@@ -114,7 +119,7 @@ Friend Class WorkbookExtended
     ''' from the clone row survives to the right of them. Any other variable gets its whole row
     ''' copied.
     ''' </summary>
-    Private Shared Sub pastePlaceholderAcross(whereOriginal As ISourceModelVariable, destRange As IRange, ByVal tElemComb As MMElements, options As MelviLioOptions)
+    Private Shared Sub pastePlaceholderAcross(whereOriginal As ISourceModelVariable, destRange As IRange, ByVal tElemComb As MMElements, options As ModelMakerOptions)
         If whereOriginal.IsConstant Then
             destRange.EntireRow.ClearContents()
             ' Cells here are relative to the entire row, so this is columns 0 to getLastCol of the
@@ -130,7 +135,7 @@ Friend Class WorkbookExtended
     ''' ConstantsColumn 5, InputUnitsColumn 3 and InputNameColumn 2 give 5, so columns 0 to 5 are
     ''' copied.
     ''' </summary>
-    Private Shared Function getLastCol(options As MelviLioOptions) As Integer
+    Private Shared Function getLastCol(options As ModelMakerOptions) As Integer
         Return Math.Max(Math.Max(options.ConstantsColumn, options.InputUnitsColumn), options.InputNameColumn)
     End Function
 
@@ -173,7 +178,7 @@ Friend Class WorkbookExtended
         Return _mySheets.SheetAssociatedWithGroup(New GroupAxis(tGroup, elems), shtType, groups)
     End Function
 
-    Public ReadOnly Property FirstInputColumnDefault As Integer
+    Public ReadOnly Property FirstInputColumnDefault As Integer Implements IWorkbookExtended.FirstInputColumnDefault
         Get
             Return _options.FirstTimeColumn
         End Get
@@ -185,7 +190,7 @@ Friend Class WorkbookExtended
         End Get
     End Property
 
-    Public ReadOnly Property UnderlyingBook As IWorkbook
+    Public ReadOnly Property UnderlyingBook As IWorkbook Implements IWorkbookExtended.UnderlyingBook
         Get
             Return _underlyingBook
         End Get
@@ -201,13 +206,13 @@ Friend Class WorkbookExtended
         End Get
     End Property
 
-    Public ReadOnly Property WorksheetsExtended As WorksheetsExtended
+    Public ReadOnly Property WorksheetsExtended As WorksheetsExtended Implements IWorkbookExtended.WorksheetsExtended
         Get
             Return _mySheets
         End Get
     End Property
 
-    Public ReadOnly Property WorkbookSet As IWorkbookSet Implements IWorkbook.WorkbookSet
+    Public ReadOnly Property WorkbookSet As IWorkbookSet Implements IWorkbook.WorkbookSet, IWorkbookExtended.WorkbookSet
         Get
             Return _underlyingBook.WorkbookSet
         End Get
@@ -224,13 +229,17 @@ Friend Class WorkbookExtended
         End Get
     End Property
 
-    Public ReadOnly Property Names As INames Implements IWorkbook.Names
+    Public ReadOnly Property Names As INames Implements IWorkbook.Names, IWorkbookExtended.Names
         Get
             Return _underlyingBook.Names
         End Get
     End Property
 
     Private _templateSheetNames As New List(Of String)
+    ''' <summary>
+    ''' The template's hidden styles sheet, which is removed from a new model.
+    ''' </summary>
+    Private Const _hiddenSheetName As String = "Styles"
 
     Public ReadOnly Property TemplateSheetNames As List(Of String)
         Get
@@ -242,7 +251,7 @@ Friend Class WorkbookExtended
     ''' The template book itself becomes the underlying book rather than a copy, so the caller's
     ''' template is changed, including deletion of its hidden sheet.
     ''' </summary>
-    Public Sub New(modelTemplate As IWorkbook, UserOptions As MelviLioOptions)
+    Public Sub New(modelTemplate As IWorkbook, UserOptions As ModelMakerOptions)
 
         If modelTemplate Is Nothing Then Throw New ArgumentNullException(NameOf(modelTemplate))
         If UserOptions Is Nothing Then Throw New ArgumentNullException(NameOf(UserOptions))
@@ -252,9 +261,9 @@ Friend Class WorkbookExtended
     End Sub
 
     Private Sub makeNewBookFromTemplate(templateBook As IWorkbook)
-        ' The first row is read from the shared MelviLioOptions.Instance, not from the options
+        ' The first row is read from the shared ModelMakerOptions.Instance, not from the options
         ' passed to the constructor.
-        Dim intFirstRow As Integer = MelviLioOptions.Instance.FirstInputFunctionRow
+        Dim intFirstRow As Integer = ModelMakerOptions.Instance.FirstInputFunctionRow
         _underlyingBook = templateBook
         ' save the template sheet names
         ' remove the template sheet
@@ -441,7 +450,7 @@ Friend Class WorkbookExtended
 
     Friend Sub SetSheetHeaders(sheetHeaders As Dictionary(Of String, SheetHeader))
         For Each kvp As KeyValuePair(Of String, SheetHeader) In sheetHeaders
-            _mySheets.Item(kvp.Key).AddHeader(kvp.Value)
+            _mySheets.ItemExtended(kvp.Key).AddHeader(kvp.Value)
         Next
     End Sub
 

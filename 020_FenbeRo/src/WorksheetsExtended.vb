@@ -94,10 +94,10 @@ Public Class WorksheetsExtended
                             If pwks.HasAssociatedTopLevelGroup = True Then
                                 addAllAssociatedSheets(_sheetGroupTableCalculations, pwks)
                             Else
-                                ' In ByTimeCycle layout a calculation sheet with no group serves
+                                ' In the one-sheet layout a calculation sheet with no group serves
                                 ' every top-level group. A second such sheet therefore throws on
                                 ' the duplicate key.
-                                If ModelMakerOptions.Instance.CalcSheetLayout = CalcSheetLayout.ByTimeCycle Then
+                                If ModelMakerOptions.Instance.CalcSheetLayout = LayoutOption.OneSheet Then
                                     For Each mmgrp In groups
                                         If mmgrp.Parent Is Nothing Then _sheetGroupTableCalculations.Add(New GroupAxis(mmgrp, Nothing), pwks)
                                     Next

@@ -1,0 +1,48 @@
+Imports FenbeRo
+Imports Xunit
+
+Public Class AddressAndNameHelperTests
+
+    <Fact>
+    Public Sub CellReferenceGivesRowColumnAndAnchors()
+        Dim ref As New RowAndColFromCellRef("$ab$12")
+        Assert.Equal(12, ref.Row)
+        Assert.Equal(28, ref.Column)
+        Assert.True(ref.AbsoluteColumn)
+        Assert.True(ref.AbsoluteRow)
+        Assert.False(New RowAndColFromCellRef("$A1").AbsoluteRow)
+        Assert.Equal(16384, RowAndColFromCellRef.convertXLAlphaColReference("XFD"))
+        Assert.Throws(Of ArgumentOutOfRangeException)(Function() RowAndColFromCellRef.convertXLAlphaColReference("ABCD"))
+    End Sub
+
+    <Theory>
+    <InlineData("a b-c", "a_b_c")>
+    <InlineData("1st item", "_1st_item")>
+    <InlineData("R1C1", "_R1C1")>
+    <InlineData("AB12", "_AB12")>
+    Public Sub TextBecomesAValidExcelName(text As String, expected As String)
+        Dim name = namedRangeHelper.ConvertStringToNamedRangeEquiv(text, New List(Of String))
+        Assert.Equal(expected, name)
+        Assert.True(namedRangeHelper.IsValidNamedRangeNameExceptLength(name))
+    End Sub
+
+    <Fact>
+    Public Sub MonthsAreCountedInWholePeriods()
+        Assert.Equal(3, TimeIntervalHelper.PeriodFromMonths(7, timeStep.Quarter))
+        Assert.Equal(1, TimeIntervalHelper.PeriodFromMonths(12, timeStep.Year))
+        Assert.Equal(6, TimeIntervalHelper.MonthsPerPeriodForStep(timeStep.SemiAnnual))
+        Assert.Throws(Of InvalidOperationException)(Function() TimeIntervalHelper.PeriodFromMonths(7, timeStep.Week))
+        Assert.Throws(Of NotImplementedException)(Function() TimeIntervalHelper.MonthsPerPeriodForStep(timeStep.MonthYearHybrid))
+    End Sub
+
+    <Fact>
+    Public Sub AddressIsSheetQualifiedOnlyForAnotherSheet()
+        Dim book = WorkbookSetWithCustomFunctions.WorkBookSetFactory(True).Workbooks.Add()
+        Dim here = book.Worksheets(0)
+        Dim there = book.Worksheets.Add()
+        there.Name = "Bob's data"
+        Assert.Equal("$B$3", ExcelLocationHelper.WorkbookLevelAddress(here.Cells("B3"), here.Cells("A1"), True, True))
+        Assert.Equal("'Bob''s data'!B3", ExcelLocationHelper.WorkbookLevelAddress(there.Cells("B3"), here.Cells("A1")))
+    End Sub
+
+End Class

@@ -1,0 +1,70 @@
+Imports System.IO
+Imports FenbeRo
+Imports Xunit
+
+Public Class WorkbookTests
+
+    <Fact>
+    Public Sub FormulasMayCallExcelLink()
+        Dim book = WorkbookSetWithCustomFunctions.WorkBookSetFactory(True).Workbooks.Add()
+        Dim cell = book.Worksheets(0).Cells("A1")
+        cell.Formula = "=EXCELLINK(""[Source.xlsx]Inputs!B2"")+2"
+        book.WorkbookSet.Calculate()
+        Assert.Equal(2.0, cell.Value)
+    End Sub
+
+    <Fact>
+    Public Sub ModelDescriptionIsStoredInTheFileAndReadBack()
+        Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".xlsx")
+        IO.File.Copy(shippedTemplate(), file)
+        Try
+            Dim writer As New CustomXMLStorerAndRetriever(file)
+            Assert.False(writer.HasCustomXML)
+            writer.RawNativeSourceModelDefn = "{""first"":1}"
+            writer.WriteToCustomXML(New FilePointer(file))
+            writer.RawNativeSourceModelDefn = "{""second"":2}"
+            writer.WriteToCustomXML(New FilePointer(file))
+
+            Dim reader As New CustomXMLStorerAndRetriever(file)
+            Assert.True(reader.HasCustomXML)
+            Assert.Equal("{""second"":2}", reader.RawNativeSourceModelDefn)
+            Using doc = DocumentFormat.OpenXml.Packaging.SpreadsheetDocument.Open(file, False)
+                Assert.Equal(1, doc.WorkbookPart.CustomXmlParts.Count)
+            End Using
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ShippedTemplatePassesTheTemplateChecks()
+        Assert.True(ModelMakerOptions.IsTemplateOK(shippedTemplate()), ModelMakerOptions.MostRecentTemplateIssue)
+        Assert.False(ModelMakerOptions.IsTemplateOK(Path.Combine(Path.GetTempPath(), "no such template.xlsx")))
+    End Sub
+
+    Private Shared Function shippedTemplate() As String
+        Return Path.Combine(Path.GetDirectoryName(New Uri(GetType(ModelMakerOptions).Assembly.CodeBase).LocalPath), "Templates", ModelMakerOptions.DefaultExcelTemplateName)
+    End Function
+
+End Class
+
+Public Class OptionsTests
+
+    <Fact>
+    Public Sub SavedOptionIsReadBack()
+        Dim options As New ModelMakerOptions()
+        Dim offsetBefore = ModelMakerOptions.ContentsOffset
+        Dim layoutBefore = options.ResultSheetLayout
+        Try
+            ModelMakerOptions.ContentsOffset = offsetBefore + 3
+            Assert.Equal(offsetBefore + 3, ModelMakerOptions.ContentsOffset)
+            ' Instance options share the stored values.
+            options.ResultSheetLayout = LayoutOption.OneSheetPerElementKeyDimension
+            Assert.Equal(LayoutOption.OneSheetPerElementKeyDimension, ModelMakerOptions.Instance.ResultSheetLayout)
+        Finally
+            ModelMakerOptions.ContentsOffset = offsetBefore
+            options.ResultSheetLayout = layoutBefore
+        End Try
+    End Sub
+
+End Class

@@ -1,0 +1,126 @@
+using System;
+using System.Globalization;
+using System.IO;
+using SpreadsheetGear;
+using SpreadsheetGear.CustomFunctions;
+using Xunit;
+
+public class WorkbookTests
+{
+    static string Temp(string name) => Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + name);
+
+    [Fact]
+    public void DependentFormulaFollowsAutomaticallyAndWaitsForCalculateWhenManual()
+    {
+        IWorkbook book = Factory.GetWorkbook();
+        IRange cells = book.Worksheets[0].Cells;
+        cells["A1"].Value = 2;
+        cells["B1"].Formula = "=A1*3+SUM(A1:A1)";
+        Assert.Equal(8.0, cells["B1"].Value);
+        cells["A1"].Value = 5;
+        Assert.Equal(20.0, cells["B1"].Value);
+
+        book.WorkbookSet.Calculation = Calculation.Manual;
+        cells["A1"].Value = 7;
+        Assert.Equal(20.0, cells["B1"].Value);
+        book.WorkbookSet.Calculate();
+        Assert.Equal(28.0, cells["B1"].Value);
+        Assert.Equal("=A1*3+SUM(A1:A1)", cells["B1"].Formula);
+    }
+
+    [Fact]
+    public void WorkbookWrittenByAnotherToolOpensChangesAndSaves()
+    {
+        IWorkbook book = Factory.GetWorkbook(Path.Combine(AppContext.BaseDirectory, "Data", "tiny.xlsx"), CultureInfo.InvariantCulture);
+        IWorksheet sheet = book.Worksheets["Data"];
+        Assert.Equal("Total", sheet.Cells[2, 0].Text);
+        Assert.Equal("=B1*B2", sheet.Cells["B3"].Formula);
+        Assert.Equal(12.0, sheet.Cells["B3"].Value);
+
+        sheet.Cells["B2"].Value = 10;
+        sheet.Cells["B2"].Font.Bold = true;
+        string path = Temp(".xlsx");
+        book.SaveAs(path, FileFormat.OpenXMLWorkbook);
+
+        IWorkbook reopened = Factory.GetWorkbook(path);
+        IRange b = reopened.Worksheets["Data"].Cells;
+        Assert.Equal(10.0, b["B2"].Value);
+        Assert.True(b["B2"].Font.Bold);
+        Assert.Equal(40.0, b["B3"].Value);
+        File.Delete(path);
+    }
+
+    class Twice : Function
+    {
+        public Twice() : base("TWICE", Volatility.Invariant, SpreadsheetGear.CustomFunctions.ValueType.Number) { }
+
+        public override void Evaluate(IArguments arguments, IValue result)
+        {
+            if (arguments.Count != 1)
+                result.Error = ValueError.Value;
+            else
+                result.Number = 2 * arguments.GetNumber(0);
+        }
+    }
+
+    [Fact]
+    public void CustomFunctionOfTheWorkbookSetIsEvaluatedInFormulas()
+    {
+        IWorkbookSet set = Factory.GetWorkbookSet(CultureInfo.InvariantCulture);
+        set.Add(new Twice());
+        IRange cells = set.Workbooks.Add().Worksheets[0].Cells;
+        cells["A1"].Value = 21;
+        cells["A2"].Formula = "=TWICE(A1)+1";
+        cells["A3"].Formula = "=TWICE(1,2)";
+        Assert.Equal(43.0, cells["A2"].Value);
+        Assert.Equal(ValueError.Value, cells["A3"].Value);
+        Assert.Equal("#VALUE!", cells["A3"].Text);
+    }
+
+    [Fact]
+    public void BadFormulaAndMissingFileThrowWhatCallersCatch()
+    {
+        IRange cell = Factory.GetWorkbook().Worksheets[0].Cells["A1"];
+        Assert.ThrowsAny<ArgumentException>(() => cell.Formula = "=SUM(1,");
+        Assert.ThrowsAny<IOException>(() => Factory.GetWorkbook(Temp("missing.xlsx")));
+    }
+
+    [Fact]
+    public void R1C1FormulasAndCopiesMoveRelativeToTheirCells()
+    {
+        IRange cells = Factory.GetWorkbook().Worksheets[0].Cells;
+        cells["A1:A3"].Value = new object[,] { { 1.0 }, { 2.0 }, { 3.0 } };
+        cells["B1"].FormulaR1C1 = "=RC[-1]*10+R1C1";
+        Assert.Equal("=A1*10+$A$1", cells["B1"].Formula);
+        cells["B1"].Copy(cells["B2:B3"]);
+        Assert.Equal("=A3*10+$A$1", cells["B3"].Formula);
+        Assert.Equal(31.0, cells["B3"].Value);
+        Assert.Equal("=RC[-1]*10+R1C1", cells["B3"].FormulaR1C1);
+        cells.Worksheet.Name = "My data";
+        Assert.Equal("'[Book1]My data'!$B$3", cells["B3"].GetAddress(true, true, ReferenceStyle.A1, true));
+        Assert.Equal("R[2]C", cells["B3"].GetAddress(false, false, ReferenceStyle.R1C1, false, cells["B1"]));
+    }
+
+    [Fact]
+    public void InsertedAndDeletedRowsAdjustFormulasAndNames()
+    {
+        IWorkbook book = Factory.GetWorkbook();
+        IWorksheet sheet = book.Worksheets[0];
+        IRange cells = sheet.Cells;
+        cells["A1"].Value = 1;
+        cells["A2"].Value = 2;
+        cells["C1"].Formula = "=SUM(A1:A2)";
+        book.Names.Add("Second", "=Sheet1!$A$2");
+        cells["C2"].Formula = "=Second*100";
+
+        cells["A2"].EntireRow.Insert();
+        Assert.Equal("=SUM(A1:A3)", cells["C1"].Formula);
+        Assert.Equal(2.0, book.Names["Second"].RefersToRange.Value);
+        Assert.Equal(200.0, cells["C3"].Value);
+
+        cells["A2"].EntireRow.Delete();
+        Assert.Equal(2.0, cells["A2"].Value);
+        Assert.Equal("=SUM(A1:A2)", cells["C1"].Formula);
+        Assert.Equal("=Sheet1!$A$2", book.Names["Second"].RefersTo);
+    }
+}
