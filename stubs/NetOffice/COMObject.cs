@@ -1,6 +1,7 @@
 // Stand-in for NetOffice's base wrapper (NetOffice.COMObject) and its exceptions. There is no COM
 // here: every NetOffice object of this stand-in is a plain .NET object, and Dispose releases nothing.
 using System;
+using System.Runtime.InteropServices;
 
 namespace NetOffice
 {
@@ -9,7 +10,7 @@ namespace NetOffice
 	{
 		public void Dispose() { }
 
-		public void DisposeChildInstances() { }
+		public void Dispose(bool disposeEventBinding) { }
 	}
 }
 
@@ -22,13 +23,13 @@ namespace NetOffice.Exceptions
 	}
 
 	/// <summary>Raised by NetOffice when reading a property of an Office object fails.</summary>
-	public class PropertyGetCOMException : Exception
+	public class PropertyGetCOMException : COMException
 	{
 		public PropertyGetCOMException(string message, Exception innerException) : base(message, innerException) { }
 	}
 
 	/// <summary>Raised by NetOffice when writing a property of an Office object fails.</summary>
-	public class PropertySetCOMException : Exception
+	public class PropertySetCOMException : COMException
 	{
 		public PropertySetCOMException(string message, Exception innerException) : base(message, innerException) { }
 	}

@@ -112,6 +112,9 @@ namespace NetOffice.ExcelApi
 
 		public bool CalculateBeforeSave { get; set; } = true;
 
+		/// <summary>Whether Excel iterates circular references; the core has no such setting, so it is only kept.</summary>
+		public bool Iteration { get; set; }
+
 		public void Calculate() => Set.Calculate();
 
 		/// <summary>Recalculates everything; the core rebuilds its dependencies on a full calculation.</summary>

@@ -157,6 +157,7 @@ namespace NetOffice.ExcelApi
 		public object Activate() => true;
 	}
 
+	/// <summary>A chart; the stand-in holds no chart sheets or embedded charts, so none is handed out.</summary>
 	public class Chart : COMObject
 	{
 		public string Name { get; }
@@ -181,6 +182,8 @@ namespace NetOffice.ExcelApi
 		}
 
 		public void Delete() { }
+
+		public void Move(object before = null, object after = null) { }
 	}
 
 	public class ChartTitle : COMObject

@@ -172,6 +172,8 @@ namespace NetOffice.ExcelApi
 			Delete();
 		}
 
+		public bool ProtectContents => Sheet.ProtectContents;
+
 		public void Protect(object password = null, object drawingObjects = null, object contents = null,
 			object scenarios = null, object userInterfaceOnly = null)
 		{
