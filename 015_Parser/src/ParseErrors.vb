@@ -72,8 +72,8 @@ Public Class ParseError
     m_message = message
   End Sub
 
-  Public Sub New(message As String, code As Integer, node As ParseNode)
-    Me.New(message, code, 0, node.Token.StartPos, node.Token.StartPos, node.Token.Length)
+  Public Sub New(message As String, type As Integer, pNode As ParseNode)
+    Me.New(message, type, 0, pNode.Token.StartPos, pNode.Token.StartPos, pNode.Token.Length)
   End Sub
 
   Public Sub New(ByVal message As String, code As Integer, line As Integer, col As Integer, pos As Integer, length As Integer)

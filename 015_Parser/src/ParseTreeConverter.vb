@@ -883,33 +883,33 @@ Public Class ParseTreeConverter
         'Special cases where all params are the same, and just the function name changes
         Select Case fInfo.ParseType
 
-            Case FunctionParseType.SelectFn
+            Case FunctionParseType.select
                 Return evalSelectFunction(pNode)
-            Case FunctionParseType.LookupFn
+            Case FunctionParseType.lookup
                 Return evalLookUpFunction(pNode)
-            Case FunctionParseType.SubscriptFn
+            Case FunctionParseType.evalover
                 Return evalSubscriptFunction(pNode)
 
-            Case FunctionParseType.HistoricValue
+            Case FunctionParseType.past
                 'part supplied by user via code/params, part returned as an Expression to be formatted
                 Return evalHistoricFunction(pNode)
 
-            Case FunctionParseType.ComplexFutureValue
+            Case FunctionParseType.future
 
                 Return evalFutureFunction(pNode)
 
-            Case FunctionParseType.ComplexDelay
+            Case FunctionParseType.delay
 
                 Return evalDelayFunction(pNode)
 
-            Case FunctionParseType.AxisFunction
+            Case FunctionParseType.primary
                 Return evalAxisFunction(pNode, 1)
-            Case FunctionParseType.AxisRangeFunction
+            Case FunctionParseType.secondary
                 Return evalAxisFunction(pNode, 2)
 
             ' "UDF", "LABEL" and "ExcelLink" are matched case-sensitively. Any other name is
             ' written as is and gets the generic bracketed parameters below.
-            Case FunctionParseType.Unknown, FunctionParseType.Special
+            Case FunctionParseType.standard, FunctionParseType.pivotdata
 
                 Select Case pNode.Nodes(0).Token.Text
                     Case "UDF"
@@ -923,25 +923,25 @@ Public Class ParseTreeConverter
                         fullResult.Add(pNode.Nodes(0).Token.Text)
                 End Select
 
-            Case FunctionParseType.RealConstant
+            Case FunctionParseType.na
                 fullResult.Add(pNode.Nodes(0).Token.Text)
                 pNode.IsConstant = False
 
-            Case FunctionParseType.PreviousNextValue
+            Case FunctionParseType.prev
                 Return evalPreviousOrNextValueFunction(pNode, True, pNode.Nodes(0).Token.Text)
 
-            Case FunctionParseType.BeginFn
+            Case FunctionParseType.beg
                 ' BEG adds only { ME OPENING }. The generic code below then appends the bracketed
                 ' argument, e.g. { ME OPENING } ( { Revenue } ).
                 Dim x = evalBEGFunction(pNode)
                 If x Is Nothing Then Return Nothing
                 fullResult.AddRange(x)
 
-            Case FunctionParseType.NextValue
+            Case FunctionParseType.next
                 Return evalPreviousOrNextValueFunction(pNode, False, "NEXTVALUE")
-            Case FunctionParseType.AllOrFinalValue
+            Case FunctionParseType.allfinal
                 Return evalAllOrFinalFunction(pNode)
-            Case FunctionParseType.RecursiveFn
+            Case FunctionParseType.lambda
                 Return evalLambdaOrRecurseFunction(pNode)
             ' The error is recorded, but control still reaches the generic code below. A
             ' non-Nothing result of just the bracketed parameters comes back.
