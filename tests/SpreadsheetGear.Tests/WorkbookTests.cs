@@ -1,6 +1,8 @@
 using System;
 using System.Globalization;
 using System.IO;
+using System.Linq;
+using System.Text;
 using SpreadsheetGear;
 using SpreadsheetGear.CustomFunctions;
 using Xunit;
@@ -37,16 +39,19 @@ public class WorkbookTests
         Assert.Equal("=B1*B2", sheet.Cells["B3"].Formula);
         Assert.Equal(12.0, sheet.Cells["B3"].Value);
 
-        sheet.Cells["B2"].Value = 10;
+        sheet.Cells["B2"].Value = 1234;
+        sheet.Cells["B2"].Style = book.Styles["InputStyle"];
         sheet.Cells["B2"].Font.Bold = true;
         string path = Temp(".xlsx");
         book.SaveAs(path, FileFormat.OpenXMLWorkbook);
 
         IWorkbook reopened = Factory.GetWorkbook(path);
         IRange b = reopened.Worksheets["Data"].Cells;
-        Assert.Equal(10.0, b["B2"].Value);
+        Assert.Equal("1,234", b["B2"].Text);
+        Assert.Equal("InputStyle", b["B2"].Style.Name);
+        Assert.Equal(Color.FromArgb(255, 255, 153), b["B2"].Interior.Color);
         Assert.True(b["B2"].Font.Bold);
-        Assert.Equal(40.0, b["B3"].Value);
+        Assert.Equal(4936.0, b["B3"].Value);
         File.Delete(path);
     }
 
@@ -122,5 +127,54 @@ public class WorkbookTests
         Assert.Equal(2.0, cells["A2"].Value);
         Assert.Equal("=SUM(A1:A2)", cells["C1"].Formula);
         Assert.Equal("=Sheet1!$A$2", book.Names["Second"].RefersTo);
+    }
+
+    [Fact]
+    public void WorksheetsAreAddedCopiedHiddenAndDeleted()
+    {
+        IWorkbook book = Factory.GetWorkbook();
+        IWorksheet first = book.Worksheets[0];
+        first.Cells["A1"].Formula = "=1+1";
+        IWorksheet added = book.Worksheets.AddAfter(first);
+        added.Name = "Inputs";
+        var copy = (IWorksheet)first.CopyAfter(added);
+        Assert.Equal(new[] { "Sheet1", "Inputs", "Sheet1 (2)" }, book.Worksheets.Cast<IWorksheet>().Select(s => s.Name));
+        Assert.Equal(2.0, copy.Cells["A1"].Value);
+
+        added.Visible = SheetVisibility.Hidden;
+        first.Delete();
+        Assert.Throws<InvalidOperationException>(() => copy.Delete());
+        Assert.Equal(new[] { "Inputs", "Sheet1 (2)" }, book.Worksheets.Cast<IWorksheet>().Select(s => s.Name));
+    }
+
+    [Fact]
+    public void ClipboardTextOpensAsCells()
+    {
+        IWorkbookSet set = Factory.GetWorkbookSet(CultureInfo.InvariantCulture);
+        byte[] text = Encoding.UTF8.GetPreamble().Concat(Encoding.UTF8.GetBytes("Name\t2.5\nTotal\tTRUE\n")).ToArray();
+        IRange used = set.Workbooks.OpenFromMemory(text).ActiveWorksheet.UsedRange;
+        Assert.Equal("$A$1:$B$2", used.Address);
+        Assert.Equal(2.5, used[0, 1].Value);
+        Assert.Equal(true, used[1, 1].Value);
+    }
+
+    [Fact]
+    public void OpenXmlWorkbookSavedAsXlsReopensWithFormulasAndFormats()
+    {
+        IWorkbook book = Factory.GetWorkbook();
+        IRange cells = book.Worksheets[0].Cells;
+        cells["A1"].Value = 4;
+        cells["A2"].Formula = "=A1*A1";
+        cells["A2"].Interior.Color = Color.FromArgb(255, 0, 0);
+        var stream = new MemoryStream();
+        book.SaveToStream(stream, FileFormat.Excel8);
+        stream.Position = 0;
+
+        IWorkbook xls = Factory.GetWorkbookSet().Workbooks.OpenFromStream(stream);
+        Assert.Equal(FileFormat.Excel8, xls.FileFormat);
+        IRange a2 = xls.Worksheets[0].Cells["A2"];
+        Assert.Equal("=A1*A1", a2.Formula);
+        Assert.Equal(16.0, a2.Value);
+        Assert.Equal(Color.FromArgb(255, 0, 0), a2.Interior.Color);
     }
 }

@@ -344,7 +344,6 @@ namespace SpreadsheetGear
 		int Count { get; }
 		IStyle this[int index] { get; }
 		IStyle this[String name] { get; }
-		IStyle Add(String name);
 	}
 
 	public interface IFont
@@ -454,12 +453,25 @@ namespace SpreadsheetGear
 		void SetSelection(IRange range, IRange activeCell);
 		IRange ActiveCell { get; }
 		IRange RangeSelection { get; }
+		IPanes Panes { get; }
 		int ScrollRow { get; set; }
 		int ScrollColumn { get; set; }
 		int SplitRows { get; set; }
 		int SplitColumns { get; set; }
 		bool FreezePanes { get; set; }
 		int Zoom { get; set; }
+	}
+
+	public interface IPane
+	{
+		int ScrollRow { get; set; }
+		int ScrollColumn { get; set; }
+	}
+
+	public interface IPanes
+	{
+		int Count { get; }
+		IPane this[int index] { get; }
 	}
 
 	public interface IWorksheetWindowInfos : IEnumerable

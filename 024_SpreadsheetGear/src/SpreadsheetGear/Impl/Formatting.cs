@@ -46,6 +46,23 @@ namespace SpreadsheetGear
 			if (filter != null)
 				cells = cells.Where(c => filter(c.RowIndex, c.ColumnIndex));
 			Book.ModifyStyles(cells.ToList(), change, apply);
+			if (filter != null)
+				return;
+			// Whole rows and columns keep the format for their cells to come as well.
+			var sheet = range.Sheet.Sheet;
+			ICellStyle normal = Book.Book.GetCellStyleAt(0);
+			foreach (Area a in range.AreaList)
+			{
+				if (a.Col1 == 0 && a.Col2 == Book.MaxCol)
+					for (int r = a.Row1; r <= a.Row2 && r <= Book.MaxRow; r++)
+					{
+						IRow row = sheet.GetRow(r) ?? sheet.CreateRow(r);
+						row.RowStyle = Book.Derived(row.RowStyle ?? normal, change, apply);
+					}
+				else if (a.Row1 == 0 && a.Row2 == Book.MaxRow)
+					for (int c = a.Col1; c <= a.Col2; c++)
+						sheet.SetDefaultColumnStyle(c, Book.Derived(sheet.GetColumnStyle(c) ?? normal, change, apply));
+			}
 		}
 	}
 
@@ -188,6 +205,19 @@ namespace SpreadsheetGear
 
 	internal static class Formats
 	{
+		/// <summary>The fill pattern; NPOI cannot read a pattern fill that names no type, which is no fill.</summary>
+		internal static FillPattern Fill(ICellStyle style)
+		{
+			try
+			{
+				return style.FillPattern;
+			}
+			catch (InvalidOperationException)
+			{
+				return FillPattern.NoFill;
+			}
+		}
+
 		internal static String GetNumberFormat(StyleTarget target)
 		{
 			return target.Read().GetDataFormatString() ?? "General";
@@ -352,7 +382,7 @@ namespace SpreadsheetGear
 			{
 				ICellStyle s = target.Read();
 				Color white = Color.FromArgb(255, 255, 255);
-				if (s.FillPattern == FillPattern.NoFill)
+				if (Formats.Fill(s) == FillPattern.NoFill)
 					return white;
 				var x = s as XSSFCellStyle;
 				return x != null ? target.Book.ReadColor(x.FillForegroundXSSFColor, white) : target.Book.ReadColorIndex(s.FillForegroundColor, white);
@@ -377,7 +407,7 @@ namespace SpreadsheetGear
 		/// <summary>The palette index (0 to 55) nearest the fill colour, or -2 where there is no fill.</summary>
 		public int ColorIndex
 		{
-			get { return target.Read().FillPattern == FillPattern.NoFill ? -2 : target.Book.ColorIndex(Color) - 8; }
+			get { return Formats.Fill(target.Read()) == FillPattern.NoFill ? -2 : target.Book.ColorIndex(Color) - 8; }
 			set
 			{
 				if (value < 0)
@@ -391,7 +421,7 @@ namespace SpreadsheetGear
 		{
 			get
 			{
-				switch (target.Read().FillPattern)
+				switch (Formats.Fill(target.Read()))
 				{
 					case FillPattern.NoFill: return Pattern.None;
 					case FillPattern.SolidForeground: return Pattern.Solid;
@@ -686,18 +716,6 @@ namespace SpreadsheetGear
 		public IStyle this[String name]
 		{
 			get { return List.FirstOrDefault(s => String.Equals(s.Name, name, StringComparison.OrdinalIgnoreCase)); }
-		}
-
-		/// <summary>A new style with Normal's formats.</summary>
-		public IStyle Add(String name)
-		{
-			if (this[name] != null)
-				throw new ArgumentException("A style named " + name + " exists already.");
-			ICellStyle template = book.Book.CreateCellStyle();
-			template.CloneStyleFrom(book.Book.GetCellStyleAt(0));
-			var style = new StyleImpl(this, book, name, template, false);
-			List.Add(style);
-			return style;
 		}
 
 		public IEnumerator GetEnumerator()

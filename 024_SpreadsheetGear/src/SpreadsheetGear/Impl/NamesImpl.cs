@@ -3,6 +3,9 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
+using System.Reflection;
+using NPOI.OpenXmlFormats.Spreadsheet;
+using NPOI.XSSF.UserModel;
 using System.Text.RegularExpressions;
 using SS = NPOI.SS.UserModel;
 
@@ -108,8 +111,42 @@ namespace SpreadsheetGear
 			formula = Regex.Replace(formula, Regex.Escape("[" + book.Name + "]"), "", RegexOptions.IgnoreCase);
 			if (style == ReferenceStyle.R1C1)
 				formula = References.R1C1ToA1(formula, 0, 0);
-			name.RefersToFormula = formula;
+			try
+			{
+				name.RefersToFormula = formula;
+			}
+			catch (Exception e)
+			{
+				// Excel keeps formulas NPOI cannot parse (a LAMBDA's parameters are no names of
+				// the book) as the name's text; an Open XML name takes such a formula as it is.
+				CT_DefinedName definition = Definition;
+				if (definition == null || !Balanced(formula))
+					throw new ArgumentException("Invalid reference: " + refersTo, e);
+				definition.Value = formula;
+			}
 			book.Changed();
+		}
+
+		/// <summary>Whether the brackets outside "..." literals pair up.</summary>
+		private static bool Balanced(String formula)
+		{
+			int depth = 0;
+			bool quoted = false;
+			foreach (char c in formula)
+			{
+				if (c == '"') quoted = !quoted;
+				else if (!quoted && c == '(') depth++;
+				else if (!quoted && c == ')' && --depth < 0) return false;
+			}
+			return depth == 0 && !quoted;
+		}
+
+		static readonly MethodInfo getDefinition = typeof(XSSFName).GetMethod("GetCTName", BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public);
+
+		/// <summary>The Open XML record of the name (NPOI keeps it internal), or null for an .xls name.</summary>
+		private CT_DefinedName Definition
+		{
+			get { return name is XSSFName && getDefinition != null ? (CT_DefinedName)getDefinition.Invoke(name, null) : null; }
 		}
 
 		/// <summary>The range the name refers to, or null where it refers to no single-sheet range.</summary>
@@ -134,13 +171,19 @@ namespace SpreadsheetGear
 			set { name.Comment = value; }
 		}
 
-		/// <summary>Hidden names are remembered by the workbook; NPOI has no such flag for them.</summary>
+		/// <summary>The hidden flag of an Open XML name; an .xls workbook remembers hidden names while it is open.</summary>
 		public bool Visible
 		{
-			get { return !book.HiddenNames.Contains(name); }
+			get
+			{
+				CT_DefinedName definition = Definition;
+				return definition != null ? !definition.hidden : !book.HiddenNames.Contains(name);
+			}
 			set
 			{
-				if (value) book.HiddenNames.Remove(name);
+				CT_DefinedName definition = Definition;
+				if (definition != null) definition.hidden = !value;
+				else if (value) book.HiddenNames.Remove(name);
 				else book.HiddenNames.Add(name);
 			}
 		}

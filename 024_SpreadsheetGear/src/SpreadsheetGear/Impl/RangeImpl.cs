@@ -321,7 +321,13 @@ namespace SpreadsheetGear
 			set
 			{
 				var array = value as Array;
-				if (array != null && array.Rank == 2)
+				if (array != null && array.Rank == 1)
+				{
+					int cols = Math.Min(array.Length, First.ColCount), lc = array.GetLowerBound(0);
+					for (int c = 0; c < cols; c++)
+						SpreadsheetGear.Cells.Write(Sheet.Cell(First.Row1, First.Col1 + c, true), array.GetValue(lc + c), Book);
+				}
+				else if (array != null && array.Rank == 2)
 				{
 					int rows = Math.Min(array.GetLength(0), First.RowCount), cols = Math.Min(array.GetLength(1), First.ColCount);
 					int lr = array.GetLowerBound(0), lc = array.GetLowerBound(1);
@@ -452,6 +458,7 @@ namespace SpreadsheetGear
 				try
 				{
 					cell.SetCellFormula(a1);
+					Book.Entered.Add(cell);
 				}
 				catch (Exception e)
 				{

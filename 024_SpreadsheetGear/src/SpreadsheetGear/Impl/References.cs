@@ -168,8 +168,8 @@ namespace SpreadsheetGear
 			return list;
 		}
 
-		// A token of a formula outside string literals and quoted sheet names.
-		static readonly Regex r1c1Token = new Regex(@"(?<![A-Za-z0-9_.\]])R(\[-?\d+\]|\d+)?C(\[-?\d+\]|\d+)?(?![A-Za-z0-9_(\[])|(?<![A-Za-z0-9_.\]])(R|C)(\[-?\d+\]|\d+)?(?=\s*:)|(?<=:\s*)(R|C)(\[-?\d+\]|\d+)?(?![A-Za-z0-9_(\[])");
+		// An R1C1 reference: a cell (RnCn), a row (Rn) or a column (Cn), each part absolute (n) or relative ([n]).
+		static readonly Regex r1c1Token = new Regex(@"(?<![A-Za-z0-9_.\]])(?:R(\[-?\d+\]|\d+)?C(\[-?\d+\]|\d+)?|R(\[-?\d+\]|\d+)?|C(\[-?\d+\]|\d+)?)(?![A-Za-z0-9_(\[.!])");
 		static readonly Regex a1Token = new Regex(@"(?<![A-Za-z0-9_.$\]])(\$?)([A-Za-z]{1,3})(\$?)([0-9]{1,7})(?![A-Za-z0-9_(!])|(?<![A-Za-z0-9_.$\]])(\$?)([A-Za-z]{1,3}|[0-9]{1,7})(?=\s*:\s*\$?([A-Za-z]{1,3}|[0-9]{1,7})(?![A-Za-z0-9_(]))|(?<=:\s*)(\$?)([A-Za-z]{1,3}|[0-9]{1,7})(?![A-Za-z0-9_(!])");
 
 		/// <summary>Applies convert to the parts of a formula outside "..." literals and '...' sheet names.</summary>
@@ -222,18 +222,18 @@ namespace SpreadsheetGear
 		{
 			return OutsideLiterals(formula, text => r1c1Token.Replace(text, m =>
 			{
-				if (m.Groups[1].Success || m.Groups[2].Success || (!m.Groups[3].Success && !m.Groups[5].Success))
+				Func<String, bool> abs = p => p.Length > 0 && !p.StartsWith("[");
+				if (m.Value.Contains("R") && m.Value.Contains("C"))
 				{
 					String rp = m.Groups[1].Value, cp = m.Groups[2].Value;
-					int r = R1C1Part(rp, row), c = R1C1Part(cp, col);
-					return (cp.Length > 0 && !cp.StartsWith("[") ? "$" : "") + ColumnName(c) + (rp.Length > 0 && !rp.StartsWith("[") ? "$" : "") + (r + 1);
+					return (abs(cp) ? "$" : "") + ColumnName(R1C1Part(cp, col)) + (abs(rp) ? "$" : "") + (R1C1Part(rp, row) + 1);
 				}
-				String kind = m.Groups[3].Success ? m.Groups[3].Value : m.Groups[5].Value;
-				String p = m.Groups[3].Success ? m.Groups[4].Value : m.Groups[6].Value;
-				bool abs = p.Length > 0 && !p.StartsWith("[");
-				if (kind == "R")
-					return (abs ? "$" : "") + (R1C1Part(p, row) + 1);
-				return (abs ? "$" : "") + ColumnName(R1C1Part(p, col));
+				// A whole row or column: one end of a range, or alone (then it is the range n:n).
+				bool inRange = Regex.IsMatch(text.Substring(0, m.Index), @":\s*$") || Regex.IsMatch(text.Substring(m.Index + m.Length), @"^\s*:");
+				String one = m.Value.StartsWith("R")
+					? (abs(m.Groups[3].Value) ? "$" : "") + (R1C1Part(m.Groups[3].Value, row) + 1)
+					: (abs(m.Groups[4].Value) ? "$" : "") + ColumnName(R1C1Part(m.Groups[4].Value, col));
+				return inRange ? one : one + ":" + one;
 			}));
 		}
 
@@ -248,8 +248,8 @@ namespace SpreadsheetGear
 					return (m.Groups[3].Value == "$" ? "R" + (r + 1) : (r == row ? "R" : "R[" + (r - row) + "]"))
 						+ (m.Groups[1].Value == "$" ? "C" + (c + 1) : (c == col ? "C" : "C[" + (c - col) + "]"));
 				}
-				bool abs = m.Groups[5].Success ? m.Groups[5].Value == "$" : m.Groups[9].Value == "$";
-				String v = m.Groups[5].Success ? m.Groups[6].Value : m.Groups[10].Value;
+				bool abs = m.Groups[6].Success ? m.Groups[5].Value == "$" : m.Groups[8].Value == "$";
+				String v = m.Groups[6].Success ? m.Groups[6].Value : m.Groups[9].Value;
 				int n;
 				if (int.TryParse(v, out n))
 					return abs ? "R" + n : (n - 1 == row ? "R" : "R[" + (n - 1 - row) + "]");

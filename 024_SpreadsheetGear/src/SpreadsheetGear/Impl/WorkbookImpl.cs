@@ -251,15 +251,17 @@ namespace SpreadsheetGear
 					return;
 				case FileFormat.Excel8:
 					if (IsXssf)
-						throw new NotSupportedException("An Open XML workbook cannot be saved as .xls.");
+					{
+						Conversion.Convert(this, true).Write(stream, true);
+						return;
+					}
 					break;
 				default:
-					var xssf = Book as XSSFWorkbook;
-					if (xssf == null)
-						throw new NotSupportedException("An .xls workbook cannot be saved as Open XML.");
+					var xssf = Book as XSSFWorkbook ?? (XSSFWorkbook)Conversion.Convert(this, false);
 					bool macros = fileFormat == FileFormat.OpenXMLWorkbookMacroEnabled || fileFormat == FileFormat.OpenXMLTemplateMacroEnabled;
 					xssf.WorkbookType = macros ? XSSFWorkbookType.XLSM : XSSFWorkbookType.XLSX;
-					break;
+					xssf.Write(stream, true);
+					return;
 			}
 			Book.Write(stream, true);
 		}
@@ -334,12 +336,24 @@ namespace SpreadsheetGear
 							EvaluateCell(cell);
 		}
 
-		/// <summary>Evaluates one formula cell; an error of the engine becomes #VALUE! in the cell.</summary>
+		/// <summary>Formula cells entered since they were last evaluated: they have no stored result yet.</summary>
+		internal readonly HashSet<ICell> Entered = new HashSet<ICell>();
+
+		/// <summary>
+		/// Evaluates one formula cell. A function NPOI does not implement leaves the result stored
+		/// in the file, or gives #NAME? in a formula just entered; any other failure gives #VALUE!.
+		/// </summary>
 		internal void EvaluateCell(ICell cell)
 		{
+			bool entered = Entered.Remove(cell);
 			try
 			{
 				Evaluator.EvaluateFormulaCell(cell);
+			}
+			catch (NotImplementedException)
+			{
+				if (entered)
+					cell.SetCellErrorValue(FormulaError.NAME.Code);
 			}
 			catch (Exception)
 			{
@@ -363,20 +377,22 @@ namespace SpreadsheetGear
 		internal void ModifyStyles(IEnumerable<ICell> cells, String change, Action<ICellStyle> apply)
 		{
 			foreach (ICell cell in cells)
-			{
-				ICellStyle old = cell.CellStyle;
-				String key = old.Index + "|" + change;
-				ICellStyle style;
-				if (!derivedStyles.TryGetValue(key, out style))
-				{
-					style = Book.CreateCellStyle();
-					style.CloneStyleFrom(old);
-					apply(style);
-					derivedStyles[key] = style;
-				}
-				cell.CellStyle = style;
-			}
+				cell.CellStyle = Derived(cell.CellStyle, change, apply);
 			IsModified = true;
+		}
+
+		internal ICellStyle Derived(ICellStyle old, String change, Action<ICellStyle> apply)
+		{
+			String key = old.Index + "|" + change;
+			ICellStyle style;
+			if (!derivedStyles.TryGetValue(key, out style))
+			{
+				style = Book.CreateCellStyle();
+				style.CloneStyleFrom(old);
+				apply(style);
+				derivedStyles[key] = style;
+			}
+			return style;
 		}
 
 		/// <summary>A font like the given one with the change applied, shared by equal requests.</summary>

@@ -166,7 +166,7 @@ namespace SpreadsheetGear
 			Book.SheetList.Add(copy);
 			String baseName = Name.Length > 25 ? Name.Substring(0, 25) : Name;
 			int n = 2;
-			while (Book.Worksheets[baseName + " (" + n + ")"] != null)
+			while (Book.SheetList.Any(s => s != copy && String.Equals(s.Name, baseName + " (" + n + ")", StringComparison.OrdinalIgnoreCase)))
 				n++;
 			Book.Book.SetSheetName(copy.Index, baseName + " (" + n + ")");
 			Book.Book.SetSheetOrder(copy.Name, position);
@@ -547,6 +547,59 @@ namespace SpreadsheetGear
 			{
 				if (!value)
 					sheet.Sheet.CreateFreezePane(0, 0);
+			}
+		}
+
+		/// <summary>One pane, two where rows or columns are split off, four where both are.</summary>
+		public IPanes Panes { get { return new PanesImpl(this); } }
+
+		private sealed class PanesImpl : IPanes
+		{
+			private readonly WorksheetWindowInfoImpl window;
+
+			internal PanesImpl(WorksheetWindowInfoImpl window)
+			{
+				this.window = window;
+			}
+
+			public int Count
+			{
+				get { return (window.SplitRows > 0 ? 2 : 1) * (window.SplitColumns > 0 ? 2 : 1); }
+			}
+
+			public IPane this[int index]
+			{
+				get
+				{
+					if (index < 0 || index >= Count)
+						throw new ArgumentOutOfRangeException("index");
+					return new PaneImpl(window, index == Count - 1);
+				}
+			}
+		}
+
+		/// <summary>The last pane is the one that scrolls: its position is the sheet's; the others keep their origin.</summary>
+		private sealed class PaneImpl : IPane
+		{
+			private readonly WorksheetWindowInfoImpl window;
+			private readonly bool scrolling;
+
+			internal PaneImpl(WorksheetWindowInfoImpl window, bool scrolling)
+			{
+				this.window = window;
+				this.scrolling = scrolling;
+			}
+
+			public int ScrollRow
+			{
+				get { return scrolling ? window.ScrollRow : 0; }
+				set { if (scrolling) window.ScrollRow = value; }
+			}
+
+			public int ScrollColumn
+			{
+				get { return scrolling ? window.ScrollColumn : 0; }
+				set { if (scrolling) window.ScrollColumn = value; }
 			}
 		}
 

@@ -2,7 +2,6 @@ using System;
 
 using SpreadsheetGear;
 using SpreadsheetGear.Drawing;
-using SpreadsheetGear.Advanced.Cells;
 
 #region Using Directives
 

@@ -12,10 +12,10 @@ namespace SpreadsheetGear.Windows.Controls
 		int _activeTabIndex;
 
 		/// <summary>
-		/// Internal so that only the view raises this event; the job and view go to the base class,
-		/// and the sheet and index are stored as given without checks.
+		/// Internal so that only the view raises this event; the view goes to the base class, and the
+		/// sheet and index are stored as given without checks.
 		/// </summary>
-		internal ActiveTabChangedEventArgs(CalcJobGeneric<bool> uiJob, WorkbookView workbookView, ISheet sheet, int activeTabIndex) : base(uiJob, workbookView)
+		internal ActiveTabChangedEventArgs(WorkbookView workbookView, ISheet sheet, int activeTabIndex) : base(workbookView)
 		{
 			_sheet = sheet;
 			_activeTabIndex = activeTabIndex;
