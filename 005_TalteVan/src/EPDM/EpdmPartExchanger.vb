@@ -211,7 +211,7 @@ Friend NotInheritable Class EpdmPartExchanger
     ''' The file's directory must already be a vault folder.
     ''' </summary>
     Friend Shared Sub PutDocumentToVault(filePath As String)
-        Dim folder = EpdmVault.GetFolderFromPath(IO.Path.GetDirectoryName(filePath))
+        Dim folder = EpdmVault.GetFolderFromPath(System.IO.Path.GetDirectoryName(filePath))
         folder.AddFile(0, filePath, "", 0)
     End Sub
 

@@ -75,7 +75,7 @@ Public Class WritableCellsDialog
         EditInputCells(True)
     End Sub
 
-    Private Sub lbxCells_MouseClick(sender As Object, e As Windows.Forms.MouseEventArgs) Handles lbxCells.MouseClick
+    Private Sub lbxCells_MouseClick(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles lbxCells.MouseClick
         If lbxCells.SelectedItem IsNot Nothing Then
             _aWorkbookView.ActiveWorkbook.WorkbookSet.GetLock()
             _aWorkbookView.ActiveWorkbook.Worksheets(0).Range(lbxCells.SelectedItem.ToString()).Select()

@@ -11,6 +11,13 @@ Friend NotInheritable Class Win32Window
         _handle = handlePtr
     End Sub
 
+    ''' <summary>
+    ''' The main window of SOLIDWORKS.
+    ''' </summary>
+    Friend Sub New(ByVal swApp As SolidWorks.Interop.sldworks.SldWorks)
+        _handle = New IntPtr(CType(swApp.Frame(), SolidWorks.Interop.sldworks.Frame).GetHWnd())
+    End Sub
+
     Public ReadOnly Property Handle() As IntPtr Implements IWin32Window.Handle
         Get
             Return _handle

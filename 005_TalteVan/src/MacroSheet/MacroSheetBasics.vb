@@ -1,4 +1,3 @@
-Imports SolidWorks = SolidWorks.Interop.sldworks
 Imports TalteVan.Helper
 
 Namespace MacroSheet

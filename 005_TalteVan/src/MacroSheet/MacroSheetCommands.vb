@@ -1,4 +1,3 @@
-Imports SolidWorks = SolidWorks.Interop.sldworks
 Imports TalteVan.MacroSheet.IO
 
 Namespace MacroSheet
@@ -14,7 +13,7 @@ Friend NotInheritable Class MacroSheetCommands
         Dim formattedObjectName As String = data.ObjectName.ToUpper()
 
         If formattedObjectName = "REBUILD" Then
-            CType(MacroSheetMain.GetInstance.GetActiveModelDoc(), SolidWorks.IModelDoc2).ForceRebuild3(False)
+            CType(MacroSheetMain.GetInstance.GetActiveModelDoc(), SolidWorks.Interop.sldworks.IModelDoc2).ForceRebuild3(False)
         Else
             MacroSheetLog.WriteLogMessage(My.Resources.Languages.Language.Warning_SwCommandUnknown, NLog.LogLevel.Warn, data.RowNumber)
         End If

@@ -133,12 +133,13 @@ Friend NotInheritable Class MacroSheetLog
     Friend Shared Sub WriteLogMessage(message As String, logLevel As LogLevel, Optional rowNumber As UShort = 0, Optional ex As Exception = Nothing)
         ' An open ExcelAdmin form takes precedence over ExcelUser. Only one log panel is expanded.
         Dim adminExcel As ExcelAdmin = System.Windows.Forms.Application.OpenForms.OfType(Of ExcelAdmin)().FirstOrDefault()
-        Dim userExcel As ExcelUser = System.Windows.Forms.Application.OpenForms.OfType(Of ExcelUser)().FirstOrDefault()
+        ' ExcelUser is found by its name: under Mono its type (its WPF log host) cannot be loaded.
+        Dim userExcelOpen As Boolean = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().Any(Function(f) f.Name = "ExcelUser")
 
         If adminExcel IsNot Nothing Then
             adminExcel.CollapseLogControl(False)
-        ElseIf userExcel IsNot Nothing Then
-            userExcel.CollapseLogControl(False)
+        ElseIf userExcelOpen Then
+            ExpandUserLogControl()
         End If
 
         Dim rowNumberString As String = String.Empty
@@ -163,6 +164,10 @@ Friend NotInheritable Class MacroSheetLog
         Catch exc As Exception
             'Logging-error should not affect the running process
         End Try
+    End Sub
+
+    Private Shared Sub ExpandUserLogControl()
+        System.Windows.Forms.Application.OpenForms.OfType(Of ExcelUser)().First().CollapseLogControl(False)
     End Sub
 
     Private Shared Function GetConfigFile() As String

@@ -24,7 +24,8 @@ Public NotInheritable Class MacroSheetMain
     Private ReadOnly _settings As New AppConfig
     Private _license As License
     Private ReadOnly _external As New ExternalAccess
-    Private ReadOnly _userUi As New ExcelUser
+    ' Typed as Form and made on first use: under Mono ExcelUser's type (its WPF log host) cannot be loaded.
+    Private _userUi As Form
     Private _adminUi As ExcelAdmin
     Private _swApp As SldWorks
     Private _activeDocumentType As swDocumentTypes_e = CType(0, swDocumentTypes_e)
@@ -178,7 +179,7 @@ Public NotInheritable Class MacroSheetMain
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub ShowAnnoyingRegisterScreen()
-        If Settings.LocalSettings.LicenseMode = AppConfig.License.Eval Then
+        If Settings.LocalSettings.LicenseMode = LocalSettings.LicenseModeEnum.Eval Then
             'change sreen language
             Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Settings.LocalSettings.Language)
             SplashScreen.Register(Settings.LocalSettings.ApplicationIdFull, My.Resources.Languages.Language.MenuHint, My.Application.Info.Version.ToString, My.Application.Info.Copyright, License, System.Threading.Thread.CurrentThread.CurrentUICulture, Me)
@@ -222,7 +223,8 @@ Public NotInheritable Class MacroSheetMain
 
     Public Sub RunUserUi()
         ClickedAdminMode = False
-        _userUi.scTableLog.Panel2Collapsed = True
+        If _userUi Is Nothing Then _userUi = New ExcelUser
+        CType(_userUi, ExcelUser).scTableLog.Panel2Collapsed = True
         ShowAnnoyingRegisterScreen()
         ' The same ExcelUser instance is reused on every call, and the dialog blocks until it
         ' closes.
@@ -279,14 +281,14 @@ Public NotInheritable Class MacroSheetMain
         ' For example, DPSMS_TYPE "Frame" with copyPath "...\Frame2.SLDASM" and no
         ' newMasterSheetName copies Frame.msf to Frame2.msf in the work path, overwriting any
         ' existing file, and sets DPSMS_TYPE to "Frame2".
-        Dim fileInfoOldSheet As New IO.FileInfo(IO.Path.Combine(dpsmsMsPath, assemblyType & ".msf"))
+        Dim fileInfoOldSheet As New System.IO.FileInfo(System.IO.Path.Combine(dpsmsMsPath, assemblyType & ".msf"))
 
         If fileInfoOldSheet.Exists Then
 
-            Dim newName As String = IO.Path.GetFileNameWithoutExtension(copyPath)
+            Dim newName As String = System.IO.Path.GetFileNameWithoutExtension(copyPath)
             If newMasterSheetName.Length > 0 Then newName = newMasterSheetName
 
-            Dim newSheetPath As String = IO.Path.Combine(dpsmsMsPath, newName & ".msf")
+            Dim newSheetPath As String = System.IO.Path.Combine(dpsmsMsPath, newName & ".msf")
             fileInfoOldSheet.CopyTo(newSheetPath, True)
             SwxCustomProperties.WriteProperty(doc, "DPSMS_TYPE", newName) 'change type to new master part assembly
             doc.Save3(CInt(swSaveAsOptions_e.swSaveAsOptions_Silent), errors, warnings)

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports SolidWorks = SolidWorks.Interop.sldworks
 Imports SolidWorks.Interop.swconst
 Imports SwCommon = TalteVan.SwxCommon
 Imports TalteVan.Helper
@@ -42,10 +41,10 @@ Friend NotInheritable Class MacroSheets
     Private Sub PopulateTreeView(parentNode As TreeNode)
         ' Tag(0) holds the Component2 and Tag(1) the type property, both set by
         ' CreateTreeNodeForComponent.
-        Dim childComponents As Object = CType(parentNode.Tag(0), SolidWorks.Component2).GetChildren
+        Dim childComponents As Object = CType(parentNode.Tag(0), SolidWorks.Interop.sldworks.Component2).GetChildren
 
         For i As Integer = 0 To UBound(childComponents)
-            Dim childComp As SolidWorks.Component2 = TryCast(childComponents(i), SolidWorks.Component2)
+            Dim childComp As SolidWorks.Interop.sldworks.Component2 = TryCast(childComponents(i), SolidWorks.Interop.sldworks.Component2)
 
             ' Entries that are not components are skipped. The recursion builds each subtree
             ' depth-first.
@@ -57,8 +56,8 @@ Friend NotInheritable Class MacroSheets
         Next i
     End Sub
 
-    Private Shared Function CreateTreeNodeForComponent(comp As SolidWorks.Component2) As TreeNode
-        Dim childFileName = Path.GetFileNameWithoutExtension(CType(comp.GetModelDoc2(), SolidWorks.ModelDoc2).GetPathName())
+    Private Shared Function CreateTreeNodeForComponent(comp As SolidWorks.Interop.sldworks.Component2) As TreeNode
+        Dim childFileName = Path.GetFileNameWithoutExtension(CType(comp.GetModelDoc2(), SolidWorks.Interop.sldworks.ModelDoc2).GetPathName())
         ' Node key lookups such as Nodes.Find match on Name, which here is the component's Name2.
         ' The display text is the model file name without extension.
         Dim nodeKey As String = comp.Name2
