@@ -56,7 +56,7 @@ Public Class ExcelFormatter
                 Continue For
             End If
             ' The sheet named "InpC" is scrubbed whatever its sheet type.
-            If (SheetGroupLink.ModelMakerSheetType(tSheet) = MMSheetType.INPUTS) OrElse (tSheet.Name = "InpC") Then
+            If (SheetGroupLink.ModelMakerSheetType(tSheet) = MMSheetType.InputSheet) OrElse (tSheet.Name = "InpC") Then
                 stripNFormulaWrappers(tSheet)
             End If
         Next
@@ -543,7 +543,7 @@ Public Class ExcelFormatter
         ' This and tryOnceMarkSheetAsNamedRangeType mark a sheet with the same custom property
         ' name, MMSheetType.
         Using tProps As CustomProperties = SourceRange.Worksheet.CustomProperties
-            tProps.Add("MMSheetType", MMSheetType.PowerBI)
+            tProps.Add("MMSheetType", MMSheetType.PowerBISheet)
         End Using
     End Sub
 #End Region ' MarkSheetAsPowerBISheetType
@@ -561,7 +561,7 @@ Public Class ExcelFormatter
 
     Private Shared Sub privAutoFitColumnsOneSheet(tSheet As Worksheet, columnsToAutoFit As List(Of Integer), minWidth As Double)
         Select Case SheetGroupLink.ModelMakerSheetType(tSheet)
-            Case MMSheetType.INPUTS, MMSheetType.OUTPUTS, MMSheetType.EXTENDEDCOMPONENTS
+            Case MMSheetType.InputSheet, MMSheetType.ResultsSheet, MMSheetType.CalculationSheet
                 autoFitSheet(tSheet, columnsToAutoFit, minWidth)
             Case Else
                 ' not to be autofitted
@@ -1228,7 +1228,7 @@ Public Class ExcelFormatter
 
     Private Shared Sub tryOnceMarkSheetAsNamedRangeType(tSheet As Worksheet)
         Using tProps As CustomProperties = tSheet.CustomProperties
-            tProps.Add("MMSheetType", MMSheetType.NamedRangesTable)
+            tProps.Add("MMSheetType", MMSheetType.NamedRangeTableSheet)
         End Using
     End Sub
 #End Region ' Named Range functions

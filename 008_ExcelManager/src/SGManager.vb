@@ -24,7 +24,7 @@ Public Class SGManager
                                    hideColumns As Boolean,
                                    DontHideColumnsToLeftOf As Integer)
 
-        For Each ws As FenbeRo.WorksheetExtended In pBook.Worksheets
+        For Each ws As FenbeRo.WorksheetExtended In pBook.WorksheetsExtended
             HideUnusedCells(ws, hideRows, hideColumns, DontHideColumnsToLeftOf)
         Next
 
@@ -81,7 +81,7 @@ Public Class SGManager
 
         If String.IsNullOrEmpty(endRowText) Then Return
 
-        For Each mySheet As WorksheetExtended In book.Worksheets
+        For Each mySheet As WorksheetExtended In book.WorksheetsExtended
             Select Case mySheet.Type
                 Case MMSheetType.Cashflow
                     insertEndMarkerOneSheet(mySheet, endRowText, 0)
@@ -106,7 +106,7 @@ Public Class SGManager
     End Sub
 
     Public Shared Sub StripUnnecessarySheetRefs(book As IWorkbookExtended)
-        For Each tSheet As WorksheetExtended In book.Worksheets
+        For Each tSheet As WorksheetExtended In book.WorksheetsExtended
             StripUnnecessarySheetRefs(tSheet)
         Next
     End Sub
@@ -158,7 +158,7 @@ Public Class SGManager
     ''' <remarks></remarks>
     Public Overloads Shared Sub ClearUnusedCells(bookToHide As IWorkbookExtended)
 
-        For Each sheet As WorksheetExtended In bookToHide.Worksheets
+        For Each sheet As WorksheetExtended In bookToHide.WorksheetsExtended
             ClearUnusedCells(sheet)
         Next
 

@@ -204,8 +204,8 @@ Public Class SheetGroupLink
     ''' axes keeps its Time1 group and axis.
     ''' </summary>
     Public Sub SetGroupOrReportNamesForSheets(groups As Dictionary(Of SheetNameAxisElements, MMGroup), reports As Dictionary(Of String, List(Of IReport)))
-        setGroupNamesForSheetsOneAxis(groups, TimeAxis.Time1)
-        setGroupNamesForSheetsOneAxis(groups, TimeAxis.Time2)
+        setGroupNamesForSheetsOneAxis(groups, TimeAxis.Primary)
+        setGroupNamesForSheetsOneAxis(groups, TimeAxis.Secondary)
         setReportNamesForSheets(reports)
     End Sub
 

@@ -49,10 +49,10 @@ namespace LambdaProcessor
         {
             // Bracketed variable names lose their brackets and spaces, so "[Unit Cost]" becomes
             // "Unit_Cost".
-            if (pNode.Token.Type == TokenType.VariableName)
+            if (pNode.Token.Type == TokenType.VARIABLE)
                 return ValidNameMaker.ValidName(pNode.Token.Text.Trim(new[] { '[', ']' }).Trim());
 
-            if (pNode.Token.Type == TokenType.Function)
+            if (pNode.Token.Type == TokenType.FnWithArgs)
             {
                 var nodeText = pNode.Nodes[0].Token.Text;
                 // A whole PREVIOUSVALUE or NEXTVALUE call collapses to the constant 0 and its
@@ -61,7 +61,7 @@ namespace LambdaProcessor
                     return "0";
             }
 
-            if (pNode.Token.Type == TokenType.Formula)
+            if (pNode.Token.Type == TokenType.FN)
             {
                 var nodeText = pNode.Token.Text;
                 // RECURSE becomes the function's own name, which makes the result a self-call.

@@ -18,11 +18,12 @@ namespace LambdaProcessor
             // when none is found.
             ParameterNames = extractParamNames(parsedFunction);
             ParsedFunction = parsedFunction;
+            OBXVariableText = textOf(parsedFunction);
         }
 
         private static List<string> extractParamNames(ParseTree parsedFunction)
         {
-            var fnWithArgsNode = findNodeLeftDepthFirst(parsedFunction, TokenType.Function);
+            var fnWithArgsNode = findNodeLeftDepthFirst(parsedFunction, TokenType.FnWithArgs);
             if (fnWithArgsNode == null)
                 return null;
 
@@ -30,12 +31,24 @@ namespace LambdaProcessor
             if (paramNodes == null)
                 return null;
 
-            return paramNodes.ConvertAll(x => x.Token.Text).ToList();
+            // The last argument of a LAMBDA is its body, not a parameter.
+            return paramNodes.Take(paramNodes.Count - 1).Select(x => Converters.ValidNameMaker.ValidName(textOf(x).Trim('[', ']'))).ToList();
+        }
+
+        /// <summary>
+        /// Rule nodes carry no text of their own, so the text of a subtree is that of its leaves.
+        /// </summary>
+        private static string textOf(ParseNode pNode)
+        {
+            if (pNode.Nodes == null || pNode.Nodes.Count == 0)
+                return pNode.Token.Text;
+
+            return string.Concat(pNode.Nodes.Select(textOf));
         }
 
         private static List<ParseNode> extractParamNodes(ParseNode fnWithArgsNode)
         {
-            if (fnWithArgsNode.Token.Type != TokenType.Function)
+            if (fnWithArgsNode.Token.Type != TokenType.FnWithArgs)
                 throw new ArgumentException("fnWithArgsNode");
             // A Function node with exactly three children is rejected, even though Nodes[2] is
             // read as the argument list below.
@@ -47,7 +60,7 @@ namespace LambdaProcessor
             for (int i = 0; i < argsNode.Nodes.Count; i++)
             {
                 var currNode = argsNode.Nodes[i];
-                if (currNode.Token.Type != TokenType.Comma)
+                if (currNode.Token.Type != TokenType.LISTSEPARATOR)
                 {
                     params_.Add(currNode);
                 }
@@ -58,14 +71,11 @@ namespace LambdaProcessor
 
         private static ParseNode findNodeLeftDepthFirst(ParseNode parsedFunction, TokenType typeToFind)
         {
-            // The search only matches leaves, so a Function node that has children is never
-            // returned.
+            // A node is tested before its children, so the outermost function on the left wins.
+            if (parsedFunction.Token.Type == typeToFind)
+                return parsedFunction;
             if (parsedFunction.Nodes == null || parsedFunction.Nodes.Count == 0)
-            {
-                if (parsedFunction.Token.Type == typeToFind)
-                    return parsedFunction;
                 return null;
-            }
 
             for (int i = 0; i < parsedFunction.Nodes.Count; i++)
             {

@@ -141,7 +141,7 @@ namespace LambdaProcessor
 
         #region Parsing Functions
 
-        private static FunctionXL parseNameFunction(string xlNameText) => parseNameFunction(xlNameText, "LAMBDA");
+        private static FunctionXL parseNameFunction(string xlNameText) => parseNameFunction("LAMBDA", xlNameText);
 
         private static FunctionXL parseNameFunction(string name, string possibleFormula)
         {
@@ -164,7 +164,7 @@ namespace LambdaProcessor
             return null;
         }
 
-        private static List<string> paramNames(ParseTreeNode parsed)
+        internal static List<string> paramNames(ParseTreeNode parsed)
         {
             // Child 1 of the LAMBDA call is its argument list; the body is taken as a parameter
             // too, since it is the final argument.
@@ -195,7 +195,7 @@ namespace LambdaProcessor
 
         }
 
-        private static ParseTreeNode findLambdaNode(ParseTreeNode root)
+        internal static ParseTreeNode findLambdaNode(ParseTreeNode root)
         {
             switch (ExcelFormulaParser.Type(root))
             {

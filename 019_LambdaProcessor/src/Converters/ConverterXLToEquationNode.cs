@@ -70,7 +70,8 @@ namespace LambdaProcessor.Converters
 
         private static string isLetFunction(ParseTreeNode parsedText, string name)
         {
-            if (ExcelFormulaParser.Type(parsedText) != "UDFunctionCall")
+            // XLParser 1.6.1 knows LET as a built-in function; other versions read it as a UDF.
+            if (ExcelFormulaParser.Type(parsedText) != "UDFunctionCall" && !parsedText.IsBuiltinFunction())
                 return "";                  // Not LET
 
             // Only the last child of the LET arguments, its result expression, is kept, so the LET

@@ -78,7 +78,7 @@ namespace LambdaProcessor.Converters
             var params_ = new List<string>();
             for (int i = 0; i < argsNode.Nodes.Count; i++)
             {
-                if (argsNode.Nodes[i].Token.Type != TokenType.Comma)
+                if (argsNode.Nodes[i].Token.Type != TokenType.LISTSEPARATOR)
                 {
                     params_.Add(convertToText(argsNode.Nodes[i]));
                 }
@@ -93,7 +93,7 @@ namespace LambdaProcessor.Converters
             var params_ = new List<ParseNode>();
             for (int i = 0; i < argsNode.Nodes.Count; i++)
             {
-                if (argsNode.Nodes[i].Token.Type != TokenType.Comma)
+                if (argsNode.Nodes[i].Token.Type != TokenType.LISTSEPARATOR)
                 {
                     params_.Add(argsNode.Nodes[i]);
                 }
@@ -104,7 +104,7 @@ namespace LambdaProcessor.Converters
 
         internal static ParseNode findLambdaNode(ParseNode baseNode)
         {
-            if (baseNode.Token.Type == TokenType.Function && ThisNodeIsLambda(baseNode.Nodes[0]))
+            if (baseNode.Token.Type == TokenType.FnWithArgs && ThisNodeIsLambda(baseNode.Nodes[0]))
                 return baseNode;
 
             if (baseNode.Nodes == null)
@@ -227,12 +227,12 @@ namespace LambdaProcessor.Converters
 
         internal static bool ThisNodeIsRecurseFunction(ParseNode pNode)
         {
-            return (pNode.Token.Type == TokenType.Function && pNode.Nodes[0].Token.Type == TokenType.Formula && pNode.Nodes[0].Token.Text == "RECURSE");
+            return (pNode.Token.Type == TokenType.FnWithArgs && pNode.Nodes[0].Token.Type == TokenType.FN && pNode.Nodes[0].Token.Text == "RECURSE");
         }
 
         internal static bool ThisNodeIsLambda(ParseNode pNode)
         {
-            return (pNode.Token.Type == TokenType.Formula && pNode.Token.Text == "LAMBDA");
+            return (pNode.Token.Type == TokenType.FN && pNode.Token.Text == "LAMBDA");
         }
 
         private static ParseTree convertToParseTree(string pText)
@@ -247,7 +247,7 @@ namespace LambdaProcessor.Converters
 
         private string originalEquationWithCurrentIndex(ParseNode baseNode)
         {
-            if (baseNode.Token.Type == TokenType.VariableName)
+            if (baseNode.Token.Type == TokenType.VARIABLE)
                 return appendCurrentIndexToVariableName(baseNode.Token.Text, false);
 
             if (baseNode.Nodes == null || baseNode.Nodes.Count == 0)

@@ -212,6 +212,7 @@ namespace SpreadsheetGear
 		IRange Dependents { get; }
 		IRange Precedents { get; }
 		bool HasFormula { get; }
+		bool HasFormulaDefined { get; }
 		int Row { get; }
 		int Column { get; }
 		int RowCount { get; }

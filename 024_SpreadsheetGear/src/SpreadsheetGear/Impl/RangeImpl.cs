@@ -380,23 +380,28 @@ namespace SpreadsheetGear
 			}
 		}
 
+		private long FormulaCount
+		{
+			get { return ExistingCells().LongCount(c => c.CellType == CellType.Formula); }
+		}
+
+		/// <summary>True when every cell of the range holds a formula.</summary>
 		public bool HasFormula
 		{
 			get
 			{
-				bool any = false;
-				foreach (Area a in AreaList)
-					for (int r = a.Row1; r <= Math.Min(a.Row2, Math.Max(a.Row1, Sheet.Sheet.LastRowNum)); r++)
-						for (int c = a.Col1; c <= a.Col2; c++)
-						{
-							ICell cell = Sheet.Cell(r, c, false);
-							if (cell == null || cell.CellType != CellType.Formula)
-								return false;
-							any = true;
-							if (IsBig(a) && c > 255)
-								break;
-						}
-				return any;
+				long count = FormulaCount;
+				return count > 0 && count == AreaList.Sum(a => (long)a.RowCount * a.ColCount);
+			}
+		}
+
+		/// <summary>False when the range mixes cells with and without formulas.</summary>
+		public bool HasFormulaDefined
+		{
+			get
+			{
+				long count = FormulaCount;
+				return count == 0 || count == AreaList.Sum(a => (long)a.RowCount * a.ColCount);
 			}
 		}
 
