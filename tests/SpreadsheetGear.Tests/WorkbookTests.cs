@@ -101,6 +101,8 @@ public class WorkbookTests
         Assert.Equal("=A3*10+$A$1", cells["B3"].Formula);
         Assert.Equal(31.0, cells["B3"].Value);
         Assert.Equal("=RC[-1]*10+R1C1", cells["B3"].FormulaR1C1);
+        Assert.True(cells["B1:B3"].HasFormula);
+        Assert.False(cells["A1:B1"].HasFormula || cells["A1:B1"].HasFormulaDefined);
         cells.Worksheet.Name = "My data";
         Assert.Equal("'[Book1]My data'!$B$3", cells["B3"].GetAddress(true, true, ReferenceStyle.A1, true));
         Assert.Equal("R[2]C", cells["B3"].GetAddress(false, false, ReferenceStyle.R1C1, false, cells["B1"]));

@@ -33,6 +33,9 @@ namespace Autodesk.AutoCAD.ApplicationServices
         public void Dispose() { }
     }
 
+    public delegate void DocumentCollectionEventHandler(object sender, DocumentCollectionEventArgs e);
+    public class DocumentCollectionEventArgs : EventArgs { public DocumentCollectionEventArgs(Document d) { Document = d; } public Document Document { get; } }
+
     public class DocumentCollection : IEnumerable
     {
         private readonly List<Document> _docs = new List<Document>();
@@ -48,12 +51,24 @@ namespace Autodesk.AutoCAD.ApplicationServices
         /// <summary>Opens a drawing that is already in memory and makes it the active one.</summary>
         public Document Add(Database database, string name)
         {
-            var d = new Document(database, name); _docs.Add(d); MdiActiveDocument = d; return d;
+            var d = new Document(database, name); _docs.Add(d); MdiActiveDocument = d; DocumentCreated?.Invoke(this, new DocumentCollectionEventArgs(d)); return d;
         }
+        public event DocumentCollectionEventHandler DocumentCreated;
         public Document Add(string template) => Add(new Database(true, false), "Drawing" + (_docs.Count + 1) + ".dwg");
         public void Close(Document doc) { _docs.Remove(doc); if (_active == doc) MdiActiveDocument = _docs.Count > 0 ? _docs[_docs.Count - 1] : null; }
         public Document GetDocument(Database db) => _docs.Find(d => d.Database == db);
         public IEnumerator GetEnumerator() => _docs.GetEnumerator();
+    }
+
+    public static class DocumentCollectionExtension
+    {
+        /// <summary>Opens a drawing file as a document (the stand-in reads no DWG: the drawing is empty) and makes it active.</summary>
+        public static Document Open(this DocumentCollection documents, string fileName, bool forReadOnly)
+        {
+            var db = new Database(false, true);
+            db.ReadDwgFile(fileName, FileOpenMode.OpenForReadAndAllShare, true, "");
+            return documents.Add(db, fileName);
+        }
     }
 
     /// <summary>The host application: documents, system variables and dialogs.</summary>

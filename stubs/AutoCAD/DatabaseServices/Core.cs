@@ -205,7 +205,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         Invalid = -9999, Operator = -4, Start = 0, Text = 1, XRefPath = 1, BlockName = 2, AttributeTag = 2, ShapeName = 2,
         SymbolTableName = 2, MlineStyleName = 2, SymbolTableRecordName = 2, Handle = 5, LinetypeName = 6, TextStyleName = 7,
         LayerName = 8, XCoordinate = 10, Real = 40, TxtSize = 40, Int16 = 70, Color = 62, LayoutName = 410, ExtendedDataAsciiString = 1000,
-        ExtendedDataRegAppName = 1001, ExtendedDataReal = 1040, ExtendedDataInteger16 = 1070, ExtendedDataInteger32 = 1071
+        ExtendedDataRegAppName = 1001, ExtendedDataXCoordinate = 1010, ExtendedDataReal = 1040, ExtendedDataInteger16 = 1070, ExtendedDataInteger32 = 1071
     }
 
     public enum LineWeight { ByLineWeightDefault = -3, ByBlock = -2, ByLayer = -1, LineWeight000 = 0, LineWeight025 = 25, LineWeight050 = 50 }
@@ -271,6 +271,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
             }
             _ended = true;
             _tm.End(this);
+            // the outermost commit tells the drawing's reactors what the transaction opened
+            if (outer == null) foreach (var o in Snapshots.Keys.ToList()) if (!o.IsErased) _tm.Database.RaiseObjectModified(o);
         }
         public void Abort()
         {

@@ -46,6 +46,25 @@ namespace Autodesk.AutoCAD.DatabaseServices
             CurrentSpaceId = ms;
         }
 
+        private ObjectId _tableStyles, _tablestyle;
+        /// <summary>The table styles (made with the Standard style when first asked for).</summary>
+        public ObjectId TableStyleDictionaryId
+        {
+            get
+            {
+                if (!_tableStyles.IsNull) return _tableStyles;
+                var d = new DBDictionary();
+                _tableStyles = ((DBDictionary)NamedObjectsDictionaryId.Target).SetAt("ACAD_TABLESTYLE", d);
+                _tablestyle = d.SetAt("Standard", new TableStyle { Name = "Standard" });
+                return _tableStyles;
+            }
+        }
+        public ObjectId Tablestyle { get { var _ = TableStyleDictionaryId; return _tablestyle; } set => _tablestyle = value; }
+
+        /// <summary>Raised for each object that an outermost transaction opened, when it commits.</summary>
+        public event ObjectEventHandler ObjectModified;
+        internal void RaiseObjectModified(DBObject o) => ObjectModified?.Invoke(this, new ObjectEventArgs(o));
+
         private ObjectId AddRecord(ObjectId tableId, SymbolTableRecord r) => ((SymbolTable)tableId.Target).Add(r);
 
         /// <summary>Gives the object a handle and an id in this drawing.</summary>
@@ -133,7 +152,24 @@ namespace Autodesk.AutoCAD.DatabaseServices
             foreach (ObjectId e in srcMs) btr.AppendEntity((Entity)e.Target.Clone());
             return id;
         }
+
+        /// <summary>Copies block definitions (with their entities) of another drawing into this one's block table.</summary>
+        public void WblockCloneObjects(ObjectIdCollection identifiers, ObjectId id, IdMapping mapping, DuplicateRecordCloning cloning, bool deferTranslation)
+        {
+            var bt = (BlockTable)id.Target;
+            foreach (ObjectId src in identifiers)
+            {
+                if (!(src.Target is BlockTableRecord s)) continue;
+                if (bt.Has(s.Name) && cloning == DuplicateRecordCloning.Ignore) continue;
+                var btr = new BlockTableRecord { Name = s.Name, Origin = s.Origin };
+                bt.Add(btr);
+                foreach (ObjectId e in s) btr.AppendEntity((Entity)e.Target.Clone());
+            }
+        }
     }
+
+    public enum DuplicateRecordCloning { NotApplicable = 0, Ignore = 1, Replace = 2 }
+    public class IdMapping : IDisposable { public void Dispose() { } }
 
     public abstract class SymbolTableRecord : DBObject
     {
@@ -162,6 +198,9 @@ namespace Autodesk.AutoCAD.DatabaseServices
             Records.FirstOrDefault(r => !r.IsErased && string.Equals(((SymbolTableRecord)r.Target).Name, name, StringComparison.OrdinalIgnoreCase));
         public IEnumerator GetEnumerator() => Records.Where(r => !r.IsErased).ToList().GetEnumerator();
     }
+
+    public delegate void ObjectEventHandler(object sender, ObjectEventArgs e);
+    public class ObjectEventArgs : EventArgs { public ObjectEventArgs(DBObject o) { DBObject = o; } public DBObject DBObject { get; } }
 
     public class BlockTable : SymbolTable { }
     public class LayerTable : SymbolTable { }

@@ -42,6 +42,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
     {
         public string LayoutName { get; set; }
         public int TabOrder { get; set; }
+        public bool ModelType => LayoutName == "Model";
         public bool TabSelected { get; set; }
         public ObjectId BlockTableRecordId { get; internal set; }
         public ObjectIdCollection GetViewports() =>

@@ -7,7 +7,8 @@ using Mitero.Translations;
 namespace BrimeRix.ACADLib
 {
     /// <summary>
-    /// Settings of type T kept in an XML file. A plain name is a file in the user's data folder
+    /// Settings of type T kept in a JSON file (public fields and properties; Newtonsoft.Json, whose
+    /// [JsonConstructor] the settings classes use). A plain name is a file in the user's data folder
     /// (Mitero.GeneralTools.dataPath); a name with a folder is used as it is. A missing or unreadable
     /// file gives the defaults of T. Settings for one user and key (the third constructor) go to a file
     /// of their own, named after the key.
@@ -15,6 +16,9 @@ namespace BrimeRix.ACADLib
     public class DefaultSettings<T> where T : new()
     {
         private readonly bool _showMessages;
+
+        // Lists and dictionaries that the constructor of T fills are replaced, not added to.
+        private static readonly JsonSerializerSettings JsonOptions = new JsonSerializerSettings { ObjectCreationHandling = ObjectCreationHandling.Replace };
 
         public string FileName { get; }
 
@@ -40,7 +44,7 @@ namespace BrimeRix.ACADLib
         {
             name = name.Replace('\\', Path.DirectorySeparatorChar);
             if (!Path.IsPathRooted(name)) name = Path.Combine(Mitero.GeneralTools.dataPath(), name);
-            return name + ".xml";
+            return name + ".json";
         }
 
         public void LoadSettings()
@@ -49,7 +53,7 @@ namespace BrimeRix.ACADLib
             if (!File.Exists(FileName)) return;
             try
             {
-                Settings = XmlFile.Load<T>(FileName);
+                Settings = JsonConvert.DeserializeObject<T>(File.ReadAllText(FileName), JsonOptions) ?? new T();
             }
             catch (Exception ex)
             {
@@ -62,7 +66,8 @@ namespace BrimeRix.ACADLib
         {
             try
             {
-                XmlFile.Save(Settings, FileName);
+                Directory.CreateDirectory(Path.GetDirectoryName(FileName));
+                File.WriteAllText(FileName, JsonConvert.SerializeObject(Settings, Formatting.Indented, JsonOptions));
             }
             catch (Exception ex)
             {

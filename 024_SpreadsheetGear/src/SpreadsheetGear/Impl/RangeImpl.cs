@@ -214,8 +214,9 @@ namespace SpreadsheetGear
 			int r = First.Row1, c = First.Col1;
 			Func<int, int, bool> inside = (x, y) => x >= 0 && y >= 0 && x <= MaxRow && y <= MaxCol;
 			int lastRow = Sheet.Sheet.LastRowNum, lastCol = 0;
-			foreach (IRow row in Sheet.Sheet)
-				lastCol = Math.Max(lastCol, row.LastCellNum);
+			if (dc > 0)
+				foreach (IRow row in Sheet.Sheet)
+					lastCol = Math.Max(lastCol, row.LastCellNum);
 			if (!IsEmpty(r, c) && inside(r + dr, c + dc) && !IsEmpty(r + dr, c + dc))
 			{
 				while (inside(r + dr, c + dc) && !IsEmpty(r + dr, c + dc))
