@@ -6,7 +6,7 @@ using FenbeRo;
 using SpreadsheetGear;
 using System;
 using System.Windows;
-using ClipBoardLinker;
+using ClipboardLinker;
 using UINext.ViewModels;
 using ICommand = System.Windows.Input.ICommand;
 using Range = SpreadsheetGear.IRange;

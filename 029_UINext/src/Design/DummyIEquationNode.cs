@@ -591,9 +591,10 @@ namespace UINext.Design
             throw new NotImplementedException();
         }
 
-        public bool get_IsCopyOf(IEquationNode original)
+        [System.Runtime.CompilerServices.IndexerName("IsCopyOf")]
+        public bool this[IEquationNode original]
         {
-            throw new NotImplementedException();
+            get { throw new NotImplementedException(); }
         }
 
         public void HACK_ForceDistinctReportLines()

@@ -68,7 +68,7 @@ namespace UINext.Helpers
         /// chooses the search order, and with several matches the two orders can return different
         /// elements.
         /// </summary>
-        public static FrameworkElement TryFindVisualChild(this FrameworkElement element, object dataContext, bool depthFirst)
+        public static FrameworkElement TryFindVisualChild(this FrameworkElement element, object dataContext, bool depthFirst = false)
         {
             return depthFirst
                        ? pTryFindVisualChildDepthFirst(element, dataContext)

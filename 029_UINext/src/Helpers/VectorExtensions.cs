@@ -8,17 +8,17 @@ namespace UINext.Helpers
         /// Example: (1, 0) gives (0, -1), and RightPerpendicular gives (0, 1). vec is read but
         /// never changed.
         /// </summary>
-        public static Vector LeftPerpendicular(ref Vector vec)
+        public static Vector LeftPerpendicular(this ref Vector vec)
         {
             return new Vector(vec.Y, -vec.X);
         }
 
-        public static Vector RightPerpendicular(ref Vector vec)
+        public static Vector RightPerpendicular(this ref Vector vec)
         {
             return new Vector(-vec.Y, vec.X);
         }
 
-        public static Point AsPoint(ref Vector vec)
+        public static Point AsPoint(this ref Vector vec)
         {
             return new Point(vec.X, vec.Y);
         }

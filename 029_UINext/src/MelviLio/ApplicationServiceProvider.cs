@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 
-namespace MelviLio
+namespace ModelMaker
 {
     /// <summary>
     /// Base service locator. Instance is a process-wide slot; nothing here sets it, so it stays

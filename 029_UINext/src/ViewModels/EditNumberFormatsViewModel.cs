@@ -107,11 +107,11 @@ namespace UINext.ViewModels
             _project = project;
             _builtInNumberFormats = new ObservableCollection<NumberAndFormat>();
             OriginalNumberFormats = new Dictionary<NamedNumberFormat, string>();
-            // Other and General are left out, so only named formats with an editable pattern
+            // Custom and General are left out, so only named formats with an editable pattern
             // appear.
             foreach (NamedNumberFormat key in Enum.GetValues(typeof(NamedNumberFormat)))
             {
-                if (key != NamedNumberFormat.Other && key != NamedNumberFormat.General)
+                if (key != NamedNumberFormat.Custom && key != NamedNumberFormat.General)
                 {
                     string format = project.ExcelFormatForNumber(key);
                     _builtInNumberFormats.Add(new NumberAndFormat(key, format));

@@ -4,7 +4,6 @@ using System.Linq.Expressions;
 using GalaSoft.MvvmLight;
 using GalaSoft.MvvmLight.CommandWpf;
 using ModelMaker;
-using ModelMaker.ViewModels;
 using FenbeRo;
 using UINext.Compatibility;
 using UINext.Helpers;
@@ -31,7 +30,7 @@ namespace UINext.ViewModels
 
         public bool IsEnabled => enableDimensionsEdit(Model);
         
-        public string IconPath => "pack://application:,,,/UINext;component/assets/icons/equation-nodes/eqnode-dimensions.png";
+        public string IconPath => "pack://application:,,,/ModelMaker;component/assets/icons/equation-nodes/eqnode-dimensions.png";
         
         public string ToolTip
         {

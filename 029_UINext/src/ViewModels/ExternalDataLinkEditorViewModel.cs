@@ -51,7 +51,7 @@ namespace UINext.ViewModels
             // Keeps one link view model per model link, built and mapped back with the two
             // functions below.
             links = new ViewModelCollection<ExternalDataLinkViewModel, ExternalLinks.IExternalDataLink>(
-                model.ExternalLinks,
+                (System.Collections.ObjectModel.ObservableCollection<ExternalLinks.IExternalDataLink>)model.ExternalLinks,
                 CreateViewModel,
                 GetModelFromViewModel);
             // HasExternalLinks is computed from the collection, so its change is raised whenever

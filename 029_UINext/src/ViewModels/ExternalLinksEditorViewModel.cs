@@ -59,7 +59,7 @@ namespace UINext.ViewModels
         /// </summary>
         private void AddExternalLink()
         {
-            var externalLink = new ExternalLink(ExternalLinkType.Hlink, new Uri(@"https://www.vendor.example"), "Vendor");
+            var externalLink = new ExternalLink(ExternalLinkType.Other, new Uri(@"https://www.vendor.example"), "Vendor");
             UndoManager.Instance.PushComposite("AddExternalLink");
 
             SelectedEquationNode.ExternalLinks.Add(externalLink);

@@ -6,13 +6,13 @@ namespace UINext.ViewModels
   /// </summary>
   internal class ImagePaths
   {
-    internal const string HyperLinkIconPath = "pack://application:,,,/UINext;component/assets/icons/equation-nodes/hyperlink.png";
-    internal const string BalanceImagePath = "pack://application:,,,/UINext;component/assets/icons/equation-nodes/eqnode-balance-light.png";
-    internal const string ConstantImagePath = "pack://application:,,,/UINext;component/assets/icons/equation-nodes/eqnode-constant-light.png";
-    internal const string SeriesImagePath = "pack://application:,,,/UINext;component/assets/icons/equation-nodes/eqnode-series-light.png";
-    internal const string FlowImagePath = "pack://application:,,,/UINext;component/assets/icons/equation-nodes/eqnode-flow-light.png";
-    internal const string CommentImagePath = "pack://application:,,,/UINext;component/assets/icons/equation-nodes/Speech Bubble_50px.png";
-    internal const string FlagIconPath = "pack://application:,,,/UINext;component/assets/icons/equation-nodes/eqnode-flag.png";
-    internal const string DimensionsIconPath = "pack://application:,,,/UINext;component/assets/icons/equation-nodes/eqnode-dimensions.png";
+    internal const string HyperLinkIconPath = "pack://application:,,,/ModelMaker;component/assets/icons/equation-nodes/hyperlink.png";
+    internal const string BalanceImagePath = "pack://application:,,,/ModelMaker;component/assets/icons/equation-nodes/eqnode-balance-light.png";
+    internal const string ConstantImagePath = "pack://application:,,,/ModelMaker;component/assets/icons/equation-nodes/eqnode-constant-light.png";
+    internal const string SeriesImagePath = "pack://application:,,,/ModelMaker;component/assets/icons/equation-nodes/eqnode-series-light.png";
+    internal const string FlowImagePath = "pack://application:,,,/ModelMaker;component/assets/icons/equation-nodes/eqnode-flow-light.png";
+    internal const string CommentImagePath = "pack://application:,,,/ModelMaker;component/assets/icons/equation-nodes/Speech Bubble_50px.png";
+    internal const string FlagIconPath = "pack://application:,,,/ModelMaker;component/assets/icons/equation-nodes/eqnode-flag.png";
+    internal const string DimensionsIconPath = "pack://application:,,,/ModelMaker;component/assets/icons/equation-nodes/eqnode-dimensions.png";
   }
 }

@@ -7,7 +7,6 @@ using System.Collections.ObjectModel;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
-using UINext.UserControls;
 
 namespace UINext.ViewModels
 {

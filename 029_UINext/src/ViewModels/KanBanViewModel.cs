@@ -67,7 +67,7 @@ namespace UINext.ViewModels
         public bool InClickToInsertNameMode { get; set; }
         public int WhereToPutName { get; set; }
 
-        public KanBanViewModel(IProject model, MainWindowViewModel mainWindowVM)
+        public KanBanViewModel(IProject model, MainWindowViewModel mainWindowVM = null)
         {
             Model = model ?? throw new ArgumentNullException("model");
             MainWindowVM = mainWindowVM;

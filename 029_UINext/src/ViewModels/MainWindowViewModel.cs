@@ -16,7 +16,7 @@ using System.Windows.Controls;
 using System.Windows.Forms;
 using System.Windows.Input;
 using System.Windows.Threading;
-using UINext.Commands;
+using Commands;
 using UINext.Compatibility;
 using UINext.Helpers;
 using UINext.Services.VmServiceProvider;

@@ -11,7 +11,7 @@ namespace UINext.ViewModels
     /// <summary>
     /// Menu entry with optional command, tooltip, check state, attached model and child entries.
     /// </summary>
-    public class MenuItemViewModel : ViewModelBase, VmServiceProvider.IMenuItemVmServiceProvider, IDisposable
+    public class MenuItemViewModel : ViewModelBase, Services.VmServiceProvider.IMenuItemVmServiceProvider, IDisposable
     {
         object model;
         public object Model { get => model; set => Set(ref model, value); }

@@ -49,7 +49,7 @@ namespace UINext.ViewModels
                         grandParentList.Insert(numberOfBuiltInGroups, itemToMoveOut);
                     }
                 } finally {
-                  UndoManager.Instance.PopComposite(udpateStatus: false);
+                  UndoManager.Instance.PopComposite(false);
                 }
             }
         }

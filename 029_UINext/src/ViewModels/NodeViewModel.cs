@@ -11,7 +11,7 @@ namespace UINext.ViewModels
     /// <summary>
     /// Base for board nodes. Parent is either a group view model or the root KanBanViewModel.
     /// </summary>
-    public abstract class NodeViewModel : BoundingViewModel, VmServiceProvider.INodeVmServiceProvider, IViewModelFinder, IDisposable
+    public abstract class NodeViewModel : BoundingViewModel, Services.VmServiceProvider.INodeVmServiceProvider, IViewModelFinder, IDisposable
     {
         private double opacity = 1;
         private string name = "New item";

@@ -107,7 +107,10 @@ namespace UINext.ViewModels
 
 			// Headers get no auto-completion; AutoCompletion stays null for them.
 			if(!(model is IReportHeader))
+			{
 				AutoCompletion = new AutoCompletionViewModel(model);
+				AutoCompletion.PropertyChanged += AutoCompletion_PropertyChanged;
+			}
 			
 			// These calls run the handlers once at start, so bindings get the current indent and
 			// selection state. Indent is skipped at level 0.

@@ -13,5 +13,10 @@ namespace UINext.ViewModels
       Uri.TryCreate(path, UriKind.Absolute, out uri);
       return uri != null && uri.IsUnc;
     }
+
+    public static bool IsNullOrWhiteSpace(this string value)
+    {
+      return string.IsNullOrWhiteSpace(value);
+    }
   }
 }

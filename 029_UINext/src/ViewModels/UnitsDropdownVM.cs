@@ -6,7 +6,6 @@ using System.Linq;
 using System.Linq.Expressions;
 using MaterialDesignThemes.Wpf;
 using ModelMaker;
-using ModelMaker.ViewModels;
 using FenbeRo;
 using UINext.Compatibility;
 using UINext.Helpers;

@@ -1,5 +1,4 @@
 using FenbeRo;
-using FenbeRo.ModelLinks;
 using System.Windows;
 using System.Windows.Forms.Integration;
 using UINext.Compatibility;

@@ -1,6 +1,5 @@
 using ModelMaker.ViewServiceProvider;
 using FenbeRo;
-using FenbeRo.Dashboard;
 using Syncfusion.Windows.Tools.Controls;
 using System;
 using System.Diagnostics;

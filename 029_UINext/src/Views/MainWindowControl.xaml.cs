@@ -64,6 +64,13 @@ namespace UINext.Views
             {
                 UndoHistoryWindow.Instance.AcquireUndoManager();
             }
+
+            // The main window's "undo history" command opens the window through this.
+            DataContextChanged += (s, e) =>
+            {
+                if (e.NewValue is MainWindowViewModel viewModel)
+                    viewModel.CreateUndoHistoryWindow = GetOrCreateUndoHistoryWindow;
+            };
         }
 
         private void MainWindowControl_PreviewMouseDown(object sender, MouseButtonEventArgs e)

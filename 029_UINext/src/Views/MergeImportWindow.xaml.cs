@@ -1,7 +1,4 @@
 using FenbeRo;
-using MW5.Plugins.Concord.Serialization;
-using MyLibrary;
-using ParserLibrary;
 using System.Collections.Generic;
 using System.Diagnostics.CodeAnalysis;
 using System.Linq;

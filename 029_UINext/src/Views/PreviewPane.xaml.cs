@@ -18,7 +18,6 @@ using System.Windows.Input;
 using System.Windows.Threading;
 using Syncfusion.Windows.Shared;
 using UINext.Compatibility;
-using UINext.DiagramOverlay;
 using UINext.Helpers;
 using UINext.ViewModels;
 using Application = System.Windows.Application;

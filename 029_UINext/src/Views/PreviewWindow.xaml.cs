@@ -15,7 +15,7 @@ namespace UINext.Views
     {
         public SpreadsheetHostKind HostKind => SpreadsheetHostKind.Window;
         public WorkbookView WorkbookView => PreviewPane.WorkbookView;
-        public FormulaBar FormulaBar => PreviewPane.FormulaBar;
+        public SpreadsheetGear.Windows.Controls.FormulaBar FormulaBar => PreviewPane.FormulaBar;
         private SpreadsheetPreviewViewModel PreviewViewModel => DataContext as SpreadsheetPreviewViewModel;
 
 	    /// <summary>

@@ -3,7 +3,7 @@ using System.Windows.Media.Animation;
 using UINext.Helpers;
 using UINext.Views;
 
-namespace MelviLio.ViewServiceProvider
+namespace ModelMaker.ViewServiceProvider
 {
     public class FocusViewServiceProvider
     {
@@ -15,7 +15,7 @@ namespace MelviLio.ViewServiceProvider
         {
             if (ranIntroAnimations) return;
             // Assumes a FocusView child exists.
-            FocusView focusView = ((System.Windows.FrameworkElement)container).TryFindVisualChild<FocusView>(true);
+            FocusView focusView = (FocusView)((System.Windows.FrameworkElement)container).TryFindVisualChild<FocusView>(true);
             Grid grid = focusView.MainGrid;
             Storyboard fadeIn = (Storyboard)grid.FindResource("FadeInNodes");
             Storyboard fadeInExtra = (Storyboard)grid.FindResource("FadeInExtras");

@@ -1,7 +1,6 @@
 using System.Windows;
 using System.Windows.Input;
 using Syncfusion.Windows.Tools.Controls;
-using ModelMaker2016.Classes.rdbLinkerFolder.SheetSections;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Windows.Media;

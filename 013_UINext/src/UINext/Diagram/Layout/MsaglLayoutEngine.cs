@@ -136,6 +136,7 @@ namespace UINext.Diagram.Layout
         {
             switch (routing)
             {
+                case EdgeRouting.Layout:
                 case EdgeRouting.Spline:
                     return EdgeRoutingMode.SugiyamaSplines;
                 case EdgeRouting.Rectilinear:

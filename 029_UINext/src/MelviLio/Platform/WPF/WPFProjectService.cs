@@ -2,26 +2,31 @@ using System;
 using System.Threading.Tasks;
 using FenbeRo;
 
-namespace MelviLio.Platform.WPF {
+namespace ModelMaker.Platform.WPF {
     /// <summary>
-    /// Stub: only CreateProject returns without throwing, and it gives null. Every load path and
-    /// both properties throw NotImplementedException, so callers must not reach them.
+    /// Makes and loads models for the WPF windows: loading goes through OBZLoadSave (.obz/.obc
+    /// compressed or password-protected, .obx/.obm plain JSON), and the component suggestion index
+    /// is the one ComponentMenuHandler keeps for the component library.
     /// </summary>
-    public class WPFProjectService : MelviLio.IProjectService {
+    public class WPFProjectService : IProjectService {
         public IProject CreateProject() {
-            return null;
+            return CurrentProject = new Models.Project(NodeFactory.Instance);
         }
 
+        /// <summary>
+        /// fullProject false reads only what a component preview needs; autoSaveEnabled turns on
+        /// the recovery backup of the loaded model. Null when the file cannot be read.
+        /// </summary>
         public IProject LoadProject(string filePath, bool fullProject, bool autoSaveEnabled) {
-            throw new NotImplementedException("WPFProjectService is not currently working.");
+            return OBZLoadSave.LoadFromJson(filePath, fullProject, autoSaveEnabled);
         }
 
-        public Task<IProject> LoadProjectAsync(string filePath, bool fullProject) {
-            throw new NotImplementedException("WPFProjectService is not currently working.");
+        public async Task<IProject> LoadProjectAsync(string filePath, bool fullProject) {
+            return await OBZLoadSave.LoadAsync(filePath, fullProject);
         }
 
-        public IComponentIndex SuggestionIndexFile { get { throw (new NotImplementedException()); } }
+        public IComponentIndex SuggestionIndexFile => ComponentMenuHandler.ComponentIndex;
 
-        public IProject CurrentProject { get { throw new NotImplementedException(); } set { throw new NotImplementedException(); } }
+        public IProject CurrentProject { get; set; }
     }
 }

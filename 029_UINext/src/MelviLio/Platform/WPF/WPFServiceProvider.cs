@@ -3,7 +3,7 @@ using System.Diagnostics;
 using System.Reflection;
 using UINext;
 
-namespace MelviLio.Platform.WPF {
+namespace ModelMaker.Platform.WPF {
     public class WPFServiceProvider : ApplicationServiceProvider {
         /// <summary>
         /// Registers only the window service; every other service lookup returns null.

@@ -1,8 +1,9 @@
 using System;
 using System.Diagnostics;
+using UINext;
 using UINext.Views;
 
-namespace MelviLio.Platform.WPF {
+namespace ModelMaker.Platform.WPF {
     public class WPFWindowService : IWindowService {
 
         internal WPFWindowService() {
