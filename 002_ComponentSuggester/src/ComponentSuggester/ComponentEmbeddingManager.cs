@@ -115,7 +115,8 @@ namespace ComponentSuggester
                     var json = JsonConvert.SerializeObject(request);
                     var content = new StringContent(json, Encoding.UTF8, "application/json");
 
-                    var response = httpClient.PostAsync("https://api.openai.com/v1/embeddings", content).Result;
+                    // OPENAI_BASE_URL (e.g. http://127.0.0.1:8765/v1, the local stand-in) points it at another service.
+                    var response = httpClient.PostAsync((Environment.GetEnvironmentVariable("OPENAI_BASE_URL") ?? "https://api.openai.com/v1").TrimEnd('/') + "/embeddings", content).Result;
                     if (response.IsSuccessStatusCode)
                     {
                         var resultJson = response.Content.ReadAsStringAsync().Result;
