@@ -7,8 +7,10 @@ Imports TalteVan.MacroSheet
 ''' <summary>
 ''' Does what SolidWorks and the add-in's host do for 005: makes a part on the stand-in SolidWorks,
 ''' gives it a macro sheet whose row drives the part's D1 from input cell B2, joins the add-in to
-''' SolidWorks and runs the public call WriteValuesToMacroSheet (or, with "ui", the admin window),
-''' then prints the model's state. Without a licence the evaluation notice shows: click OK.
+''' SolidWorks and runs the public call WriteValuesToMacroSheet (or, with "ui", the admin window;
+''' with "options", the settings editor; with "exchange", the PDM part exchange of an assembly of the
+''' part and an old bolt against a local vault), then prints the model's state. Without a licence
+''' the registration screen and the evaluation notice show: click "Weiter testen" / OK.
 ''' </summary>
 Module Program
     Sub Main(args As String())
@@ -40,7 +42,32 @@ Module Program
 
         If args.Contains("ui") Then
             main.RunAdminUi()
-            Application.Run(Application.OpenForms.OfType(Of ExcelAdmin)().First())
+            ' As in SolidWorks, the admin window is no main form: "Master kopieren" closes it and opens another.
+            While Application.OpenForms.OfType(Of ExcelAdmin)().Any()
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            End While
+        ElseIf args.Contains("options") Then
+            main.RunOptionsUi()
+            Console.WriteLine("EpdmVaultName = {0} ({1})", main.Settings.GlobalSettings.EpdmVaultName, main.Settings.GlobalSettings.FilePath)
+        ElseIf args.Contains("exchange") Then
+            ' The vault "Tresor" (a folder under EPDM_VAULTS) holds Bolt with UIID B-1; the assembly
+            ' uses an old copy with that UIID, which the exchange replaces by the vault's file.
+            If Environment.GetEnvironmentVariable("EPDM_VAULTS") Is Nothing Then Environment.SetEnvironmentVariable("EPDM_VAULTS", Path.Combine(dir, "vaults"))
+            Dim vaultBolt = MakeBolt(app, Path.Combine(Environment.GetEnvironmentVariable("EPDM_VAULTS"), "Tresor", "Parts", "Bolt.sldprt"))
+            Dim vault As New EPDM.Interop.epdm.EdmVault5()
+            vault.LoginAuto("Tresor", 0)
+            vault.GetFolderFromPath(Path.GetDirectoryName(vaultBolt)).AddFile(0, vaultBolt, "", 0)
+            Dim asm As AssemblyDoc = app.NewDocument("asm.asmdot", 0, 0, 0)
+            asm.AddComponent5(part.GetPathName(), 0, "", False, "", 0, 0, 0)
+            asm.AddComponent5(MakeBolt(app, Path.Combine(dir, "OldBolt.sldprt")), 0, "", False, "", 0, 0, 0)
+            asm.Extension.SaveAs(Path.Combine(dir, "Frame.sldasm"), 0, 1, Nothing, 0, 0)
+            main.Settings.GlobalSettings.EpdmVaultName = "Tresor"
+            main.RunPartExchangeUi()
+            For Each component As Component2 In CType(asm.GetComponents(True), Object())
+                Console.WriteLine("{0}: {1}", component.Name2, component.GetPathName())
+            Next
+            Return
         Else
             main.WriteValuesToMacroSheet(New Dictionary(Of String, String) From {{"B2", If(args.FirstOrDefault(), "30")}})
         End If
@@ -50,4 +77,14 @@ Module Program
         Console.WriteLine("DPSMS_TYPE = {0}, DPSMS_VAL_B2 = {1}", TalteVan.SwxCommon.SwxCustomProperties.GetPropertyValueFromModel(part, "DPSMS_TYPE"),
                           TalteVan.SwxCommon.SwxCustomProperties.GetPropertyValueFromModel(part, "DPSMS_VAL_B2"))
     End Sub
+
+    Private Function MakeBolt(app As SldWorks, filePath As String) As String
+        Dim bolt As ModelDoc2 = app.NewDocument("part.prtdot", 0, 0, 0)
+        bolt.AddFeature("Boss-Extrude1", "Extrusion").AddDimension("D1", 0.008)
+        bolt.Extension.CustomPropertyManager("").Add2("UIID", 30, "B-1")
+        Directory.CreateDirectory(Path.GetDirectoryName(filePath))
+        bolt.Extension.SaveAs(filePath, 0, 1, Nothing, 0, 0)
+        app.CloseDoc(filePath)
+        Return filePath
+    End Function
 End Module

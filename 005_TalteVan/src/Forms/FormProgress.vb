@@ -4,25 +4,19 @@ Namespace Forms
 ''' working on.
 ''' </summary>
 Public Class FormProgress
-    Inherits Form
-
-    Private ReadOnly _lblInfo As New Label With {.Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleLeft, .AutoEllipsis = True}
 
     Public Sub New()
-        Text = "MacroSheet"
-        FormBorderStyle = FormBorderStyle.FixedToolWindow
-        StartPosition = FormStartPosition.CenterScreen
-        ShowInTaskbar = False
-        ClientSize = New Size(360, 48)
-        Controls.Add(_lblInfo)
+        ' Dieser Aufruf ist für den Designer erforderlich.
+        InitializeComponent()
     End Sub
 
+    ''' <summary>The text under the bar, e.g. the file being read.</summary>
     Public Property InfoText As String
         Get
-            Return _lblInfo.Text
+            Return lblInfo.Text
         End Get
         Set(value As String)
-            _lblInfo.Text = value
+            lblInfo.Text = value
         End Set
     End Property
 End Class

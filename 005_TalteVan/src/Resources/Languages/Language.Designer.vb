@@ -238,6 +238,18 @@ Namespace My.Resources.Languages
             End Get
         End Property
 
+        Friend Shared ReadOnly Property Info_MacroSheetWasModified() As String
+            Get
+                Return ResourceManager.GetString("Info_MacroSheetWasModified", _resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property Info_MacroSheetWasModified_Header() As String
+            Get
+                Return ResourceManager.GetString("Info_MacroSheetWasModified_Header", _resourceCulture)
+            End Get
+        End Property
+
         Friend Shared ReadOnly Property Info_SelectionNotSupported() As String
             Get
                 Return ResourceManager.GetString("Info_SelectionNotSupported", _resourceCulture)
