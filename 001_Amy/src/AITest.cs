@@ -197,13 +197,13 @@ namespace Amy
 			_amyWrapper.AppendResponse(_amyWrapper.InitialAmyGreeting);
 			switch (_amyWrapper.AmyType)
 			{
-				case AmyType.Analysing:
+				case AmyType.FromTranscript:
 					updateGrdConversationAmy(_amyWrapper.InitialAmyGreeting);
 					break;
-				case AmyType.Writing:
+				case AmyType.FromDocument:
 					updateGrdConversationAmy(_amyWrapper.InitialAmyGreeting);
 					break;
-				case AmyType.Debugging:
+				case AmyType.EditModel:
 					var text = TextConverter.amyVersion(_project.Invoke(), true);
 					_amyWrapper.AppendUserInput("Here is a model I want to improve. Please review it carefully and be ready to suggest new formulas, or changes to the formulas: \n" + text, false);
 					// The greeting and the model text go into the history without a request, so
@@ -211,7 +211,7 @@ namespace Amy
 					_amyWrapper.AppendResponse("Thanks, I'm analyzing that model now. Please let me know what changes you want to it.");
 					updateGrdConversationAmy("Thanks, I'm analyzing that model now. Please let me know what changes you want to it.");
 					break;
-				case AmyType.ModelInterrogation:
+				case AmyType.AnalyseModel:
 					string text1 = TextConverter.amyVersion(_project.Invoke(), true);
 					updateGrdConversationAmy("Thanks, I'm reviewing that model now");
 					// In this mode the model text is sent as a real request, so the grid shows the

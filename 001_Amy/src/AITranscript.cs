@@ -21,7 +21,7 @@ namespace Amy
         private readonly ModelMaker.MainScreen mainScreen;
         private readonly Func<string, bool> isValidOBXFormula; // test if a string is a valid formula
         private readonly AmyWrapperBase _amyWrapper;
-        private AmyStage _stage = AmyStage.Scope;
+        private AmyStage _stage = AmyStage.ProcessInitialScope;
 
         /// <summary>
         /// In milliseconds, so each AI call is given two minutes.
@@ -104,7 +104,7 @@ namespace Amy
             AppDomain.CurrentDomain.AssemblyResolve += new ResolveEventHandler(CurrentDomain_AssemblyResolve);
 
             //for now just use Amy wrapper for every model - this makes Open AI come from recommendation
-            _amyWrapper = AIWrapperFactory.AI(AmyType.Amy, loadComponentInternal);
+            _amyWrapper = AIWrapperFactory.AI(AmyType.FromTranscript, loadComponentInternal);
 
 
             InitializeDataGridView();
@@ -140,7 +140,7 @@ namespace Amy
 
         private void btnSubmit_Click(object sender, EventArgs e)
         {
-            if (_stage == AmyStage.Scope)
+            if (_stage == AmyStage.ProcessInitialScope)
             { 
                 // Only the first submission is treated as the scope. The stage moves to General
                 // straight away, while that task is still running.
@@ -371,7 +371,7 @@ namespace Amy
 
         private string reviewModelSpecific(string textOfProject)
         {
-            Task<string> response = AIWrapperFactory.AI(AmyType.Review, null).GetResponse(
+            Task<string> response = AIWrapperFactory.AI(AmyType.ReviewModel, null).GetResponse(
                 "I am going to give you a description of a model and I want you to check it for common issues and suggest corrections.\n" +
                 "The first issue is a calculation that refers to itself in the formula. For example [Interest] = [Interest], or [Interest] = [Base interest] + [Interest]. That makes no sense and you need to correct it by removing the reference on the right hand side.\n" +
                 "For the two examples here, suggest [Interest] = 0 and [Interest] = [Base interest].\n" +
@@ -496,7 +496,7 @@ namespace Amy
         private static string structureModel(IProject proj) { return structureModel(proj, true) + "\n" + structureModel(proj, false); }
         private static string structureModel(IProject proj, bool processInputs)
         {
-            AmyWrapperBase structureAI = AIWrapperFactory.AI(AmyType.Structure, null);
+            AmyWrapperBase structureAI = AIWrapperFactory.AI(AmyType.EditModel, null);
             string projNames;
             string prompt;
             if (processInputs)
@@ -524,7 +524,7 @@ namespace Amy
             if (!response.Wait(taskTimeOut))
             { return "Could not access the AI. Please check your subscription and internet connection."; }
 
-            Task<string> response2 = AIWrapperFactory.AI(AmyType.Review, null).GetResponse("Here is a summary of the model requirements:\n" +
+            Task<string> response2 = AIWrapperFactory.AI(AmyType.ReviewModel, null).GetResponse("Here is a summary of the model requirements:\n" +
                 response.Result + "\n" +
                 "And here is the model:\n" + textOfProject + "\n\nPlease provide your review comments.", false);
 
@@ -581,7 +581,7 @@ namespace Amy
         {
             DateTime startDate = DateTime.Now;
             int modelDuration = 60;
-            timeStep modelTimeStep = timeStep.months;
+            timeStep modelTimeStep = timeStep.Month;
 
             Task<string> response = _amyWrapper.GetResponse(_amyWrapper.OpenboxGetBasicTimeSettings, false);
             response.Wait();
@@ -595,7 +595,7 @@ namespace Amy
             if (modelDurationFormula != null) { if (!int.TryParse(modelDurationFormula.Expression, out modelDuration)) { modelDuration = 60; } }
 
             TextConverter.NameAndFormula timeStepFormula = formulas.Where(x => x.Name == "Time step").FirstOrDefault();
-            if (timeStepFormula != null) { if (!Enum.TryParse(timeStepFormula.Expression, out modelTimeStep)) { modelTimeStep = timeStep.years; } }
+            if (timeStepFormula != null) { if (!Enum.TryParse(timeStepFormula.Expression, true, out modelTimeStep)) { modelTimeStep = timeStep.Year; } }
 
             // The settings are applied on the UI dispatcher. The return value is only whether that
             // finished within taskTimeOut.

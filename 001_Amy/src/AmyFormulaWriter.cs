@@ -1,9 +1,7 @@
 using FenbeRo;
-using ModelMakerModels.Model_classes;
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using static Amy.Main_window;
 
 namespace Amy
 {

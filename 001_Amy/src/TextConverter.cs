@@ -506,7 +506,7 @@ namespace Amy
         private static string removeSelfRefsInBEGAndPreviousvalue(string name, Parser.ParseNode parseTree)
         {
             var result = new StringBuilder();
-            if (parseTree.Token.Type == Parser.TokenType.Function)
+            if (parseTree.Token.Type == Parser.TokenType.FnWithArgs)
             {
                 var functionName = parseTree.Nodes[0];
                 if (functionName.Token.Text == "BEG" || functionName.Token.Text == "PREVIOUSVALUE")
@@ -918,7 +918,7 @@ namespace Amy
 
         private static void processTimeParameters(List<string> parameterFormulas, IProject proj)
         {
-            ITimeNode primaryTime = proj.TimeNode(TimeAxis.TimePrimary);
+            ITimeNode primaryTime = proj.TimeNode(TimeAxis.Primary);
             FenbeRo.IEquationNode dateEquation;
             ITimeNode secondaryTime;
             foreach (string pf in parameterFormulas)
@@ -943,7 +943,7 @@ namespace Amy
                         {
                             // Accepts only time steps up to and including year. Enum.TryParse also
                             // accepts numeric text, so "2" is parsed as well.
-                            if (Enum.TryParse<timeStep>(nameAndFormula.Expression, out step) && step <= timeStep.year)
+                            if (Enum.TryParse<timeStep>(nameAndFormula.Expression, true, out step) && step <= timeStep.Year)
                             {
                                 primaryTime.TimeStep = step;
                             }
@@ -965,7 +965,7 @@ namespace Amy
                             if (startDate>0 && startDate<2958466)
                             {
                                 primaryTime.StartDate = DateTime.FromOADate(startDate);
-                                dateEquation = proj.FindStandardNode(StandardNameEnum.Time,true,true);
+                                dateEquation = proj.FindStandardNode(StandardNameEnum.StartDate,true,true);
                                 if (dateEquation != null)
                                 {
                                     dateEquation.EquationOBXInternal = ((int)startDate).ToString(System.Globalization.CultureInfo.InvariantCulture);
@@ -980,15 +980,15 @@ namespace Amy
                         {
                             // see if a secondary TimeNode exists
     
-                            if (proj.TimeNodes.ContainsKey(TimeAxis.TimeSecondary))
+                            if (proj.TimeNodes.ContainsKey(TimeAxis.Secondary))
                             {
-                                secondaryTime = proj.TimeNodes[TimeAxis.TimeSecondary];
+                                secondaryTime = proj.TimeNodes[TimeAxis.Secondary];
                             }
                             else // create secondary TimeNode
                             {
                                 secondaryTime = proj.NodeFactory.TimeNode();
                                 secondaryTime.StartDate = primaryTime.StartDate;
-                                proj.TimeNodes.Add(TimeAxis.TimeSecondary, secondaryTime);
+                                proj.TimeNodes.Add(TimeAxis.Secondary, secondaryTime);
                                 proj.Nodes.Add(secondaryTime);
                             }
 
@@ -1007,9 +1007,9 @@ namespace Amy
                 }
             }
             // the time nodes should always have the same start date
-            if (proj.TimeNodes.ContainsKey(TimeAxis.TimeSecondary))
+            if (proj.TimeNodes.ContainsKey(TimeAxis.Secondary))
             {
-                proj.TimeNodes[TimeAxis.TimeSecondary].StartDate = primaryTime.StartDate;
+                proj.TimeNodes[TimeAxis.Secondary].StartDate = primaryTime.StartDate;
             }
 
         }
@@ -1394,11 +1394,11 @@ namespace Amy
                     var treatment = treatmentMatch.Groups[1].Value.Trim();
                     if (string.Equals(treatment, "alternatives", StringComparison.OrdinalIgnoreCase))
                     {
-                        newDimension.AlternativesOrSegments = SubscriptTreatmentType.isAlternative;
+                        newDimension.AlternativesOrSegments = SubscriptTreatmentType.Alternatives;
                     }
                     else if (string.Equals(treatment, "segments", StringComparison.OrdinalIgnoreCase))
                     {
-                        newDimension.AlternativesOrSegments = SubscriptTreatmentType.isSegment;
+                        newDimension.AlternativesOrSegments = SubscriptTreatmentType.Segments;
                     }
                     else
                     {
@@ -1414,7 +1414,7 @@ namespace Amy
                     newDimension.Elements.AddRange(elements);
                     project.Dimensions.Add(newDimension);
                 }
-                catch (OpenboxElementInvalidException ex)
+                catch (CalmetoElementInvalidException ex)
                 {
                     Telemetry.SubmitIssue("could not create dimension '" + name + "': " + ex.Message);
                 }
@@ -1808,17 +1808,17 @@ namespace Amy
                     {
                         // An empty name would normally be dropped by the split, but if one gets
                         // here it becomes a single space so the header still shows as a row.
-                        project.NodeFactory.ReportHeader(rep, 0).Name=" "; // a blank but not empty line separator
+                        project.NodeFactory.ReportHeader(rep, 0, null).Name=" "; // a blank but not empty line separator
                     }
                     else
                     {
                         switch (reportLine.HeadingLevel)
                         {
                             case 1:
-                                project.NodeFactory.ReportHeader(rep, reportLine.HeadingLevel - 1).Name = reportLine.Name; //a report header (nonsense in visual terms, but part of the defn)
+                                project.NodeFactory.ReportHeader(rep, reportLine.HeadingLevel - 1, null).Name = reportLine.Name; //a report header (nonsense in visual terms, but part of the defn)
                                 break;
                             case 2:
-                                project.NodeFactory.ReportHeader(rep, reportLine.HeadingLevel - 1).Name = reportLine.Name;
+                                project.NodeFactory.ReportHeader(rep, reportLine.HeadingLevel - 1, null).Name = reportLine.Name;
                                 break;
                             default:
                                 // find the appropriate ancillary node (nearly always one that is already specified in the prompt, so this won't usually create new nodes)
@@ -1938,7 +1938,7 @@ namespace Amy
             //true = the time changes are associated with undo events. False would be used when a project is being opened.
             mainScreen.UpdateTime(project, new System.Collections.Generic.Dictionary<FenbeRo.TimeAxis, FenbeRo.ITimeNode>()
             {
-                {FenbeRo.TimeAxis.TimePrimary,tNode}
+                {FenbeRo.TimeAxis.Primary,tNode}
             }, false);
         }
         /// <summary>

@@ -17,7 +17,7 @@ namespace Amy
             // value, so calling AI first uses that default with a null key.
             switch (_selectedLLM)
             {
-                case LLMToUse.OpenAI:
+                case LLMToUse.GPT4Turbo:
                     return new AmyWrapperOpenAI(_apiKey, type, loadComponent);
                 case LLMToUse.Claude:
                     return new AmyWrapperClaude(_apiKey, type, loadComponent);

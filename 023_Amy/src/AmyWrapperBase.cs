@@ -5,17 +5,10 @@ using OpenAI_API.Models;
 using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
-using Openbox;
 
 
 namespace Amy
 {
-    /// <summary>
-    /// This is the kind of assistant session. Each value picks its own system prompt in
-    /// amySystemPrompt, and all of them except ReviewModel have a greeting in InitialAmyGreeting.
-    /// </summary>
-    public enum AmyType { FromTranscript, FromDocument, EditModel, AnalyseModel, ReviewModel }
-
     /// <summary>
     /// This is the shared base for the assistant variants. It holds the prompt text, the greeting,
     /// cost tracking from token counts, and batching of streamed text. Subclasses supply the model

@@ -375,7 +375,7 @@ namespace Amy
             return sb.ToString();
         }
 
-        public override string CalmetoGetBasicTimeSettings
+        public override string OpenboxGetBasicTimeSettings
         {
             get
             {

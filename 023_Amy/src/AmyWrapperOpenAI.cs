@@ -72,7 +72,7 @@ namespace Amy
 
         public override void RollbackToResponse(int responsesSoFar)
         {
-            _conversationSoFar.RollBackToLineNumber(responsesSoFar);
+            while (_conversationSoFar.Messages.Count > responsesSoFar) _conversationSoFar.Messages.RemoveAt(responsesSoFar);
         }
 
         /// <summary>
@@ -99,7 +99,7 @@ namespace Amy
             string returnVal = FewShotExamples(relevantSummary);
 
             //3 - remove the messages we've added since the document was uploaded
-            _conversationSoFar.RollBackToLineNumber(startPoint);
+            RollbackToResponse(startPoint);
 
             // By this point every message added here, including the summary exchange, has been
             // rolled back, so only the returned text remains.
@@ -142,7 +142,7 @@ namespace Amy
 
         public override void RemoveMessagesBetween(int removeFrom, int removeTo)
         {
-            _conversationSoFar.RemoveMessagesBetween(removeFrom, removeTo);
+            for (int i = removeTo; i >= removeFrom; --i) _conversationSoFar.Messages.RemoveAt(i);
         }
 
         //let Amy do the hard work - feed in a list of examples I send her
@@ -241,7 +241,11 @@ namespace Amy
         {
             // This replaces the protocol setting for the whole process, not just this client.
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12;
-            return new(new OpenAI_API.APIAuthentication(key));
+            // OPENAI_BASE_URL (e.g. http://127.0.0.1:8765/v1) points the library at another server.
+            string baseUrl = Environment.GetEnvironmentVariable("OPENAI_BASE_URL");
+            OpenAI_API.OpenAIAPI api = new(new OpenAI_API.APIAuthentication(key));
+            if (!string.IsNullOrEmpty(baseUrl)) api.ApiUrlFormat = baseUrl.TrimEnd('/') + "/{1}";
+            return api;
         }
 
         public override void AppendUserInput(string v, bool IsDocument)
@@ -274,12 +278,13 @@ namespace Amy
             AppendUserInput(input, IsDocument);
             // The reply is added to the conversation by the library before the finish reason is
             // checked below.
-            ChatChoice response = await _conversationSoFar.GetResponseFromChatbotAsync();
+            await _conversationSoFar.GetResponseFromChatbotAsync();
+            ChatChoice response = _conversationSoFar.MostRecentApiResult.Choices[0];
             switch (response.FinishReason)
             {
                 case "function_call":
                     // A null function call description would throw here, before NameEnum is read.
-                    FunctionCallDescription? f = JsonConvert.DeserializeObject<FunctionCallDescription>(response.Message.FunctionCall.ToString());
+                    FunctionCallDescription? f = JsonConvert.DeserializeObject<FunctionCallDescription>(response.Message.TextContent);
                     switch (f.NameEnum)
                     {
                         case FunctionEnum.GetCurrentModel:
@@ -446,7 +451,7 @@ namespace Amy
             chat.AppendUserInput("Here is the text. Please extract the formulas. \n" + s.ToString());
 
             //and get the result
-            Task<ChatChoice> result = chat.GetResponseFromChatbotAsync();
+            Task<string> result = chat.GetResponseFromChatbotAsync();
             // A late reply is discarded and the fallback text is returned instead.
             result.Wait(maxAITimeout);
             string returnVal;

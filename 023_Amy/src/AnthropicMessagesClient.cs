@@ -37,7 +37,8 @@ namespace Amy
 
     internal sealed class AnthropicMessagesClient
     {
-        private const string Endpoint = "https://api.anthropic.com/v1/messages";
+        // ANTHROPIC_BASE_URL (e.g. http://127.0.0.1:8765) points the client at another server.
+        private static string Endpoint => (Environment.GetEnvironmentVariable("ANTHROPIC_BASE_URL") ?? "https://api.anthropic.com").TrimEnd('/') + "/v1/messages";
         private const string AnthropicVersion = "2023-06-01";
 
         private static readonly HttpClient httpClient;
