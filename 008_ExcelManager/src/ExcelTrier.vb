@@ -113,13 +113,13 @@ Public Class ExcelTrier
         End If
     End Function
 
-    Public Shared Function tryExcelFunction(tFunc As Func(Of Object(,)), askUserIfExcelBusy As Boolean, Optional throwIfCant As Boolean = True) As Object(,)
+    Public Shared Function tryExcelFunction(tFunc As Func(Of Object(,)), Optional askUserIfExcelBusy As Boolean = False, Optional throwIfCant As Boolean = True) As Object(,)
         ' Object(,) in the Func signature does not guarantee the result type. If the returned
         ' value is not a 2-D array, TryCast gives Nothing.
         Return TryCast(tryExcelFunction(tFunc, maxTries, askUserIfExcelBusy, throwIfCant), Object(,)) '<- This cast does not work if the Function() returns an object - it works if you add an edition of AslineOf hat casts to a 2d array of objects but it doesn't seem appropriate.
     End Function
 
-    Public Shared Function tryExcelFunction(tFunc As Func(Of Object), askUserIfExcelBusy As Boolean, Optional throwIfCant As Boolean = True) As Object
+    Public Shared Function tryExcelFunction(tFunc As Func(Of Object), Optional askUserIfExcelBusy As Boolean = False, Optional throwIfCant As Boolean = True) As Object
         Return tryExcelFunction(tFunc, maxTries, askUserIfExcelBusy, throwIfCant)
     End Function
 
@@ -175,7 +175,7 @@ Public Class ExcelTrier
         End If
     End Function
 
-    Public Shared Function tryExcelFunction(tFunc As Func(Of Boolean), askUserIfExcelBusy As Boolean, Optional throwIfCant As Boolean = True) As Boolean?
+    Public Shared Function tryExcelFunction(tFunc As Func(Of Boolean), Optional askUserIfExcelBusy As Boolean = False, Optional throwIfCant As Boolean = True) As Boolean?
         Return tryExcelFunction(tFunc, maxTries, askUserIfExcelBusy, throwIfCant)
     End Function
 
@@ -236,7 +236,7 @@ Public Class ExcelTrier
         End If
     End Function
 
-    Public Shared Function tryExcelFunction(tFunc As Func(Of String), askUserIfExcelBusy As Boolean, Optional throwIfCant As Boolean = True) As String
+    Public Shared Function tryExcelFunction(tFunc As Func(Of String), Optional askUserIfExcelBusy As Boolean = False, Optional throwIfCant As Boolean = True) As String
         Return tryExcelFunction(tFunc, maxTries, askUserIfExcelBusy, throwIfCant)
     End Function
 
@@ -421,7 +421,7 @@ Public Class ExcelTrier
         End If
     End Sub
 
-    Public Shared Function tryExcelFunction(tFunc As Func(Of Integer), askUserIfExcelBusy As Boolean, Optional throwIfCant As Boolean = True) As Integer?
+    Public Shared Function tryExcelFunction(tFunc As Func(Of Integer), Optional askUserIfExcelBusy As Boolean = False, Optional throwIfCant As Boolean = True) As Integer?
         Return tryExcelFunction(tFunc, maxTries, askUserIfExcelBusy, throwIfCant)
     End Function
 
@@ -462,7 +462,7 @@ Public Class ExcelTrier
         End If
     End Function
 
-    Public Shared Function tryExcelAction(act As System.Action, askUserIfExcelBusy As Boolean, Optional throwIfCant As Boolean = True) As Boolean
+    Public Shared Function tryExcelAction(act As System.Action, Optional askUserIfExcelBusy As Boolean = False, Optional throwIfCant As Boolean = True) As Boolean
         Return tryExcelAction(act, maxTries, askUserIfExcelBusy, throwIfCant)
 
     End Function
@@ -640,7 +640,7 @@ Public Class ExcelTrier
         Return True
     End Function
 
-    Public Shared Function TryGetRange(p As Func(Of NetOffice.ExcelApi.Range), askUser As Boolean, Optional throwIfCant As Boolean = True) As NetOffice.ExcelApi.Range
+    Public Shared Function TryGetRange(p As Func(Of NetOffice.ExcelApi.Range), Optional askUser As Boolean = False, Optional throwIfCant As Boolean = True) As NetOffice.ExcelApi.Range
         Dim tries As Integer
         Dim lastEx As COMException
         Dim retVal As NetOffice.ExcelApi.Range
