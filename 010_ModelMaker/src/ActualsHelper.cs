@@ -89,7 +89,7 @@ namespace ModelMaker
             LastActualsDate.IsConstant = true;
             LastActualsDate.Units = new Unit("Date");
             LastActualsDate.Visible = true;
-            LastActualsDate.StandardName = FenbeRo.StandardNameEnum.LastActualsPeriodDate;
+            LastActualsDate.StandardName = FenbeRo.StandardNameEnum.LastActualsDate;
             // AddVariable places the node in a default group; it is detached first so it belongs
             // only to the inputs group.
             LastActualsDate.Group.RemoveChild(LastActualsDate);
@@ -369,7 +369,7 @@ namespace ModelMaker
         {
             if (originalNode == null || actualsEquiv == null || actualsFlagNode == null)
             {
-                Telemetry.SubmitIssue("Could not set the actuals for a new report line", null);
+                FenbeRo.Telemetry.SubmitIssue("Could not set the actuals for a new report line", null);
                 return;
             }
             // An empty equation becomes 0, so the forecast branch of the IF is never blank.
@@ -439,8 +439,8 @@ namespace ModelMaker
         /// </summary>
         public bool CheckActualsNodesOK()
         {
-            LastActualsDate = checkExistsAndOnDiagram(LastActualsDate, Diagram, FenbeRo.StandardNodeNames.StandardNameForNode(FenbeRo.StandardNameEnum.LastActualsPeriodDate));
-            ActualsFlagNode = checkExistsAndOnDiagram(ActualsFlagNode, Diagram, FenbeRo.StandardNodeNames.StandardNameForNode(FenbeRo.StandardNameEnum.ActualsFlag, true));
+            LastActualsDate = checkExistsAndOnDiagram(LastActualsDate, Diagram, FenbeRo.StandardNodeNames.StandardNameForNode(FenbeRo.StandardNameEnum.LastActualsDate));
+            ActualsFlagNode = checkExistsAndOnDiagram(ActualsFlagNode, Diagram, FenbeRo.StandardNodeNames.StandardNameForNode(FenbeRo.StandardNameEnum.ActualsPeriod, true));
 
             return (null != LastActualsDate && null != ActualsFlagNode);
         }

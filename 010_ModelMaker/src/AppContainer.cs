@@ -205,7 +205,7 @@ namespace ModelMaker
             }
             catch (System.InvalidOperationException e)//Syncfusion - can't find bug but it happens sometimes
             {
-                var resul = Telemetry.SubmitIssue("Could not show the wpf window because of the Syncfusion issue");
+                Telemetry.SubmitIssue("Could not show the wpf window because of the Syncfusion issue");
             }
             catch (OutOfMemoryException e)
             {
@@ -349,7 +349,7 @@ namespace ModelMaker
                 }
                 catch (System.Reflection.TargetParameterCountException tEx)
                 {
-                    var res = Telemetry.SubmitIssue("Invoke failed on " + method.Method.Name);
+                    Telemetry.SubmitIssue("Invoke failed on " + method.Method.Name);
                     Telemetry.ReportException(tEx, null);
                 }
             }

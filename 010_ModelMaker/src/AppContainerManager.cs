@@ -109,7 +109,7 @@ namespace ModelMaker
             if (newNode.IsMoreGranularThanMonthly)
                 newNode.StartDate = pForm.StartDate;
             else newNode.StartDate = pForm.StartMonth;
-            newNode.Axis = TimeAxis.Columns;
+            newNode.Axis = TimeAxis.Primary;
             return newNode;
         }
 
@@ -121,7 +121,7 @@ namespace ModelMaker
             newNode.NumberOfPeriods = (int)(12 * Microsoft.VisualBasic.Conversion.Int(
                                          Microsoft.VisualBasic.Conversion.Int(pForm.ConstructionMonths) / 12 + 1));
             newNode.StartDate = pForm.StartMonth;
-            newNode.Axis = TimeAxis.Rows;
+            newNode.Axis = TimeAxis.Secondary;
             newNode.TimeStep = timeStep.Month;
             return newNode;
         }
@@ -141,7 +141,7 @@ namespace ModelMaker
                 var templateModel = timeForm.SelectedTemplate;
                 switch (templateModel)
                 {
-                    case TemplateSelected.Builder:
+                    case TemplateSelected.ProjectFinance:
                         ITimeNode secondaryTimeNode = null;
                         // A row-axis monthly timeline is added only when the primary timeline is
                         // not monthly.
@@ -150,11 +150,11 @@ namespace ModelMaker
                         cont = AppContainerManager.CreateAppContainer(excelApp, timeForm.StartMonth, timeForm.FinancialCloseDate, timeForm.ConstructionMonths, timeForm.OperationalYears, timeForm.FinancialYearEndMonth,
                             timeForm.DefaultUnits, timeForm.TemplateModel, timeForm.ExtraComponents, primaryTimeNode, secondaryTimeNode, timeForm.LastActualsDate);
                         break;
-                    case TemplateSelected.Blank:
+                    case TemplateSelected.noTemplate:
                         cont = AppContainerManager.CreateAppContainer(excelApp, true, timeForm.DefaultUnits, primaryTimeNode.StartDate, primaryTimeNode.TimeStep,
                             primaryTimeNode.NumberOfPeriods, timeForm.FinancialYearEndMonth, "", timeForm.ExtraComponents, timeForm.LastActualsDate);
                         break;
-                    case TemplateSelected.Template:
+                    case TemplateSelected.Other:
                         cont = AppContainerManager.CreateAppContainer(excelApp, true, timeForm.DefaultUnits, primaryTimeNode.StartDate,
                             primaryTimeNode.TimeStep, primaryTimeNode.NumberOfPeriods,
                             timeForm.FinancialYearEndMonth, timeForm.TemplateModel, timeForm.ExtraComponents, timeForm.LastActualsDate);

@@ -69,7 +69,7 @@ namespace ModelMaker
                             // most once.
                             if (anyNewErrors(newImbalance, intialImbalance))
                             {
-                                retVal.Add(new Problem(Severity.Error, input,
+                                retVal.Add(new Problem(Severity.RegularError, input,
                                     "Changing the value of " + input.Name + " causes an error in the model e.g. #DIV/0!"));
                             }
                             else if (!areApproximatelyEqual(newImbalance, intialImbalance, 0.0001))

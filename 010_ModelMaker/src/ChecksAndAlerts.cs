@@ -177,7 +177,7 @@ namespace ModelMaker
                                                               false,
                                                               false, false, 
                                                               false, null, null, 
-                                                              false, StandardNameEnum.none, periodNumberName,
+                                                              false, StandardNameEnum.None, periodNumberName,
                                                               (MMDimensions)null);
 
             VariableNameAndType overallCheck = new VariableNameAndType(nativeOverall);
@@ -231,7 +231,7 @@ namespace ModelMaker
                                                                   false,
                                                                   false, false, 
                                                                   false, null, null, 
-                                                                  false, StandardNameEnum.none, periodNumberName,
+                                                                  false, StandardNameEnum.None, periodNumberName,
                                                                   (MMDimensions)null);
                 nativeOverall.UsedFunctions = usedFunctions;
                 // The flag is marked as a terminal value so that it is taken as a finished

@@ -61,7 +61,7 @@ namespace ModelMaker
             if (baseNode == null) 
                 throw new ArgumentNullException("baseNode");
 
-            var varAxis = baseNode.Group == null ? TimeAxis.Columns : baseNode.Group.TimeAxis;
+            var varAxis = baseNode.Group == null ? TimeAxis.Primary : baseNode.Group.TimeAxis;
             List<string> precNamesInEquation;
             if (baseNode.IsSumOfAbove)
                 precNamesInEquation = SumOfAboveHandler.UsedFunctionNames(baseNode);

@@ -8,12 +8,10 @@ using NetOffice.ExcelApi;
 using UINext;
 using UINext.Compatibility;
 using FenbeRo;
-using BrateLix.Infrastructure.Telemetry;
 
 using Newtonsoft.Json.Linq;
 using Microsoft.VisualBasic;
 using DataSets;
-using FenbeRo.UserDefinedFunctions;
 
 namespace ModelMaker
 {
@@ -68,7 +66,7 @@ namespace ModelMaker
             var err = tooManyHeaders(Diagram, options);
             if (!string.IsNullOrEmpty(err))
             {
-                result.Add(new Problem(Severity.RulesViolation, Diagram.HeadersGroup, err, null));
+                result.Add(new Problem(Severity.RegularError, Diagram.HeadersGroup, err, null));
             }
             progress++;
 
@@ -78,7 +76,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -92,7 +90,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -107,7 +105,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -125,7 +123,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -140,7 +138,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -162,7 +160,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -170,7 +168,7 @@ namespace ModelMaker
             result.AddRange(duplicateReportNames(Diagram.Reports));
             // This test covers every problem collected so far, not only the duplicate report
             // names. Any earlier Error also stops the run here.
-            if (result.Any(x => x.Severity == Severity.Error))
+            if (result.Any(x => x.Severity == Severity.RegularError))
             {
                 WaitForm.CloseWaitForm();
                 return result;
@@ -180,13 +178,13 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
             WaitForm.SetProgressValueAndMessage(progress, "Checking for reports with the same name as sheets...");
             result.AddRange(reportNamesSameAsSheets(Diagram));
-            if (result.Any(x => x.Severity == Severity.Error))
+            if (result.Any(x => x.Severity == Severity.RegularError))
             {
                 WaitForm.CloseWaitForm();
                 return result;
@@ -197,7 +195,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -219,7 +217,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -230,7 +228,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -245,7 +243,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -255,7 +253,7 @@ namespace ModelMaker
             if (ModelMakerOptions.Instance.ScenariosForAllInputs)
             {
                 WaitForm.SetProgressValueAndMessage(progress, "Adding scenarios for any inputs that don't have them...");
-                localIM.AddScenariosToInputs(false, false, ModelMakerOptions.Instance.InputSheetLayout != LayoutOption.Transposed, new List<string> { "1", "2", "3" }, "Active Scenario");
+                localIM.AddScenariosToInputs(false, false, ModelMakerOptions.Instance.InputSheetLayout != LayoutOption.OneSheetPerElementKeyDimension, new List<string> { "1", "2", "3" }, "Active Scenario");
                 progress++;
             }
 
@@ -265,7 +263,7 @@ namespace ModelMaker
 
             WaitForm.SetProgressValueAndMessage(progress, "Checking for reports or sheets with invalid names...");
             result.AddRange(invalidReportNames(Diagram.Reports));
-            if (result.Any(x => x.Severity == Severity.Error))
+            if (result.Any(x => x.Severity == Severity.RegularError))
             {
                 WaitForm.CloseWaitForm();
                 return result;
@@ -277,7 +275,7 @@ namespace ModelMaker
             {
                 result.AddRange(invalidSheetNames(Diagram.TopLevelGroups));
             }
-            if (result.Any(x => x.Severity == Severity.Error))
+            if (result.Any(x => x.Severity == Severity.RegularError))
             {
                 result.AddRange(invalidSheetNames(Diagram.TopLevelGroups));
                 if (result.Any())
@@ -290,7 +288,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -304,7 +302,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -315,13 +313,13 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
             WaitForm.SetProgressValueAndMessage(progress, "Checking for reports with sum of above but inconsistent array...");
             result.AddRange(sumOfAboveInconsistentArray(Diagram.Reports));
-            if (result.Any(x => x.Severity == Severity.Error))
+            if (result.Any(x => x.Severity == Severity.RegularError))
             {
                 WaitForm.CloseWaitForm();
                 return result;
@@ -330,13 +328,13 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
             WaitForm.SetProgressValueAndMessage(progress, "Checking for reports where a report needs to be created for each element in an array, but some items don't vary by that array...");
             result.AddRange(inconsistentArraysRepeatedReports(Diagram.Reports));
-            if (result.Any(x => x.Severity == Severity.Error))
+            if (result.Any(x => x.Severity == Severity.RegularError))
             {
                 WaitForm.CloseWaitForm();
                 return result;
@@ -346,7 +344,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -366,7 +364,7 @@ namespace ModelMaker
                 // exist.
                 if (UIGlobals.SuppressAutoFix)
                 {
-                    result.Add(new Problem(Severity.RulesWarning, "Time", timeItemsProblem, null));
+                    result.Add(new Problem(Severity.Warning, "Time", timeItemsProblem, null));
                     WaitForm.CloseWaitForm();
                     return result;
                 }
@@ -384,7 +382,7 @@ namespace ModelMaker
                             ValidateStandardTimeItems(Diagram, schematicHandler, true, false);
                             break;
                         case MsgBoxResult.No:
-                            result.Add(new Problem(Severity.RulesWarning, "Time", timeItemsProblem, null));
+                            result.Add(new Problem(Severity.Warning, "Time", timeItemsProblem, null));
                             WaitForm.CloseWaitForm();
                             return result;
                         case MsgBoxResult.Cancel:
@@ -398,7 +396,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -418,7 +416,7 @@ namespace ModelMaker
                 if (WaitForm.CancellationRequested)
                 {
                     WaitForm.CloseWaitForm();
-                    result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                    result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                     return result;
                 }
                 WaitForm.SetProgressValueAndMessage(progress, "Moving optimisation nodes to the right place...");
@@ -429,7 +427,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -440,7 +438,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -456,7 +454,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -470,7 +468,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -482,7 +480,7 @@ namespace ModelMaker
             // far are returned with a warning, not an Error.
             if (!checkEverythingVisible(Diagram, result))
             {
-                result.Add(new Problem(Severity.RulesWarning, "", "You cancelled the check for hidden items."));
+                result.Add(new Problem(Severity.Warning, "", "You cancelled the check for hidden items."));
                 WaitForm.CloseWaitForm();
                 return result;
             }
@@ -494,7 +492,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -542,7 +540,7 @@ namespace ModelMaker
                             {
                                 // The problem names only the first placeholder found, even when
                                 // there are several.
-                                result.Add(new Problem(Severity.Error, toFix.First().Name,
+                                result.Add(new Problem(Severity.RegularError, toFix.First().Name,
                                     "You cannot have placeholders on the Time sheet in a model with two timelines. Please move them to the input or unallocated sheet",
                                     "placeholders"));
                                 WaitForm.CloseWaitForm();
@@ -556,7 +554,7 @@ namespace ModelMaker
                 {
                     // With a secondary axis in this mode, a model with no time and flags group
                     // cannot be validated further.
-                    result.Add(new Problem(Severity.Error, "Time sheet", "CalmeTo cannot find the time sheet in your model. It may be damaged.", null));
+                    result.Add(new Problem(Severity.RegularError, "Time sheet", "CalmeTo cannot find the time sheet in your model. It may be damaged.", null));
                     WaitForm.CloseWaitForm();
                     return result;
                 }
@@ -568,7 +566,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -579,7 +577,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -592,7 +590,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -603,7 +601,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -614,7 +612,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -625,7 +623,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -638,7 +636,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -657,7 +655,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -667,7 +665,7 @@ namespace ModelMaker
             var ogn = removeLeadingTrailingWhiteSpaceInNames(Diagram, result);
             if (ogn != null)
             {
-                result.Add(new Problem(Severity.Error, ogn, "The model has some items with names that are the same except for leading or trailing spaces"));
+                result.Add(new Problem(Severity.RegularError, ogn, "The model has some items with names that are the same except for leading or trailing spaces"));
                 WaitForm.CloseWaitForm();
                 return result;
             }
@@ -678,7 +676,7 @@ namespace ModelMaker
             if (!askToDeleteEmptyGroupsAndSections(Diagram, result))
             {
                 WaitForm.CloseWaitForm();
-                return new List<IProblem>() { new Problem(Severity.Error, "General", "You pressed cancel", null) };
+                return new List<IProblem>() { new Problem(Severity.RegularError, "General", "You pressed cancel", null) };
             }
             // Empty groups and sections may have been deleted, so the snapshot is refreshed before
             // the checks that use it.
@@ -688,7 +686,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -703,7 +701,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -718,7 +716,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -729,7 +727,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -749,7 +747,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -763,7 +761,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -776,7 +774,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -790,7 +788,7 @@ namespace ModelMaker
                 {
                     if (!testUsedOrReportLineOrHeaderOrCheck(x, Diagram))
                     {
-                        result.Add(new Problem(Severity.RulesWarning, x, x.Name + " is not used in the model", "unused"));
+                        result.Add(new Problem(Severity.Warning, x, x.Name + " is not used in the model", "unused"));
                     }
                 }
             }
@@ -801,7 +799,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -814,7 +812,7 @@ namespace ModelMaker
             // model period. It is attached to the standard financial year end month node.
             if (!financialYearEndMonthValid(localIM))
             {
-                result.Add(new Problem(Severity.RulesWarning, localIM.FindStandardNode(StandardNameEnum.FinancialYearEndMonth, true, false), "Since you have report(s) on a financial year basis, the financial year end month must be the last month in one of the model periods"));
+                result.Add(new Problem(Severity.Warning, localIM.FindStandardNode(StandardNameEnum.FinancialYearFunction, true, false), "Since you have report(s) on a financial year basis, the financial year end month must be the last month in one of the model periods"));
             }
             progress += 2;
 
@@ -823,7 +821,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -838,7 +836,7 @@ namespace ModelMaker
                 // continues.
                 if (Diagram.TimeNode(TimeAxis.Primary).TimeStep == Diagram.TimeNode(TimeAxis.Secondary).TimeStep)
                 {
-                    result.Add(new Problem(Severity.RulesWarning, "Time", "The model has two timelines, but they both have the same periodicity. Either remove one timeline, or change one timeline to a different periodicity."));
+                    result.Add(new Problem(Severity.Warning, "Time", "The model has two timelines, but they both have the same periodicity. Either remove one timeline, or change one timeline to a different periodicity."));
                 }
 
             }
@@ -860,7 +858,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -886,7 +884,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -903,7 +901,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -922,7 +920,7 @@ namespace ModelMaker
                     {
                         foreach (var equationNode in equationNodes.Where(x => x.Units == null && !x.IsBuiltInTimeNode))
                         {
-                            result.Add(new Problem(Severity.RulesViolation, equationNode, equationNode.Name + " has no units set", "units"));
+                            result.Add(new Problem(Severity.RegularError, equationNode, equationNode.Name + " has no units set", "units"));
                         }
                     }
                     else
@@ -939,7 +937,7 @@ namespace ModelMaker
                             // Cancel here stops the run and adds an Error, like the cancel checks
                             // between steps.
                             case MsgBoxResult.Cancel:
-                                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                                 WaitForm.CloseWaitForm();
                                 return result;
                         }
@@ -952,7 +950,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -965,7 +963,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -976,7 +974,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -986,7 +984,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -997,7 +995,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -1008,7 +1006,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -1027,7 +1025,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -1042,7 +1040,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -1059,7 +1057,7 @@ namespace ModelMaker
                         {
                             if (UIGlobals.SuppressAutoFix)
                             {
-                                result.Add(new Problem(Severity.RulesViolation, unallocated.FirstOrDefault(), "Unallocated",
+                                result.Add(new Problem(Severity.RegularError, unallocated.FirstOrDefault(), "Unallocated",
                                     "There are still some items in the unallocated group.", "style"));
                             }
                             else
@@ -1069,7 +1067,7 @@ namespace ModelMaker
                                 WaitForm.SetWaitFormVisible(false);
                                 if (Messaging.ShowAlertAllowHideAlways(UserMessageType.ItemsOnUnallocated, "", localIM) == MsgBoxResult.Cancel)
                                 {
-                                    result.Add(new Problem(Severity.RulesViolation, unallocated.FirstOrDefault(), "Unallocated",
+                                    result.Add(new Problem(Severity.RegularError, unallocated.FirstOrDefault(), "Unallocated",
                                         "There are still some items in the unallocated group.", "style"));
                                     WaitForm.SetWaitFormVisible(true);
                                     WaitForm.CloseWaitForm();
@@ -1087,7 +1085,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -1098,7 +1096,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -1109,7 +1107,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 
@@ -1138,7 +1136,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
             {
                 WaitForm.CloseWaitForm();
-                result.Add(new Problem(Severity.Error, "General", "You pressed cancel", null));
+                result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                 return result;
             }
 

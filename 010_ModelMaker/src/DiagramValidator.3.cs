@@ -60,7 +60,7 @@ namespace ModelMaker
             var ret = new List<IProblem>();
             if (reports != null && reports.Any())
             {
-                var repeatDimensions = (reports.First().Parent.Dimensions).Where(x => x.AlternativesOrSegments == SubscriptTreatmentType.ReportOrSlide).ToList();
+                var repeatDimensions = (reports.First().Parent.Dimensions).Where(x => x.AlternativesOrSegments == SubscriptTreatmentType.Segments).ToList();
                 if (repeatDimensions.Any())
                 {
                     foreach (var tDim in repeatDimensions)
@@ -74,7 +74,7 @@ namespace ModelMaker
                             var diffRepeat = reportLines.Where(x => (x.HasDimensions == false) || (x.Dimensions.Contains(tDim) == false)).Count();
                             if ((diffRepeat != 0) && (diffRepeat != totalRepeat))
                             {
-                                ret.Add(new Problem(Severity.UserFix, report.Title, "This report has some items that vary by " + tDim + ", and so Openbox needs to create a separate report for each element of that. But some items on the report don't vary by this array, including " + reportLines.Where(x => (x.HasDimensions == false) || (x.Dimensions.Contains(tDim) == false)).First().Name + "\n\n  They need to vary by this array too.", "equation_consistency"));
+                                ret.Add(new Problem(Severity.Warning, report.Title, "This report has some items that vary by " + tDim + ", and so Openbox needs to create a separate report for each element of that. But some items on the report don't vary by this array, including " + reportLines.Where(x => (x.HasDimensions == false) || (x.Dimensions.Contains(tDim) == false)).First().Name + "\n\n  They need to vary by this array too.", "equation_consistency"));
                             }
                         }
                     }
@@ -116,7 +116,7 @@ namespace ModelMaker
                 // how that type defines equality.
                 if (!Equals(b.AssociatedSchematicNode.Dimensions, dims))
                 {
-                    res.Add(new Problem(Severity.MMError, b.AssociatedSchematicNode, 
+                    res.Add(new Problem(Severity.RegularError, b.AssociatedSchematicNode, 
                         $"The sub totals in this report are inconsistent. They do not all have the same arrays.\nFor example {first.Name} has these arrays: {dims}\nbut {b.PreferredName} has these arrays: {b.AssociatedSchematicNode.Dimensions}", "equation_consistency"));
                 }
             }
@@ -149,7 +149,7 @@ namespace ModelMaker
                     {
                         reportNames.AppendLine(rl.ParentReport.Title);
                     }
-                    f.Add(new Problem(Severity.MMError, en, "This is calculated as the sum of above on these reports: " + reportNames + "\nBut you can only calculate it as the sum of above in one place.", null));
+                    f.Add(new Problem(Severity.RegularError, en, "This is calculated as the sum of above on these reports: " + reportNames + "\nBut you can only calculate it as the sum of above in one place.", null));
                 }
             }
             return f;
@@ -161,7 +161,7 @@ namespace ModelMaker
             // per run, even when several flows match.
             foreach (var badFlowCandidate in flowsThatArePreviousValuePlusSum(diagram.EquationNodes()).ToList())
             {
-                return new List<IProblem> { new Problem(Severity.UserFix, badFlowCandidate, "Has a formula that looks like a corkscrew, but it is not marked as a corkscrew", null) };
+                return new List<IProblem> { new Problem(Severity.Warning, badFlowCandidate, "Has a formula that looks like a corkscrew, but it is not marked as a corkscrew", null) };
             }
             return new List<IProblem>();
         }
@@ -223,7 +223,7 @@ namespace ModelMaker
             var checksAndAlertsGroup = project.TopLevelGroups.Where(x => x.IsChecksAndAlertsGroup).SingleOrDefault();
             if (checksAndAlertsGroup == null)
             {
-                var p = new Problem(Severity.MMWarning, "Checks and alerts", "Could not find the model checks and alerts group", null);
+                var p = new Problem(Severity.Warning, "Checks and alerts", "Could not find the model checks and alerts group", null);
                 return new List<IProblem> { p };
             }
 
@@ -236,7 +236,7 @@ namespace ModelMaker
                 var alerts = checksGroup.ChildrenEqnNodesIncludingSubGroups().Where(x => x.IsAlert);
                 foreach (var alert in alerts)
                 {
-                    problems.Add(new Problem(Severity.UserFix, alert, "You have an alert in the checks group. Please move it to the alerts group", null));
+                    problems.Add(new Problem(Severity.Warning, alert, "You have an alert in the checks group. Please move it to the alerts group", null));
                 }
             }
             if (alertsGroup != null)
@@ -244,7 +244,7 @@ namespace ModelMaker
                 var checks = alertsGroup.ChildrenEqnNodesIncludingSubGroups().Where(x => x.IsCheck);
                 foreach (var check in checks)
                 {
-                    problems.Add(new Problem(Severity.UserFix, check, "You have a check in the alerts group. Please move it to the checks group", null));
+                    problems.Add(new Problem(Severity.Warning, check, "You have a check in the alerts group. Please move it to the checks group", null));
                 }
             }
             return problems;
@@ -263,7 +263,7 @@ namespace ModelMaker
                 {
                     foreach (var node in hiddenNodes.ToList())
                     {
-                        res.Add(new Problem(Severity.UserFix, node, node.Name + " is hidden on the diagram", "style"));
+                        res.Add(new Problem(Severity.Warning, node, node.Name + " is hidden on the diagram", "style"));
                     }
 
                     return true;
@@ -301,7 +301,7 @@ namespace ModelMaker
                 var findPosEq = diag.FindEqnNodeByName(eqn.Name + " POS", false);
                 if (findPosEq != null)
                 {
-                    res.Add(new Problem(Severity.MMError, eqn, "There is also an item called " + findPosEq.Name + " in the model.", null));
+                    res.Add(new Problem(Severity.RegularError, eqn, "There is also an item called " + findPosEq.Name + " in the model.", null));
                 }
             }
 
@@ -344,12 +344,12 @@ namespace ModelMaker
         }
 
         /// <summary>
-        /// Looks for nodes within a group that has an array <see cref="IGroupNode.SheetXAxis"/> == <see cref="SheetXAxisType.ParameterArray"/> (i.e. a table input)
+        /// Looks for nodes within a group that has an array <see cref="IGroupNode.SheetXAxis"/> == <see cref="SheetXAxisType.Table"/> (i.e. a table input)
         /// </summary>
         private IEnumerable<IProblem> tableSectionsWithWrongDimensions(IGroupNode tableInputSection)
         {
             // Callers must pass only ParameterArray sections, and any other axis type throws.
-            if (tableInputSection.SheetXAxis != SheetXAxisType.ParameterArray)
+            if (tableInputSection.SheetXAxis != SheetXAxisType.Table)
                 throw new InvalidOperationException();
             var res = new List<IProblem>();
             var dimensions = tableInputSection.DimensionsAcross;
@@ -359,14 +359,14 @@ namespace ModelMaker
                 // skipped for it.
                 if (!node.HasDimensions)
                 {
-                    res.Add(new Problem(Severity.MMError, node, "This item is on a sheet that has an array across the top, but the item itself does not vary by any array. Please move the item and try again.", null));
+                    res.Add(new Problem(Severity.RegularError, node, "This item is on a sheet that has an array across the top, but the item itself does not vary by any array. Please move the item and try again.", null));
                     continue;
                 }
                 foreach (var dim in dimensions)
                 {
                     if (!node.Dimensions.Contains(dim))
                     {
-                        res.Add(new Problem(Severity.MMError, node, "This item is on a sheet that has " + dim.Name + " across the top, but it does not vary by " + dim.Name, null));
+                        res.Add(new Problem(Severity.RegularError, node, "This item is on a sheet that has " + dim.Name + " across the top, but it does not vary by " + dim.Name, null));
                     }
                 }
             }
@@ -389,14 +389,14 @@ namespace ModelMaker
             // Only groups over all historical time with an array across are checked as tables.
             // Otherwise the search recurses into child groups, so nested table groups are still
             // found.
-            if (group.TimeAxis == TimeAxis.AllHistoricalTime
+            if (group.TimeAxis == TimeAxis.None
                 && group.DimensionsAcross != null && group.DimensionsAcross.Any()
             )
             {
                 var notValid = group.ChildrenEqnNodesIncludingSubGroups().Where(x => !treatAsConstant(constancy, x));
                 if (notValid.Any())
                 {
-                    res.AddRange(notValid.Select(x => new Problem(Severity.MMError, x, x.Name + " is a table input and should be a constant, but is not.", null)));
+                    res.AddRange(notValid.Select(x => new Problem(Severity.RegularError, x, x.Name + " is a table input and should be a constant, but is not.", null)));
                 }
             }
             else
@@ -430,7 +430,7 @@ namespace ModelMaker
                 {
                     // Only the first node using the function is reported, and null means none was
                     // found.
-                    return new Problem(Severity.UserFix, node,
+                    return new Problem(Severity.Warning, node,
                         UserChoices.UserText(UserMessageType.FunctionThatIsDifferentInExcel, fn, node.Name, explanation), null);
                 }
             }
@@ -442,7 +442,7 @@ namespace ModelMaker
             var probs = new List<IProblem>();
             foreach (var node in nonStd)
             {
-                probs.Add(new Problem(Severity.UserFix, node, "The formula for " + node.Name + " is not a standard balance formula.", null));
+                probs.Add(new Problem(Severity.Warning, node, "The formula for " + node.Name + " is not a standard balance formula.", null));
             }
 
             return probs;
@@ -454,7 +454,7 @@ namespace ModelMaker
             foreach (var node in diagram.EquationNodes().Where(x => x.UnitsValid == false))
             {
                 res.Add(
-                    new Problem(Severity.UserFix, node,
+                    new Problem(Severity.Warning, node,
                         NodeLevelFindings.UnitsMessage(node), "units"
                     ));
             }

@@ -26,7 +26,7 @@ namespace ModelMaker
                 // The result is only informational, because the name gets the suffix _2.
                 if (existingNames.Contains(tlgName.ToUpperInvariant()))
                 {
-                    problems.Add(new Problem(Severity.Information, tlgName, "The template book already contains a sheet called '" + tlgName + "', so the report or sheet called that will be built on a sheet named '" + tlgName + "_2' instead.", null));
+                    problems.Add(new Problem(Severity.Info, tlgName, "The template book already contains a sheet called '" + tlgName + "', so the report or sheet called that will be built on a sheet named '" + tlgName + "_2' instead.", null));
                 }
             }
             return problems;
@@ -219,7 +219,7 @@ namespace ModelMaker
                         balanceDetails.Functions.Where(x => x != "BEG" && x != "PREVIOUSVALUE");
                     if (illegalFunctions.Any())
                     {
-                        problems.Add(new Problem(Severity.Caution, stock,
+                        problems.Add(new Problem(Severity.Warning, stock,
                             "The opening or actuals for a corkscrew must be just the name of another calculation or input, and not include functions such as " + illegalFunctions.First(), null));
                     }
                     else if (stock.InitialOpeningVariable == null || !balanceDetails.VariableNames.Contains(stock.InitialOpeningVariable.Name))
@@ -338,7 +338,7 @@ namespace ModelMaker
                 }                
                 if (!ReportBase.IsValidName(sheet.Name))
                 {
-                    problems.Add(new Problem(Severity.Caution, sheet,
+                    problems.Add(new Problem(Severity.Warning, sheet,
                         UserChoices.UserText(UserMessageType.SheetNameNotValid, sheet.Name), null));
                 }
             }
@@ -519,7 +519,7 @@ namespace ModelMaker
             {
                 // Only the first offending balance is reported, and it is reported once per
                 // validation.
-                return new List<IProblem>() { new Problem(Severity.Caution, problemBalances.First(), "A balance should only depend on a single flag", null) };
+                return new List<IProblem>() { new Problem(Severity.Warning, problemBalances.First(), "A balance should only depend on a single flag", null) };
             }
             return new List<IProblem>();
         }
@@ -561,7 +561,7 @@ namespace ModelMaker
                 string pasteNodeName = trimPasteSuffix(pasteNodes[i].Name);
                 if (copyNodeName != pasteNodeName)
                 {
-                    problems.Add(new Problem(Severity.Caution, copyNodes[i], "In the optimisation block, the copy and paste items must have the same names (except for the copy/ paste suffix). The names don't match for " + copyNodeName, null));
+                    problems.Add(new Problem(Severity.Warning, copyNodes[i], "In the optimisation block, the copy and paste items must have the same names (except for the copy/ paste suffix). The names don't match for " + copyNodeName, null));
                 }
                 else
                 {

@@ -16,7 +16,7 @@ namespace ModelMaker
 
         static private IEnumerable<IProblem> differentNumberOfCopyPasteVars(List<IEquationNode> copyVars, List<IEquationNode> pasteVars)
         {
-            List<IProblem> res = new List<IProblem> { new Problem(Severity.Error, "Optimisation block", "The optimisation block has a different number of copy and paste items", null) };
+            List<IProblem> res = new List<IProblem> { new Problem(Severity.RegularError, "Optimisation block", "The optimisation block has a different number of copy and paste items", null) };
             foreach (var copy in copyVars)
             {
                 // Each copy item must have a paste item named by the standard rule from its base
@@ -25,7 +25,7 @@ namespace ModelMaker
                 string expectedName = AssociatedOptimisationNodes.StandardPasteName(trimCopySuffix(copy.Name));
                 if (!pasteVars.Where(x => x.Name == expectedName).Any())
                 {
-                    res.Add(new Problem(Severity.Error, copy, copy.Name + " does not have a corresponding item in the 'paste' block.", null));
+                    res.Add(new Problem(Severity.RegularError, copy, copy.Name + " does not have a corresponding item in the 'paste' block.", null));
                 }
             }
             foreach (var paste in pasteVars)
@@ -33,7 +33,7 @@ namespace ModelMaker
                 string expectedName = AssociatedOptimisationNodes.StandardCopyName(trimPasteSuffix(paste.Name));
                 if (!copyVars.Where(x => x.Name == expectedName).Any())
                 {
-                    res.Add(new Problem(Severity.Error, paste, paste.Name + " does not have a corresponding item in the 'copy' block.", null));
+                    res.Add(new Problem(Severity.RegularError, paste, paste.Name + " does not have a corresponding item in the 'copy' block.", null));
                 }
             }
             return res;
@@ -148,7 +148,7 @@ namespace ModelMaker
                 // multiple timelines.
                 foreach (IEquationNode item in diag.EquationNodes().Where(x => x.UltimateParentGroup != null && x.UltimateParentGroup.IsTimeAndFlagsGroup && x.IsBalance))
                 {
-                    res.Add(new Problem(Severity.Important, item, "Openbox does not yet support balances on the Time sheet where a model has multiple timelines" , null));
+                    res.Add(new Problem(Severity.Info, item, "Openbox does not yet support balances on the Time sheet where a model has multiple timelines" , null));
                 }
             }
             return res;
@@ -339,7 +339,7 @@ namespace ModelMaker
                     }
                     else
                     {
-                        res.Add(new Problem(Severity.Important, sameName, "There is a report called " + reportName + " and a sheet with the same name. Because they will both be converted to Excel sheets, they must have different names. Please rename one of them", null));
+                        res.Add(new Problem(Severity.Info, sameName, "There is a report called " + reportName + " and a sheet with the same name. Because they will both be converted to Excel sheets, they must have different names. Please rename one of them", null));
                     }
                 }
             }
@@ -458,7 +458,7 @@ namespace ModelMaker
                 // BEG() is an error.
                 if (!string.IsNullOrEmpty(item.EquationOBXInternal) && !item.EquationOBXInternal.Contains("BEG()"))
                 {
-                    res.Add(new Problem(Severity.Error, item, "This is shown as a corkscrew but it does not contain a reference to BEG() - the opening balance.", null));
+                    res.Add(new Problem(Severity.RegularError, item, "This is shown as a corkscrew but it does not contain a reference to BEG() - the opening balance.", null));
                 }
             }
             return res;
@@ -471,7 +471,7 @@ namespace ModelMaker
             {
                 if (!string.IsNullOrEmpty(item.EquationOBXInternal) && item.EquationOBXInternal.Contains("BEG()"))
                 {
-                    res.Add(new Problem(Severity.Error, item, "The formula for " + item.Name + " contains BEG(), but " + item.Name + " is not a balance.", null));
+                    res.Add(new Problem(Severity.RegularError, item, "The formula for " + item.Name + " contains BEG(), but " + item.Name + " is not a balance.", null));
                 }
             }
             return res;
@@ -499,7 +499,7 @@ namespace ModelMaker
                         IEquationNode newNode = UINext.Compatibility.ProjectReportHandler.Instance.AddVariable();
                         newNode.Name = varName;
                         line.AssociatedSchematicNode = newNode;
-                        res.Add(new Problem(Severity.Error, newNode, "A report referred to " + varName +" which did not exist in the model. It has been added.", null));
+                        res.Add(new Problem(Severity.RegularError, newNode, "A report referred to " + varName +" which did not exist in the model. It has been added.", null));
                     }
                 }
             }
@@ -555,7 +555,7 @@ namespace ModelMaker
         static private bool financialYearEndMonthValid(IProject diagram)
         {
             // Check it's between 1 and 12 since there's no other enforcement of that. Incidentally this is used as EquationOBXInternal because it saves a load of special processing right throughout the code which assumes an item like financial year end is a text input that can contain either calculations or numbers.
-            IEquationNode fye = diagram.FindStandardNode(StandardNameEnum.FinancialYearEnd, false, false);
+            IEquationNode fye = diagram.FindStandardNode(StandardNameEnum.FinancialYearFunction, false, false);
             if (fye == null)
             {
                 return true;
@@ -585,7 +585,7 @@ namespace ModelMaker
             }
             foreach (IReport item in reports)
             {
-                if (item.TimeStep == timeStep.Annually && item.YearEndBasis == yearEndBasisEnum.basedOnFinancialYearEnd)
+                if (item.TimeStep == timeStep.Year && item.YearEndBasis == PeriodEndBasis.FinancialYearEnd)
                 {
                     return true;
                 }

@@ -8,11 +8,7 @@ using FenbeRo;
 using ModelMaker.Commands;
 using ModelMaker;
 using ModelMaker.Undo;
-using FenbeRo.Undo;
 using UINext.Compatibility;
-using UINext.Compatibility.Undo;
-using FenbeRo.Validation;
-using UINext.Compatibility.Validation;
 
 namespace ModelMaker
 {
@@ -177,19 +173,19 @@ namespace ModelMaker
             }
             foreach (var s in sheets)
             {
-                if (!s.IsBuiltIn && s.SheetXAxis == SheetXAxisType.Timestep)
+                if (!s.IsBuiltIn && s.SheetXAxis == SheetXAxisType.Time)
                 {
 
                     // Side effect: a sheet with no specific axis (None or Any) is pinned to the
                     // primary axis before the existence check, so it is tested against the primary
                     // time node.
-                    if (s.TimeAxis == TimeAxis.None || s.TimeAxis == TimeAxis.Any)
+                    if (s.TimeAxis == TimeAxis.None || s.TimeAxis == TimeAxis.Unknown)
                     {
                         s.TimeAxis = TimeAxis.Primary;
                     }
                     if (diagram.TimeNode(s.TimeAxis) == null)
                     {
-                        return new Problem(Severity.Error, s, "The sheet " + s.Name + " is on an axis that does not exist in the model. Please change its axis using the 'Time' menu and try again.");
+                        return new Problem(Severity.RegularError, s, "The sheet " + s.Name + " is on an axis that does not exist in the model. Please change its axis using the 'Time' menu and try again.");
                     }
                 }
             }
@@ -216,17 +212,17 @@ namespace ModelMaker
             {
                 return "The period number is missing, or is not marked as the standard period number";
             }
-            if (!hasValidStandardItem(diag, handler, StandardNameEnum.PeriodStart, false, autoCorrect))
+            if (!hasValidStandardItem(diag, handler, StandardNameEnum.ModelPeriodStart, false, autoCorrect))
             {
                 return "The model period start date is missing, or is not marked as the standard period start";
             }
-            if (!hasValidStandardItem(diag, handler, StandardNameEnum.PeriodEnd, false, autoCorrect))
+            if (!hasValidStandardItem(diag, handler, StandardNameEnum.ModelPeriodEnd, false, autoCorrect))
             {
                 return "The model period end date is missing, or is not marked as the standard period end";
             }
             if (validateOptionalItems)
             {
-                if (!hasValidStandardItem(diag, handler, StandardNameEnum.FinancialYearEnd, true, autoCorrect))
+                if (!hasValidStandardItem(diag, handler, StandardNameEnum.FinancialYearFunction, true, autoCorrect))
                 {
                     return "The financial year end date is missing, or is not marked as the standard financial year end.";
                 }
@@ -319,7 +315,7 @@ namespace ModelMaker
             IReport reportWithYearEndPeriodButNoFYE = null;
             // get out if we already have an input for it
 
-            if (diag.FindStandardNode(StandardNameEnum.FinancialYearEnd, true, true) != null)
+            if (diag.FindStandardNode(StandardNameEnum.FinancialYearFunction, true, true) != null)
             {
                 return problems;
             }
@@ -328,7 +324,7 @@ namespace ModelMaker
             {
                 // If several reports qualify, the last one found is named in the warning. Only one
                 // input is added either way.
-                if (r.TimeStep == timeStep.monthly && r.YearEndBasis == YearEndBasisOption.FinancialYear)
+                if (r.TimeStep == timeStep.Month && r.YearEndBasis == PeriodEndBasis.FinancialYearEnd)
                 {
                     reportWithYearEndPeriodButNoFYE = r;
                 }
@@ -339,8 +335,8 @@ namespace ModelMaker
             {
                 // no FY end element
                 IEquationNode fyNode = diag.AddNewVariable();
-                fyNode.Name = StandardNodeNames.StandardNameForNode(StandardNameEnum.FinancialYearEnd);
-                fyNode.StandardName = StandardNameEnum.FinancialYearEnd;
+                fyNode.Name = StandardNodeNames.StandardNameForNode(StandardNameEnum.FinancialYearFunction);
+                fyNode.StandardName = StandardNameEnum.FinancialYearFunction;
                 // Seeded with 12; the warning asks the user to check this value.
                 fyNode.EquationOBXInternal = "12";
                 fyNode.Units = new Unit(true);
@@ -348,7 +344,7 @@ namespace ModelMaker
                 // Number format with sections for positive, negative in brackets, and text.
                 fyNode.NumberFormatOverride = "0;(0);@";
                 fyNode.MoveToGroup(diag.InputsGroup);
-                problems.Add(new Problem(Severity.Warning, reportWithYearEndPeriodButNoFYE.Title, "This report is on a financial year end basis, but the input for the financial year end function was missing. It was added as " + StandardNodeNames.StandardNameForNode(StandardNameEnum.FinancialYearEnd) + ". Please check the value is correct."));
+                problems.Add(new Problem(Severity.Warning, reportWithYearEndPeriodButNoFYE.Title, "This report is on a financial year end basis, but the input for the financial year end function was missing. It was added as " + StandardNodeNames.StandardNameForNode(StandardNameEnum.FinancialYearFunction) + ". Please check the value is correct."));
             }
 
             #endregion
@@ -404,7 +400,7 @@ namespace ModelMaker
                     if (reports.Where(x => (x.Title ?? "") == (distinctName ?? "")).Count() > 1)
                     {
                         // One error per repeated title, not per report.
-                        problems.Add(new Problem(Severity.Error, "Report" + distinctName, "There is more than one report called " + distinctName));
+                        problems.Add(new Problem(Severity.RegularError, "Report" + distinctName, "There is more than one report called " + distinctName));
                     }
                 }
             }
@@ -457,7 +453,7 @@ namespace ModelMaker
                 var problems = new List<IProblem>();
                 foreach (var item in secondaries)
                 {
-                    problems.Add(new Problem(Severity.Error, item, "You cannot use an item (" + item.Name + ") on a report because it is on the secondary axis. Please convert it to the primary axis before continuing."));
+                    problems.Add(new Problem(Severity.RegularError, item, "You cannot use an item (" + item.Name + ") on a report because it is on the secondary axis. Please convert it to the primary axis before continuing."));
                 }
                 return problems;
             }
@@ -663,7 +659,7 @@ namespace ModelMaker
             {
                 if (!EquationConsistentWithDiagram(tNode))
                 {
-                    UINext.Compatibility.Messaging.ShowAlert("There is a problem with the formula for " + tNode.Name + " and so OpenBox cannot set the units automatically");
+                    Messaging.ShowAlert("There is a problem with the formula for " + tNode.Name + " and so OpenBox cannot set the units automatically");
                     UndoManager.Instance.PopComposite(true);
                     return;
                 }

@@ -240,12 +240,14 @@ namespace ModelMaker
                         case UnusedButtonPressed.Delete:
                             removeUnusedNode(pNode);
                             break;
-                        case UnusedButtonPressed.Cancel:
+                        case UnusedButtonPressed.Unknown:
                             return false;
-                        case UnusedButtonPressed.IgnoreOnce:
+                        case UnusedButtonPressed.Ignore:
+                            break;
+                        case UnusedButtonPressed.IgnoreAllForNow:
                             _ignoreAllUnused = true;
                             break;
-                        case UnusedButtonPressed.IgnoreAll:
+                        case UnusedButtonPressed.IgnoreAllInModel:
                             _ignoreAllUnused = true;
                             diag.SetMessagesChoice(UserMessageType.UnusedItems.ToString(), 2);
                             break;
@@ -618,7 +620,7 @@ namespace ModelMaker
         /// </summary>
         private static bool functionsHaveCorrectNoOfArgs(Parser.ParseNode pNode)
         {
-            if (pNode.Token.Type == Parser.TokenType.Function)
+            if (pNode.Token.Type == Parser.TokenType.FnWithArgs)
             {
                 var ftName = pNode.Nodes[0].Token.Text.ToUpper();
                 if (Functions.FunctionsInfo.FunctionDetails(ftName) == null)
@@ -774,7 +776,7 @@ namespace ModelMaker
         /// </summary>
         private static Dictionary<IEquationNode, List<IEquationNode>> secondaryVarsReferToPrimary(IProject diag, FormulaConstancy constancy)
         {
-            var timeGroups = diag.Nodes.OfType<IGroupNode>().Where(x => x.TimeAxis == TimeAxis.Y).ToList();
+            var timeGroups = diag.Nodes.OfType<IGroupNode>().Where(x => x.TimeAxis == TimeAxis.Secondary).ToList();
             var matched = new Dictionary<IEquationNode, List<IEquationNode>>();
             if (timeGroups.Any())
             {
@@ -869,7 +871,7 @@ namespace ModelMaker
                 {
                     if (!treatAsConstant(constancy, item))
                     {
-                        if ((item.UltimateParentGroup.TimeAxis == TimeAxis.X))
+                        if ((item.UltimateParentGroup.TimeAxis == TimeAxis.Primary))
                         {
                             precs.Add(item);
                         }

@@ -12,8 +12,6 @@ using System.Data;
 using System.Dynamic;
 using System.Linq;
 using UINext;
-using UINext.Functions;
-using UINext.Functions.Analytics;
 using UINext.Views;
 using TextBox = System.Windows.Controls.TextBox;
 
@@ -109,7 +107,7 @@ namespace ModelMaker
             // With auto-fix suppressed, nothing is deleted and the duplicate is reported as fatal.
             if (UIGlobals.SuppressAutoFix)
             {
-                problems.Add(new Problem(Severity.Fatal, goodNode, "There is more than one item called " + goodNode.Name + ". Two formulas can't have the same name.", "references"));
+                problems.Add(new Problem(Severity.CriticalError, goodNode, "There is more than one item called " + goodNode.Name + ". Two formulas can't have the same name.", "references"));
                 return res;
             }
             res.AddRange(getPlaceHolderDuplicatesThatUserHappyToDelete(eqnNodes, goodNode.Name));
@@ -137,7 +135,7 @@ namespace ModelMaker
             }
             else
             {
-                problems.Add(new Problem(Severity.Fatal, goodNode, "There is more than one item called " + goodNode.Name + ". Two formulas can't have the same name.", "references"));
+                problems.Add(new Problem(Severity.CriticalError, goodNode, "There is more than one item called " + goodNode.Name + ". Two formulas can't have the same name.", "references"));
             }
 
             return res;
@@ -189,7 +187,7 @@ namespace ModelMaker
                 // With no handler there is no way to split nodes, so a cycle is always fatal.
                 if (diagHandler == null)
                 {
-                    res.Add(new Problem(Severity.Fatal, er, "The model contains a circular reference at " + er.Name, "references"));
+                    res.Add(new Problem(Severity.CriticalError, er, "The model contains a circular reference at " + er.Name, "references"));
                 }
                 else
                 {
@@ -238,7 +236,7 @@ namespace ModelMaker
                     }
                     else
                     {
-                        res.Add(new Problem(Severity.Fatal, er, "The model contains a circular reference at " + er.Name, "references"));
+                        res.Add(new Problem(Severity.CriticalError, er, "The model contains a circular reference at " + er.Name, "references"));
                     }
                 }
             }
@@ -282,7 +280,7 @@ namespace ModelMaker
                         // twice may be reported twice.
                         if ((variable.VariableName ?? "") == (selfReferencer.Name ?? ""))
                         {
-                            selfRefProblems.Add(new Problem(Severity.Fatal, selfReferencer, selfReferencer.Name + " refers to itself in its formula", "references"));
+                            selfRefProblems.Add(new Problem(Severity.CriticalError, selfReferencer, selfReferencer.Name + " refers to itself in its formula", "references"));
                         }
                     }
                 }
@@ -302,7 +300,7 @@ namespace ModelMaker
                 {
                     if (!EqN.EquationValid)
                     {
-                        res.Add(new Problem(Severity.Fatal, (Node)EqN, "The formula for " + EqN.Name + " is not valid: " + EqN.EquationLocal, "syntax"));
+                        res.Add(new Problem(Severity.CriticalError, (Node)EqN, "The formula for " + EqN.Name + " is not valid: " + EqN.EquationLocal, "syntax"));
                     }
                 }
                 if (!EquationConsistentWithDiagram(EqN))
@@ -330,7 +328,7 @@ namespace ModelMaker
                         {
                             if (allGroupNodes.ElementAt(j).IsTopLevelNode)
                             {
-                                res.Add(new Problem(Severity.Fatal,
+                                res.Add(new Problem(Severity.CriticalError,
                                 (Node)allGroupNodes.ElementAt(i),
                                 "There is more than one sheet called " + allGroupNodes.ElementAt(i).Name,
                                 "style"));
@@ -340,7 +338,7 @@ namespace ModelMaker
                         {
                             if ((allGroupNodes.ElementAt(i).Group.FullyQualifiedName ?? "") == (allGroupNodes.ElementAt(j).Group.FullyQualifiedName ?? ""))
                             {
-                                res.Add(new Problem(Severity.Fatal,
+                                res.Add(new Problem(Severity.CriticalError,
                                     (Node)allGroupNodes.ElementAt(i),
                                     "There are two sections on sheet " + allGroupNodes.ElementAt(j).Group.FullyQualifiedName + " with the same name: " + allGroupNodes.ElementAt(i).Name,
                                     "style"));

@@ -76,9 +76,9 @@ namespace ModelMaker
     {
       // Only a root whose first grandchild is an EXPRESSION is checked; any other shape gives null
       // with no error.
-      if (tree.Nodes[0].Nodes[0].Token.Type == TokenType.EXPRESSION)
+      if (tree.Nodes[0].Nodes[0].Token.Type == TokenType.Expression)
       {
-        var o =tree.Nodes[0].Nodes[0].Eval(tree.Nodes[0].Nodes[0]);
+        var o =tree.Nodes[0].Nodes[0].Eval((ParseTree)tree.Nodes[0].Nodes[0]);
         // Errors are recorded on the node that was evaluated, so they are copied up to the tree
         // the caller holds.
         _errors = tree.Nodes[0].Nodes[0].Errors;
@@ -91,8 +91,8 @@ namespace ModelMaker
     {
       var fnName = tree.Nodes[0].Token.Text;
       Unit[] unitsOfParams;
-      if (tree.Nodes[2].Token.Type == TokenType.PARAMS)
-        unitsOfParams = (Unit[]) EvalParams(tree.Nodes[2], paramlist);
+      if (tree.Nodes[2].Token.Type == TokenType.Params)
+        unitsOfParams = (Unit[]) EvalParams((ParseTree)tree.Nodes[2], paramlist);
       else
         return new Unit(true);
       // Names are compared in upper case, so only upper-case labels can match.
@@ -466,7 +466,7 @@ namespace ModelMaker
         case "SUMPRODUCT":
           if (unitsOfParams == null || !unitsOfParams.Any()) return null;
           var totalUnit = unitsOfParams[0];
-          for (var i = 1; i <= unitsOfParams.Length - 1; i++) totalUnit = totalUnit.Multiply(unitsOfParams[i]);
+          for (var i = 1; i <= unitsOfParams.Length - 1; i++) totalUnit = (Unit)totalUnit.Multiply(unitsOfParams[i]);
           return totalUnit;
         case "INDEX":
           if (unitsOfParams == null || !unitsOfParams.Any()) return null;
@@ -481,11 +481,11 @@ namespace ModelMaker
           var lamExpression = (ParseTree) lamBody.Nodes[lamBody.Nodes.Count - 1];
           switch (lamExpression.Token.Type)
           {
-            case TokenType.FN_WITH_ARGS:
+            case TokenType.FnWithArgs:
               return EvalFnWithArgs(lamExpression, paramlist);
-            case TokenType.PRIMARY_EXP:
+            case TokenType.PrimaryExpression:
               return EvalPrimaryExpression(lamExpression, paramlist);
-            case TokenType.E:
+            case TokenType.EqualityExpression:
               return EvalEqualityExpression(lamExpression, paramlist);
             default:
               // Any other kind of body throws rather than returning null.
@@ -662,14 +662,14 @@ namespace ModelMaker
       if (selectNode.Token.Type == TokenType.MINUS) selectNode = tree.Nodes[1];
       switch (selectNode.Token.Type)
       {
-        case TokenType.FN_WITH_ARGS:
-          return EvalFnWithArgs(selectNode, paramlist);
-        case TokenType.ITEM_WITH_SPACES:
-          return EvalVariable(selectNode);
-        case TokenType.NUM:
-          return EvalLiteral(selectNode, paramlist);
-        case TokenType.PAREN_EXP:
-          return EvalParenthesizedExpression(selectNode, paramlist);
+        case TokenType.FnWithArgs:
+          return EvalFnWithArgs((ParseTree)selectNode, paramlist);
+        case TokenType.VARIABLE:
+          return EvalVariable((ParseTree)selectNode);
+        case TokenType.Literal:
+          return EvalLiteral((ParseTree)selectNode, paramlist);
+        case TokenType.ParenthesizedExpression:
+          return EvalParenthesizedExpression((ParseTree)selectNode, paramlist);
       }
 
       throw new System.ArgumentException();
@@ -677,17 +677,17 @@ namespace ModelMaker
 
     protected override object EvalParenthesizedExpression(ParseTree tree, params object[] paramlist)
     {
-      return EvalExpression(tree.Nodes[1], paramlist);
+      return EvalExpression((ParseTree)tree.Nodes[1], paramlist);
     }
 
     protected override object EvalPowerExpression(ParseTree tree, params object[] paramlist)
     {
-      return EvalPrimaryExpression(tree.Nodes[0], paramlist);
+      return EvalPrimaryExpression((ParseTree)tree.Nodes[0], paramlist);
     }
 
     protected override object EvalMultiplicativeExpression(ParseTree tree, params object[] paramlist)
     {
-      var val = (Unit)EvalPowerExpression(tree.Nodes[0], paramlist);
+      var val = (Unit)EvalPowerExpression((ParseTree)tree.Nodes[0], paramlist);
       if (val == null) return null;
       if (tree.Nodes.Count <= 1) return val;
       IUnit returnVal = val;
@@ -695,14 +695,14 @@ namespace ModelMaker
       // (a*b)/c, worked left to right.
       for (var i = 2; i <= tree.Nodes.Count - 1; i += 2)
       {
-        var val2 = (Unit)EvalPowerExpression(tree.Nodes[i], paramlist);
+        var val2 = (Unit)EvalPowerExpression((ParseTree)tree.Nodes[i], paramlist);
         if (val2 == null) return null;
         switch (tree.Nodes[i - 1].Token.Type)
         {
-          case TokenType.MUL:
+          case TokenType.ASTERISK:
             returnVal = returnVal.Multiply(val2);
             break;
-          case TokenType.DIV:
+          case TokenType.SLASH:
             returnVal = returnVal.DivideBy(val2);
             break;
           default:
@@ -715,11 +715,11 @@ namespace ModelMaker
 
     protected override object EvalAdditiveExpression(ParseTree tree, params object[] paramlist)
     {
-      var val = (Unit)EvalMultiplicativeExpression(tree.Nodes[0], paramlist);
+      var val = (Unit)EvalMultiplicativeExpression((ParseTree)tree.Nodes[0], paramlist);
       if (val == null) return null;
       if (tree.Nodes.Count <= 1) return val;
       // Only the operands at index 0 and 2 are examined.
-      var val2 = (Unit)EvalMultiplicativeExpression(tree.Nodes[2], paramlist);
+      var val2 = (Unit)EvalMultiplicativeExpression((ParseTree)tree.Nodes[2], paramlist);
       if (val2 == null) return null;
       if (val.Equivalent(val2))
         switch (tree.Nodes[1].Token.Type)
@@ -760,10 +760,10 @@ namespace ModelMaker
 
     protected override object EvalConcatEpression(ParseTree tree, params object[] paramlist)
     {
-      var val = (Unit)EvalAdditiveExpression(tree.Nodes[0], paramlist);
+      var val = (Unit)EvalAdditiveExpression((ParseTree)tree.Nodes[0], paramlist);
       if (val == null) return null;
       if (tree.Nodes.Count <= 1) return val;
-      var val2 = (Unit)EvalAdditiveExpression(tree.Nodes[2], paramlist);
+      var val2 = (Unit)EvalAdditiveExpression((ParseTree)tree.Nodes[2], paramlist);
       if (val2 == null) return null;
       // Concatenation needs equivalent units, the same as addition, and keeps the left operand's
       // unit.
@@ -776,10 +776,10 @@ namespace ModelMaker
 
     protected override object EvalRelationalExpression(ParseTree tree, params object[] paramlist)
     {
-      var val = (Unit)EvalConcatEpression(tree.Nodes[0], paramlist);
+      var val = (Unit)EvalConcatEpression((ParseTree)tree.Nodes[0], paramlist);
       if (val == null) return null;
       if (tree.Nodes.Count <= 1) return val;
-      var val2 = (Unit)EvalConcatEpression(tree.Nodes[2], paramlist);
+      var val2 = (Unit)EvalConcatEpression((ParseTree)tree.Nodes[2], paramlist);
       if (val2 == null) return null;
       // A comparison gives a unitless true or false, whatever the operands were measured in.
       if (val.Equivalent(val2)) return new Unit(true);
@@ -797,10 +797,10 @@ namespace ModelMaker
     protected override object EvalEqualityExpression(ParseTree tree, params object[] paramlist)
     {
       if (tree.Nodes.Count == 0) return null;
-      var val = (Unit)EvalRelationalExpression(tree.Nodes[0], paramlist);
+      var val = (Unit)EvalRelationalExpression((ParseTree)tree.Nodes[0], paramlist);
       if (val == null) return null;
       if (tree.Nodes.Count <= 2) return val; //We have to use 2, otherwise units not matching anything would get compared.
-      var val2 = (Unit)EvalRelationalExpression(tree.Nodes[2], paramlist);
+      var val2 = (Unit)EvalRelationalExpression((ParseTree)tree.Nodes[2], paramlist);
       if (val2 == null) return null;
       if (val.Equivalent(val2)) return val;
       Errors.Add(new ParseError("You are comparing something " + inOrHas(val.ExternalRepresentation) +
@@ -810,8 +810,8 @@ namespace ModelMaker
 
     protected override object EvalExpression(ParseTree tree, params object[] paramlist)
     {
-      if (tree.Nodes[0].Token.Type == TokenType.E)
-        return EvalEqualityExpression(tree.Nodes[0], paramlist);
+      if (tree.Nodes[0].Token.Type == TokenType.EqualityExpression)
+        return EvalEqualityExpression((ParseTree)tree.Nodes[0], paramlist);
       throw new System.ArgumentException();
     }
 
@@ -823,7 +823,7 @@ namespace ModelMaker
       var returnNull = false;
       for (var i = 0; i <= p - 1; i++)
       {
-        val[i] = (Unit)EvalEqualityExpression(tree.Nodes[i * 2], paramlist);
+        val[i] = (Unit)EvalEqualityExpression((ParseTree)tree.Nodes[i * 2], paramlist);
         if (val[i] == null) returnNull = true;
       }
 

@@ -77,7 +77,7 @@ namespace ModelMaker
             MMSheetType eType = SheetGroupLink.ModelMakerSheetType(tSheet);
             // A sheet counts as generated when its model type is INP or INPC, or, failing that,
             // when it is named "InpC".
-            if (eType == MMSheetType.INP || eType == MMSheetType.INPC)
+            if (eType == MMSheetType.InputSheet || eType == MMSheetType.InputSheetTable)
                 return true;
 
             return IsInpCSheet(tSheet);

@@ -177,7 +177,7 @@ namespace ModelMaker
                         // An empty range means the block lies outside the sheet's used area, and
                         // it is skipped.
                         if (!rangeEither.IsEmpty) {
-                            int numberOfPeriods = project.TimeNode(TimeAxis.Columns).NumberOfPeriods;
+                            int numberOfPeriods = project.TimeNode(TimeAxis.Primary).NumberOfPeriods;
                             if (!IngestorManager.IngestUserModifications(rangeEither, options, project, handler, false)) {
                                 return false;
                             }
@@ -186,7 +186,7 @@ namespace ModelMaker
                 }
 
                 return true;
-            } catch (OpenboxReportException) {
+            } catch (CalmetoReportException) {
                 var message = "There was a problem processing the changes on this sheet '" + currentSheetName + "' .Excel has stopped responding. Please check that there are no Excel dialog boxes open and try again.";
                 Telemetry.SubmitIssue(message, null);
                 Messaging.ShowAlert(message);
@@ -846,7 +846,7 @@ namespace ModelMaker
                 if (!ExcelTrier.TryDeleteSheet(sht, true)) {
                     Telemetry.SubmitIssue("There was a problem removing a sheet from the old model.");
                 }
-            } catch (OpenboxReportException) {
+            } catch (CalmetoReportException) {
                 Telemetry.SubmitIssue("Excel is not responding, when asked to delete an existing worksheet");
             }
         }
@@ -909,7 +909,7 @@ namespace ModelMaker
         /// </summary>
         private static void CopyXMLSource(string rawSourceModelDefinition, string destWbName, ModelMakerOptions options)
         {
-            if (options.SourceModelFormat != SourceModelFormat.NativeExcel) {
+            if (options.SourceModelFormat != SourceModelFormat.InsightMaker) {
                 return;
             }
             string filename = XLSOpener.XLSMVersion(new FilePointer(destWbName).ToString());
@@ -1000,10 +1000,10 @@ namespace ModelMaker
                         delegate { return sourceWbCopy.Sheets[sourceWbCopy.Sheets.Count]; }, false, false);
 				if (sht != null) {
 					ExcelTrier.tryExcelAction(
-						delegate { sht.Move(Before: null, shtAfter); }, false, false);
+						delegate { sht.Move(null, shtAfter); }, false, false);
 				} else if (sht1 != null) {
 					ExcelTrier.tryExcelAction(
-						delegate { sht1.Move(Before: null, shtAfter); }, false, false);
+						delegate { sht1.Move(null, shtAfter); }, false, false);
 				}
             } else {
                 // This sheet was added by user in the middle somewhere
@@ -1016,11 +1016,11 @@ namespace ModelMaker
                     if (sht != null) {
                         ExcelTrier.tryExcelAction(
                             delegate {
-                                sht.Move(Before: null, shtAfter); }, false, false);
+                                sht.Move(null, shtAfter); }, false, false);
                     } else if (sht1 != null) {
                         ExcelTrier.tryExcelAction(
                             delegate {
-                                sht1.Move(Before: null, shtAfter); }, false, false);
+                                sht1.Move(null, shtAfter); }, false, false);
                     }
                 } else {
                     // Searches outward from the sheet's old position, one step (i) at a time. The
@@ -1041,10 +1041,10 @@ namespace ModelMaker
                                     delegate { return sourceWbCopy.Sheets[shtBeforeName]; }, false, true);
 							if (sht != null) {
 								ExcelTrier.tryExcelAction(
-									delegate { sht.Move(Before: null, shtAfter); }, false, false);
+									delegate { sht.Move(null, shtAfter); }, false, false);
 							} else if (sht1 != null) {
 								ExcelTrier.tryExcelAction(
-									delegate { sht1.Move(Before: null, shtAfter); }, false, false);
+									delegate { sht1.Move(null, shtAfter); }, false, false);
 							}
 							positioned = true;
                         } else {

@@ -228,7 +228,7 @@ namespace ModelMaker
         {
             // The stored second date is hidden unless the flag is a range, so changing Type
             // changes what this returns.
-            get { if (_myType == FlagType.FlagRange)
+            get { if (_myType == FlagType.BetweenDate)
                     return _date2;
                 return default(DateTime);
             }
@@ -238,7 +238,7 @@ namespace ModelMaker
         {
             // The period count is reported only for every-X-periods flags; for other types it
             // reads as 0.
-            get { if (_myType == FlagType.FlagEveryXPeriods)
+            get { if (_myType == FlagType.Periodic)
                     return _noOfPeriods;
                 return default(int);
             }
@@ -252,7 +252,7 @@ namespace ModelMaker
         {
             // Single-date constructors accept only the FlagDate, FlagEveryPeriod and
             // FlagGreaterDate types; range and every-X flags have their own constructors.
-            if (Type == FlagType.FlagDate || Type == FlagType.FlagEveryPeriod || Type == FlagType.FlagGreaterDate)
+            if (Type == FlagType.OnDate || Type == FlagType.UntilDate || Type == FlagType.AfterDate)
             {
                 this._date1 = Date1;
                 this._myType = Type;
@@ -282,7 +282,7 @@ namespace ModelMaker
         {
             this._date1 = Date1;
             this._date2 =  Date2;
-            this._myType = FlagType.FlagRange;
+            this._myType = FlagType.BetweenDate;
             FactorNodeID = FlagNodeID;
             base.LinkToExistingInputs = false;
             Parent = diag;
@@ -290,7 +290,7 @@ namespace ModelMaker
 
         public FlagDescription(string Name, FlagType Type, IEquationNode Date1, string FlagNodeID, IProject diag):base(Name,diag)
         {
-            if (Type == FlagType.FlagDate || Type == FlagType.FlagEveryPeriod || Type == FlagType.FlagGreaterDate)
+            if (Type == FlagType.OnDate || Type == FlagType.UntilDate || Type == FlagType.AfterDate)
             {
                 this._inputNode1 = Date1;
                 this._myType = Type;
@@ -304,7 +304,7 @@ namespace ModelMaker
 
         public FlagDescription(string Name, FlagType Type, string Date1ID, string FlagNodeID, IProject diag) : base(Name,diag)
         {
-            if (Type == FlagType.FlagDate || Type == FlagType.FlagEveryPeriod || Type == FlagType.FlagGreaterDate)
+            if (Type == FlagType.OnDate || Type == FlagType.UntilDate || Type == FlagType.AfterDate)
             {
                 this._date1ID = Date1ID;
                 this._myType = Type;
@@ -319,7 +319,7 @@ namespace ModelMaker
         {
             this._date1ID = Date1ID;
             this._date2ID = Date2ID;
-            this._myType = FlagType.FlagRange;
+            this._myType = FlagType.BetweenDate;
             FactorNodeID = FlagNodeID;
             base.LinkToExistingInputs = true;
             this._parent = diag;
@@ -329,7 +329,7 @@ namespace ModelMaker
         {
             this._inputNode1 = Date1;
             this._inputNode2 = Date2;
-            this._myType = FlagType.FlagRange;
+            this._myType = FlagType.BetweenDate;
             FactorNodeID = FlagNodeID;
             this._parent = diag;
             base.LinkToExistingInputs = true;
@@ -337,7 +337,7 @@ namespace ModelMaker
 
         public FlagDescription(string Name, DateTime firstDate, int frequency, string flagNodeID, IProject diag) : base(Name,diag)
         {
-            this._myType = FlagType.FlagEveryXPeriods;
+            this._myType = FlagType.Periodic;
             this._date1 = firstDate;
             this._noOfPeriods = frequency;
             FactorNodeID = flagNodeID;
@@ -347,7 +347,7 @@ namespace ModelMaker
 
         public FlagDescription(string Name, IEquationNode Date1, int frequency, string flagNodeID, IProject diag) : base(Name,diag)
         {
-            this._myType = FlagType.FlagEveryXPeriods;
+            this._myType = FlagType.Periodic;
             this._inputNode1 = Date1;
             this._noOfPeriods = frequency;
             FactorNodeID = flagNodeID;
@@ -370,7 +370,7 @@ namespace ModelMaker
         /// <summary>
         /// Defaults to annual when no rate basis is given.
         /// </summary>
-        private timeStep _rateBasis= timeStep.Annually;
+        private timeStep _rateBasis= timeStep.Year;
         public timeStep? EscalationFrequency
         { get; set; }
         public double EscalationRate
@@ -390,25 +390,25 @@ namespace ModelMaker
                 if (AllowMidPeriod)
                 {
                     if (AllowStartPeriod)
-                        return PeriodBasis.PeriodStart;
+                        return PeriodBasis.BasisStart;
                     else
-                        return PeriodBasis.PeriodMidPoint;
+                        return PeriodBasis.BasisMid;
                 }
                 else
-                    return PeriodBasis.PeriodEnd;
+                    return PeriodBasis.BasisEnd;
                 }
             set {
                 switch (value)
                 {
-                    case PeriodBasis.PeriodStart:
+                    case PeriodBasis.BasisStart:
                         AllowMidPeriod = true;
                         AllowStartPeriod = true;
                         break;
-                    case PeriodBasis.PeriodMidPoint:
+                    case PeriodBasis.BasisMid:
                         AllowMidPeriod = true;
                         AllowStartPeriod = false;
                         break;
-                    case PeriodBasis.PeriodEnd:
+                    case PeriodBasis.BasisEnd:
                         AllowMidPeriod = false;
                         // AllowStartPeriod is set to true here even though the getter ignores it
                         // for PeriodEnd.

@@ -122,9 +122,9 @@ namespace ModelMaker
 
             // in correct order for recalc
             LastActualsPeriodFlagNode = loadLastActualsFlag(diagToCopyTo, LastActualsDate, _flagsPath);
-            _actualsFlagGroups.Add(StandardNameEnum.LastActualsPeriodFlag, LastActualsPeriodFlagNode.Group);
+            _actualsFlagGroups.Add(StandardNameEnum.LastActualsPeriod, LastActualsPeriodFlagNode.Group);
             ActualsPeriodFlagNode = loadActualsFlag(diagToCopyTo, LastActualsDate, _flagsPath);
-            _actualsFlagGroups.Add(StandardNameEnum.ActualsPeriodFlag, ActualsPeriodFlagNode.Group);
+            _actualsFlagGroups.Add(StandardNameEnum.ActualsPeriod, ActualsPeriodFlagNode.Group);
 
             var groupToAddNodesTo = loadForecastFlag(diagToCopyTo, FirstForecastDate, _flagsPath);
             // Moving the supplied first-forecast-date node to index 0 of the forecast flag group
@@ -160,7 +160,7 @@ namespace ModelMaker
                 newGroup = diagToCopyTo.GetGroupOfName(name, false);
             } else {
                 newGroup = loadFlagOfType(new FlagDescription(name,
-                    FlagType.After, firstForecastDate, "", new ModelMaker.Models.Project()), diagToCopyTo, flagsPath).Group;
+                    FlagType.AfterDate, firstForecastDate, "", new ModelMaker.Models.Project()), diagToCopyTo, flagsPath).Group;
                 resetPeriodStartEnd(newGroup);
             }
 
@@ -171,8 +171,8 @@ namespace ModelMaker
             IEquationNode lastActualsDate, string flagsPath)
         {
             var nodeToReturn = loadFlagOfType(new FlagDescription(
-                StandardNodeNames.StandardNameForNode(StandardNameEnum.LastActualsPeriodFlag),
-                FlagType.OnSpecific, lastActualsDate, "", new ModelMaker.Models.Project()), diagToCopyTo, flagsPath);
+                StandardNodeNames.StandardNameForNode(StandardNameEnum.LastActualsPeriod),
+                FlagType.OnDate, lastActualsDate, "", new ModelMaker.Models.Project()), diagToCopyTo, flagsPath);
             resetPeriodStartEnd(nodeToReturn.Group);
 
             return nodeToReturn;
@@ -182,8 +182,8 @@ namespace ModelMaker
             IEquationNode lastActualsDate, string flagsPath)
         {
             var nodeToReturn = loadFlagOfType(new FlagDescription(
-                StandardNodeNames.StandardNameForNode(StandardNameEnum.ActualsPeriodFlag),
-                FlagType.Until, lastActualsDate, "", new ModelMaker.Models.Project()), diagToCopyTo, flagsPath);
+                StandardNodeNames.StandardNameForNode(StandardNameEnum.ActualsPeriod),
+                FlagType.UntilDate, lastActualsDate, "", new ModelMaker.Models.Project()), diagToCopyTo, flagsPath);
             resetPeriodStartEnd(nodeToReturn.Group);
             return nodeToReturn;
         }
@@ -205,9 +205,9 @@ namespace ModelMaker
 
             foreach (var equation in pGroup.Children.OfType<IEquationNode>())
             {
-                replaceTextInEquation(equation, "[PERIODSTART]", StandardNameEnum.PeriodStart);
-                replaceTextInEquation(equation, "[PERIODEND]", StandardNameEnum.PeriodEnd);
-                replaceTextInEquation(equation, "[TIME]", StandardNameEnum.TimeNode);
+                replaceTextInEquation(equation, "[PERIODSTART]", StandardNameEnum.ModelPeriodStart);
+                replaceTextInEquation(equation, "[PERIODEND]", StandardNameEnum.ModelPeriodEnd);
+                replaceTextInEquation(equation, "[TIME]", StandardNameEnum.PeriodNumber);
             }
         }
 
@@ -267,16 +267,16 @@ namespace ModelMaker
             // get the most up to date flag template
             switch (type.Type)
             {
-                case FlagType.After:
+                case FlagType.AfterDate:
                     pathAndFile = flagsPath + afterSpecifiedFlagFile;
                     break;
-                case FlagType.Until:
+                case FlagType.UntilDate:
                     pathAndFile = flagsPath + untilSpecifiedFlagFile;
                     break;
-                case FlagType.Between:
+                case FlagType.BetweenDate:
                     pathAndFile = flagsPath + betweenSpecifiedFlagFile;
                     break;
-                case FlagType.OnSpecific:
+                case FlagType.OnDate:
                     pathAndFile = flagsPath + onSpecifiedFlagFile;
                     break;
                 case FlagType.Periodic:
@@ -412,9 +412,9 @@ namespace ModelMaker
                 UIGlobals.PauseUpdates = true;
                 switch (type.Type)
                 {
-                    case FlagType.After:
-                    case FlagType.Until:
-                    case FlagType.OnSpecific:
+                    case FlagType.AfterDate:
+                    case FlagType.UntilDate:
+                    case FlagType.OnDate:
                     case FlagType.Periodic:
                         // The first template equation whose name ends in "DATE" (case-insensitive)
                         // is taken as the single date input. The template must contain such a
@@ -444,7 +444,7 @@ namespace ModelMaker
                         // list, so it is neither pasted nor left as an orphan.
                         tempDiagram.Nodes.Remove(nodeToRemove);                        
                         break;
-                    case FlagType.Between:
+                    case FlagType.BetweenDate:
                         // Between flags use the StartDate standard node as the start input, and
                         // the only node whose name ends in "END DATE" as the end input.
                         // EndDateInput returns null when there are zero or several such nodes.
@@ -568,16 +568,16 @@ namespace ModelMaker
                 // value throws.
                 switch (type.Basis)
                 {
-                    case PeriodBasis.Start:
+                    case PeriodBasis.BasisStart:
                         basisInput.EquationOBXInternal = "0";
                         break;
-                    case PeriodBasis.Mid:
+                    case PeriodBasis.BasisMid:
                         basisInput.EquationOBXInternal = "-1";
                         break;
-                    case PeriodBasis.End:
+                    case PeriodBasis.BasisEnd:
                         basisInput.EquationOBXInternal = "0";
                         break;
-                    case PeriodBasis.EndExtra:
+                    case PeriodBasis.BasisFlexible:
                         basisInput.EquationOBXInternal = "1";
                         break;
                     default:
@@ -787,16 +787,16 @@ namespace ModelMaker
                 {
                     switch (type.EscalationFrequency)
                     {
-                        case timeStep.eYear:
+                        case timeStep.Year:
                             escalationFreqInput.EquationOBXInternal = "1";
                             break;
-                        case timeStep.eQuarter:
+                        case timeStep.Quarter:
                             escalationFreqInput.EquationOBXInternal = "3";
                             break;
-                        case timeStep.eHalfyear:
+                        case timeStep.SemiAnnual:
                             escalationFreqInput.EquationOBXInternal = "6";
                             break;
-                        case timeStep.eMonth:
+                        case timeStep.Month:
                             escalationFreqInput.EquationOBXInternal = "12";
                             break;
                         default:

@@ -119,7 +119,7 @@ namespace ModelMaker {
             // A parse that ran to the end but reported errors is still unavailable; the first
             // fatal error's message is used when there is one.
             if (parser.HadErrorsDuringParsing) {
-                var problem = parser.ParseErrors.FirstOrDefault(p => p.Severity == Severity.Fatal);
+                var problem = parser.ParseErrors.FirstOrDefault(p => p.Severity == Severity.CriticalError);
                 return new FormulaConstancy(project, null, "Openbox could not scan the model: " + (problem == null ? "it has critical errors" : problem.Message));
             }
 

@@ -85,7 +85,7 @@ namespace ModelMaker
                             countCreatedFormulas += formulasTranslatedThisPass(createdFormula, true);
                         else
                         {
-                            _errorsInParsing.Add(new Problem(Severity.Fatal, "General", "The model appears to have a circularity. Run validation to identify and remove this.", null));
+                            _errorsInParsing.Add(new Problem(Severity.CriticalError, "General", "The model appears to have a circularity. Run validation to identify and remove this.", null));
                             return false;
                         }
                     }
@@ -289,10 +289,10 @@ namespace ModelMaker
             if (tPrec.Value.IsConstant || !tPrec.Value.SeparateCalcsForEachAxis)
             {
                 TimeAxis newAxis;
-                if (tPrec.Key.Axis == TimeAxis.PrimaryAxis)
-                    newAxis = TimeAxis.SecondaryAxis;
+                if (tPrec.Key.Axis == TimeAxis.Primary)
+                    newAxis = TimeAxis.Secondary;
                 else
-                    newAxis = TimeAxis.PrimaryAxis;
+                    newAxis = TimeAxis.Primary;
                 VariableNameAndType axisAgnostic = new VariableNameAndType(tPrec.Key.VariableName, tPrec.Key.IsReportLine, newAxis);
                 if (createdFormula.ContainsKey(axisAgnostic))
                     return createdFormula[axisAgnostic];
@@ -364,7 +364,7 @@ namespace ModelMaker
                                 if (formula.Value.CreatePrimaryEquivalent)
                                     if (formula.Value.IsTerminalValue)
                                     {
-                                        VariableNameAndType primaryVarKey = new VariableNameAndType(formula.Value.Name, false, TimeAxis.PrimaryAxis);
+                                        VariableNameAndType primaryVarKey = new VariableNameAndType(formula.Value.Name, false, TimeAxis.Primary);
                                         createdFormula[primaryVarKey] = true;
                                         secondaryToDelete.Add(primaryVarKey);
                                         formula.Value.PrimaryEquivalent = null;
@@ -374,7 +374,7 @@ namespace ModelMaker
                         else
                         {
                             foreach (string translationIssue in formula.Value.TranslationIssues)
-                                _errorsInParsing.Add(new Problem(Severity.Fatal, formula.Value.Name, translationIssue, "syntax"));
+                                _errorsInParsing.Add(new Problem(Severity.CriticalError, formula.Value.Name, translationIssue, "syntax"));
                         }
 
                         // Counted even when translation failed. Recorded problems end the outer
@@ -409,7 +409,7 @@ namespace ModelMaker
                 {
                     foreach (KeyValuePair<VariableNameAndType, ISourceModelVariable> formula in _functions)
                     {
-                        if (formula.Key.Axis == TimeAxis.PrimaryAxis)
+                        if (formula.Key.Axis == TimeAxis.Primary)
                         {
                             if (formula.Value.UsedFunctions != null)
                                 if (formula.Value.UsedFunctions.ContainsKey(delVar))

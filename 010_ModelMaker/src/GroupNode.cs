@@ -630,7 +630,7 @@ namespace ModelMaker
                 {
                     // Dimensions across take priority; an empty dimension set falls back to a time
                     // axis.
-                    if (DimensionsAcross != null && DimensionsAcross.Any()) { return SheetXAxisType.Dims; }
+                    if (DimensionsAcross != null && DimensionsAcross.Any()) { return SheetXAxisType.Table; }
                     else { return SheetXAxisType.Time; }
                 }
                 else
@@ -695,13 +695,13 @@ namespace ModelMaker
                 if (Parent == null)
                 {
                     Telemetry.SubmitIssue("Could not find the parent project for " + this.FullyQualifiedName);
-                    return TimeAxis.Discrete;
+                    return TimeAxis.Primary;
                 }
-                if (Parent.UseHybridTimeline) { return TimeAxis.Discrete; }
+                if (Parent.UseHybridTimeline) { return TimeAxis.Primary; }
                 // The stored axis applies only on time-based sheets. Hybrid timelines force
                 // Discrete, and dimension sheets report Dimensional.
                 if (this.SheetXAxis == SheetXAxisType.Time) { return _timeAxis; }
-                return TimeAxis.Dimensional;
+                return TimeAxis.None;
 
             }
             set

@@ -52,14 +52,14 @@ namespace ModelMaker
 				if (primaryTime == null)
 					return Fail(result, "the model has no primary time axis");
 
-				IEquationNode modelStart = project.FindStandardNode(StandardNameEnum.ModelStartDate, true, false);
+				IEquationNode modelStart = project.FindStandardNode(StandardNameEnum.StartDate, true, false);
 				if (modelStart == null)
 				{
 					modelStart = project.AddNewVariable();
-					modelStart.Name = StandardNodeNames.StandardNameForNode(StandardNameEnum.ModelStartDate);
+					modelStart.Name = StandardNodeNames.StandardNameForNode(StandardNameEnum.StartDate);
 					modelStart.IsConstant = true;
 					modelStart.Visible = true;
-					modelStart.StandardName = StandardNameEnum.ModelStartDate;
+					modelStart.StandardName = StandardNameEnum.StartDate;
 					project.InputsGroup.Children.Add(modelStart);
 				}
 				// The start date is stored as a whole OLE Automation day number, so any time of
@@ -350,7 +350,7 @@ namespace ModelMaker
 
 				options.SaveFormat = SpreadsheetGear.FileFormat.OpenXMLWorkbook;
 				options.OutputFileName = outputPath;
-				options.SourceModelFormat = SourceModelFormat.xmodel;
+				options.SourceModelFormat = SourceModelFormat.ModelMaker;
 
 				ModelMakerOptions.PowerBITable = false;
 				ModelMakerOptions.ReportExceptions = false;

@@ -12,7 +12,6 @@ using Microsoft.VisualBasic.FileIO;
 using FenbeRo;
 using ModelMaker.Models;
 using UINext;
-using UINext.Contracts;
 using UINext.Helpers;
 using UINext.ViewModels;
 using UINext.Services;
@@ -92,7 +91,7 @@ namespace ModelMaker
 							}
 							else
 							{
-								applyChangeText(groupNode, valToReplace, howToReplace, ModelMakerOptions.Instance.CalcSheetLayout != CalcSheetLayout.SingleFile);
+								applyChangeText(groupNode, valToReplace, howToReplace, ModelMakerOptions.Instance.CalcSheetLayout != LayoutOption.OneSheet);
 							}
 						}
 						// Units are scanned on every equation node, not only on nodes whose name
@@ -724,7 +723,7 @@ namespace ModelMaker
 			parentOfSelection = Importer.TryGetTopmostParentFromSelectionCopy(copiedSelection);
 			expectedUltimateParentGroup = parentOfSelection as GroupNode;
 			originalDiagram.Selection.DeselectAllItems(false);
-			IEnumerable<INode>? newNodes = originalDiagram.PasteSelection(copiedSelection);
+			var newNodes = originalDiagram.PasteSelection(copiedSelection);
 			if (newNodes != null)
 			{
 				foreach (IGroupNode mergedTopLevelGroups in originalDiagram.Selection.OfType<IGroupNode>().ToList())
@@ -874,7 +873,7 @@ namespace ModelMaker
 		bool updateNodeAsPartOfMerge(IEquationNode nodeOnNewDiagram, List<IEquationNode> nodesToDelete, IProject orig, MergeOption howToMerge, List<ItemLocator> modifiedNodes)
 		{
 			// The imported time node is never merged; it is dropped.
-			if (nodeOnNewDiagram.StandardName == StandardNameEnum.Time)
+			if (nodeOnNewDiagram.IsBuiltInTimeNode)
 			{
 				nodesToDelete.Add(nodeOnNewDiagram);
 				return true;
@@ -1124,7 +1123,7 @@ namespace ModelMaker
 			Project proj = (Project)pNodeToDelete.Parent!;
 			IGroupNode? grp = pNodeToDelete.Group;
 			IList<IReportLine>? ReportLines = pNodeToDelete.ReportLines;
-			proj.RemoveNode(pNodeToDelete, insertPlaceholder: true, deleteSchematicOnlyItems: deleteAssociatedReportLines);
+			proj.RemoveNode(pNodeToDelete, true, deleteAssociatedReportLines);
 			if (!deleteAssociatedReportLines && ReportLines != null)
 			{
 				for (int rLi = 0; rLi < ReportLines.Count; rLi++)

@@ -199,7 +199,7 @@ namespace ModelMaker
             var blockDigester =
                 new BlockIngester(blockToIngest, ModelMakerOptions.Instance.InputNameColumn, optionsToUse.ConstantsColumn,
                     optionsToUse.FirstTimeColumn, blockToIngest.NumberOfLastColumn, optionsToUse.FastTotalsColumn,
-                    optionsToUse.InputUnitsColumn, optionsToUse.FirstInputFunctionRow,optionsToUse.ScenariosColumn, names);
+                    optionsToUse.InputUnitsColumn, optionsToUse.FirstInputFunctionRow, names);
 
             blockDigester.PossibleArrayEvent += __blockDigester_PossibleArrayEvent;
             
@@ -527,7 +527,7 @@ namespace ModelMaker
             if (project == null) throw new ArgumentNullException("project");
 
             // The number of primary-axis periods sets how many time columns are read at minimum.
-            var lengthOfSeriesInputNumbers = project.TimeNode(TimeAxis.PrimaryAxis).NumberOfPeriods;
+            var lengthOfSeriesInputNumbers = project.TimeNode(TimeAxis.Primary).NumberOfPeriods;
 
 
             //Formulas are not available on a protected sheet, so you can't ingest it.
@@ -598,7 +598,7 @@ namespace ModelMaker
                 var blockDigestor = new BlockIngester(pBlockToIngest, optionsToUse.InputNameColumn,
                     optionsToUse.ConstantsColumn, optionsToUse.FirstTimeColumn, columnCountToUse,
                     optionsToUse.FastTotalsColumn,
-                    optionsToUse.InputUnitsColumn, optionsToUse.FirstInputFunctionRow, optionsToUse.ScenariosColumn, null);
+                    optionsToUse.InputUnitsColumn, optionsToUse.FirstInputFunctionRow, null);
 
                 blockDigestor.PossibleArrayEvent += __blockDigester_PossibleArrayEvent;
                 
@@ -1008,7 +1008,7 @@ namespace ModelMaker
             {
                 return null;
             }
-            catch (FenbeRo.OpenboxReportException)
+            catch (FenbeRo.CalmetoReportException)
             {
                 var nameMsg = likelyNode?.Name;
                 Messaging.ShowAlert("The array elements specified for " + nameMsg  + " don't make sense. Most likely, there is some duplication, where two elements from the same array have been used. Please check your spreadsheet and try again.");
@@ -1764,7 +1764,7 @@ namespace ModelMaker
                             else
                             {
                                 tEq.IsConstant = false;
-                                addSeriesValues(tEq, null, thisIngester.SeriesInputValues, TimeAxis.PrimaryAxis);
+                                addSeriesValues(tEq, null, thisIngester.SeriesInputValues, TimeAxis.Primary);
                             }
 
                             tEq.Units = NodeFactory.Instance.Unit(thisIngester.UnitsText);
@@ -1799,7 +1799,7 @@ namespace ModelMaker
                 eqnNode.AddMultipleInputValues(elems, list.ToArray());
             }
 
-            if (axis == TimeAxis.SecondaryAxis)
+            if (axis == TimeAxis.Secondary)
             {
                 eqnNode.NonPrimaryInput = true;
             }

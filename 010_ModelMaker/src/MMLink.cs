@@ -162,7 +162,7 @@ namespace ModelMaker
         {
             get
             {
-                return Origin;
+                return Origin as IEquationNode;
             }
         }
 
@@ -170,7 +170,7 @@ namespace ModelMaker
         {
             get
             {
-                return Destination;
+                return Destination as IEquationNode;
             }
         }
         #endregion

@@ -510,7 +510,7 @@ namespace ModelMaker
             var opsToUse = ModelMakerOptions.Instance;
             if (opsToUse.TemplateBook == null)
             {
-                var problem = new Problem(Severity.Severe, "General", "Model template is not valid so cannot create a preview", null);
+                var problem = new Problem(Severity.CriticalError, "General", "Model template is not valid so cannot create a preview", null);
                 var problems = new List<IProblem> { problem };
                 WindowStatusBar = WindowStatusBarState.Ready;
                 return problems;
@@ -561,7 +561,7 @@ namespace ModelMaker
 
             if (!aborting)
             {
-                if (!Project.ProblemsFound.Any(p => p.Severity == Severity.Severe))
+                if (!Project.ProblemsFound.Any(p => p.Severity == Severity.CriticalError))
                 {
                     Telemetry.SubmitLog("Trying to display a node");
                     Telemetry.SubmitLog("Just about to show the spreadsheet preview manager");
@@ -599,7 +599,7 @@ namespace ModelMaker
         private static ITimeNode getSecondaryTimeNode(TimeLineForNewModelForm pForm)
         {
             return new TimeNode() { NumberOfPeriods = (int)(12 * (Conversion.Int(Conversion.Int(pForm.ConstructionMonths) / 12) + 1)),
-                                    StartDate = pForm.StartMonth, Axis = TimeAxis.Secondary, TimeStep = timeStep.Monthly };
+                                    StartDate = pForm.StartMonth, Axis = TimeAxis.Secondary, TimeStep = timeStep.Month };
         }
 
         #endregion
@@ -634,12 +634,12 @@ namespace ModelMaker
 
                 switch (templateSelected)
                 {
-                    case TemplateSelected.Project:
+                    case TemplateSelected.ProjectFinance:
                     {
                         var primaryTimeNode = getPrimaryTimeNode(tform);
                         // Monthly models get no secondary axis; any other step gets a monthly
                         // secondary axis for the construction period.
-                        var secondaryTimeNode = primaryTimeNode.TimeStep == timeStep.Monthly
+                        var secondaryTimeNode = primaryTimeNode.TimeStep == timeStep.Month
                                                                 ? null
                                                                 : getSecondaryTimeNode(tform);
 
@@ -648,7 +648,7 @@ namespace ModelMaker
                                         tform.TemplateModel, tform.ExtraComponents, primaryTimeNode, secondaryTimeNode, true);
                         break;
                     }
-                    case TemplateSelected.Basic:
+                    case TemplateSelected.Other:
                     {
                         var timeNode = getPrimaryTimeNode(tform);
                         startNewBasicModel(_excelApp, true, tform.DefaultUnits, tform.StartMonth, timeNode.TimeStep,
@@ -658,7 +658,7 @@ namespace ModelMaker
                     }
                     // Blank passes an empty template name, which sends startNewBasicModel down the
                     // blank-model path.
-                    case TemplateSelected.Blank:
+                    case TemplateSelected.noTemplate:
                     {
                         var timeNode = getPrimaryTimeNode(tform);
                         startNewBasicModel(_excelApp, true, tform.DefaultUnits, tform.StartMonth, timeNode.TimeStep,
@@ -745,18 +745,18 @@ namespace ModelMaker
             timeNode.StartDate = startDate;
             timeNode.TimeStep = modelPeriodicity;
             timeNode.NumberOfPeriods = modelDuration;
-            timeNode.YearEndBasis = PeriodEndBasis.SpecifiableDate;
+            timeNode.YearEndBasis = PeriodEndBasis.FinancialYearEnd;
             timeNode.YearEndMonth = financialYearEndMonth;
             // true is passed as the previous sub-monthly state so no sub-monthly alert is raised
             // while the template is set up.
             updateMonthsPerPeriod(Project, true);
             updateGroupTimeBasis(Project);
 
-            var modelStartDate = Project.FindStandardNode(StandardNameEnum.ModelStartDate, true, true);
+            var modelStartDate = Project.FindStandardNode(StandardNameEnum.StartDate, true, true);
             // Stored as a whole Excel serial day number; the cast drops any time of day.
             modelStartDate.EquationOBXInternal =
                 ((int)startDate.ToOADate()).ToString(CultureInfo.InvariantCulture);
-            var financialYearEndNode = Project.FindStandardNode(StandardNameEnum.FYEnd, true, true);
+            var financialYearEndNode = Project.FindStandardNode(StandardNameEnum.FinancialYearFunction, true, true);
             financialYearEndNode.EquationOBXInternal = financialYearEndMonth.ToString(CultureInfo.InvariantCulture);
 
             // The end formula reads the start node's name, and both only reference other standard
@@ -805,7 +805,7 @@ namespace ModelMaker
                 timeNode.StartDate = startDate;
                 timeNode.TimeStep = modelPeriodicity;
                 timeNode.NumberOfPeriods = modelDuration;
-                timeNode.YearEndBasis = PeriodEndBasis.SpecifiableDate;
+                timeNode.YearEndBasis = PeriodEndBasis.FinancialYearEnd;
                 timeNode.YearEndMonth = financialYearEndMonth;
                 updateMonthsPerPeriod(Project, true);
                 updateModelPeriodStart(Project, timeNode);
@@ -873,7 +873,7 @@ namespace ModelMaker
             UIGlobals.SuppressAlerts = oldSuppressAlerts;
             timeNode.StartDate = startDate;
             timeNode.NumberOfPeriods = (int)numberOfPeriods;
-            timeNode.YearEndBasis = PeriodEndBasis.SpecifiableDate;
+            timeNode.YearEndBasis = PeriodEndBasis.FinancialYearEnd;
             timeNode.YearEndMonth = financialYearEndMonth;
             // Bumped on both axes after the primary settings were overwritten.
             timeNode.ForceUpdate++;
@@ -882,7 +882,7 @@ namespace ModelMaker
                 Project.TimeNode(TimeAxis.Secondary).ForceUpdate++;
             }
 
-            var modelStartDate = Project.FindStandardNode(StandardNameEnum.ModelStartDate, true, true);
+            var modelStartDate = Project.FindStandardNode(StandardNameEnum.StartDate, true, true);
             modelStartDate.EquationOBXInternal = ((int)startDate.ToOADate()).ToString(CultureInfo.InvariantCulture);
 
             updateMonthsPerPeriod(Project, true);
@@ -961,10 +961,10 @@ namespace ModelMaker
 
                 switch (primaryTimeNode.TimeStep)
                 {
-                    case timeStep.Minutely:  return DateAndTime.DateDiff(DateInterval.Minute, startDate, FINISH_DATE) + 12;
-                    case timeStep.Hourly:    return DateAndTime.DateDiff(DateInterval.Hour, startDate, FINISH_DATE) + 12;
-                    case timeStep.Calendar:  return DateAndTime.DateDiff(DateInterval.Day, startDate, FINISH_DATE) + 12;
-                    case timeStep.Weekly:    return DateAndTime.DateDiff(DateInterval.WeekOfYear, startDate, FINISH_DATE) + 12;
+                    case timeStep.Minute:  return DateAndTime.DateDiff(DateInterval.Minute, startDate, FINISH_DATE) + 12;
+                    case timeStep.Hour:    return DateAndTime.DateDiff(DateInterval.Hour, startDate, FINISH_DATE) + 12;
+                    case timeStep.Day:  return DateAndTime.DateDiff(DateInterval.Day, startDate, FINISH_DATE) + 12;
+                    case timeStep.Week:    return DateAndTime.DateDiff(DateInterval.WeekOfYear, startDate, FINISH_DATE) + 12;
                     default: throw new NotImplementedException(primaryTimeNode.TimeStep.ToString());
                 }
             }
@@ -973,9 +973,9 @@ namespace ModelMaker
                 int NumberOfPeriods;
                 switch (primaryTimeNode.TimeStep)
                 {
-                    case timeStep.Years: NumberOfPeriods = 12; break;
-                    case timeStep.Semiannually: NumberOfPeriods = 6; break;
-                    case timeStep.Quarterly: NumberOfPeriods = 3; break;
+                    case timeStep.Year: NumberOfPeriods = 12; break;
+                    case timeStep.SemiAnnual: NumberOfPeriods = 6; break;
+                    case timeStep.Quarter: NumberOfPeriods = 3; break;
                     default: NumberOfPeriods = 1; break;
                 }
                 return (int)((double)OPERATIONAL_PERIODS / NumberOfPeriods) + 12;
@@ -1051,7 +1051,7 @@ namespace ModelMaker
                 node.EquationOBXInternal = operationalYears;
             }
 
-            node = _project.FindStandardNode(StandardNameEnum.FYEnd, true, true);
+            node = _project.FindStandardNode(StandardNameEnum.FinancialYearFunction, true, true);
             if (node != null)
             {
                 node.EquationOBXInternal = financialYearEndMonth.ToString(CultureInfo.InvariantCulture);
@@ -1231,18 +1231,18 @@ namespace ModelMaker
         {
             var validator = new DiagramValidator();
             _mostRecentValidation = new List<IProblem>();
-            var newValidation = validator.ValidateDiagram(Project, SchematicReportHandler, opsToUse, opsToUse.CalcSheetLayout == LayoutOption.ByReport, true, false, autoBreakCircularity);
+            var newValidation = validator.ValidateDiagram(Project, SchematicReportHandler, opsToUse, opsToUse.CalcSheetLayout == LayoutOption.OneSheet, true, false, autoBreakCircularity);
             _mostRecentValidation = newValidation;
             Project.ProblemsFound = newValidation;
             // Any Severe problem stops the build; only the first problem is sent to telemetry.
-            if (newValidation != null && newValidation.Any(p => p.Severity == Severity.Severe))
+            if (newValidation != null && newValidation.Any(p => p.Severity == Severity.CriticalError))
             {
                 Telemetry.SubmitLog(newValidation[0].Message + " @ " + newValidation[0].FriendlyWhere);
                 return null;
             }
 
             // Warnings reach this point; the user can stop here or choose to continue with them.
-            if (Project.ProblemsFound.Any(p => p.Severity == Severity.Severe || p.Severity == Severity.Warning) &&
+            if (Project.ProblemsFound.Any(p => p.Severity == Severity.CriticalError || p.Severity == Severity.Warning) &&
                 !userHappyToContinueWithErrors())
             {
                 return null;
@@ -1506,7 +1506,7 @@ namespace ModelMaker
             }
             else
             {
-                var monthsInPeriod = project.FindStandardNode(StandardNameEnum.MonthsInPeriod, true, false);
+                var monthsInPeriod = project.FindStandardNode(StandardNameEnum.MonthsPerPeriod, true, false);
                 if (monthsInPeriod == null)
                 {
                     return;
@@ -1527,13 +1527,13 @@ namespace ModelMaker
         {
             switch (timeStep)
             {
-                case timeStep.Minutely:
+                case timeStep.Minute:
                     return ModelPeriodStartVariableName + " + TIME(0,1,-1)";
-                case timeStep.Hourly:
+                case timeStep.Hour:
                     return ModelPeriodStartVariableName + " + TIME(1,0,-1)";
-                case timeStep.Calendar:
+                case timeStep.Day:
                     return ModelPeriodStartVariableName + " + TIME(23,59,59)";
-                case timeStep.Weekly:
+                case timeStep.Week:
                     return ModelPeriodStartVariableName + " + 7 - TIME(0,0,1)";
                 default:
                     throw new InvalidOperationException(timeStep.ToString());
@@ -1551,15 +1551,15 @@ namespace ModelMaker
             if (primaryTimeNode.IsMoreGranularThanMonthly)
             {
                 modelPeriodStart.EquationOBXInternal = getModelStartFormula(
-                    project.FindStandardNode(StandardNameEnum.PeriodCounter, true, false).VarNameInEquationFormat,
-                    project.FindStandardNode(StandardNameEnum.ModelStartDate, true, false).VarNameInEquationFormat,
+                    project.FindStandardNode(StandardNameEnum.PeriodNumber, true, false).VarNameInEquationFormat,
+                    project.FindStandardNode(StandardNameEnum.StartDate, true, false).VarNameInEquationFormat,
                     primaryTimeNode.TimeStep);
                 return;
             }
 
-            var periodCounter = project.FindStandardNode(StandardNameEnum.PeriodCounter, true, false)?.VarNameInEquationFormat;
-            var monthsInPeriod = project.FindStandardNode(StandardNameEnum.MonthsInPeriod, true, false)?.VarNameInEquationFormat;
-            var startDate = project.FindStandardNode(StandardNameEnum.ModelStartDate, true, false)?.VarNameInEquationFormat;
+            var periodCounter = project.FindStandardNode(StandardNameEnum.PeriodNumber, true, false)?.VarNameInEquationFormat;
+            var monthsInPeriod = project.FindStandardNode(StandardNameEnum.MonthsPerPeriod, true, false)?.VarNameInEquationFormat;
+            var startDate = project.FindStandardNode(StandardNameEnum.StartDate, true, false)?.VarNameInEquationFormat;
             if (string.IsNullOrEmpty(periodCounter) || string.IsNullOrEmpty(monthsInPeriod) || string.IsNullOrEmpty(startDate))
             {
                 return;
@@ -1577,13 +1577,13 @@ namespace ModelMaker
             var formulaStart = "IF(" + periodNumber + " =1, " + startDate + ", PREVIOUSVALUE() +";
             switch (timeStep)
             {
-                case timeStep.Minutely:
+                case timeStep.Minute:
                     return formulaStart + " TIME(0,1,0) )";
-                case timeStep.Hourly:
+                case timeStep.Hour:
                     return formulaStart + " TIME(1,0,0) )";
-                case timeStep.Calendar:
+                case timeStep.Day:
                     return formulaStart + " 1)";
-                case timeStep.Weekly:
+                case timeStep.Week:
                     return formulaStart + " 7)";
                 default:
                     throw new InvalidOperationException(timeStep.ToString());
@@ -1640,15 +1640,15 @@ namespace ModelMaker
         private static void updateMonthsPerPeriod(IProject project, bool wasPreviouslyMoreGranularThanMonthly)
         {
             var timeNodes = project.TimeNodes;
-            var monthsPerPeriodNode = project.FindStandardNode(StandardNameEnum.MonthsInPeriod, false, false);
+            var monthsPerPeriodNode = project.FindStandardNode(StandardNameEnum.MonthsPerPeriod, false, false);
             if (monthsPerPeriodNode == null)
             {
                 return;
             }
 
             var primaryTimeStep = timeNodes[TimeAxis.Primary].TimeStep;
-            if (primaryTimeStep == timeStep.Minutely || primaryTimeStep == timeStep.Hourly || primaryTimeStep == timeStep.Calendar ||
-                primaryTimeStep == timeStep.Weekly || primaryTimeStep == timeStep.Secondly)
+            if (primaryTimeStep == timeStep.Minute || primaryTimeStep == timeStep.Hour || primaryTimeStep == timeStep.Day ||
+                primaryTimeStep == timeStep.Week)
             {
                 monthsPerPeriodNode.EquationOBXInternal = "NA()";
                 if (!wasPreviouslyMoreGranularThanMonthly)
@@ -1700,13 +1700,13 @@ namespace ModelMaker
                 {
                     // Stored as the full OA date value, so any time of day is kept here.
                     secondaryDateInput.EquationOBXInternal = secondaryEndDate.GetValueOrDefault().ToOADate().ToString();
-                    secondaryDateInput.StandardName = StandardNameEnum.LastSecondaryAxisPeriodDate;
+                    secondaryDateInput.StandardName = StandardNameEnum.LastSecondaryAxisDate;
                 }
             }
 
             if (project.FindEqnNodeByName("Primary axis period flag", false) == null && secondaryEndDate.HasValue)
             {
-                addRequiredTimeFlag(project, "Primary axis period flag", FlagType.FromDate, secondaryEndDate.GetValueOrDefault().AddDays(1));
+                addRequiredTimeFlag(project, "Primary axis period flag", FlagType.AfterDate, secondaryEndDate.GetValueOrDefault().AddDays(1));
                 project.FindEqnNodeByName("Primary axis period flag beginning date", false).EquationOBXInternal = "[Last secondary axis period flag date] + 1";
             }
         }
@@ -1752,7 +1752,7 @@ namespace ModelMaker
         /// </summary>
         private void updateStartNode(DateTime pStartDate, timeStep periodLength, bool moreGranularThanMonthly)
         {
-            var startNode = Project.EquationNodes().Where(x => x.StandardName == StandardNameEnum.ModelStartDate).FirstOrDefault();
+            var startNode = Project.EquationNodes().Where(x => x.StandardName == StandardNameEnum.StartDate).FirstOrDefault();
             if (startNode == null)
             {
                 return;
@@ -1762,7 +1762,7 @@ namespace ModelMaker
 
             if (!moreGranularThanMonthly)
             {
-                var monthsNodes = Project.EquationNodes().Where(x => x.StandardName == StandardNameEnum.MonthsInPeriod);
+                var monthsNodes = Project.EquationNodes().Where(x => x.StandardName == StandardNameEnum.MonthsPerPeriod);
                 if (!monthsNodes.Any())
                 {
                     return;
@@ -1772,16 +1772,16 @@ namespace ModelMaker
                 string monthsPerPeriod;
                 switch (periodLength)
                 {
-                    case timeStep.Years:
+                    case timeStep.Year:
                         monthsPerPeriod = "12";
                         break;
-                    case timeStep.Quarterly:
+                    case timeStep.Quarter:
                         monthsPerPeriod = "3";
                         break;
-                    case timeStep.Semiannually:
+                    case timeStep.SemiAnnual:
                         monthsPerPeriod = "6";
                         break;
-                    case timeStep.Monthly:
+                    case timeStep.Month:
                         monthsPerPeriod = "1";
                         break;
                     default:
@@ -1835,19 +1835,19 @@ namespace ModelMaker
                 foreach (var report in Project.Reports)
                 {
                     report.Initialising = true;
-                    if (baseTimeStep == timeStep.Years)
+                    if (baseTimeStep == timeStep.Year)
                     {
                         // A base with no year end basis gives reports a specifiable date basis.
-                        if (pBaseTime.YearEndBasis == PeriodEndBasis.None)
+                        if (pBaseTime.YearEndBasis == PeriodEndBasis.Unknown)
                         {
-                            report.YearEndBasis = PeriodEndBasis.SpecifiableDate;
+                            report.YearEndBasis = PeriodEndBasis.FinancialYearEnd;
                         }
                         else
                         {
                             report.YearEndBasis = pBaseTime.YearEndBasis;
                         }
                         report.YearEndMonth = pBaseTime.YearEndMonth;
-                        report.TimeStep = timeStep.Years;
+                        report.TimeStep = timeStep.Year;
                     }
                     else if (report.TimeStep < baseTimeStep)
                     {
@@ -1936,7 +1936,7 @@ namespace ModelMaker
             var userOK = frm.ShowDialog() == DialogResult.OK;
             if (userOK)
             {
-                var sw = UndoManager.Instance.PushComposite("ManageUnits");
+                UndoManager.Instance.PushComposite("ManageUnits");
                 checkIfDefaultUnitUpdated(_project, frm.DefaultUnitText);
 
                 var updatedDimless = applyDimensionlessUnitWords(frm.DimensionlessUnitWords);
@@ -2025,23 +2025,23 @@ namespace ModelMaker
 
             startDateEqNode.EquationOBXInternal = ((int)startDate.ToOADate()).ToString();
             startDateEqNode.Units = new Unit("DATE");
-            startDateEqNode.StandardName = StandardNameEnum.ModelStartDate;
+            startDateEqNode.StandardName = StandardNameEnum.StartDate;
             startDateEqNode.IsConstant = true;
 
             var grp = pDiag.FactorsGroup ?? pDiag.UnallocatedGroup;
             var headerGrp = handler.AddGroup(grp);
             headerGrp.Name = "Headers";
             var periodCounter = handler.AddVariable();
-            periodCounter.Name = FenbeRo.StandardNodeNames.StandardNameForNode(StandardNameEnum.PeriodCounter);
+            periodCounter.Name = FenbeRo.StandardNodeNames.StandardNameForNode(StandardNameEnum.PeriodNumber);
             periodCounter.EquationOBXInternal = "PREVIOUSVALUE()+1";
             periodCounter.Units = new Unit("Counter");
-            periodCounter.StandardName = StandardNameEnum.PeriodCounter;
+            periodCounter.StandardName = StandardNameEnum.PeriodNumber;
             pDiag.Selection.DeselectAllItems();
 
             var monthCount = handler.AddVariable();
-            monthCount.Name = FenbeRo.StandardNodeNames.StandardNameForNode(StandardNameEnum.MonthsInPeriod);
+            monthCount.Name = FenbeRo.StandardNodeNames.StandardNameForNode(StandardNameEnum.MonthsPerPeriod);
             monthCount.EquationOBXInternal = monthCountPerPeriod;
-            monthCount.StandardName = StandardNameEnum.MonthsInPeriod;
+            monthCount.StandardName = StandardNameEnum.MonthsPerPeriod;
             monthCount.Units = new Unit("Months");
             monthCount.IsConstant = true;
             // Excel number format with sections positive;negative;text, so negatives show in
@@ -2359,7 +2359,7 @@ namespace ModelMaker
             NodeSplitter splitter;
             try
             {
-                var sw = UndoManager.Instance.PushComposite("BreakByArray");
+                UndoManager.Instance.PushComposite("BreakByArray");
                 splitter = new NodeSplitter(new DiagramValidator());
 
                 // ToList forces the lazy Select so every node is actually processed.
@@ -2610,7 +2610,7 @@ namespace ModelMaker
         /// </summary>
         public IReport AddNewReportPage()
         {
-            var sw = UndoManager.Instance.PushComposite("AddNewReport");
+            UndoManager.Instance.PushComposite("AddNewReport");
             var res = NodeFactory.Instance.Report(_project);
             Project.Reports.Add(res);
             UndoManager.Instance.PopComposite(false);
@@ -2714,7 +2714,7 @@ namespace ModelMaker
                 return;
             }
 
-            if (applied.GetValueOrDefault() && _schematicReportHandler.State == SchematicMode.Focus)
+            if (applied.GetValueOrDefault() && _schematicReportHandler.State == SchematicMode.FocusOneItem)
             {
                 _schematicReportHandler.RefreshFocusMode();
             }
@@ -2754,7 +2754,7 @@ namespace ModelMaker
 
             // In focus mode the centred node is highlighted along with the selection; otherwise
             // only the selected node is highlighted.
-            if (SchematicReportHandler.State == SchematicMode.Focus)
+            if (SchematicReportHandler.State == SchematicMode.FocusOneItem)
             {
                 CalcBlockHandler.HighlightVariable(centredNode, selectedNode);
             }
@@ -2911,7 +2911,7 @@ namespace ModelMaker
                 return null;
             }
 
-            var sw = UndoManager.Instance.PushComposite("DuplicateReport");
+            UndoManager.Instance.PushComposite("DuplicateReport");
             var newReport = Project.NodeFactory.Report(Project);
             newReport.TimeStep = report.TimeStep;
             newReport.YearEndBasis = report.YearEndBasis;
@@ -2988,7 +2988,7 @@ namespace ModelMaker
 
             // Worked out while the report is still in the project, before it is removed.
             var placeholdersToDelete = rep.PlaceholdersOnlyUsedOnMe();
-            var sw = UndoManager.Instance.PushComposite("RemoveReport");
+            UndoManager.Instance.PushComposite("RemoveReport");
 
             Project.Reports.Remove(rep);
 

@@ -21,7 +21,6 @@ namespace ModelMaker
     using ModelMaker.BrateLix.Core.CoreLogic;
     using ModelMaker.Scenarios;
     using FenbeRo;
-    using FenbeRo.Model;
     using NetOffice.ExcelApi;
     using SpreadsheetGear;
     using SpreadsheetGear.Windows.Controls;
@@ -34,7 +33,6 @@ namespace ModelMaker
     using IWorkbook = SpreadsheetGear.IWorkbook;
     using Range = SpreadsheetGear.IRange;
     using ReferenceStyle = SpreadsheetGear.ReferenceStyle;
-    using Scenario = FenbeRo.Scenario;
     internal class MainScreenCalcBlockHandler : IMainScreenCalcBlockHandler, IDisposable
     {
         private Dictionary<TimeAxis, TimePeriod> _myTimeLines;
@@ -59,7 +57,7 @@ namespace ModelMaker
                 {
                     if (!entry.Key.IsReportLine)
                     {
-                        if (entry.Key.Axis == FenbeRo.TimeAxis.TimeNA)
+                        if (entry.Key.Axis == FenbeRo.TimeAxis.None)
                         {
                             returnVars.Add(entry.Value);
                         }
@@ -502,7 +500,7 @@ namespace ModelMaker
             // TrackChanges is switched on only after the change list exists. RangeChanged can
             // arrive as soon as the view is attached above, and it must not reach a null
             // _changedCells.
-            _changedCells = new ChangedInputRows(_workbookView.ActiveWorkbook, options, options.InputSheetLayout == LayoutOption.Multivariable);
+            _changedCells = new ChangedInputRows(_workbookView.ActiveWorkbook, options, options.InputSheetLayout == LayoutOption.OneSheetPerElementKeyDimension);
             TrackChanges = true;
         }
 
@@ -580,7 +578,7 @@ namespace ModelMaker
             // 6: Creating the spreadsheet
             // 7: Tidying up.
 
-            pOptions.SourceModelFormat = SourceModelFormat.NativeFormat;
+            pOptions.SourceModelFormat = SourceModelFormat.ModelMaker;
             pOptions.OutputFileName = FileNames.GetValidFileName(diag.FilePath, pOptions.SaveFormat);
 
             parser = new NativeParser(diag);
@@ -589,14 +587,14 @@ namespace ModelMaker
             if (!parser.IsSourceFileValid)
             {
                 // didn't even start parser
-                var problem = new global::Problem(Severity.Error, "General", "Does not appear to be a valid OpenBox file");
+                var problem = new Problem(Severity.RegularError, "General", "Does not appear to be a valid OpenBox file");
                 returnProblems.Add(problem);
                 return returnProblems;
             }
 
             diag.Parser = parser;
 
-            if (WaitForm.CancellationRequested) { WaitForm.CloseWaitForm(); returnProblems.Add(new Problem(Severity.Error, "General", "You pressed cancel")); return returnProblems; }
+            if (WaitForm.CancellationRequested) { WaitForm.CloseWaitForm(); returnProblems.Add(new Problem(Severity.RegularError, "General", "You pressed cancel")); return returnProblems; }
 
             // Read in the preview changes array, but don't update the Openbox model
             WaitForm.SetProgressValueAndMessage(1, "Checking for changes to inputs in preview...");
@@ -608,15 +606,15 @@ namespace ModelMaker
 
             try
             {
-                if (WaitForm.CancellationRequested) { returnProblems.Add(new Problem(Severity.Error, "General", "You pressed cancel")); return returnProblems; }
+                if (WaitForm.CancellationRequested) { returnProblems.Add(new Problem(Severity.RegularError, "General", "You pressed cancel")); return returnProblems; }
                 WaitForm.SetProgressValueAndMessage(2, "Analysing the Openbox formulas...");
 
                 // A true result from ParseFile means the model must be re-validated before a
                 // spreadsheet can be built.
-                if (parser.ParseFile(doingGetDetails: false))
+                if (parser.ParseFile(false))
                 {
                     // needs revalidation
-                    returnProblems.Add(new Problem(Severity.Error, "General", "You need to re-validate the model."));
+                    returnProblems.Add(new Problem(Severity.RegularError, "General", "You need to re-validate the model."));
                     return returnProblems;
                 }
 
@@ -625,7 +623,7 @@ namespace ModelMaker
                 {
                     // failed in analyser before really even started
                     ExcelMaker.RemoveDuplicateReportNodes(diag);
-                    var problem = new global::Problem(Severity.Error, "General", "Does not appear to be a valid OpenBox file");
+                    var problem = new Problem(Severity.RegularError, "General", "Does not appear to be a valid OpenBox file");
                     return new List<IProblem> { problem };
                 }
 
@@ -641,7 +639,7 @@ namespace ModelMaker
                     if (UIGlobals.SuppressAlerts == false)
                     {
                         // check for embedded constants
-                        if (WaitForm.CancellationRequested) { WaitForm.CloseWaitForm(); returnProblems.Add(new Problem(Severity.Error, "General", "You pressed cancel")); return returnProblems; }
+                        if (WaitForm.CancellationRequested) { WaitForm.CloseWaitForm(); returnProblems.Add(new Problem(Severity.RegularError, "General", "You pressed cancel")); return returnProblems; }
                         WaitForm.SetProgressValueAndMessage(3, "Checking for embedded constants...");
 
                         // This check is skipped when alerts are suppressed.
@@ -655,7 +653,7 @@ namespace ModelMaker
                     }
                 }
 
-                if (WaitForm.CancellationRequested) { WaitForm.CloseWaitForm(); returnProblems.Add(new Problem(Severity.Error, "General", "You pressed cancel")); return returnProblems; }
+                if (WaitForm.CancellationRequested) { WaitForm.CloseWaitForm(); returnProblems.Add(new Problem(Severity.RegularError, "General", "You pressed cancel")); return returnProblems; }
                 WaitForm.SetProgressValueAndMessage(4, "Checking for problems with arrays...");
 
                 SourceModelVariables invalidSubscriptVariables = parser.InvalidSubscriptFormulas;
@@ -663,7 +661,7 @@ namespace ModelMaker
                 {
                     foreach (ISourceModelVariable var in invalidSubscriptVariables.Values)
                     {
-                        returnProblems.Add(new Problem(Severity.Error, var.Name, "Array formula is not valid"));
+                        returnProblems.Add(new Problem(Severity.RegularError, var.Name, "Array formula is not valid"));
                     }
                 }
 
@@ -674,14 +672,14 @@ namespace ModelMaker
                     return returnProblems;
                 }
 
-                if (WaitForm.CancellationRequested) { WaitForm.CloseWaitForm(); returnProblems.Add(new Problem(Severity.Error, "General", "You pressed cancel")); return returnProblems; }
+                if (WaitForm.CancellationRequested) { WaitForm.CloseWaitForm(); returnProblems.Add(new Problem(Severity.RegularError, "General", "You pressed cancel")); return returnProblems; }
                 WaitForm.SetProgressValueAndMessage(5, "Reading the results from the analyser...");
 
                 var dimensionsOk = myConverter.ReadFunctionsDimensionsOK(parser);
                 if (!dimensionsOk)
                 {
                     WaitForm.CloseWaitForm();
-                    returnProblems.Add(new Problem(Severity.Error, "General", "Could not read functions dimensions for model"));
+                    returnProblems.Add(new Problem(Severity.RegularError, "General", "Could not read functions dimensions for model"));
                     return returnProblems;
                 }
 
@@ -690,7 +688,7 @@ namespace ModelMaker
                 if (!UIGlobals.SuppressAlerts)
                 {
                     // check for constants on reports
-                    if (WaitForm.CancellationRequested) { WaitForm.CloseWaitForm(); returnProblems.Add(new Problem(Severity.Error, "General", "You pressed cancel")); return returnProblems; }
+                    if (WaitForm.CancellationRequested) { WaitForm.CloseWaitForm(); returnProblems.Add(new Problem(Severity.RegularError, "General", "You pressed cancel")); return returnProblems; }
                     WaitForm.SetProgressValueAndMessage(4, "Checking for constants on reports...");
                     var constantReportLines = getConstantReportLines(myConverter.FunctionTree);
                     if (constantReportLines.Any())
@@ -704,7 +702,7 @@ namespace ModelMaker
                 }
 
                 // now copy the contents to our file
-                if (WaitForm.CancellationRequested) { WaitForm.CloseWaitForm(); returnProblems.Add(new Problem(Severity.Error, "General", "You pressed cancel")); return returnProblems; }
+                if (WaitForm.CancellationRequested) { WaitForm.CloseWaitForm(); returnProblems.Add(new Problem(Severity.RegularError, "General", "You pressed cancel")); return returnProblems; }
                 WaitForm.SetProgressValueAndMessage(6, "Creating the spreadsheet...");
 
                 _latestResults = myConverter.GetResultsOnly(pOptions, diag, contentsPageHandler, ExcelMaker.GetHeaderNames(pOptions.TemplateBook, diag), parser.TimeCompressionFactorVariables);
@@ -724,39 +722,39 @@ namespace ModelMaker
                 Telemetry.SubmitLog("Displayed top left cells");
                 return returnProblems;
             }
-            catch (OpenboxSheetTooBigException ex)
+            catch (CalmetoSheetTooBigException ex)
             {
                 Messaging.ShowAlert(ex.Message, MsgBoxStyle.Critical);
-                returnProblems.Add(new Problem(Severity.Error, "General", ex.Message));
+                returnProblems.Add(new Problem(Severity.RegularError, "General", ex.Message));
                 return returnProblems;
             }
-            catch (OpenboxReportException ex)
+            catch (CalmetoReportException ex)
             {
-                returnProblems.Add(new Problem(Severity.Error, ex.LocationName, ex.Message));
+                returnProblems.Add(new Problem(Severity.RegularError, ex.LocationName, ex.Message));
                 Telemetry.ReportException(ex);
                 return returnProblems;
             }
-            catch (OpenboxFormulaException ex)
+            catch (CalmetoFormulaException ex)
             {
                 if (ex.ProblemVar is null)
                 {
                     Messaging.ShowAlert(ex.Message);
-                    returnProblems.Add(new Problem(Severity.Error, "unknown", ex.Message));
+                    returnProblems.Add(new Problem(Severity.RegularError, "unknown", ex.Message));
                     Telemetry.ReportException(ex);
                 }
                 else
                 {
                     Messaging.ShowAlert("There was a problem with '" + ex.ProblemVar.Name + "'. Its formula could not be processed." + "\r\n\r\n" + "The formula is '" + ex.ProblemVar.SourceFormula + "'");
-                    returnProblems.Add(new Problem(Severity.Error, ex.ProblemVar.Name, "Its formula " + ex.ProblemVar.SourceFormula + " could not be processed."));
+                    returnProblems.Add(new Problem(Severity.RegularError, ex.ProblemVar.Name, "Its formula " + ex.ProblemVar.SourceFormula + " could not be processed."));
                     Telemetry.ReportException(ex);
                 }
 
                 return returnProblems;
             }
-            catch (OpenboxTableException ex)
+            catch (CalmetoTableException ex)
             {
                 Messaging.ShowAlert(ex.Message);
-                returnProblems.Add(new Problem(Severity.Error, ex.Where.Name, ex.Message));
+                returnProblems.Add(new Problem(Severity.RegularError, ex.Where.Name, ex.Message));
                 return returnProblems;
             }
 
@@ -872,7 +870,7 @@ namespace ModelMaker
             workbookSet.GetLock();
             try
             {
-                Stream theStream = bookInvariantCulture.SaveToStream(FileFormat.XLSX);
+                Stream theStream = bookInvariantCulture.SaveToStream(FileFormat.OpenXMLWorkbook);
                 return workbookSet.Workbooks.OpenFromStream(theStream);
             }
             finally
@@ -978,7 +976,7 @@ namespace ModelMaker
                 return null; // some variables in tables aren't shown in the spreadsheet, so we don't want those
             }
 
-            if (axis == TimeAxis.AutoDetect)
+            if (axis == TimeAxis.Main)
             {
                 axis = fnOfInterest.MainAxis;
             }
@@ -1220,9 +1218,9 @@ namespace ModelMaker
             {
                 checkVar = nodeInCentreResults;
             }
-            else if (nodeInCentreResults.HasPrecedentsOtherThanTime && nodeInCentreResults.UsedFunctionsLocal.ContainsKey(new VariableNameAndType(varToHighlight.Name, false, TimeAxis.TimeNA)))
+            else if (nodeInCentreResults.HasPrecedentsOtherThanTime && nodeInCentreResults.UsedFunctionsLocal.ContainsKey(new VariableNameAndType(varToHighlight.Name, false, TimeAxis.None)))
             {
-                checkVar = nodeInCentreResults.UsedFunctionsLocal.Item(new VariableNameAndType(varToHighlight.Name, false, TimeAxis.TimeNA));
+                checkVar = nodeInCentreResults.UsedFunctionsLocal.Item(new VariableNameAndType(varToHighlight.Name, false, TimeAxis.None));
             }
             if (DisplayVariable(nodeInCentre))
             {
@@ -1278,7 +1276,7 @@ namespace ModelMaker
             {
                 try
                 {
-                    fnOfInterest = _latestResults.Item(new VariableNameAndType(varToDisplay.Name, false, TimeAxis.LongRun));
+                    fnOfInterest = _latestResults.Item(new VariableNameAndType(varToDisplay.Name, false, TimeAxis.Secondary));
                 }
                 catch (Exception ex1)
                 {
@@ -1315,7 +1313,7 @@ namespace ModelMaker
                 windowInfo.ScrollRow = currRow - 1;
             }
 
-            Range actionRng = fnOfInterest.GetWhereInExcel(null, axis: fnOfInterest.MainAxis);
+            Range actionRng = fnOfInterest.GetWhereInExcel(null, true, fnOfInterest.MainAxis);
             if (actionRng is null)
             {
                 return false;
@@ -1360,19 +1358,19 @@ namespace ModelMaker
             }
             else
             {
-                keyToUse = new VariableNameAndType(pVarToDisplay.Name, false, TimeAxis.LongRun);
+                keyToUse = new VariableNameAndType(pVarToDisplay.Name, false, TimeAxis.Secondary);
                 if (_latestResults.ContainsKey(keyToUse))
                 {
                     fnOfInterest = _latestResults.Item(keyToUse);
-                    findPrecedentsAxis = TimeAxis.LongRun;
+                    findPrecedentsAxis = TimeAxis.Secondary;
                 }
                 else // otherwise a TimeNA variable, or a redundant variable in the Openbox model that doesn't appear to have a block on the spreadsheet preview sheet
                 {
-                    keyToUse = new VariableNameAndType(pVarToDisplay.Name, false, TimeAxis.TimeNA);
+                    keyToUse = new VariableNameAndType(pVarToDisplay.Name, false, TimeAxis.None);
                     if (_latestResults.ContainsKey(keyToUse))
                     {
                         fnOfInterest = _latestResults.Item(keyToUse);
-                        findPrecedentsAxis = TimeAxis.TimeNA;
+                        findPrecedentsAxis = TimeAxis.None;
                     }
                     else
                     {

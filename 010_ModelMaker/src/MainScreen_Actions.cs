@@ -39,7 +39,7 @@ namespace ModelMaker
         {
             var timeNodes = getTimeNodes(Project);
             var timeNode = timeNodes[TimeAxis.Primary];
-            var sw = UndoManager.Instance.PushComposite("ShowTimeSettingsForm");
+            UndoManager.Instance.PushComposite("ShowTimeSettingsForm");
             // The two-axis form is used only when a secondary time node exists.
             if (timeNodes.ContainsKey(TimeAxis.Secondary))
             {
@@ -190,7 +190,7 @@ namespace ModelMaker
                 return null;
             }
 
-            var sw = UndoManager.Instance.PushComposite("ChangeToBalance");
+            UndoManager.Instance.PushComposite("ChangeToBalance");
             try
             {
                 // Works from the end of the list; each node is replaced by a new balance with the
@@ -281,7 +281,7 @@ namespace ModelMaker
                 Messaging.ShowAlert("You need to select the balances you want to change into flows.", Microsoft.VisualBasic.MsgBoxStyle.Exclamation);
                 return;
             }
-            var sw = UndoManager.Instance.PushComposite("ChangeToFlow");
+            UndoManager.Instance.PushComposite("ChangeToFlow");
 
             try
             {
@@ -403,7 +403,7 @@ namespace ModelMaker
             }
             try
             {
-                var sw = UndoManager.Instance.PushComposite("ChangeToFlag");
+                UndoManager.Instance.PushComposite("ChangeToFlag");
                 for (var i = validNodes.Count - 1; i >= 0; i += -1)
                 {
                     var tnode = validNodes[i];
@@ -473,7 +473,7 @@ namespace ModelMaker
             }
 
             var headers = selection.ToList();
-            var sw = UndoManager.Instance.PushComposite("ChangeToReportLine");
+            UndoManager.Instance.PushComposite("ChangeToReportLine");
             try
             {
                 for (var i = headers.Count - 1; i >= 0; i += -1)
@@ -540,7 +540,7 @@ namespace ModelMaker
                 return;
             }
 
-            var sw = UndoManager.Instance.PushComposite("ChangeToHeaderSubheader");
+            UndoManager.Instance.PushComposite("ChangeToHeaderSubheader");
             try
             {
                 for (var i = validNodes.Count - 1; i >= 0; i += -1)
@@ -627,7 +627,7 @@ namespace ModelMaker
                 return;
             }
 
-            var sw = UndoManager.Instance.PushComposite("AddTotal");
+            UndoManager.Instance.PushComposite("AddTotal");
             try
             {
                 // ToList forces the lazy Select so every item is processed.

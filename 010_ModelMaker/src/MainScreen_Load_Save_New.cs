@@ -234,7 +234,7 @@ namespace ModelMaker
             // original was.
             if (_lastCopy != null)
             {
-                var sw = UndoManager.Instance.PushComposite("Paste");
+                UndoManager.Instance.PushComposite("Paste");
                 _project.PasteSelection(_lastCopy);
 
                 var originals = _lastCopy.OriginalItems.OfType<INode>().ToList();
@@ -429,7 +429,7 @@ namespace ModelMaker
             {
                 return;
             }
-            var sw = UndoManager.Instance.PushComposite("ApplyDateUnits");
+            UndoManager.Instance.PushComposite("ApplyDateUnits");
             var u = new Unit("date");
 
             foreach (var node in selection.OfType<IEquationNode>())
@@ -447,7 +447,7 @@ namespace ModelMaker
             {
                 return;
             }
-            var sw = UndoManager.Instance.PushComposite("ApplyFactorUnits");
+            UndoManager.Instance.PushComposite("ApplyFactorUnits");
             var u = new Unit("factor");
 
             foreach (var node in selection.OfType<IEquationNode>())
@@ -465,7 +465,7 @@ namespace ModelMaker
             {
                 return;
             }
-            var sw = UndoManager.Instance.PushComposite("ApplyPercentUnits");
+            UndoManager.Instance.PushComposite("ApplyPercentUnits");
 
             var u = new Unit("%");
 
@@ -484,7 +484,7 @@ namespace ModelMaker
             {
                 return;
             }
-            var sw = UndoManager.Instance.PushComposite("ApplyStandardNumberFormat");
+            UndoManager.Instance.PushComposite("ApplyStandardNumberFormat");
 
             foreach (var node in selection.OfType<IEquationNode>())
             {
@@ -514,7 +514,7 @@ namespace ModelMaker
             var enclosingGroup = groupThatContainsAllNodes(selectedNodes);
             if (enclosingGroup != null)
             {
-                var sw = UndoManager.Instance.PushComposite("GroupSelectedNodesInNewSection");
+                UndoManager.Instance.PushComposite("GroupSelectedNodesInNewSection");
 
                 var newGroup = SchematicReportHandler.AddGroup(enclosingGroup, indexInGroup(enclosingGroup, selectedNodes));
                 foreach (var node in selectedNodes)
@@ -541,7 +541,7 @@ namespace ModelMaker
                     var selectedGroup = selectedNodes.FirstOrDefault() as IGroupNode;
                     if (selectedGroup != null)
                     {
-                        var sw = UndoManager.Instance.PushComposite("MakeNewSection");
+                        UndoManager.Instance.PushComposite("MakeNewSection");
 
                         var newGroup = SchematicReportHandler.AddGroup(selectedGroup);
                         Project.Selection.Clear();
@@ -658,7 +658,7 @@ namespace ModelMaker
         /// </summary>
         private static void MoveEqnNodesToInputs(IEnumerable<IEquationNode> nodeList, bool moveToInputSectionOfSameName)
         {
-            var sw = UndoManager.Instance.PushComposite("MoveEquationNodesToInputs");
+            UndoManager.Instance.PushComposite("MoveEquationNodesToInputs");
             if (nodeList != null && nodeList.Any())
             {
                 var diag = nodeList.First().Parent;
@@ -1165,7 +1165,7 @@ namespace ModelMaker
             if (ModelMakerOptions.Instance.TemplateBook == null)
             {
                 return new List<IProblem> {
-                    new Problem(Severity.Severe, "Template book",
+                    new Problem(Severity.CriticalError, "Template book",
                                 "The Excel template book is not valid, so " +
                                 "model validation cannot proceed. Please check the Options window.", null)
                 };
@@ -1177,10 +1177,10 @@ namespace ModelMaker
 
             ExcelMaker.RemoveDuplicateReportNodes(Project);
             _mostRecentValidation = new List<IProblem>();
-            var newValidation = validator.ValidateDiagram(Project, SchematicReportHandler, ModelMakerOptions.Instance, ModelMakerOptions.Instance.CalcSheetLayout == LayoutOption.ByReport, true, false, false);
+            var newValidation = validator.ValidateDiagram(Project, SchematicReportHandler, ModelMakerOptions.Instance, ModelMakerOptions.Instance.CalcSheetLayout == LayoutOption.OneSheet, true, false, false);
             _mostRecentValidation = newValidation;
 
-            if (newValidation == null || !newValidation.Any(p => p.Severity == Severity.Severe))
+            if (newValidation == null || !newValidation.Any(p => p.Severity == Severity.CriticalError))
             {
                 List<IProblem> viewResults;
                 var unused = ModelMakerOptions.Instance;
@@ -1198,7 +1198,7 @@ namespace ModelMaker
 
                 // The preview is shown only when the calculation produced results and none of its
                 // problems is Severe.
-                if (CalcBlockHandler.HasResults == false || (viewResults != null && viewResults.Any(p => p.Severity == Severity.Severe)))
+                if (CalcBlockHandler.HasResults == false || (viewResults != null && viewResults.Any(p => p.Severity == Severity.CriticalError)))
                 {
                     Messaging.ShowAlert("The model failed validation", MsgBoxStyle.Exclamation);
                 }

@@ -46,7 +46,7 @@ namespace ModelMaker
          return ShowAlert(UserChoices.UserText(msg, new string[] { fillIn }));
       }
 
-      public static MsgBoxResult ShowAlert(UserMessageType msg, string[] fillIn)
+      public static MsgBoxResult ShowAlert(UserMessageType msg, params string[] fillIn)
       {
          // Does not check SuppressAlerts, so this dialog appears even when other alerts are
          // silenced.
@@ -326,7 +326,7 @@ namespace ModelMaker
       /// <param name="validator">Optional function to check whether the user entered value is valid. Return a Boolean, True if valid.</param>
       /// <param name="project">Optional IProject, passed to the validator</param>
       /// <param name="errorMessage">The message to show to the user if their input was invalid</param>
-      internal static string ShowInput(string message, string defaultValue, Func<string, IProject, bool> validator, IProject project, string errorMessage)
+      internal static string ShowInput(string message, string defaultValue, Func<string, IProject, bool> validator = null, IProject project = null, string errorMessage = "")
       {
          // Get the user input one time. 
          string userInput = Interaction.InputBox(message, "Calmeto", defaultValue);

@@ -12,7 +12,6 @@ using UISupport;
 
 using IDialogWindow = UINext.IDialogWindow;
 using IWindowService = UINext.IWindowService;
-using MessageBox = UISupport.MessageBox;
 using WindowKinds = UINext.WindowKinds;
 using ImportComponentViewModel = UINext.ViewModels.ImportComponentViewModel;
 
@@ -150,7 +149,7 @@ namespace ModelMaker
 
             // The selection is copied into a fresh project, so stripping sum-of-above items and
             // report lines below does not touch the source diagram.
-            Selection selectionIfPasted = newProject.PasteSelection(selectionToCopy);
+            var selectionIfPasted = newProject.PasteSelection(selectionToCopy);
 
 
             if (selectionIfPasted != null)

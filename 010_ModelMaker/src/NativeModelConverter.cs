@@ -138,7 +138,7 @@ namespace ModelMaker
             // before the ContainsKey check further down.
             _ssBook = new SpreadsheetStructureAdder(FunctionTree, _myOptions, noOfPeriods,
                                                             timeVarNames, TimePeriods,
-                                                            FunctionTree.StandardTimeVariables(TimeAxis.Time1Axis)[StandardNameEnum.PeriodNum_MathsMenu], false, project.CasesInModel.Count, project.ScenariosInModel.Count);
+                                                            FunctionTree.StandardTimeVariables(TimeAxis.Primary)[StandardNameEnum.PeriodNumber], false, project.CasesInModel.Count, project.ScenariosInModel.Count);
             var mySheetCreator = new SheetCreator(_ssBook, _myOptions, _myGroups, myReports, TimePeriods);
             project.SingleFormulaInserter = _ssBook.SingleFormulaInserter(FunctionTree, project.Parser);
             Dashboards.DashboardHandler DBHandler = doDashboards(project);
@@ -166,10 +166,10 @@ namespace ModelMaker
             // These lookups index timeVarNames before the ContainsKey check below, so a missing
             // period number throws here instead of reaching that alert.
             ISourceModelVariable dummyHistoric = _ssBook.OptimisationBlockHandler(_myGroups).HasHistorics
-                ? (ISourceModelVariable)dummyCopyPasteVar(timeVarNames[StandardNameEnum.PeriodNum_MathsMenu], "Historic") : null;
+                ? (ISourceModelVariable)dummyCopyPasteVar(timeVarNames[StandardNameEnum.PeriodNumber], "Historic") : null;
             ISourceModelVariable dummyMain = _ssBook.OptimisationBlockHandler(_myGroups).HasNonHistorics
-                ? (ISourceModelVariable)dummyCopyPasteVar(timeVarNames[StandardNameEnum.PeriodNum_MathsMenu], "Main") : null;
-            if (!timeVarNames.ContainsKey(StandardNameEnum.PeriodNum_MathsMenu))
+                ? (ISourceModelVariable)dummyCopyPasteVar(timeVarNames[StandardNameEnum.PeriodNumber], "Main") : null;
+            if (!timeVarNames.ContainsKey(StandardNameEnum.PeriodNumber))
             {
                 Messaging.ShowAlert("The model does not have a period number variable. Please add one and try again.");
                 Telemetry.SubmitIssue("Could not find the period number", null);
@@ -177,7 +177,7 @@ namespace ModelMaker
             }
             // Formula insertion needs the header variables, report sheets and dummy copy-paste
             // variables above to be ready.
-            formulaInserter.InsertFormulas(FunctionTree, _ssBook, LatestReportSheets, contentsPageHandler, TimePeriods[TimeAxis.Time1Axis], dummyMain, dummyHistoric, (scenarioSelectorName) => AddNewConstantInput(timeVarNames[StandardNameEnum.PeriodNum_MathsMenu], scenarioSelectorName), _myOptions, timeCompressionVars, _myGroups, noOfPeriods, new TitleAdder(ModelMakerOptions.Instance), hasTimeline);
+            formulaInserter.InsertFormulas(FunctionTree, _ssBook, LatestReportSheets, contentsPageHandler, TimePeriods[TimeAxis.Primary], dummyMain, dummyHistoric, (scenarioSelectorName) => AddNewConstantInput(timeVarNames[StandardNameEnum.PeriodNumber], scenarioSelectorName), _myOptions, timeCompressionVars, _myGroups, noOfPeriods, new TitleAdder(ModelMakerOptions.Instance), hasTimeline);
             _ssBook.AddPointersInHeader(_primaryHeaderVars, _secondaryHeaderVars, _reportHeaderVars, allInputsConstant(project));
             if (options.HideGridlines)
                 _ssBook.HideGridlines();
@@ -246,7 +246,7 @@ namespace ModelMaker
             // values out of them.
             if (ModelMakerOptions.ShowPlaceholdersInPlace)
                 foreach (WorksheetExtended sheet in _ssBook.Worksheets())
-                    if (sheet.Type == MMSheetType.TimelineVariableInput)
+                    if (sheet.Type == MMSheetType.InputSheet)
                         sheet.ClearPlaceholderRows();
         }
 
@@ -277,7 +277,7 @@ namespace ModelMaker
             var myCases = model.CasesInModel;
             var myScenarios = model.ScenariosInModel;
             // Scenario names are only written in the ScenarioCaseCombos layout.
-            if (myOptions.InputSheetLayout != LayoutOption.ScenarioCaseCombos)
+            if (myOptions.InputSheetLayout != LayoutOption.OneSheetForConstantsOneForSeries)
                 return;
             // When the project has no cases or scenarios, they are read back from the workbook
             // instead of being written into it.
@@ -326,7 +326,7 @@ namespace ModelMaker
                 myDashboard.functionTree = FunctionTree;
                 // Called for its effect of placing the dashboard's minimum index-label variable in
                 // the workbook. The returned range is not used.
-                FunctionTree.StandardTimeVariables(TimeAxis.Time1Axis)[StandardNameEnum.IndexLabelMin_Dashboard].GetWhereInExcel(null, false, TimeAxis.Time1Axis);
+                FunctionTree.StandardTimeVariables(TimeAxis.Primary)[StandardNameEnum.PeriodNumber].GetWhereInExcel(null, false, TimeAxis.Primary);
             }
             return myDashboard;
         }
@@ -353,16 +353,16 @@ namespace ModelMaker
             var headerVar1List = primaryHeaderVars.ToList();
             var timeVarNames = FunctionTree.StandardTimeVariableNames();
             // Start with unmodified (no compression) header
-            allHeaderSets.Add(new TimeCompressionFactorPair(TimePeriods[TimeAxis.Time1Axis], TimePeriods[TimeAxis.Time1Axis], true, timeVarNames), headerVar1List);
-            var fromPeriod = TimePeriods[TimeAxis.Time1Axis];
+            allHeaderSets.Add(new TimeCompressionFactorPair(TimePeriods[TimeAxis.Primary], TimePeriods[TimeAxis.Primary], true, timeVarNames), headerVar1List);
+            var fromPeriod = TimePeriods[TimeAxis.Primary];
             // Go through all reports and compile a dictionary of the headers we need to sum across metrics if there is time compression
             foreach (WorksheetExtended tSheet in worksheets)
             {
                 // Only report sheets more compressed than the Time1 axis need their own summed
                 // header variables.
-                if (tSheet.Type == MMSheetType.OutputReport && tSheet.TimeCompressionForReports(fromPeriod).IsMoreCompressedThan(fromPeriod))
+                if (tSheet.Type == MMSheetType.ResultsSheet && tSheet.TimeCompressionForReports(fromPeriod).IsMoreCompressedThan(fromPeriod))
                 {
-                    var myCompression = new TimeCompressionFactorPair(TimePeriods[TimeAxis.Time1Axis], tSheet.TimeCompressionForReports(fromPeriod), true, timeVarNames);
+                    var myCompression = new TimeCompressionFactorPair(TimePeriods[TimeAxis.Primary], tSheet.TimeCompressionForReports(fromPeriod), true, timeVarNames);
                     // Report sheets with the same compression share one generated header set.
                     if (!allHeaderSets.ContainsKey(myCompression))
                     {
@@ -524,7 +524,7 @@ namespace ModelMaker
                 xlFormatter.AddCellComments(phase1.CommentTable, false);
                 xlFormatter.ColourSecondaryAxisSheetsDarkGrey(phase1.SheetsToColourDarkGrey);
                 // add documentation
-                xlFormatter.AddInfo(_myOptions.TemplateBook, diag.FilePath, ModelMakerOptions.CalmeToVersion);
+                xlFormatter.AddInfo(_myOptions.TemplateBook, diag.FilePath, ModelMakerOptions.OpenBoxVersion);
                 if (WaitForm.CancellationRequested)
                     return null;
                 WaitForm.SetProgressValueAndMessage(13, "Almost there, recalculating and applying password if needed...");
@@ -624,7 +624,7 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
                 return failPhase1("cancelled");
             WaitForm.SetProgressValueAndMessage(1, "Creating the workbook...");
-            var periodNumberVar = FunctionTree.StandardTimeVariables(TimeAxis.Time1Axis)[StandardNameEnum.PeriodNum_MathsMenu];
+            var periodNumberVar = FunctionTree.StandardTimeVariables(TimeAxis.Primary)[StandardNameEnum.PeriodNumber];
             _ssBook = new SpreadsheetStructureAdder(FunctionTree, _myOptions, noOfPeriods,
                                                             FunctionTree.StandardTimeVariableNames(), TimePeriods,
                                                             periodNumberVar, true, diag.CasesInModel.Count, diag.ScenariosInModel.Count);
@@ -723,7 +723,7 @@ namespace ModelMaker
                 WaitForm.SetProgressValueAndMessage(9, "Adding PowerBI sheet...");
                 try
                 {
-                    PBIsheet = ExcelMaker.AddPowerBiWorksheet(_ssBook.Workbook, FunctionTree, options, false, rep, TimePeriods[TimeAxis.Time1Axis].NumberOfPeriods, powerBiDateFormat, modelPeriodsToExportToPowerBI(ModelMakerOptions.IncludeAllTimelinesOnPowerBI, TimePeriods));
+                    PBIsheet = ExcelMaker.AddPowerBiWorksheet(_ssBook.Workbook, FunctionTree, options, false, rep, TimePeriods[TimeAxis.Primary].NumberOfPeriods, powerBiDateFormat, modelPeriodsToExportToPowerBI(ModelMakerOptions.IncludeAllTimelinesOnPowerBI, TimePeriods));
                 }
                 catch (CalmetoSheetTooBigException ex)
                 {
@@ -959,7 +959,7 @@ namespace ModelMaker
                         xlFormatter.MarkSheetAsPowerBISheetType(pbiSheetExcel.UsedRange);
                         // Only the tabular PowerBI format is turned into an Excel table with this
                         // fixed table name.
-                        if (ModelMakerOptions.PowerBIFormatChosen == PowerBIFormat.Tabular)
+                        if (ModelMakerOptions.PowerBIFormatChosen == PowerBIFormat.StandardTable)
                             xlFormatter.FormatRangeAsTable(pbiSheetExcel.UsedRange, "tbl_PowerBiSourceTable", "TableStyleLight9");
                     }
                 }
@@ -984,7 +984,7 @@ namespace ModelMaker
                 if (ModelMakerOptions.ShowPlaceholdersInPlace)
                 {
                     foreach (WorksheetExtended ws in _ssBook.Worksheets())
-                        if (ws.Type == MMSheetType.TimelineVariableInput)
+                        if (ws.Type == MMSheetType.InputSheet)
                             ws.ClearPlaceholderRows();
                 }
             }
@@ -1066,7 +1066,7 @@ namespace ModelMaker
             var myInserter = new FormulaInserter(_myGroups, _myOptions, TimePeriods);
             // The period-number node is fetched for edit. Its name is passed to new scenario
             // inputs.
-            var periodNumberNode = diag.FindStandardNode(StandardNameEnum.PeriodNum_MathsMenu, forEdit: true);
+            var periodNumberNode = diag.FindStandardNode(StandardNameEnum.PeriodNumber, updateIfNeeded: true);
             if (periodNumberNode is null)
             {
                 WaitForm.CloseWaitForm();
@@ -1076,11 +1076,11 @@ namespace ModelMaker
 
             var timeVarNames = FunctionTree.StandardTimeVariableNames();
             ISourceModelVariable dummyHistoric = _ssBook.OptimisationBlockHandler(_myGroups).HasHistorics
-                ? (ISourceModelVariable)dummyCopyPasteVar(timeVarNames[StandardNameEnum.PeriodNum_MathsMenu], "Historic") : null;
+                ? (ISourceModelVariable)dummyCopyPasteVar(timeVarNames[StandardNameEnum.PeriodNumber], "Historic") : null;
             ISourceModelVariable dummyMain = _ssBook.OptimisationBlockHandler(_myGroups).HasNonHistorics
-                ? (ISourceModelVariable)dummyCopyPasteVar(timeVarNames[StandardNameEnum.PeriodNum_MathsMenu], "Main") : null;
+                ? (ISourceModelVariable)dummyCopyPasteVar(timeVarNames[StandardNameEnum.PeriodNumber], "Main") : null;
             bool hasTimeline = SourceVariablesHelper.ReviewModelForTimeline(FunctionTree);
-            myInserter.InsertFormulas(FunctionTree, _ssBook, LatestReportSheets, contentsPageHandler, TimePeriods[TimeAxis.Time1Axis], dummyMain, dummyHistoric, (scenarioInputSelector) => AddNewConstantInput(periodNumberNode.Name, scenarioInputSelector), _myOptions, timeCompressionVars, _myGroups, noOfPeriods, new TitleAdder(ModelMakerOptions.Instance), hasTimeline);
+            myInserter.InsertFormulas(FunctionTree, _ssBook, LatestReportSheets, contentsPageHandler, TimePeriods[TimeAxis.Primary], dummyMain, dummyHistoric, (scenarioInputSelector) => AddNewConstantInput(periodNumberNode.Name, scenarioInputSelector), _myOptions, timeCompressionVars, _myGroups, noOfPeriods, new TitleAdder(ModelMakerOptions.Instance), hasTimeline);
             return myInserter;
         }
 
@@ -1266,7 +1266,7 @@ namespace ModelMaker
             {
                 // Matches by exact name on the Time1 axis and takes the first match. Names with no
                 // match are skipped without notice.
-                var matchingVars = FunctionTree.Values.Where(x => x.MainAxis == TimeAxis.Time1Axis && (x.Name ?? "") == (tHeaderName ?? ""));
+                var matchingVars = FunctionTree.Values.Where(x => x.MainAxis == TimeAxis.Primary && (x.Name ?? "") == (tHeaderName ?? ""));
                 if (matchingVars.Any())
                     _primaryHeaderVars.Add(matchingVars.First());
             }
@@ -1277,7 +1277,7 @@ namespace ModelMaker
                 _secondaryHeaderVars = new List<ISourceModelVariable>();
                 foreach (var tHeaderName in headersList)
                 {
-                    var matchingVars = FunctionTree.Values.Where(x => x.Group.IsHeadersGroup && x.MainAxis == TimeAxis.Time2Axis && (x.Name ?? "") == (tHeaderName ?? ""));
+                    var matchingVars = FunctionTree.Values.Where(x => x.Group.IsHeadersGroup && x.MainAxis == TimeAxis.Secondary && (x.Name ?? "") == (tHeaderName ?? ""));
                     if (matchingVars.Any())
                         _secondaryHeaderVars.Add(matchingVars.First());
                 }
@@ -1343,7 +1343,7 @@ namespace ModelMaker
 
             // The source is embedded only for the SpreadsheetML format. With any other format the
             // workbook stays open.
-            if (_myOptions.SourceModelFormat != SourceModelFormat.OpenOfficeXMLSpreadSheetML)
+            if (_myOptions.SourceModelFormat != SourceModelFormat.InsightMaker)
                 return;
             insertNamedRangeRefsIntoSource(sourceModel, fnTree);
             _ssBook.Save();
@@ -1356,7 +1356,7 @@ namespace ModelMaker
             // replaces the original when the names differ.
             sourceModelStorer.RawNativeSourceModelDefn = OBZLoadSave.ToJson(sourceModel, null);
             sourceModelStorer.OptionInfo = _myOptions;
-            int numSheetsWithoutRegister6 = sourceModelStorer.WriteToCustomXML(new FilePointer(newExcelFileName));
+            sourceModelStorer.WriteToCustomXML(new FilePointer(newExcelFileName));
             if (excelFileName != newExcelFileName)
             {
                 XLSOpener.ReplaceOrigFileWithOther(excelFileName, newExcelFileName);
@@ -1367,7 +1367,7 @@ namespace ModelMaker
         {
             foreach (var var in fnTree.Values)
             {
-                var eqn = sourceModel.FindEqnNodeByName(var.Name, forEdit: false);
+                var eqn = sourceModel.FindEqnNodeByName(var.Name);
                 if (eqn is object)
                 {
                     var allElements = var.ElementCombinations();
@@ -1396,9 +1396,9 @@ namespace ModelMaker
 
         private void shrinkBlankRows(double rowHeight)
         {
-            foreach (var sheetToProcess in _ssBook.Worksheets())
+            foreach (WorksheetExtended sheetToProcess in _ssBook.Worksheets())
             {
-                if (sheetToProcess.Type != MMSheetType.NavigationPage)
+                if (sheetToProcess.Type != MMSheetType.CoverSheet)
                     shrinkBlankRows(sheetToProcess, rowHeight);
             }
         }
@@ -1484,7 +1484,7 @@ namespace ModelMaker
                     // If no shared anchored form exists, a row is inserted at the mismatching
                     // cell. The scan then restarts from the row below it, with that cell as the
                     // new top.
-                    _ssBook.Worksheets().get_ItemExtended(nextBlankCell.Worksheet.Name).InsertRow(nextBlankCell.Row, 1, FunctionTree, null, true, true);
+                    _ssBook.Worksheets()[nextBlankCell.Worksheet.Name].InsertRow(nextBlankCell.Row, 1, FunctionTree, null, true, true);
                     nextBlankCell = nextBlankCell.Offset(1, 0);
                     // Ends the loop by recursing. The result combines earlier changes with those
                     // found further down.

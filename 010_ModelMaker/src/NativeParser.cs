@@ -108,7 +108,7 @@ namespace ModelMaker
             ISourceModelVariable periodPerMonthAlt;
             var timeLineInputs = mmFunctionTree.StandardTimeVariables(TimeAxis.Primary);
             var periodNumberName = mmFunctionTree.StandardTimeVariableName(StandardNameEnum.PeriodNumber);
-            startDateVariable = timeLineInputs[StandardNameEnum.Start];
+            startDateVariable = timeLineInputs[StandardNameEnum.StartDate];
             // Start dates are stored as whole OLE Automation day numbers, with the time of day cut
             // off.
             startDateVariable.SourceFormula = ((int)primaryTime.StartDate.ToOADate()).ToString();
@@ -118,15 +118,15 @@ namespace ModelMaker
                 startDateAlt = CompressedVariableHandler.Copy(startDateVariable, ((int)secondaryTime.StartDate.ToOADate()).ToString(), periodNumberName);
                 startDateAlt.MainAxis = TimeAxis.Secondary;
                 startDateAlt.StandardNumberFormatToApply = startDateVariable.StandardNumberFormatToApply;
-                startDateAlt.StandardName = StandardNameEnum.Start;
+                startDateAlt.StandardName = StandardNameEnum.StartDate;
                 startDateAlt.SetConstantInput(true);
                 mmFunctionTree.Add(new VariableNameAndType(startDateVariable.Name, false, TimeAxis.Secondary), startDateAlt);
                 startDateAlt.PrimaryEquivalent = startDateVariable;
             }
-            if (!timeLineInputs.ContainsKey(StandardNameEnum.TimeStepMonths))
+            if (!timeLineInputs.ContainsKey(StandardNameEnum.MonthsPerPeriod))
                 return;
 
-            periodPerMonthVariable = timeLineInputs[StandardNameEnum.TimeStepMonths];
+            periodPerMonthVariable = timeLineInputs[StandardNameEnum.MonthsPerPeriod];
             if (!hybridTimeline)
             {
                 int mpp = primaryTime.MonthsPerPeriod;
@@ -141,7 +141,7 @@ namespace ModelMaker
             {
                 periodPerMonthAlt = CompressedVariableHandler.Copy(periodPerMonthVariable, secondaryTime.MonthsPerPeriod.ToString(System.Globalization.CultureInfo.InvariantCulture), periodNumberName);
                 periodPerMonthAlt.MainAxis = TimeAxis.Secondary;
-                periodPerMonthAlt.StandardName = StandardNameEnum.TimeStepMonths;
+                periodPerMonthAlt.StandardName = StandardNameEnum.MonthsPerPeriod;
                 periodPerMonthAlt.SetConstantInput(true);
                 try
                 {
@@ -191,15 +191,15 @@ namespace ModelMaker
 
 			ISourceModelVariable timeStepVariable = null;
 			Dictionary<StandardNameEnum, ISourceModelVariable> timeLineInputs = _mmFunctionTree.StandardTimeVariables(TimeAxis.Primary);
-			if (timeLineInputs.ContainsKey(StandardNameEnum.FinancialYearEnd))
+			if (timeLineInputs.ContainsKey(StandardNameEnum.FinancialYearFunction))
 			{
-				timeStepVariable = timeLineInputs[StandardNameEnum.FinancialYearEnd];
+				timeStepVariable = timeLineInputs[StandardNameEnum.FinancialYearFunction];
 			}
 
             KeyValuePair<VariableNameAndType, ISourceModelVariable> timeStepPair;
 			if (timeStepVariable is null)
 			{
-				timeStepPair = new KeyValuePair<VariableNameAndType, ISourceModelVariable>(new VariableNameAndType(StandardNodeNames.StandardNameForNode(StandardNameEnum.FinancialYearEnd), false, TimeAxis.Primary), null);
+				timeStepPair = new KeyValuePair<VariableNameAndType, ISourceModelVariable>(new VariableNameAndType(StandardNodeNames.StandardNameForNode(StandardNameEnum.FinancialYearFunction), false, TimeAxis.Primary), null);
             }
 			else
 			{
@@ -214,7 +214,7 @@ namespace ModelMaker
 			foreach (MMGroup tGroup in _groupList)
 			{
 				if (_groupList.Where(x => (x.FullyQualifiedName ?? "") == (tGroup.FullyQualifiedName ?? "")).Count() > 1)
-					_errorsToReport.Add(new Problem(Severity.Error, tGroup.FullyQualifiedName, "Cannot have two groups with the same name at the same level"));
+					_errorsToReport.Add(new Problem(Severity.RegularError, tGroup.FullyQualifiedName, "Cannot have two groups with the same name at the same level"));
 			}
 
             // Decides per primary equivalent whether to replace its formula with a compression
@@ -369,8 +369,8 @@ namespace ModelMaker
             // their secondary copies and links them by hand.
             return newVariable.Value.CreatePrimaryEquivalent &&
                     newVariable.Key.Axis != TimeAxis.Primary && 
-                    (newVariable.Value.StandardName != StandardNameEnum.Start &&
-                     newVariable.Value.StandardName != StandardNameEnum.TimeStepMonths);
+                    (newVariable.Value.StandardName != StandardNameEnum.StartDate &&
+                     newVariable.Value.StandardName != StandardNameEnum.MonthsPerPeriod);
         }
         
         private Dictionary<TimeCompressionFactorPair, ISourceModelVariable> getTimeCompressionFactorCombinations(SourceModelVariables pFunctionTree, Dictionary<TimeAxis, TimePeriod> pTimePeriods, ICollection<IReport> reports, MMGroup destGroup, KeyValuePair<VariableNameAndType, ISourceModelVariable> financialYearEndInput)
@@ -472,14 +472,14 @@ namespace ModelMaker
             return outputMap;
         }
 		private static KeyValuePair<VariableNameAndType, ISourceModelVariable> monthsSinceStartVariable(SourceModelVariables pFunctionTree, MMGroup destGroup) {
-			var reportPeriodNameStart = pFunctionTree.StandardTimeVariableNames()[StandardNameEnum.Start]; // not an input
-			var reportPeriodNameEnd = pFunctionTree.StandardTimeVariableNames()[StandardNameEnum.End]; // not an input
+			var reportPeriodNameStart = pFunctionTree.StandardTimeVariableNames()[StandardNameEnum.ModelPeriodStart]; // not an input
+			var reportPeriodNameEnd = pFunctionTree.StandardTimeVariableNames()[StandardNameEnum.ModelPeriodEnd]; // not an input
 			var periodNumberName = pFunctionTree.StandardTimeVariableNames()[StandardNameEnum.PeriodNumber];
 			// Month count between the start and end time variables, rounded to a whole number: a
 			// year fraction of 0.5 gives ROUND(6,0) = 6.
 			string _updateFormula = "ROUND( YEARFRAC([" + reportPeriodNameStart + "],[" + reportPeriodNameEnd + "]) * 12, 0)";
 			
-			var nv  = new NativeVariable("Months since report start", new Unit("months"), _updateFormula, Parser.ParserCached.ParserTreeFor(_updateFormula), destGroup, null, false, false, false, false, false, null, null, false, StandardNameEnum.NotStandard, periodNumberName, null, "", null);
+			var nv  = new NativeVariable("Months since report start", new Unit("months"), _updateFormula, Parser.ParserCached.ParserTreeFor(_updateFormula), destGroup, null, false, false, false, false, false, null, null, false, StandardNameEnum.None, periodNumberName, null, "", null);
             nv.DoNotCheck = true;
 			nv.CreatePrimaryEquivalent = false;
 			nv.MainAxis = TimeAxis.Primary;
@@ -496,7 +496,7 @@ namespace ModelMaker
 			// timeline; the first two are returned to the caller.
 			var pairEqn = new TimeCompressionFactorPair(tFromVar.Key, tToVar.Key, false, pFunctionTree.StandardTimeVariableNames());
             string updateFormula = pairEqn.TimeCompressionFormula();
-            NativeVariable nv = new NativeVariable(pairEqn.Description, new Unit("counter"), updateFormula, Parser.ParserCached.ParserTreeFor(updateFormula), destGroup, null, false, false, false, false, false, null, null, false, StandardNameEnum.NotStandard, periodNumberName, null, "", null);
+            NativeVariable nv = new NativeVariable(pairEqn.Description, new Unit("counter"), updateFormula, Parser.ParserCached.ParserTreeFor(updateFormula), destGroup, null, false, false, false, false, false, null, null, false, StandardNameEnum.None, periodNumberName, null, "", null);
             nv.DoNotCheck = true;
 			nv.CreatePrimaryEquivalent = false;
 			nv.MainAxis = tFromVar.Value;
@@ -515,7 +515,7 @@ namespace ModelMaker
 			// The half-period formula refers to the full factor by its description, so the full
 			// factor must be created first.
 			updateFormula = halfMOD.TimeCompressionFormula(monthsSinceFirstReportDate, pairEqn.Description);
-            nv = new NativeVariable(halfMOD.Description, new Unit("counter"), updateFormula, Parser.ParserCached.ParserTreeFor(updateFormula), destGroup, null, false, false, false, false, true, null, null, false, StandardNameEnum.NotStandard, periodNumberName, null, "", null);
+            nv = new NativeVariable(halfMOD.Description, new Unit("counter"), updateFormula, Parser.ParserCached.ParserTreeFor(updateFormula), destGroup, null, false, false, false, false, true, null, null, false, StandardNameEnum.None, periodNumberName, null, "", null);
             nv.DoNotCheck = true;
 			nv.CreatePrimaryEquivalent = false;
 			nv.MainAxis = tFromVar.Value;
@@ -528,7 +528,7 @@ namespace ModelMaker
             }
 
             var firstDateFormula = pairEqn.FirstDateTimeLineFormula();
-            nv = new NativeVariable(pairEqn.FirstDateTimeLineFormulaName, new Unit("date"), firstDateFormula, Parser.ParserCached.ParserTreeFor(firstDateFormula), destGroup, null, false, false, false, false, false, null, null, false, StandardNameEnum.NotStandard, periodNumberName, null, "", null);
+            nv = new NativeVariable(pairEqn.FirstDateTimeLineFormulaName, new Unit("date"), firstDateFormula, Parser.ParserCached.ParserTreeFor(firstDateFormula), destGroup, null, false, false, false, false, false, null, null, false, StandardNameEnum.None, periodNumberName, null, "", null);
             nv.DoNotCheck = true;
             nv.CreatePrimaryEquivalent = false;
             nv.MainAxis = tFromVar.Value;
@@ -591,10 +591,10 @@ namespace ModelMaker
 				MMGroup group;
                 switch (topLevelGroup.SheetXAxis)
                 {
-                    case SheetXAxisType.ElementsAcrossSheet:
+                    case SheetXAxisType.Table:
                         group = new MMGroup(topLevelGroup.Name, topLevelGroup.DisplayName, topLevelGroup.DimensionsAcross, topLevelGroup.TabOrHeaderColour, repeatForDimensions(ModelMakerOptions.Instance.CalcSheetLayout, topLevelGroup.OneSheetPerElem), topLevelGroup.CollapsedByDefault);
                         break;
-                    case SheetXAxisType.NormalTimeStepsAcross:
+                    case SheetXAxisType.Time:
                         group = new MMGroup(topLevelGroup.Name, topLevelGroup.DisplayName, groupAxis(hybridTimeline, topLevelGroup.TimeAxis), topLevelGroup.TabOrHeaderColour, ModelMakerOptions.DuplicateTimeSheets && topLevelGroup.IsTimeAndFlagsGroup, topLevelGroup.IsInputsGroup, topLevelGroup.IsUnallocatedGroup, repeatForDimensions(ModelMakerOptions.Instance.CalcSheetLayout, topLevelGroup.OneSheetPerElem), topLevelGroup.CollapsedByDefault);
                         break;
                     default:
@@ -677,7 +677,7 @@ namespace ModelMaker
 
 		private MMDimensions repeatForDimensions(LayoutOption calcSheetLayout, MMDimensions dimensionsToRepeatFor)
 		{
-			if (calcSheetLayout == LayoutOption.Normal)
+			if (calcSheetLayout == LayoutOption.OneSheet)
 				return null;
 			return dimensionsToRepeatFor;
 		}
@@ -1045,7 +1045,7 @@ namespace ModelMaker
                     var unnegatedName = ReportBase.GetUnnegatedName(reportLine.Name);
                     // Report lines may name negated variables; the unnegated name must exist on
                     // the primary axis, or parsing stops with an exception.
-                    if (!_mmFunctionTree.ContainsKey(new VariableNameAndType(unnegatedName, true)))
+                    if (!_mmFunctionTree.ContainsKey(new VariableNameAndType(unnegatedName, true, TimeAxis.None)))
                     {
                         ISourceModelVariable equivalentVariable = _mmFunctionTree.ItemByName(unnegatedName, TimeAxis.Primary);
                         if (equivalentVariable is null)
@@ -1154,13 +1154,13 @@ namespace ModelMaker
 			ParseTree priExpressionTree = parseTree(newFormula);
 			if (priExpressionTree is null)
 			{
-				_errorsToReport.Add(new Problem(Severity.Error, thisStock, "Could not interpret the formula: '" + newFormula + "'", "syntax"));
+				_errorsToReport.Add(new Problem(Severity.RegularError, thisStock, "Could not interpret the formula: '" + newFormula + "'", "syntax"));
 			}
 
 			ParseTree opEquationExpressionTree = parseTree(thisStock.OpeningEquation);
 			if (opEquationExpressionTree is null)
 			{
-				_errorsToReport.Add(new Problem(Severity.Error, thisStock, "Could not find the initial value for this balance", "syntax"));
+				_errorsToReport.Add(new Problem(Severity.RegularError, thisStock, "Could not find the initial value for this balance", "syntax"));
 			}
 
             bool newIsSumOfAbove;
@@ -1170,7 +1170,7 @@ namespace ModelMaker
                 newIsSumOfAbove = false;
             else
                 newIsSumOfAbove = thisStock.IsSumOfAbove;
-			var newStock = new NativeVariable(newName, thisStock.Units, newFormula, priExpressionTree, elemGroup, opEquationExpressionTree, thisStock.SwitchSignForReport, newIsSumOfAbove, false, thisStock.HasDependents, true, thisStock.RowTotalDependent?.Name, thisStock.ScenarioSelectorDependent?.Name, false, StandardNameEnum.NotStandard, thisStock.periodNumberName, thisStock.Parent.Dimensions, thisStock.CustomNamedRange, null); 
+			var newStock = new NativeVariable(newName, thisStock.Units, newFormula, priExpressionTree, elemGroup, opEquationExpressionTree, thisStock.SwitchSignForReport, newIsSumOfAbove, false, thisStock.HasDependents, true, thisStock.RowTotalDependent?.Name, thisStock.ScenarioSelectorDependent?.Name, false, StandardNameEnum.None, thisStock.periodNumberName, thisStock.Parent.Dimensions, thisStock.CustomNamedRange, null); 
 			newStock.Comment = thisStock.Comment;
 			newStock.CreatePrimaryEquivalent = thisStock.NeedsPrimaryEquivalent;
             newStock.PivotTableLink = thisStock.PivotTableLink;
@@ -1247,7 +1247,7 @@ namespace ModelMaker
 
 			if (priExpressionTree is null)
 			{
-				_errorsToReport.Add(new Problem(Severity.Error, thisVar, "Could not interpret the formula: " + formulaText + "'", "syntax"));
+				_errorsToReport.Add(new Problem(Severity.RegularError, thisVar, "Could not interpret the formula: " + formulaText + "'", "syntax"));
 			}
 
 			TimeAxis axis = elemGroup.TimeAxis;
@@ -1341,14 +1341,14 @@ namespace ModelMaker
             }
             else 
             {
-                if (thisVar.Units != null && thisVar.Units.DefaultNumberFormat == NamedNumberFormat.Percentage)
+                if (thisVar.Units != null && thisVar.Units.DefaultNumberFormat == NamedNumberFormat.Percent)
                 {
                     newVariable.NumberFormatOverride = thisVar.Units.NumberFormatOverride;
                 }
             }
 
             if (thisVar.Units is null)
-                newVariable.StandardNumberFormatToApply = NamedNumberFormat.Numbers;
+                newVariable.StandardNumberFormatToApply = NamedNumberFormat.DefaultFormat;
             else
                 newVariable.StandardNumberFormatToApply = thisVar.Units.DefaultNumberFormat;
         }
@@ -1378,7 +1378,7 @@ namespace ModelMaker
         {
             get
             {
-                return _errorsToReport.Any(p => p.Severity == Severity.Error);
+                return _errorsToReport.Any(p => p.Severity == Severity.RegularError);
             }
         }
 

@@ -473,7 +473,7 @@ internal class NativeTranslator : SourceTranslator
     private bool containsVariableOrFunction(ParseNode rootnode)
     {
         TokenType myType = rootnode.Token.Type;
-        if (myType == TokenType.Function || myType == TokenType.Variable)
+        if (myType == TokenType.FN || myType == TokenType.VARIABLE)
         {
             return true;
         }
@@ -584,7 +584,7 @@ internal class NativeTranslator : SourceTranslator
 
     private bool startsWithFn(ParseNode parsedSource, string fn)
     {
-        if (parsedSource.Token.Type == TokenType.Function)
+        if (parsedSource.Token.Type == TokenType.FN)
         {
             // Only the leftmost chain of child nodes is followed, so a function that appears after
             // the first operand is not seen.
@@ -603,12 +603,12 @@ internal class NativeTranslator : SourceTranslator
     {
         switch (baseNode.Token.Type)
         {
-            case TokenType.Multiply:
-            case TokenType.Percent:
-            case TokenType.Divide:
+            case TokenType.ASTERISK:
+            case TokenType.PERCENT:
+            case TokenType.SLASH:
                 return true;
-            case TokenType.Minus:
-            case TokenType.Plus:
+            case TokenType.MINUS:
+            case TokenType.PLUS:
                 // A plus or minus is passed over only at the root, so "-5" stays a plain value;
                 // further down the tree the check for that node returns false.
                 if (ignoreLeadingPlusOrMinus)
@@ -636,7 +636,7 @@ internal class NativeTranslator : SourceTranslator
 
     private static bool isNA(ParseNode pNode)
     {
-        return pNode.Token.Type == TokenType.Function && pNode.Token.Text == "NA";
+        return pNode.Token.Type == TokenType.FN && pNode.Token.Text == "NA";
     }
 
     public override bool HasElementNames()
@@ -661,7 +661,7 @@ internal class NativeTranslator : SourceTranslator
             }
         }
 
-        if (parseNode.Token.Type == TokenType.Function)
+        if (parseNode.Token.Type == TokenType.FN)
         {
             return parseNode.Token.Text == "ELEMENTNAME";
         }

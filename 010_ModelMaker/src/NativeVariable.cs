@@ -97,7 +97,7 @@ namespace ModelMaker
             }
             // The copy passes a null initial value formula, false for the sign switch and "" for
             // insertNamedRange. Those settings are not carried over from this variable.
-            return new NativeVariable(Name, Units, newFormula, ParserCached.ParserTreeFor(newFormula), Group, null, false, IsSumOfAbove, IsSubTotalNotSumOfAbove, HasDependents,
+            return new NativeVariable(Name, Units, newFormula, ParserCached.ParserTreeFor(newFormula), Group, null, false, IsSumOfAbove, SubTotalNotSumOfAbove, HasDependents,
                                                                                      IsBalance, RowTotalDependentName, ScenarioSelectorDependentName, IsRowTotal, StandardName, PeriodNumberName, _projectDimensions, "", ValidValues);
         }
 
@@ -459,8 +459,8 @@ namespace ModelMaker
                                 StandardNameEnum stdName,
                                 string periodNumberName,
                                 MMDimensions projectDimensions,
-                                string insertNamedRange,
-                                List<string> validValues) : base(name, stdName)
+                                string insertNamedRange = null,
+                                List<string> validValues = null) : base(name, stdName)
         {
             if (string.IsNullOrEmpty(periodNumberName))
             {
@@ -475,7 +475,7 @@ namespace ModelMaker
                 group.Children.Add(this);
             }
             _isSumOfAbove = isSumOfAbove;
-            IsSubTotalNotSumOfAbove = isSubTotalNotSumOfAbove;
+            SubTotalNotSumOfAbove = isSubTotalNotSumOfAbove;
 
             _sourceFormula = formula;
             _projectDimensions = projectDimensions;
@@ -708,7 +708,7 @@ namespace ModelMaker
             {
                 throw new InvalidOperationException();
             }
-            else if ((Axis == TimeAxis.Bucket) || (Axis == _mainAxis) || isInputConstantThatDoesNotVaryByAxis())
+            else if ((Axis == TimeAxis.Main) || (Axis == _mainAxis) || isInputConstantThatDoesNotVaryByAxis())
             {
                 return (_sourceFunctionTranslator as NativeTranslator).ConstantValue();
             }
@@ -721,7 +721,9 @@ namespace ModelMaker
         /// <summary>
         /// returns true if this variable represents a Sum of the above..
         /// </summary>
-        public override bool IsLocalCloneOfSumOfAbove
+        public override bool HasPivotTableLink => !string.IsNullOrEmpty(PivotTableLink);
+
+        public override bool IsLocalCloneOfSumAbove
         {
             get
             {

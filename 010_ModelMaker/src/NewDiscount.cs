@@ -34,11 +34,11 @@ namespace ModelMaker
                 // All three radio buttons sit on the form itself, so at most one is checked; End
                 // period starts checked.
                 if (rdoEndPeriod.Checked)
-                    lPeriodBasis = PeriodBasis.End;
+                    lPeriodBasis = PeriodBasis.BasisEnd;
                 if (rdoStartPeriod.Checked)
-                    lPeriodBasis = PeriodBasis.Beginning;
+                    lPeriodBasis = PeriodBasis.BasisStart;
                 if (rdoMidPeriod.Checked)
-                    lPeriodBasis = PeriodBasis.Mid;
+                    lPeriodBasis = PeriodBasis.BasisMid;
 
                 // Built only after validation, so DiscountDesired never holds a nameless discount.
                 _discountDescription = new DiscountDescription(txtName.Text, DateAndTime.Now, 0, lPeriodBasis, _diag);

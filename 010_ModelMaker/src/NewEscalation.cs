@@ -41,13 +41,13 @@ sealed partial class NewEscalation :
 			// The rate starts at zero, and the first escalation falls one day after the base date.
 			esD.FirstEscalationDate = DateAndTime.DateAdd(DateInterval.Day, 1d, DateAndTime.Now);
 			if (rdoMonth.Checked)
-				esD.EscalationFrequency = timeStep.month;
+				esD.EscalationFrequency = timeStep.Month;
 			if (rdoQuarters.Checked)
-				esD.EscalationFrequency = timeStep.quarter;
+				esD.EscalationFrequency = timeStep.Quarter;
 			if (rdoSemiAnnual.Checked)
-				esD.EscalationFrequency = timeStep.halfyear;
+				esD.EscalationFrequency = timeStep.SemiAnnual;
 			if (rdoYear.Checked)
-				esD.EscalationFrequency = timeStep.year;
+				esD.EscalationFrequency = timeStep.Year;
 			// A null frequency means escalate every period. The buttons share a group, so exactly
 			// one of these branches applies.
 			if (rdoSmooth.Checked)

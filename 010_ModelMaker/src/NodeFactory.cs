@@ -53,11 +53,11 @@ namespace ModelMaker
             if (parent == null) { throw new ArgumentNullException(nameof(parent)); }
             // Balances refer to the project's standard balance equation by name. If the project
             // has none, the standard default name is used.
-            IEquationNode stdNode = parent.FindStandardNode(StandardNameEnum.BalanceEquationStandardName, true, false);
+            IEquationNode stdNode = parent.FindStandardNode(StandardNameEnum.PeriodNumber, true, false);
             string refEqnName;
             if (stdNode == null)
             {
-                refEqnName = StandardNodeNames.StandardNameForNode(StandardNameEnum.BalanceEquationStandardName);
+                refEqnName = StandardNodeNames.StandardNameForNode(StandardNameEnum.PeriodNumber);
             }
             else
             {
@@ -166,10 +166,10 @@ namespace ModelMaker
         {
             if (parent == null) { throw new ArgumentNullException(nameof(parent)); }
             Report res = new Report(parent);
-            var timeNode = parent.TimeNode(TimeAxis.Discrete);
-            res.YearEndBasis = PeriodEndBasis.Annual;
+            var timeNode = parent.TimeNode(TimeAxis.Primary);
+            res.YearEndBasis = PeriodEndBasis.ModelYearEnd;
             // Falls back to a yearly step when the project has no discrete time node.
-            if (timeNode == null) { res.TimeStep = timeStep.YEARLY; } else { res.TimeStep = timeNode.TimeStep; }
+            if (timeNode == null) { res.TimeStep = timeStep.Year; } else { res.TimeStep = timeNode.TimeStep; }
             res.Title = findUnusedReportName(parent.Reports);
             addToParent(parent, res);
             // Set after the node is added to the project, so adding does not see it flagged as
@@ -211,6 +211,11 @@ namespace ModelMaker
         private static void addToParent(IProject diagram, INode node)
         {
             if (diagram != null) { diagram.Nodes.Add(node); }
+        }
+
+        private static void addToParent(IProject diagram, IReport report)
+        {
+            if (diagram != null) { diagram.Reports.Add(report); }
         }
 
 
@@ -268,9 +273,9 @@ namespace ModelMaker
         {
             if (parent == null) { throw new ArgumentNullException(nameof(parent)); }
             Dashboard res = new Dashboard(parent);
-            var timeNode = parent.TimeNode(TimeAxis.Discrete);
-            res.YearEndBasis = PeriodEndBasis.Annual;
-            if (timeNode == null) { res.TimeStep = timeStep.YEARLY; } else { res.TimeStep = timeNode.TimeStep; }
+            var timeNode = parent.TimeNode(TimeAxis.Primary);
+            res.YearEndBasis = PeriodEndBasis.ModelYearEnd;
+            if (timeNode == null) { res.TimeStep = timeStep.Year; } else { res.TimeStep = timeNode.TimeStep; }
             res.Title = "Dashboard";
             addToParent(parent, res);
             return res;

@@ -11,7 +11,7 @@ namespace ModelMaker
     public static class NodeLevelFindings
     {
         /// <summary>
-        /// Walks every equation node and adds a <see cref="Severity.Error"/> entry when its
+        /// Walks every equation node and adds a <see cref="Severity.RegularError"/> entry when its
         /// compiled equation no longer parses, and a <see cref="Severity.Warning"/> entry when
         /// its units are invalid and no units entry exists yet for that node.
         /// </summary>
@@ -30,7 +30,7 @@ namespace ModelMaker
                 if (!node.EquationValid && !node.HasMultipleInputValues())
                 {
                     problems.Add(new Problem(
-                        Severity.Error,
+                        Severity.RegularError,
                         node,
                         "Equation does not parse: " + node.EquationOBXInternal,
                         "syntax"));

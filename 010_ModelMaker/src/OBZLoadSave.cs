@@ -1,5 +1,6 @@
 using Newtonsoft.Json;
 using System;
+using FenbeRo;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
@@ -59,7 +60,7 @@ public static class OBZLoadSave  // For working with .obzs, .obxs etc.
     {
         string compressedJSon = StringCompressor.CompressString(json);
 
-        var tES = new RijndaelExample();
+        var tES = new RijndaelExample(password);
         try
         {
             tES.EncryptStringToFile(compressedJSon, filePath);
@@ -73,10 +74,12 @@ public static class OBZLoadSave  // For working with .obzs, .obxs etc.
 
     private static string saveNoPassword(string json, string filePath)
     {
-        string compressedJSon = StringCompressor.CompressString(json);
+        // .obx and .obm are the cleartext forms, which LoadAsync reads as plain JSON.
+        var ext = System.IO.Path.GetExtension(filePath);
+        string text = ext == ".obx" || ext == ".obm" ? json : StringCompressor.CompressString(json);
         try
         {
-            System.IO.File.WriteAllText(filePath, compressedJSon);
+            System.IO.File.WriteAllText(filePath, text);
             return filePath;
         }
         catch (Exception ex) when (ex is IOException || ex is UnauthorizedAccessException)
@@ -428,7 +431,7 @@ public static class OBZLoadSave  // For working with .obzs, .obxs etc.
     {
         foreach (var item in project.Nodes.OfType<FenbeRo.IReport>().ToList())
         {
-            project.Nodes.Remove(item);
+            project.Nodes.Remove((FenbeRo.INode)item);
         }
     }
 

@@ -46,10 +46,10 @@ namespace ModelMaker
         public OpeningBalanceDetails(ParseNode parseNode)
         {
             // parseNode should be leaf from findIFLeaf.
-            VariableNames = getItemsOfTypeFromNode(parseNode, TokenType.VarName);
+            VariableNames = getItemsOfTypeFromNode(parseNode, TokenType.VARIABLE);
             // Name tokens here are function names, so this lists the functions called in the
             // branch.
-            Functions = getItemsOfTypeFromNode(parseNode, TokenType.Name);
+            Functions = getItemsOfTypeFromNode(parseNode, TokenType.FN);
             // Valid only when the parser recorded no errors on this node; the name lists are still
             // filled either way.
             Valid = !parseNode.Errors.Any();

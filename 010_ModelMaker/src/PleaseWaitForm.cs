@@ -1,4 +1,5 @@
 using System;
+using FenbeRo;
 using System.ComponentModel;
 using System.Drawing;
 using System.Threading;
@@ -163,7 +164,7 @@ namespace ModelMaker
         public void SetLabelMessage(string msg)
         {
             LabelMessage.Text = msg;
-            Telemetry.SubmitUserAction(msg);
+            Telemetry.LogUserAction(msg);
         }
 
         public void SetProgress(int value)
@@ -198,7 +199,7 @@ namespace ModelMaker
         public void InitProgressBar(string msg, int min, int max)
         {
             LabelMessage.Text = msg;
-            Telemetry.SubmitUserAction(msg);
+            Telemetry.LogUserAction(msg);
             customProgressBar1.Minimum = min;
             customProgressBar1.Maximum = max;
         }

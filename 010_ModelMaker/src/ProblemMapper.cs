@@ -59,8 +59,8 @@ namespace ModelMaker
             {
                 // Critical and Error both become "error". Every other severity, Warning included,
                 // becomes "warning".
-                case Severity.Critical:
-                case Severity.Error:
+                case Severity.CriticalError:
+                case Severity.RegularError:
                     return "error";
                 default:
                     return "warning";

@@ -38,7 +38,7 @@ namespace ModelMaker
         {
             switch (severity)
             {
-                case Severity.Critical:
+                case Severity.CriticalError:
                     return "Critical error: ";
                 case Severity.Warning:
                     return "Warning: ";

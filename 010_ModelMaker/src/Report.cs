@@ -7,7 +7,7 @@ using System.IO;
 using SpreadsheetGear;
 using ExcelManager;
 using Parser;
-using ClipBoardLinker;
+using ClipboardLinker;
 
 
 using FenbeRo;
@@ -119,8 +119,8 @@ namespace ModelMaker
         {
             get
             {
-                ITimeNode timeNode = Parent.TimeNode(TimeAxis.StandardTime);
-                if ((timeNode.TimeStep == _timeStep) || (_timeStep == timeStep.None))
+                ITimeNode timeNode = Parent.TimeNode(TimeAxis.Primary);
+                if ((timeNode.TimeStep == _timeStep) || (_timeStep == timeStep.Unknown))
                 {
                     return 1;
                 }
@@ -138,10 +138,10 @@ namespace ModelMaker
 				IList<TimeStepPeriodEndBasisPair> timeSteps = TimeStepYearEndBasisPairs;
 				if (!timeSteps.Any())
 				{
-                    if (_timeStep == timeStep.None)
+                    if (_timeStep == timeStep.Unknown)
                     {
-                        _timeStep = timeStep.Annual;
-                        _yearEndBasis = PeriodEndBasis.June;
+                        _timeStep = timeStep.Year;
+                        _yearEndBasis = PeriodEndBasis.FinancialYearEnd;
                     }
 					_timeStepYearEndBasisPairs.Add(new TimeStepPeriodEndBasisPair(_timeStep, _yearEndBasis));
 				}
@@ -173,9 +173,9 @@ namespace ModelMaker
 
 			set
 			{
-                if ((value == PeriodEndBasis.None) && (_timeStep == timeStep.Annual))
+                if ((value == PeriodEndBasis.Unknown) && (_timeStep == timeStep.Year))
                 {
-                    value = PeriodEndBasis.June;
+                    value = PeriodEndBasis.FinancialYearEnd;
                 }
 				if ((this.XSet<PeriodEndBasis>("YearEndBasis", ref _yearEndBasis, value, UndoRedoYearEndBasis)) && (!UIGlobals.PauseUpdates))
 				{
@@ -214,9 +214,9 @@ namespace ModelMaker
 					UndoableCollection<TimeStepPeriodEndBasisPair> newRangeList = new UndoableCollection<TimeStepPeriodEndBasisPair>();
 					foreach(TimeStepPeriodEndBasisPair pair in value)
 					{
-						if ((pair.TimeStep == timeStep.Annual) && (pair.YearEnd == PeriodEndBasis.None))
+						if ((pair.TimeStep == timeStep.Year) && (pair.YearEnd == PeriodEndBasis.Unknown))
                         {
-                            newRangeList.Add(new TimeStepPeriodEndBasisPair(timeStep.Annual, PeriodEndBasis.June));
+                            newRangeList.Add(new TimeStepPeriodEndBasisPair(timeStep.Year, PeriodEndBasis.FinancialYearEnd));
                         }
                         else
                         {

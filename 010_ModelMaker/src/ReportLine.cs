@@ -619,6 +619,7 @@ namespace ModelMaker
 
 		public bool get_IsCopyOf(IEquationNode original)
 		{return false;}
+		bool IEquationNode.this[IEquationNode original] => get_IsCopyOf(original);
 
 		[JsonIgnore]
 		public bool HasDependents

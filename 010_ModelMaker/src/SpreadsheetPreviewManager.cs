@@ -7,6 +7,7 @@ using UINext.Compatibility;
 using UINext.ViewModels;
 using UINext.Views;
 using WpfWindows = System.Windows;
+using FormulaBar = SpreadsheetGear.Windows.Controls.FormulaBar;
 
 namespace ModelMaker
 {
@@ -41,7 +42,7 @@ namespace ModelMaker
          }
       }
 
-      public SpreadsheetPreviewManager(MainScreen mainScreen, SpreadsheetHostKind previewHostKind = SpreadsheetHostKind.UserControl)
+      public SpreadsheetPreviewManager(MainScreen mainScreen, SpreadsheetHostKind previewHostKind = SpreadsheetHostKind.Embedded)
       {
          _mainScreen = mainScreen;
 
@@ -146,7 +147,7 @@ namespace ModelMaker
          var type = SpreadsheetPreviewHost.HostKind;
          switch (type)
          {
-            case SpreadsheetHostKind.UserControl:
+            case SpreadsheetHostKind.Embedded:
                // Throws if the main window view model is not available, because
                // SpreadsheetPreviewViewModel is then null.
                SpreadsheetPreviewViewModel.IsVisible = visible;

@@ -52,7 +52,7 @@ namespace ModelMaker
         {
             switch (pNode.Token.Type)
             {
-                case TokenType.Function:
+                case TokenType.FnWithArgs:
                     // exactly one function can be an IF
                     if (isIFFn(pNode) && isFirstFunctionFound)
                     {
@@ -90,7 +90,7 @@ namespace ModelMaker
                     isFirstFunctionFound = false;
                     break;
 
-                case TokenType.VarName:
+                case TokenType.VARIABLE:
                     var variable = getVariableFromNode(project, pNode);
                     if (variable != null)
                     {
@@ -132,7 +132,7 @@ namespace ModelMaker
                 for (var i = 0; i < pNode.Nodes.Count; i++)
                 {
                     var n = pNode.Nodes[i];
-                    if (n.Token.Type == TokenType.Sub)
+                    if (n.Token.Type == TokenType.MINUS)
                     {
                         minusCount++;
                     }
@@ -157,7 +157,7 @@ namespace ModelMaker
         private static bool isBEGOrIFOrSUM(ParseNode parsed, bool usePreviousValueNotBeg)
         {
             var firstChild = parsed.Nodes[0];
-            if (firstChild.Token.Type != TokenType.Name)
+            if (firstChild.Token.Type != TokenType.FN)
             {
                 throw new InvalidOperationException();
             }
@@ -181,7 +181,7 @@ namespace ModelMaker
         private static bool isIFFn(ParseNode parsed)
         {
             var firstChild = parsed.Nodes[0];
-            if (firstChild.Token.Type != TokenType.Name)
+            if (firstChild.Token.Type != TokenType.FN)
             {
                 // should never happen, but still a VERY useful check.
                 throw new InvalidOperationException();
@@ -192,7 +192,7 @@ namespace ModelMaker
         private static bool isBEGNoArguments(ParseNode parsed, bool usePreviousValueNotBEG)
         {
             var firstChild = parsed.Nodes[0];
-            if (firstChild.Token.Type != TokenType.Name)
+            if (firstChild.Token.Type != TokenType.FN)
             {
                 return false;
             }
@@ -284,7 +284,7 @@ namespace ModelMaker
 
         private static string variableNameFromLeaf(ParseNode pNode)
         {
-            if (pNode.Token.Type == TokenType.VarName)
+            if (pNode.Token.Type == TokenType.VARIABLE)
             {
                 return pNode.Token.Text;
             }
@@ -307,7 +307,7 @@ namespace ModelMaker
         /// </summary>
         private static ParseNode findIFLeaf(ParseNode parsed)
         {
-            if (parsed.Token.Type == TokenType.Function && parsed.Nodes[0].Token.Text == "IF")
+            if (parsed.Token.Type == TokenType.FnWithArgs && parsed.Nodes[0].Token.Text == "IF")
             {
                 return parsed;
             }
@@ -334,10 +334,10 @@ namespace ModelMaker
         {
             // Compared against the internal-format name, since variable tokens hold that form.
             var varNameInternal = VariableNode.varNameInternalFormat(varName);
-            if (pNode.Token.Type == TokenType.Function)
+            if (pNode.Token.Type == TokenType.FnWithArgs)
             {
                 var name = pNode.Nodes[0].Token;
-                if (name.Type == TokenType.Name && name.Text == "BEG")
+                if (name.Type == TokenType.FN && name.Text == "BEG")
                 {
                     var structureName = variableNameFromLeaf(pNode.Nodes[2]);
                     if (structureName == varNameInternal)

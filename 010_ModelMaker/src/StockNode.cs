@@ -327,13 +327,13 @@ namespace ModelMaker
         private ParseNode getIFFunctionWithPeriodNumber(ParseTree parsed, string periodNumberVarName)
         {
             // find the first IF node
-             ParseNode IfNode = findFirstNodeOfTypeAndText(parsed, TokenType.IdentifierFn, "IF");
+             ParseNode IfNode = findFirstNodeOfTypeAndText(parsed, TokenType.FN, "IF");
              if (IfNode == null)
              {
                  return null;
              }
              // see if the first comparison is made against PeriodNumber
-             if (findFirstNodeOfTypeAndText(IfNode.Parent.Nodes[2].Nodes[0], TokenType.Identifier, periodNumberVarName) == null)
+             if (findFirstNodeOfTypeAndText(IfNode.Parent.Nodes[2].Nodes[0], TokenType.VARIABLE, periodNumberVarName) == null)
              {
                  return null;
              }

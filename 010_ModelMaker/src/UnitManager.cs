@@ -175,7 +175,7 @@ namespace ModelMaker
                         return "Percent";
                     }
 
-                case NamedNumberFormat.UserFormat:
+                case NamedNumberFormat.Custom:
                     {
                         return tUnit.NumberFormatOverride;
                     }
@@ -349,7 +349,7 @@ namespace ModelMaker
             }
             else if (StyleApplier.IsValidNumberFormat(numberFormatString))
             {
-                unit.DefaultNumberFormat = NamedNumberFormat.UserFormat;
+                unit.DefaultNumberFormat = NamedNumberFormat.Custom;
                 unit.NumberFormatOverride = numberFormatString;
             }
 

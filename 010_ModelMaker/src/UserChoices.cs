@@ -19,7 +19,7 @@ namespace ModelMaker
       /// Get ready for a very large switch statement, one for each UserMessageType, with some parameter fill-in needed.
       /// fillInText: the string parameters to exchange into the message for items like the failed variable name
       /// </summary>
-      public static string UserText(UserMessageType msg, string[] fillInText)
+      public static string UserText(UserMessageType msg, params string[] fillInText)
       {
          // Each case reads fillInText by fixed index, so a caller must pass at least as many
          // entries as the case uses or an IndexOutOfRangeException is thrown; for example,

@@ -29,6 +29,8 @@ namespace ModelMaker
 		string ISmartNode.Formula => EquationOBXInternal;
 
 		string ISmartNode.Group => NameOfGroup;
+		bool ISmartNode.IsTerminalValue => IsConstant && HasPrecedents;
+		bool IEquationNode.this[IEquationNode original] => get_IsCopyOf(original);
 
 		List<ISmartNode> ISmartNode.Children
 		{
@@ -960,12 +962,12 @@ namespace ModelMaker
 
 			switch (pNode.Token.Type)
 			{
-				case TokenType.FunctionName:
+				case TokenType.FN:
 					return skippedText + convertFnName(pNode.Token.Text, fromCulture.ExcelLanguageCode, 
 						toCulture.ExcelLanguageCode);
-				case TokenType.Comma:
+				case TokenType.LISTSEPARATOR:
 					return skippedText + toCulture.Culture.TextInfo.ListSeparator;
-				case TokenType.Number:
+				case TokenType.REALLITERAL:
 					// Replaces every decimal separator in the number text. For example, 1.5
 					// becomes 1,5 when the target culture uses a comma.
 					return replaceDecimalSeparator(pNode.Token.Text, 
@@ -1574,10 +1576,9 @@ namespace ModelMaker
 		{
 			get
 			{
-				// Rules in order: having precedents or being a placeholder source rules an item
-				// out. A GETPIVOTDATA formula or array values make it an input. A pivot table link
+				// Rules in order: having precedents rules an item out. A GETPIVOTDATA formula or array values make it an input. A pivot table link
 				// rules it out. Otherwise it is an input only if it sits in the inputs group.
-				if (HasPrecedents || this.StandardName == StandardNameEnum.SourceIsPlaceholder)
+				if (HasPrecedents)
 				{
 					return false;
 				}
@@ -2238,7 +2239,7 @@ namespace ModelMaker
 				}
 			}
 
-			if (parseNode.Token.Type == TokenType.FunctionName)
+			if (parseNode.Token.Type == TokenType.FN)
 			{
 				return (parseNode.Token.Text == "ELEMENTNAME");
 			}
@@ -2268,7 +2269,7 @@ namespace ModelMaker
 				}
 			}
 
-			if (parseNode.Token.Type == TokenType.FunctionName)
+			if (parseNode.Token.Type == TokenType.FN)
 			{
 				return (parseNode.Token.Text == "PREVIOUSVALUE");
 			}
@@ -2553,7 +2554,7 @@ namespace ModelMaker
 				}
 				else
 				{
-					return (rangeNode.Token.Type == TokenType.Text && 
+					return (rangeNode.Token.Type == TokenType.STRINGLITERAL && 
 						rangeNode.Token.Text.Trim('"') == "Scenarios");
 				}
 			}
@@ -3224,7 +3225,7 @@ namespace ModelMaker
 			}
 		}
 
-		public object[] GetMultipleInputValues(MMElements elemComb)
+		public object[] GetMultipleInputValues(MMElements elemComb = null)
 		{
 			if (_multipleInputValuesAsDictionary == null)
 			{

@@ -55,10 +55,10 @@ namespace ModelMaker
             // before the dialog is shown.
             switch (subscriptToEdit.AlternativesOrSegments)
             {
-                case SubscriptTreatmentType.SeparateReports:
+                case SubscriptTreatmentType.Segments:
                     chkSeparateReport.Checked = true;
                     break;
-                case SubscriptTreatmentType.AlternativeScenario:
+                case SubscriptTreatmentType.Alternatives:
                     chkSeparateReport.Checked = false;
                     break;
                 default:
@@ -143,15 +143,15 @@ namespace ModelMaker
         {
             if (separateReports)
             {
-                return SubscriptTreatmentType.SeparateReports;
+                return SubscriptTreatmentType.Segments;
             }
             else
             {
-                return SubscriptTreatmentType.AlternativeScenario;
+                return SubscriptTreatmentType.Alternatives;
             }
         }
 
-        private static bool selectionValid(bool separateReports) => AltSegmentType(separateReports) != SubscriptTreatmentType.Undefined;
+        private static bool selectionValid(bool separateReports) => AltSegmentType(separateReports) != SubscriptTreatmentType.Unknown;
 
         private void createNewSubscript()
         {
@@ -189,7 +189,7 @@ namespace ModelMaker
                 // exception caught below.
                 newElements = MMElements.GetInstanceIfElementsValid(txtElements.Text.Split(split), dim);
             }
-            catch (OpenboxElementInvalidException ex)
+            catch (CalmetoElementInvalidException ex)
             {
                 Messaging.ShowAlert(ex.Message + "\nPlease check that you have chosen the right type of array (e.g. numeric) and try again.");
                 return;

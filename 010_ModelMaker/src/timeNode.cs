@@ -39,21 +39,21 @@ namespace ModelMaker
             period = period - 1; //now 0 based
             switch (_timeStep)
             {
-                case timeStep.minute:
+                case timeStep.Minute:
                     return DateAndTime.DateAdd(DateInterval.Minute, period, _startDate);
-                case timeStep.hour:
+                case timeStep.Hour:
                     return DateAndTime.DateAdd(DateInterval.Hour, period, _startDate);
-                case timeStep.day:
+                case timeStep.Day:
                     return DateAndTime.DateAdd(DateInterval.Day, period, _startDate);
-                case timeStep.week:
+                case timeStep.Week:
                     return DateAndTime.DateAdd(DateInterval.Day, 7 * period, _startDate);
-                case timeStep.month:
+                case timeStep.Month:
                     return DateAndTime.DateAdd(DateInterval.Month, period, _startDate);
-                case timeStep.quarter:
+                case timeStep.Quarter:
                     return DateAndTime.DateAdd(DateInterval.Month, 3 * period, _startDate);
-                case timeStep.biannual:
+                case timeStep.SemiAnnual:
                     return DateAndTime.DateAdd(DateInterval.Month, 6 * period, _startDate);
-                case timeStep.year:
+                case timeStep.Year:
                     return DateAndTime.DateAdd(DateInterval.Year, period, _startDate);
                 default:
                     throw new ArgumentOutOfRangeException();
@@ -76,17 +76,17 @@ namespace ModelMaker
         {
             switch (_timeStep)
             {
-                case timeStep.minute:
+                case timeStep.Minute:
                     return DateAndTime.DateAdd(DateInterval.Second, -1, StartOfPeriodX(period + 1));
-                case timeStep.hour:
+                case timeStep.Hour:
                     return DateAndTime.DateAdd(DateInterval.Minute, -1, StartOfPeriodX(period + 1));
-                case timeStep.day:
+                case timeStep.Day:
                     return DateAndTime.DateAdd(DateInterval.Minute, -1, StartOfPeriodX(period + 1));
-                case timeStep.week:
-                case timeStep.month:
-                case timeStep.quarter:
-                case timeStep.biannual:
-                case timeStep.year:
+                case timeStep.Week:
+                case timeStep.Month:
+                case timeStep.Quarter:
+                case timeStep.SemiAnnual:
+                case timeStep.Year:
                     return DateAndTime.DateAdd(DateInterval.Day, -1, StartOfPeriodX(period + 1));
                 default:
                     throw new InvalidOperationException("The time step is not valid");
@@ -104,128 +104,128 @@ namespace ModelMaker
             switch (_timeStep)
             {
                 //Note that no test is done for the case where the higher frequency data are not an integer number of the compressed amounts.
-                case timeStep.year:
+                case timeStep.Year:
                     switch (timeStep)
                     {
-                        case timeStep.year:
+                        case timeStep.Year:
                             return 1;
                         default:
                             throw new ArgumentOutOfRangeException();
                     }
-                case timeStep.biannual:
+                case timeStep.SemiAnnual:
                     switch (timeStep)
                     {
-                        case timeStep.year:
+                        case timeStep.Year:
                             return 2;
-                        case timeStep.biannual:
+                        case timeStep.SemiAnnual:
                             return 1;
                         default:
                             throw new ArgumentOutOfRangeException();
                     }
-                case timeStep.quarter:
+                case timeStep.Quarter:
                     switch (timeStep)
                     {
-                        case timeStep.year:
+                        case timeStep.Year:
                             return 4;
-                        case timeStep.biannual:
+                        case timeStep.SemiAnnual:
                             return 2;
-                        case timeStep.quarter:
+                        case timeStep.Quarter:
                             return 1;
                         default:
                             throw new ArgumentOutOfRangeException();
                     }
-                case timeStep.month:
+                case timeStep.Month:
                     switch (timeStep)
                     {
-                        case timeStep.year:
+                        case timeStep.Year:
                             return 12;
-                        case timeStep.biannual:
+                        case timeStep.SemiAnnual:
                             return 6;
-                        case timeStep.quarter:
+                        case timeStep.Quarter:
                             return 3;
-                        case timeStep.month:
+                        case timeStep.Month:
                             return 1;
                         default:
                             throw new ArgumentOutOfRangeException();
                     }
                 // Week factors assume 52 weeks a year, so a quarter is 13 and a month is rounded
                 // down to 4.
-                case timeStep.week:
+                case timeStep.Week:
                     switch (timeStep)
                     {
-                        case timeStep.year:
+                        case timeStep.Year:
                             return 52;
-                        case timeStep.biannual:
+                        case timeStep.SemiAnnual:
                             return 26;
-                        case timeStep.quarter:
+                        case timeStep.Quarter:
                             return 13;
-                        case timeStep.month:
+                        case timeStep.Month:
                             return 4;
-                        case timeStep.week:
+                        case timeStep.Week:
                             return 1;
                         default:
                             throw new ArgumentOutOfRangeException();
                     }
                 // Day factors are fixed counts, not calendar lengths: 365 a year, 183 per half
                 // year, 91 per quarter and 31 per month.
-                case timeStep.day:
+                case timeStep.Day:
                     switch (timeStep)
                     {
-                        case timeStep.year:
+                        case timeStep.Year:
                             return 365;
-                        case timeStep.biannual:
+                        case timeStep.SemiAnnual:
                             return 183;
-                        case timeStep.quarter:
+                        case timeStep.Quarter:
                             return 91;
-                        case timeStep.month:
+                        case timeStep.Month:
                             return 31;
-                        case timeStep.week:
+                        case timeStep.Week:
                             return 7;
-                        case timeStep.day:
+                        case timeStep.Day:
                             return 1;
                         default:
                             throw new ArgumentOutOfRangeException();
                     }
                 // Hour and minute factors derive from a 365-day year. For example, 8760 = 365 ×
                 // 24, and a month is 8760 / 12 = 730 hours.
-                case timeStep.hour:
+                case timeStep.Hour:
                     switch (timeStep)
                     {
-                        case timeStep.year:
+                        case timeStep.Year:
                             return 8760;
-                        case timeStep.biannual:
+                        case timeStep.SemiAnnual:
                             return 4380;
-                        case timeStep.quarter:
+                        case timeStep.Quarter:
                             return 2190;
-                        case timeStep.month:
+                        case timeStep.Month:
                             return 730;
-                        case timeStep.week:
+                        case timeStep.Week:
                             return 168;
-                        case timeStep.day:
+                        case timeStep.Day:
                             return 24;
-                        case timeStep.hour:
+                        case timeStep.Hour:
                             return 1;
                         default:
                             throw new ArgumentOutOfRangeException();
                     }
-                case timeStep.minute:
+                case timeStep.Minute:
                     switch (timeStep)
                     {
-                        case timeStep.year:
+                        case timeStep.Year:
                             return 525600;
-                        case timeStep.biannual:
+                        case timeStep.SemiAnnual:
                             return 262800;
-                        case timeStep.quarter:
+                        case timeStep.Quarter:
                             return 131400;
-                        case timeStep.month:
+                        case timeStep.Month:
                             return 43800;
-                        case timeStep.week:
+                        case timeStep.Week:
                             return 10080;
-                        case timeStep.day:
+                        case timeStep.Day:
                             return 1440;
-                        case timeStep.hour:
+                        case timeStep.Hour:
                             return 60;
-                        case timeStep.minute:
+                        case timeStep.Minute:
                             return 1;
                         default:
                             throw new ArgumentOutOfRangeException();
@@ -241,7 +241,7 @@ namespace ModelMaker
         /// </summary>
         private int _numberOfPeriods = 20;
         private DateTime _startDate = DateAndTime.Now;
-        private timeStep _timeStep = timeStep.month;
+        private timeStep _timeStep = timeStep.Month;
 
         /// <summary>
         /// The time node is kept hidden from the normal item display.
@@ -324,7 +324,7 @@ namespace ModelMaker
             {
                 // Values below 0 or above year are rejected before XSet, so the stored step is
                 // never outside that range.
-                if (value < 0 | value > timeStep.year)
+                if (value < 0 | value > timeStep.Year)
                 {
                     throw new ArgumentOutOfRangeException();
                 }
@@ -370,11 +370,10 @@ namespace ModelMaker
             {
                 switch (_timeStep)
                 {
-                    case timeStep.minute:
-                    case timeStep.hour:
-                    case timeStep.day:
-                    case timeStep.week:
-                    case timeStep.semimonthly:
+                    case timeStep.Minute:
+                    case timeStep.Hour:
+                    case timeStep.Day:
+                    case timeStep.Week:
                         return true;
                     default:
                         return false;

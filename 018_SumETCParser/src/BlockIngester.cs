@@ -390,7 +390,7 @@ public class BlockIngester
                         {
                             int? rowCols = _blockToIngest.Cells(row, _nameCol).Row;
                             if (rowCols is null)
-                                throw new OpenboxReportException("Excel not responding");
+                                throw new CalmetoReportException("Excel not responding");
                             var closingFormula = new ParsedFormulaProperties(currName, formula, unitsTextOfRow(_blockToIngest, row), (int)rowCols, _fIngester);
                             // Pairing needs at least one flow and every flow above the closing
                             // row; otherwise opening and closing are emitted as plain items.
@@ -420,7 +420,7 @@ public class BlockIngester
                         {
                             int? oRows = _blockToIngest.Cells(row, 1).Row;
                             if (oRows is null)
-                                throw new OpenboxReportException("Excel not responding");
+                                throw new CalmetoReportException("Excel not responding");
                             var flowItem = new ParsedFormulaProperties(currName, formula, unitsTextOfRow(_blockToIngest, row), (int)oRows, _fIngester);
                             batchedFlows.Add(flowItem);
                         }
@@ -441,7 +441,7 @@ public class BlockIngester
                         }
                         int? arows = _blockToIngest.Cells(row, 1).Row;
                         if (arows is null)
-                            throw new OpenboxReportException("Excel not responding");
+                            throw new CalmetoReportException("Excel not responding");
                         batchedOpeningFormula = new ParsedFormulaProperties(currName, formula, unitsTextOfRow(_blockToIngest, row), (int)arows, _fIngester);
                         // This row number is handed to the LineItemIngester created for the
                         // following rows.
@@ -459,7 +459,7 @@ public class BlockIngester
                     {
                         int? orows = _blockToIngest.Cells(row, 1).Row;
                         if (orows is null)
-                            throw new OpenboxReportException("Excel not responding");
+                            throw new CalmetoReportException("Excel not responding");
                         string unitsOfRow = unitsTextOfRow(_blockToIngest, row);
                         var item = new ParsedFormulaProperties(currName, formula, unitsOfRow, (int)orows, _fIngester);
                         _parsedFormulas.Add(item);
@@ -484,11 +484,11 @@ public class BlockIngester
         {
             int? brows = _blockToIngest.RowCount;
             if (brows is null)
-                throw new OpenboxReportException("Excel not responding");
+                throw new CalmetoReportException("Excel not responding");
             int rowNo = (int)brows;
             int? aRows = _blockToIngest.Cells(rowNo, 1).Row;
             if (aRows is null)
-                throw new OpenboxReportException("Excel not responding");
+                throw new CalmetoReportException("Excel not responding");
             string unitsOfRow = unitsTextOfRow(_blockToIngest, rowNo);
             var item = new ParsedFormulaProperties(currName, formula, unitsOfRow, (int)aRows, _fIngester);
             _parsedFormulas.Add(item);

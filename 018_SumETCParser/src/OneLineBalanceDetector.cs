@@ -37,7 +37,7 @@ static class OneLineBalanceDetector
 
     static bool hasPreviousValue(ParseNode parsedFormula)
     {
-        if ((parsedFormula.Token.Type == TokenType.ExcelFunction) && (parsedFormula.Token.Text == "PREVIOUSVALUE"))
+        if ((parsedFormula.Token.Type == TokenType.FN) && (parsedFormula.Token.Text == "PREVIOUSVALUE"))
         {
             return true;
         }
@@ -53,14 +53,13 @@ static class OneLineBalanceDetector
 
     /// <summary>
     /// Only PREVIOUSVALUE, BEG and SUM are allowed functions. Any other function, such as MIN,
-    /// disqualifies the formula, as do full-column and full-row references. The whole tree is
-    /// searched.
+    /// disqualifies the formula. The whole tree is searched.
     /// </summary>
     static bool hasIllegalPart(ParseNode parsedFormula)
     {
         switch (parsedFormula.Token.Type)
         {
-            case TokenType.ExcelFunction:
+            case TokenType.FN:
                 switch (parsedFormula.Token.Text)
                 {
                     case "PREVIOUSVALUE":
@@ -71,9 +70,6 @@ static class OneLineBalanceDetector
                         return true;
                 }
                 break;
-            case TokenType.ExcelFullColumnRef:
-            case TokenType.ExcelFullRowRef:
-                return true;
         }
         foreach (ParseNode nd in parsedFormula.Nodes)
         {

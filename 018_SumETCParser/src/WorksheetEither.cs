@@ -73,7 +73,7 @@ public class WorksheetEither
                 }
                 else
                 {
-                    return _ssGearSheet.getTimeAxis();
+                    return SheetAxisTypeHelper.getTimeAxis(_ssGearSheet);
                 }
 
         }
@@ -237,7 +237,7 @@ public class WorksheetEither
             {
                 topCell = "A1";
             }
-            return new RangeEither(ExcelManager.ExcelTrier.TryGetRange(() => _xlSheet.Range[topCell, lastCellAddress],false));
+            return new RangeEither(ExcelManager.ExcelTrier.TryGetRange(() => _xlSheet.Range(topCell, lastCellAddress),false));
 
         }
         else

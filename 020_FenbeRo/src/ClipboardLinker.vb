@@ -30,5 +30,36 @@ Namespace Global.ClipboardLinker
             Next
             Return False
         End Function
+
+        ''' <summary>
+        ''' Cells copied in a SpreadsheetGear view carry that view's clipboard id beside their text.
+        ''' </summary>
+        Public Shared Function ClipBoardContainsSSGear() As Boolean
+            Return Clipboard.ContainsData("SpreadsheetGearClipboardID")
+        End Function
+
+        ''' <summary>
+        ''' The cells that Excel copied, found in the running Excel from the clipboard's "Link" data:
+        ''' "Excel", "[Book]Sheet" and the address in Excel's R1C1 letters, each ended by a null.
+        ''' Nothing when the clipboard holds no Excel cells.
+        ''' </summary>
+        Public Shared Function GetRange(rowCapLetter As Char, colCapLetter As Char) As NetOffice.ExcelApi.Range
+            If Not ClipBoardContainsExcel() Then Return Nothing
+            Dim data = Clipboard.GetData("Link")
+            Dim link As String = If(TryCast(data, String), "")
+            If TypeOf data Is IO.Stream Then
+                Using reader As New IO.StreamReader(CType(data, IO.Stream), Text.Encoding.Default)
+                    link = reader.ReadToEnd()
+                End Using
+            End If
+            Dim parts = link.Split(ChrW(0))
+            If parts.Length < 3 Then Return Nothing
+            Dim topic = parts(1)
+            Dim bookName = topic.Substring(topic.IndexOf("["c) + 1, topic.IndexOf("]"c) - topic.IndexOf("["c) - 1)
+            Dim sheet = CType(New NetOffice.ExcelApi.Application(True).Workbooks(bookName).Worksheets(topic.Substring(topic.IndexOf("]"c) + 1)), NetOffice.ExcelApi.Worksheet)
+            Dim corners = parts(2).ToUpperInvariant().Split(":"c).Select(Function(corner) corner.Split({Char.ToUpperInvariant(rowCapLetter), Char.ToUpperInvariant(colCapLetter)}, StringSplitOptions.RemoveEmptyEntries)).ToList()
+            Dim first = sheet.Cells(CInt(corners(0)(0)), CInt(corners(0)(1)))
+            Return sheet.Range(first, sheet.Cells(CInt(corners.Last()(0)), CInt(corners.Last()(1))))
+        End Function
     End Class
 End Namespace

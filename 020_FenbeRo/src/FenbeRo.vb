@@ -505,7 +505,7 @@ Public Class Selection
         MyBase.InsertItem(Index, item)
         If Not item.Selected Then item.Selected = True
     End Sub
-    Public Sub DeselectAllItems(ByVal notify As Boolean)
+    Public Sub DeselectAllItems(Optional ByVal notify As Boolean = True)
         ' notify False hides the collection-changed event for this clear. The earlier setting is
         ' restored even if clearing fails.
         Dim eventsOption As Boolean = Me.EventsEnabled

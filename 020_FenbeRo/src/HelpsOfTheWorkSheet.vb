@@ -70,7 +70,7 @@ Public NotInheritable Class WorkbookSetWithCustomFunctions
     ''' otherwise the current culture applies. Both custom functions are added to every set
     ''' returned.
     ''' </summary>
-    Public Shared Function WorkBookSetFactory(useInvariantCulture As Boolean) As IWorkbookSet
+    Public Shared Function WorkBookSetFactory(Optional useInvariantCulture As Boolean = False) As IWorkbookSet
         Dim workbookSet As IWorkbookSet
         If useInvariantCulture Then
             workbookSet = Factory.GetWorkbookSet(System.Globalization.CultureInfo.InvariantCulture)

@@ -1,6 +1,7 @@
 Imports SpreadsheetGear
 
 Public Interface IDashboard
+    Inherits IReport
 
     <Newtonsoft.Json.JsonIgnore>
     ReadOnly Property Charts As List(Of IChartDefn)

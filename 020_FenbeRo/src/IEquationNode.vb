@@ -381,7 +381,7 @@ Public Interface IEquationNode
     'Returns all variables that precede a given node, that are not situated in to your group or
     'groups directly above you.  
     ' This is a different concept than precedents.
-    Function UltimatePrecedents(inputsOnly As Boolean) As IEnumerable(Of IEquationNode)
+    Function UltimatePrecedents(Optional inputsOnly As Boolean = False) As IEnumerable(Of IEquationNode)
 
 #Region "Model Merge"
     Sub RemoveIncomingLink(ByVal mmLink As IMMLink)

@@ -20,7 +20,7 @@ Public Interface IMainScreenCalcBlockHandler
 
     Function GetAddressOfVariableMainBlock(ByVal pVarToDisplay As IEquationNode) As SpreadsheetGear.IRange
     Function GetAddressOfVariableMainBlock(ByVal pVarToDisplay As IEquationNode, ByVal entireBlock As Boolean,
-                                           ByVal openingForBalance As Boolean, ByVal elems As MMElements) As SpreadsheetGear.IRange
+                                           ByVal openingForBalance As Boolean, Optional ByVal elems As MMElements = Nothing) As SpreadsheetGear.IRange
 
     Sub HighlightVariable(ByVal nodeInCentre As IEquationNode, ByVal varToHighlight As IEquationNode)
 

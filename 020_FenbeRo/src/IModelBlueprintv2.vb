@@ -8,5 +8,8 @@ Public Interface IModelBlueprintv2
     ''' defaultValue is what comes back when paramName is not defined.
     ''' </summary>
     Function GetCustomParameterSwitchIfExists(ByVal paramName As String, ByVal defaultValue As Boolean) As Boolean
+    Property LineItems As List(Of LineItem)
+    Property Outputs As List(Of Output)
+    Property SetupParameters As SetupParameters
 
 End Interface

@@ -113,12 +113,12 @@ Public Interface IProject
     ''' <param name="desc"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Function FindStandardNode(ByVal desc As StandardNameEnum, ByVal useStandardNameIfNotFound As Boolean, updateIfNeeded As Boolean) As IEquationNode
+    Function FindStandardNode(ByVal desc As StandardNameEnum, Optional ByVal useStandardNameIfNotFound As Boolean = True, Optional updateIfNeeded As Boolean = False) As IEquationNode
     ''' <summary>
     ''' One match only. FindNodesByName returns every match, and an overload below adds a third
     ''' Boolean.
     ''' </summary>
-    Function FindEqnNodeByName(ByVal nme As String, ByVal caseSensitive As Boolean) As IEquationNode
+    Function FindEqnNodeByName(ByVal nme As String, Optional ByVal caseSensitive As Boolean = False) As IEquationNode
 
     ''' <summary>
     ''' Finds all nodes that match excel rules for words being the same. IE ignores
@@ -128,7 +128,7 @@ Public Interface IProject
     ''' <param name="caseSensitive"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Function FindNodesByName(ByVal nme As String, ByVal caseSensitive As Boolean) As List(Of IEquationNode)
+    Function FindNodesByName(ByVal nme As String, Optional ByVal caseSensitive As Boolean = False) As List(Of IEquationNode)
 
     ''' <summary>
     ''' Takes a sender node as well as the name.
@@ -141,7 +141,7 @@ Public Interface IProject
     ''' TimeNode, NumberOfPeriods and TimeAxisLabels each take an axis. TimeNodes exposes all of
     ''' them keyed by axis.
     ''' </summary>
-    Function TimeNode(axis As TimeAxis) As ITimeNode
+    Function TimeNode(Optional axis As TimeAxis = TimeAxis.Primary) As ITimeNode
 
     Function NumberOfPeriods(axis As TimeAxis) As Integer
 
@@ -213,9 +213,11 @@ Public Interface IProject
     ''' <summary>
     ''' Two Booleans decide about deletion warnings and the report line.
     ''' </summary>
-    Sub RemoveNode(nodeAdded As INode, ignoreDeletionWarnings As Boolean, deleteReportLine As Boolean)
+    Sub RemoveNode(nodeAdded As INode, ignoreDeletionWarnings As Boolean, Optional deleteReportLine As Boolean = True)
 
     Sub EnsurePredefinedNodes()
+    Property DimensionlessUnitWords As List(Of String)
+    Sub ApplyDimensionlessUnitWords(Optional refreshWarnings As Boolean = True)
 
 #End Region
 

@@ -21,7 +21,7 @@ Public Interface IReport
     ''' </summary>
     Sub RemoveLine(reportLine As IReportLine, removeAssociatedSchematicNode As Boolean)
     Function SelectedReportNode() As IReportLine
-    Sub SelectReportNode(reportLine As IReportLine, allowMultiSelect As Boolean)
+    Sub SelectReportNode(reportLine As IReportLine, Optional allowMultiSelect As Boolean = False)
     ''' <summary>
     ''' Parent has no setter on this interface, so this is the only member here that takes a project
     ''' to attach the report to.

@@ -13,7 +13,7 @@ Public Interface IReportLine
     ''' This takes the same schematic-node choice as IReport.RemoveLine, so both removal paths let
     ''' the caller decide.
     ''' </summary>
-    Sub Delete(deleteAssociatedSchematicNode As Boolean)
+    Sub Delete(Optional deleteAssociatedSchematicNode As Boolean = False)
 
 #End Region
 

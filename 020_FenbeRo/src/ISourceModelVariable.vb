@@ -93,10 +93,10 @@ Public Interface ISourceModelVariable
     ''' axis.
     ''' </summary>
     Function GetWhereInExcel(ByVal subscriptElements As MMElements, matchElementsExactly As Boolean, axis As TimeAxis) As SpreadsheetGear.IRange
-    Function GetWhereInExcel(ByVal subscriptElements As MMElements, matchElementsExactly As Boolean) As SpreadsheetGear.IRange
+    Function GetWhereInExcel(ByVal subscriptElements As MMElements, Optional matchElementsExactly As Boolean = True) As SpreadsheetGear.IRange
     Function GetWhereInExcel(report As IReport, subscriptElements As MMElements, matchExactly As Boolean) As SpreadsheetGear.IRange
     Function GetWhereClosingInExcel(ByVal subscriptElements As MMElements, matchElementsExactly As Boolean, axis As TimeAxis) As SpreadsheetGear.IRange
-    Function GetWhereClosingInExcel(ByVal subscriptElements As MMElements, matchElementsExactly As Boolean) As SpreadsheetGear.IRange
+    Function GetWhereClosingInExcel(ByVal subscriptElements As MMElements, Optional matchElementsExactly As Boolean = True) As SpreadsheetGear.IRange
     ''' <summary>
     ''' Movement lookups key on a variable name, matching the String keys of
     ''' GetWhereMovementsInExcel.
@@ -129,7 +129,7 @@ Public Interface ISourceModelVariable
     Function ExpandDimensions(variable As ISourceModelVariable, dimensionsToExpand As MMDimensions, fixedElements As MMElements) As String
     Function EntireFASTBlock(axis As TimeAxis) As SpreadsheetGear.IRange
     Function EntireFASTBlock() As SpreadsheetGear.IRange
-    Function GetAssociatedNamedRange(elementCombination As MMElements) As SpreadsheetGear.IName
+    Function GetAssociatedNamedRange(Optional elementCombination As MMElements = Nothing) As SpreadsheetGear.IName
     Function GetAssociatedNamedRange(elementCombination As MMElements, axis As TimeAxis) As SpreadsheetGear.IName
     Function GetAssociatedNamedRangeClosing(elementCombination As MMElements) As SpreadsheetGear.IName
     Function GetAssociatedNamedRangeClosing(elementCombination As MMElements, axis As TimeAxis) As SpreadsheetGear.IName
@@ -137,8 +137,8 @@ Public Interface ISourceModelVariable
     ''' visibleOnly narrows the check. The overloads drop the axis and then the element combination.
     ''' </summary>
     Function HasAssociatedNamedRange(elementCombination As MMElements, axis As TimeAxis, visibleOnly As Boolean) As Boolean
-    Function HasAssociatedNamedRange(elementCombination As MMElements, visibleOnly As Boolean) As Boolean
-    Function HasAssociatedNamedRange(visibleOnly As Boolean) As Boolean
+    Function HasAssociatedNamedRange(elementCombination As MMElements, Optional visibleOnly As Boolean = False) As Boolean
+    Function HasAssociatedNamedRange(Optional visibleOnly As Boolean = False) As Boolean
     Function MakeReportVariableFromMe(report As IReport) As ISourceModelVariable
     Function ApplicableElems(elems As MMElements) As MMElements
     ''' <summary>
@@ -226,7 +226,7 @@ Public Interface ISourceModelVariable
     ReadOnly Property HasExpandedDimensions As Boolean
 
     ReadOnly Property HasEmbeddedConstant As Boolean
-    Function ElementCombinations(ByVal containsAll As MMElements) As List(Of MMElements)
+    Function ElementCombinations(Optional ByVal containsAll As MMElements = Nothing) As List(Of MMElements)
     ReadOnly Property TranslationIssues As List(Of String)
 #End Region
 

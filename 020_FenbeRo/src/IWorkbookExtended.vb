@@ -72,4 +72,5 @@ Public Interface IWorkbookExtended
     ReadOnly Property FirstInputColumnDefault As Integer
     Property EnableEvents As Boolean
     Function WorksheetByFullName(FullName As String) As WorksheetExtended
+    ReadOnly Property SecondarySheetNames As List(Of String)
 End Interface

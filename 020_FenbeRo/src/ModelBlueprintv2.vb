@@ -6,9 +6,9 @@ Imports Newtonsoft.Json
 <Serializable()>
 Public Class ModelBlueprintv2
     Implements IModelBlueprintv2
-    Property LineItems As List(Of LineItem)
-    Property Outputs As List(Of Output)
-    Property SetupParameters As SetupParameters
+    Property LineItems As List(Of LineItem) Implements IModelBlueprintv2.LineItems
+    Property Outputs As List(Of Output) Implements IModelBlueprintv2.Outputs
+    Property SetupParameters As SetupParameters Implements IModelBlueprintv2.SetupParameters
 
     Public Sub New()
     End Sub

@@ -5,4 +5,5 @@ Public Enum Severity
     CriticalError 'can't continue running the engine
     RegularError 'can't Generate or run a model, but can still run the models thru another module
     Warning
+    Info 'shown to the user only: it never stops a build and cannot be hidden
 End Enum

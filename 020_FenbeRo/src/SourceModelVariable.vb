@@ -395,7 +395,7 @@ Public MustInherit Class SourceModelVariable
 
     Friend Property UseNamedRangeInsteadOfCellRef As Boolean Implements ISourceModelVariable.UseNamedRangeInsteadOfCellRef
 
-    Friend Function HasAssociatedNamedRange(elems As MMElements, visibleOnly As Boolean) As Boolean _
+    Friend Function HasAssociatedNamedRange(elems As MMElements, Optional visibleOnly As Boolean = False) As Boolean _
     Implements ISourceModelVariable.HasAssociatedNamedRange
         Return HasAssociatedNamedRange(elems, MainAxis, visibleOnly)
     End Function
@@ -421,7 +421,7 @@ Public MustInherit Class SourceModelVariable
         End If
     End Function
 
-    Public Function HasAssociatedNamedRange(visibleOnly As Boolean) As Boolean Implements ISourceModelVariable.HasAssociatedNamedRange
+    Public Function HasAssociatedNamedRange(Optional visibleOnly As Boolean = False) As Boolean Implements ISourceModelVariable.HasAssociatedNamedRange
         Dim nmdRange As IName
 
         nmdRange = Locations.NamedRange(Nothing, False)
@@ -509,7 +509,7 @@ Public MustInherit Class SourceModelVariable
             Return _varsOnDifferentAxes(axis).GetAssociatedNamedRangeClosing(elemComb, axis)
         End If
     End Function
-    Friend Function GetAssociatedRange(elemComb As MMElements) As IName _
+    Friend Function GetAssociatedRange(Optional elemComb As MMElements = Nothing) As IName _
     Implements ISourceModelVariable.GetAssociatedNamedRange
         Return Locations.NamedRange(elemComb, True)
     End Function
@@ -625,7 +625,7 @@ Public MustInherit Class SourceModelVariable
             dimensions As MMDimensions,
             FunctionTranslator As SourceTranslator,
             localClone As Boolean,
-            hasDependents As Boolean, standardName As StandardNameEnum
+            hasDependents As Boolean, Optional standardName As StandardNameEnum = StandardNameEnum.None
             )
         Initialise()
         _name = name
@@ -874,7 +874,7 @@ Public MustInherit Class SourceModelVariable
             Return IsTerminalValue
         End If
     End Function
-    Public Overridable Function GetWhereInExcel(subscriptElements As MMElements, matchExactly As Boolean) As IRange Implements ISourceModelVariable.GetWhereInExcel
+    Public Overridable Function GetWhereInExcel(subscriptElements As MMElements, Optional matchExactly As Boolean = True) As IRange Implements ISourceModelVariable.GetWhereInExcel
         Return GetWhereInExcel(subscriptElements, matchExactly, TimeAxis.Main)
     End Function
     Public Function GetWhereInExcel(report As IReport, subscriptElements As MMElements, exactMatch As Boolean) As IRange Implements ISourceModelVariable.GetWhereInExcel
@@ -909,7 +909,7 @@ Public MustInherit Class SourceModelVariable
             End If
         End If
     End Function
-    Friend Function GetWhereClosingInExcel(subscriptElements As MMElements, matchExactly As Boolean) As IRange Implements ISourceModelVariable.GetWhereClosingInExcel
+    Friend Function GetWhereClosingInExcel(subscriptElements As MMElements, Optional matchExactly As Boolean = True) As IRange Implements ISourceModelVariable.GetWhereClosingInExcel
         Return GetWhereClosingInExcel(subscriptElements, matchExactly, TimeAxis.Main)
     End Function
     Friend Function GetWhereClosingInExcel(subscriptElements As MMElements, matchExactly As Boolean, axis As TimeAxis) As IRange Implements ISourceModelVariable.GetWhereClosingInExcel
@@ -1288,7 +1288,7 @@ Public MustInherit Class SourceModelVariable
     ''' cache. A filter returns a new list of the combinations containing every element in
     ''' containsAll.
     ''' </summary>
-    Public Overridable Function ElementCombinations(containsAll As MMElements) As List(Of MMElements) _
+    Public Overridable Function ElementCombinations(Optional containsAll As MMElements = Nothing) As List(Of MMElements) _
     Implements ISourceModelVariable.ElementCombinations
         ' Returns the list of element combinations to apply to any subscripted variable equal to this function
         ' containsAll is intended to indicate a subset of elements, such that the returned values must contain

@@ -16,7 +16,7 @@ Friend Class WorkbookExtended
     ''' Only input and calculation sheets are checked. A sheet whose TimeAxis throws is left out of
     ''' the list rather than failing the whole property.
     ''' </summary>
-    Friend ReadOnly Property SecondarySheetNames As List(Of String)
+    Friend ReadOnly Property SecondarySheetNames As List(Of String) Implements IWorkbookExtended.SecondarySheetNames
         Get
             Dim result As New List(Of String)
 

@@ -103,6 +103,13 @@ Public Class Telemetry
     End Class
     Private Shared logStack As List(Of LogItem) = New List(Of LogItem)
     ''' <summary>
+    ''' The callers' name for SubmitException. The third argument tells whether the program carried
+    ''' on after the error; the report is the same either way.
+    ''' </summary>
+    Public Shared Sub ReportException(ex As Exception, Optional data As Object = Nothing, Optional handled As Boolean = False)
+        SubmitException(ex, data)
+    End Sub
+    ''' <summary>
     ''' Queued at Warn level rather than sent, so it travels with the next reported exception.
     ''' </summary>
     Public Shared Sub SubmitIssue(message As String, Optional ByVal data As Object = Nothing)

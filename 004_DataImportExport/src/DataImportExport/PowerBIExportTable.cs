@@ -16,7 +16,7 @@ namespace DataImportExport
 			IRange locationInExcel = lineItem.GetLocationInExcel(elems);
 			if (locationInExcel == null)
 			{
-				Telemetry.SubmitIssue("Could not find " + lineItem.Name + " when creating the PowerBI table", lineItem);
+				FenbeRo.Telemetry.SubmitIssue("Could not find " + lineItem.Name + " when creating the PowerBI table", lineItem);
 				return new object[0,0];
 			}
 			// Values are read from the top-left cell along one row, so only the first row of the
@@ -65,9 +65,9 @@ namespace DataImportExport
 			PowerBIFormat powerBIFormat2 = powerBIFormat;
 			switch (powerBIFormat2)
 			{
-				case PowerBIFormat.Standard:
+				case PowerBIFormat.StandardTable:
 					return insertVarInfoStandardPowerBIFormat(destinationSheet, varsToInsert, reports, reportsOnly, staticValues, separatedTables, singleValueColumn, singleVariesByColumn, timelinesToInclude);
-				case PowerBIFormat.OneColumnPerPeriod:
+				case PowerBIFormat.OneColumnPerItem:
 					return insertVarInfoOneColumnPerItem(destinationSheet, varsToInsert, reports, staticValues, noOfPeriods, dateFormat, timelinesToInclude);
 				default:
 					throw new InvalidOperationException(string.Concat(new string[]
@@ -103,8 +103,7 @@ namespace DataImportExport
 		{
 			foreach (var keyValuePair in selectedVarsToInsert)
 			{
-				insertOneVarInfoInColumn(destinationSheet, keyValuePair.Value, startCol, staticValues, "", noOfPeriods);
-				startCol++;
+				startCol = insertOneVarInfoInColumn(destinationSheet, keyValuePair.Value, startCol, staticValues, "", noOfPeriods);
 			}
 			return destinationSheet.UsedRange;
 		}
@@ -150,14 +149,14 @@ namespace DataImportExport
 					return num;
 				}
 			}
-			return insertOneVarOneElementInfoInColumn(destinationSheet, itemToInsert, column, staticValues, headerText, null, noOfPeriods);
+			return column + insertOneVarOneElementInfoInColumn(destinationSheet, itemToInsert, column, staticValues, headerText, null, noOfPeriods);
 		}
 
 		private static IRange insertVarInfoStandardPowerBIFormat(IWorksheet destinationSheet, SourceModelVariables varsToInsert, IEnumerable<IReport> reports, bool insertReportsOnly, bool staticValues, bool separatedTables, bool singleValueColumn, bool singleVariesByColumn, Dictionary<TimeAxis, string> timeLinesToInclude)
 		{
 			Dictionary<MMDimension, int> dictionary = null;
 			bool flag = timeLinesToInclude != null;
-			DateTime[] primaryDates = pbiDatesOneAxis(varsToInsert, TimeAxis.BaseTime);
+			DateTime[] primaryDates = pbiDatesOneAxis(varsToInsert, TimeAxis.Primary);
 			Dictionary<IReport, DateTime[]> timeHeadings = getTimeHeadings(reports, primaryDates);
 			List<LineItemToInsert> list;
 			if (insertReportsOnly)
@@ -183,7 +182,7 @@ namespace DataImportExport
 			if (timeLinesToInclude == null)
 			{
 				// Row numbering starts at 1 because row 0 holds the titles.
-				num = insertValuesPowerBIOneTimeline(destinationSheet, staticValues, separatedTables, singleValueColumn, dictionary, list, num, lastColumnForVariesBy, TimeAxis.BaseTime, primaryDates, "", timeHeadings);
+				num = insertValuesPowerBIOneTimeline(destinationSheet, staticValues, separatedTables, singleValueColumn, dictionary, list, num, lastColumnForVariesBy, TimeAxis.Primary, primaryDates, "", timeHeadings);
 				// With no timeline filter, base-time items are written first and then items on
 				// axis -2, continuing from the row the first pass ended on.
 				num = insertValuesPowerBIOneTimeline(destinationSheet, staticValues, separatedTables, singleValueColumn, dictionary, list, num, lastColumnForVariesBy, (TimeAxis)(-2), primaryDates, "", timeHeadings);
@@ -221,7 +220,7 @@ namespace DataImportExport
 		private static Dictionary<TimeAxis, DateTime[]> pbiDates(SourceModelVariables varsToInsert)
 		{
 			var dictionary = new Dictionary<TimeAxis, DateTime[]>();
-			dictionary.Add(TimeAxis.BaseTime, pbiDatesOneAxis(varsToInsert, TimeAxis.BaseTime));
+			dictionary.Add(TimeAxis.Primary, pbiDatesOneAxis(varsToInsert, TimeAxis.Primary));
 			unchecked
 			{
 				dictionary.Add((TimeAxis)(-2), pbiDatesOneAxis(varsToInsert, (TimeAxis)(-2)));
@@ -236,7 +235,7 @@ namespace DataImportExport
 			// Zero or fewer periods is treated as an error and is reported before the throw.
 			if (numberOfPeriods < 1)
 			{
-				Telemetry.SubmitIssue("Could not find the number of periods for ", timePeriod);
+				FenbeRo.Telemetry.SubmitIssue("Could not find the number of periods for ", timePeriod);
 				throw new InvalidOperationException("Could not find the number of periods");
 			}
 			DateTime[] array = new DateTime[numberOfPeriods];
@@ -252,7 +251,7 @@ namespace DataImportExport
 		{
 			if (firstTimeCell == null)
 			{
-				Telemetry.SubmitIssue("Could not find the start date cell for a report", null);
+				FenbeRo.Telemetry.SubmitIssue("Could not find the start date cell for a report", null);
 				return defaultValue;
 			}
 			DateTime result;
@@ -290,7 +289,7 @@ namespace DataImportExport
 
 		private static DateTime[] pbiDatesOneAxis(SourceModelVariables varsToInsert, TimeAxis axis)
 		{
-			return pbiDates(varsToInsert.Item(StandardNameEnum.timeSeries, axis).GetWhereInExcel(null, false, axis));
+			return pbiDates(varsToInsert.Item(StandardNameEnum.ModelPeriodEnd, axis).GetWhereInExcel(null, false, axis));
 		}
 
 		private static int insertValuesPowerBIOneTimeline(IWorksheet destinationSheet, bool staticValues, bool separatedTables, bool singleValueColumn, Dictionary<MMDimension, int> columnForEachDimension, List<LineItemToInsert> selectedVarsToInsert, int tRow, int lastColumnForVariesBy, TimeAxis axis, DateTime[] dateHeadingsPrimaryAxis, string friendlyTimeAxisLabel, Dictionary<IReport, DateTime[]> dateHeadingsForReports)
@@ -862,7 +861,7 @@ namespace DataImportExport
 					{
 						return unchecked((TimeAxis)(-2));
 					}
-					return TimeAxis.BaseTime;
+					return TimeAxis.Primary;
 				}
 			}
 

@@ -101,11 +101,11 @@ public class Exporter : CommandWPF
 
         MostRecentValidation = new List<IProblem>();
 
-        List<IProblem> validationErrors = validator.ValidateDiagram(projectToExport, schemReportHandler, userOptions, userOptions.CalcSheetLayout == LayoutOption.SingleRow, false, false, false, true, false, false);
+        List<IProblem> validationErrors = validator.ValidateDiagram(projectToExport, schemReportHandler, userOptions, userOptions.CalcSheetLayout == LayoutOption.OneSheet, false, false, false, true, false, false);
         MostRecentValidation = validationErrors;
 
         // A null result counts as valid, and warnings alone do not block the export.
-        if(validationErrors == null || !validationErrors.Any(p => p.Severity == Severity.Error))
+        if(validationErrors == null || !validationErrors.Any(p => p.Severity == Severity.RegularError))
         {
             // output the schematic
             List<string> saveDiagramAs = schematicLinker.SaveDiagramAs(projectToExport, schemReportHandler, clickedOn_EntireProject_WhenNothingWasSelected, description);

@@ -202,7 +202,7 @@ public class ImportComponentCommand : CommandWPF
     private static bool importedOnSecondary(IProject mainDiagram, IGroupNode importedMod)
     {
         return !UIGlobals.SuppressAlerts && mainDiagram.TimeNode(TimeAxis.Secondary) != null &&
-               importedMod.SheetXAxis == SheetXAxisType.Secondary && importedMod.TimeAxis == TimeAxis.Secondary;
+               importedMod.SheetXAxis == SheetXAxisType.Time && importedMod.TimeAxis == TimeAxis.Secondary;
     }
 
     private void processImportedModule(IGroupNode importedModule, bool putOnSecondaryTimeline)

@@ -58,8 +58,8 @@ namespace ModelMaker.Commands
             {
                 NumberOfPeriods = (int)(12d * Microsoft.VisualBasic.Conversion.Int(Microsoft.VisualBasic.Conversion.Int(constructionMonths) / 12d + 1d)),
                 StartDate = startDate,
-                Axis = TimeAxis.monthly,
-                TimeStep = timeStep.yearly
+                Axis = TimeAxis.Secondary,
+                TimeStep = timeStep.Year
             };
         }
 
@@ -100,7 +100,7 @@ namespace ModelMaker.Commands
 
                 IProject project = screen.Project;
 
-                ITimeNode timeNode = project.TimeNode(TimeAxis.yearly);
+                ITimeNode timeNode = project.TimeNode(TimeAxis.Primary);
                 timeNode.TimeStep = bp.SetupParameters.TimePeriod;
                 timeNode.NumberOfPeriods = bp.SetupParameters.NumberOfTimePeriods;
 
@@ -156,9 +156,9 @@ namespace ModelMaker.Commands
                 // The start date must be set after the CustomSetup entries above are added,
                 // because the TransactionDate and LastActualsDate entries can move it earlier.
                 timeNode.StartDate = determineBestStartDate(bp);
-                timeNode.Axis = TimeAxis.yearly;
+                timeNode.Axis = TimeAxis.Primary;
 
-                ITimeNode monthlyTimeNodeMaybeToGo = project.TimeNode(TimeAxis.monthly);
+                ITimeNode monthlyTimeNodeMaybeToGo = project.TimeNode(TimeAxis.Secondary);
                 if (monthlyTimeNodeMaybeToGo != null)
                     project.Nodes.Remove(monthlyTimeNodeMaybeToGo);
 
@@ -185,7 +185,7 @@ namespace ModelMaker.Commands
                        ModelMakerOptions.Instance.GroupSections = true;
                        ModelMakerOptions.MaximumGroupingDepth = 2;
 
-                       ModelMakerOptions.Instance.InputSheetLayout = LayoutOption.horizontal;
+                       ModelMakerOptions.Instance.InputSheetLayout = LayoutOption.OneSheet;
                        ModelMakerOptions.Instance.ApplyFASTImportFormatToReports = false;
 
                        break;
@@ -198,7 +198,7 @@ namespace ModelMaker.Commands
                         ModelMakerOptions.MaximumGroupingDepth = 3;
 
                         ModelMakerOptions.ContentsOffset = 1;
-                        ModelMakerOptions.Instance.InputSheetLayout = LayoutOption.vertical;
+                        ModelMakerOptions.Instance.InputSheetLayout = LayoutOption.OneSheetPerGroup;
                         ModelMakerOptions.Instance.ApplyFASTImportFormatToReports = true;
 
                         // The three default scenarios are used only when the blueprint gives none.
@@ -570,7 +570,7 @@ namespace ModelMaker.Commands
             if (scenarioList == null || !scenarioList.Any()) return;
 
             project.AddScenariosToInputs(exclusiveSwitchingApproach, true,
-                ModelMakerOptions.Instance.InputSheetLayout == LayoutOption.vertical,
+                ModelMakerOptions.Instance.InputSheetLayout == LayoutOption.OneSheetPerGroup,
                 scenarioList, "Active Scenario");
         }
 
@@ -627,7 +627,7 @@ namespace ModelMaker.Commands
             if (DateTime.TryParse(actualsEnd.ParameterValue.ToString(), out var val))
                 return
                     adjustToPeriodEnd(val,
-                        project.TimeNode(TimeAxis.yearly));
+                        project.TimeNode(TimeAxis.Primary));
             return null;
         }
 
@@ -989,7 +989,7 @@ namespace ModelMaker.Commands
                             {
                                 // A report header with a single-space name acts as the blank line
                                 // after the item.
-                                IReportHeader header = project.NodeFactory.ReportHeader(report, 1, null);
+                                IReportHeader header = (IReportHeader)project.NodeFactory.ReportHeader(report, 1, null);
                                 header.Name = " ";
                             }
                         }
@@ -1193,7 +1193,7 @@ namespace ModelMaker.Commands
             screen.Visible = false;
 
             //set up the time node to what we need
-            ITimeNode timeNode = screen.Project.TimeNode(TimeAxis.yearly);
+            ITimeNode timeNode = screen.Project.TimeNode(TimeAxis.Primary);
 
             timeNode.TimeStep = bp.PrimaryTimeStep;
             int numberOfPeriods = timeNode.NumberOfPeriods;
@@ -1204,13 +1204,13 @@ namespace ModelMaker.Commands
             timeNode.NumberOfPeriods = numberOfPeriods;
 
             timeNode.StartDate = bp.startDate;
-            timeNode.Axis = TimeAxis.yearly;
+            timeNode.Axis = TimeAxis.Primary;
 
-            timeNode = screen.Project.TimeNode(TimeAxis.monthly);
+            timeNode = screen.Project.TimeNode(TimeAxis.Secondary);
 
             // The monthly axis is removed when no secondary step is asked for or when it equals
             // the primary step. That removal uses the static Project and not screen.Project.
-            if (bp.SecondaryTimeStep == timeStep.none || bp.SecondaryTimeStep == bp.PrimaryTimeStep)
+            if (bp.SecondaryTimeStep == timeStep.Unknown || bp.SecondaryTimeStep == bp.PrimaryTimeStep)
             {
                 if (timeNode != null)
                     Project.Nodes.Remove(timeNode);
@@ -1231,7 +1231,7 @@ namespace ModelMaker.Commands
                 timeNode.NumberOfPeriods = numberOfPeriods;
 
                 timeNode.StartDate = bp.startDate;
-                timeNode.Axis = TimeAxis.monthly;
+                timeNode.Axis = TimeAxis.Secondary;
             }
 
             // The international currency is used only for Project Finance models that give one.
@@ -1305,7 +1305,7 @@ namespace ModelMaker.Commands
             //fill in the details asked for, and hope that it is right
             
             //first the financial year end month number
-            IEquationNode yearEndMonth = screen.Project.FindStandardNode(StandardNameEnum.lastPeriodOfCalendarYear, true, false);
+            IEquationNode yearEndMonth = screen.Project.FindStandardNode(StandardNameEnum.FinancialYearFunction, true, false);
             if (yearEndMonth != null)
             {
                 yearEndMonth.EquationOBXInternal = bp.financialYearEnd.Month.ToString();
@@ -1333,7 +1333,7 @@ namespace ModelMaker.Commands
             //and the corporate specific elements
             if (!bp.modelType.Contains("Project Finance") && bp.Duration > 0)
             {
-                ITimeNode node = screen.Project.TimeNode(TimeAxis.yearly);
+                ITimeNode node = screen.Project.TimeNode(TimeAxis.Primary);
                 if (node != null)
                 {
                     node.TimeStep = bp.PrimaryTimeStep;
@@ -1354,20 +1354,20 @@ namespace ModelMaker.Commands
             {
                 // doNothing returns at once, so the alert setting is not restored and the screen
                 // stays hidden.
-                case ModelBlueprintAction.doNothing:
+                case ModelBlueprintAction.None:
                     return;
-                case ModelBlueprintAction.show:
+                case ModelBlueprintAction.ShowInWindow:
                     screen.Show();
                     break;
-                case ModelBlueprintAction.createPreview:
+                case ModelBlueprintAction.ShowInPreview:
                     this.ValidationResults = screen.CreatePreviewModel(new ContentsPageHandler());
                     screen.Show();
                     break;
-                case ModelBlueprintAction.validateModel:
+                case ModelBlueprintAction.Validate:
                     screen.Show();
                     this.ValidationResults = screen.cmdDiagramValidation(new ContentsPageHandler());
                     break;
-                case ModelBlueprintAction.sendToExcel:
+                case ModelBlueprintAction.SendToExcel:
                     this.ExcelFile = screen.cmdSendToExcel(true, false, true);
                     break;
                 default:

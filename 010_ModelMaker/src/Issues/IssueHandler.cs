@@ -5,6 +5,7 @@ using UINext.Views.Windows;
 using UISupport;
 
 using UI = ModelMaker.UI;
+using Enums = NetOffice.ExcelApi.Enums;
 
 namespace ModelMaker.Issues
 {

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Text.RegularExpressions;
 
-namespace MelviLio
+namespace ModelMaker
 {
     // An index of neutral recognition for units
     public static class NeutralUnitWords

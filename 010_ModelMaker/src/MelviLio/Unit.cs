@@ -8,7 +8,7 @@ using FenbeRo;
 using Newtonsoft.Json;
 
 
-namespace MelviLio
+namespace ModelMaker
 {
     internal class CaseInsensitiveList : List<string>
     {
@@ -203,7 +203,7 @@ namespace MelviLio
         {
             if (IsCurrency)
             {
-                return NamedNumberFormat.Dollar;
+                return NamedNumberFormat.Currency;
             }
             else if (IsFactor)
             {
@@ -215,11 +215,11 @@ namespace MelviLio
             }
             else if (IsPercent)
             {
-                return NamedNumberFormat.Percentage;
+                return NamedNumberFormat.Percent;
             }
             else
             {
-                return NamedNumberFormat.Number;
+                return NamedNumberFormat.DefaultFormat;
             }
         }
 
@@ -412,6 +412,7 @@ namespace MelviLio
         }
 
         public bool InsertRowTotal { get; set; } = true;
+        public bool IgnoreWhenDeterminingExpectedUnits { get; set; }
 
         public Unit(bool matchAnything)
         {

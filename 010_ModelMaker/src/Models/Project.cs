@@ -13,7 +13,6 @@ using System.Text;
 using System.Threading.Tasks;
 using System.Timers;
 using ExcelManager;
-using DashboardHandler;
 using FenbeRo;
 using ModelMaker.Scenarios;
 using ModelMaker.Undo;
@@ -24,7 +23,6 @@ using UISupport;
 using IWorkbook = SpreadsheetGear.IWorkbook;
 using NetOffice.ExcelApi;
 using IWorksheet = SpreadsheetGear.IWorksheet;
-using IFormulaParserContext=UINext.IFormulaParserContext;
 using ModelMaker.Optimization;
 
 namespace ModelMaker.Models
@@ -162,7 +160,7 @@ namespace ModelMaker.Models
                 Dictionary<StandardNameEnum, IEquationNode> ret = new Dictionary<StandardNameEnum, IEquationNode>();
                 foreach (StandardNameEnum standardName in Enum.GetValues(typeof(StandardNameEnum)))
                 {
-                    if (standardName != StandardNameEnum.NoStandardName)
+                    if (standardName != StandardNameEnum.None)
                     {
                         ret.Add(standardName,FindStandardNode(standardName, false, false));
                     }
@@ -197,7 +195,7 @@ namespace ModelMaker.Models
         [JsonIgnore]
         public List<IEquationNode> SelectedEquationNodes => EquationNodes().Where(x => x.Selected).ToList();
 
-        public bool HasMultipleTimelines => TimeNode(TimeAxis.slowTime) != null;
+        public bool HasMultipleTimelines => TimeNode(TimeAxis.Secondary) != null;
 
         public int NumberOfPeriods(TimeAxis axis)
         {
@@ -365,7 +363,7 @@ namespace ModelMaker.Models
 
             if (refreshWarnings)
             {
-                DiagramValidator.CheckUnitsValid(nodes, Unit.TimeUnits(TimeNode(TimeAxis.fastTime)));
+                DiagramValidator.CheckUnitsValid(nodes, Unit.TimeUnits(TimeNode(TimeAxis.Primary)));
             }
         }
 
@@ -2201,16 +2199,16 @@ namespace ModelMaker.Models
             get
             {
                 var ret = new Dictionary<TimeAxis, ITimeNode>();
-                var fast = TimeNode(TimeAxis.fastTime);
+                var fast = TimeNode(TimeAxis.Primary);
                 if (fast != null)
                 {
-                    ret.Add(TimeAxis.fastTime, fast);
+                    ret.Add(TimeAxis.Primary, fast);
                 }
 
-                var slow = TimeNode(TimeAxis.slowTime);
+                var slow = TimeNode(TimeAxis.Secondary);
                 if (slow != null)
                 {
-                    ret.Add(TimeAxis.slowTime, slow);
+                    ret.Add(TimeAxis.Secondary, slow);
                 }
 
                 return ret;
@@ -2755,7 +2753,7 @@ namespace ModelMaker.Models
         [JsonIgnore]
         public IEnumerable<IGroupNode> TopLevelGroups => TopLevelNodes.OfType<IGroupNode>();
 
-        public IEnumerable<IGroupNode> TableSections => Nodes.OfType<IGroupNode>().Where(x => x.SheetXAxis == SheetXAxisType.Dates);
+        public IEnumerable<IGroupNode> TableSections => Nodes.OfType<IGroupNode>().Where(x => x.SheetXAxis == SheetXAxisType.Table);
 
         ///<summary>
         /// Returns names of all Scenarios and Cases
@@ -2775,6 +2773,21 @@ namespace ModelMaker.Models
         public bool ChartsInComparisonMode { get; set; }
 
         #endregion
+
+        /// <summary>
+        /// Debugging support: writes the JSON inside a model file (compressed or password
+        /// protected) to a .json file beside it and returns that file's path.
+        /// </summary>
+        public string GetFileDebug(string fileName)
+        {
+            string text = File.ReadAllText(fileName);
+            string json;
+            try { json = StringCompressor.DecompressString(text); }
+            catch (Exception) { json = StringCompressor.DecompressString(new RijndaelExample().DecryptStringFromFile(fileName)); }
+            string target = Path.ChangeExtension(fileName, ".json");
+            File.WriteAllText(target, json);
+            return target;
+        }
 
         #region messagehandlingchoices
 

@@ -47,7 +47,7 @@ namespace ModelMaker.Scenarios
             foreach (var item in functionTree)
             {
                 // Only time-based variables are collected; other axes are skipped entirely.
-                if (item.MainAxis != TimeAxis.Time)
+                if (item.MainAxis != TimeAxis.Primary && item.MainAxis != TimeAxis.Secondary)
                     continue;
                 populateVariableToRangeMapping(bookToRun, item);
             }

@@ -35,7 +35,7 @@ namespace ModelMaker.UDFs
 
 		private string textOfLeafVariableNode(ParseNode parsedFormula, string indexVariable, ConstantChecker constants)
 		{
-			if (parsedFormula.Token.Type == TokenType.Variable)
+			if (parsedFormula.Token.Type == TokenType.VARIABLE)
 			{
 				string variableName = VariableNode.VarNameNoBrackets(parsedFormula.Token.Text);
 				string equivalentCodeVariable = nameValidator.GetValidNameFor(variableName);
@@ -66,9 +66,9 @@ namespace ModelMaker.UDFs
 			}
 			switch (parsedFormula.Token.Type)
 			{
-				case TokenType.Function:
+				case TokenType.FnWithArgs:
 					return addFormulaForFunction(parsedFormula, indexVariableName, constants); 
-				case TokenType.Variable:
+				case TokenType.VARIABLE:
 					return textOfLeafVariableNode(parsedFormula, indexVariableName, constants);
 				default:
 					return concatenateAllChildren(parsedFormula, indexVariableName, constants);

@@ -1,4 +1,5 @@
 using System;
+using FenbeRo;
 using System.Drawing;
 using System.Windows.Forms;
 

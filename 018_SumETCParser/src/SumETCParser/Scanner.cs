@@ -118,7 +118,7 @@ namespace SumETCParser
 		
 			// A cached lookahead is returned whatever types are asked for, so LookAhead and the
 			// next Scan always agree.
-			if (this.LookAheadToken != null && this.LookAheadToken.Type != TokenType._UNDETERMINED_ && this.LookAheadToken.Type != TokenType.Undetermined)
+			if (this.LookAheadToken != null && this.LookAheadToken.Type != TokenType._UNDETERMINED_ && this.LookAheadToken.Type != TokenType._NONE_)
 				return this.LookAheadToken;
 			List<TokenType> scantokens;
 			if (expectedtokens.Length == 0) {

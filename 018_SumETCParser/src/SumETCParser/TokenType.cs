@@ -1,7 +1,4 @@
 using Parser;
-using Parser.Symbol;
-using Parser.Symbol.NonTerminal;
-using Parser.Symbol.Terminal;
 
 namespace SumETCParser
 {

@@ -5,7 +5,7 @@ namespace SpreadsheetGear
 	public enum ReferenceStyle { A1, R1C1 }
 	public enum Calculation { Automatic, Manual, SemiAutomatic }
 	public enum ValueType { Empty, Number, Text, Logical, Error }
-	public enum ValueError { Null, Div0, Value, Ref, Name, Num, NA }
+	public enum ValueError { Null, Div0, Value, Ref, Name, Num, NA, None }
 	public enum PasteType { All, Formats, Formulas, Values, Comments, Validation, AllExceptBorders, ColumnWidths, FormulasAndNumberFormats, ValuesAndNumberFormats }
 	public enum PasteOperation { None, Add, Subtract, Multiply, Divide }
 	public enum BordersIndex { DiagonalDown, DiagonalUp, EdgeLeft, EdgeTop, EdgeBottom, EdgeRight, InsideVertical, InsideHorizontal }

@@ -1012,7 +1012,7 @@ namespace UINext.ViewModels
                                       group.Children.Add(node);
                                       node.Parent = group;
 
-                                      ProjectReportHandler.BringIntoView(node, false);
+                                      ProjectReportHandler.BringIntoView(node.Model, false);
                                   }
                               });
 
@@ -1053,7 +1053,7 @@ namespace UINext.ViewModels
                                       group.Children.Add(node);
                                       node.Parent = group;
 
-                                      ProjectReportHandler.BringIntoView(node, false);
+                                      ProjectReportHandler.BringIntoView(node.Model, false);
                                   }
                               });
 
@@ -1093,7 +1093,7 @@ namespace UINext.ViewModels
                                   if (index > 0 && ((IGroupNode)Model.TopLevelNodes[index - 1]).IsBuiltIn == false)
                                   {
                                       TopLevelNodes.Move(index, index - 1);
-                                      ProjectReportHandler.BringIntoView(node, false);
+                                      ProjectReportHandler.BringIntoView(node.Model, false);
                                   }
                               });
 
@@ -1140,7 +1140,7 @@ namespace UINext.ViewModels
                                       ((IGroupNode)Model.TopLevelNodes[index + 1]).IsBuiltIn == false)
                                   {
                                       TopLevelNodes.Move(index, index + 1);
-                                      ProjectReportHandler.BringIntoView(node, false);
+                                      ProjectReportHandler.BringIntoView(node.Model, false);
                                   }
                               });
 

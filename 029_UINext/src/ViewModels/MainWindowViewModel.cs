@@ -1612,9 +1612,9 @@ namespace UINext.ViewModels
         {
             // The time settings cannot be edited as formulas. The dialog opens instead, and the
             // bar just shows the current value, read-only.
-            if ((timeIENode.StandardName == StandardNameEnum.StartTime)
-                || (timeIENode.StandardName == StandardNameEnum.TimeHorizon)
-                || (timeIENode.StandardName == StandardNameEnum.TimeStep))
+            if ((timeIENode.StandardName == StandardNameEnum.ModelPeriodStart)
+                || (timeIENode.StandardName == StandardNameEnum.ModelPeriodEnd)
+                || (timeIENode.StandardName == StandardNameEnum.MonthsPerPeriod))
             {
                 FormulaBarEnabled = false;
                 mainScreenProxy.ShowTimeSettings();

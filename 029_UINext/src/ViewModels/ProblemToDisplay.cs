@@ -16,10 +16,10 @@ namespace UINext.ViewModels
                 // "Unknown".
                 switch (Severity)
                 {
-                    case FenbeRo.Severity.Critial:
+                    case FenbeRo.Severity.CriticalError:
                         return "Critical";
 
-                    case FenbeRo.Severity.Error:
+                    case FenbeRo.Severity.RegularError:
                         return "Error";
 
                     case FenbeRo.Severity.Warning:

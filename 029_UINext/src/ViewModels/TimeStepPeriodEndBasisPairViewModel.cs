@@ -10,14 +10,14 @@ namespace UINext.ViewModels;
 /// </summary>
 public static class TimeStepPeriodEndBasisPairs
 {
-	public static readonly TimeStepPeriodEndBasisPair Day = new(timeStep.day, PeriodEndBasis.ModelBased);
-	public static readonly TimeStepPeriodEndBasisPair Week = new(timeStep.week, PeriodEndBasis.ModelBased);
-	public static readonly TimeStepPeriodEndBasisPair Month = new(timeStep.month, PeriodEndBasis.BaseCalendar);
-	public static readonly TimeStepPeriodEndBasisPair Quarter = new(timeStep.quarter, PeriodEndBasis.BaseCalendar);
-	public static readonly TimeStepPeriodEndBasisPair SemiAnnual = new(timeStep.half_year, PeriodEndBasis.BaseCalendar);
-	public static readonly TimeStepPeriodEndBasisPair YearModel = new(timeStep.year, PeriodEndBasis.BaseCalendar);
-	public static readonly TimeStepPeriodEndBasisPair YearCalendar = new(timeStep.year, PeriodEndBasis.Calendar);
-	public static readonly TimeStepPeriodEndBasisPair YearFinancial = new(timeStep.year, PeriodEndBasis.Financial);
+	public static readonly TimeStepPeriodEndBasisPair Day = new(timeStep.Day, PeriodEndBasis.ModelYearEnd);
+	public static readonly TimeStepPeriodEndBasisPair Week = new(timeStep.Week, PeriodEndBasis.ModelYearEnd);
+	public static readonly TimeStepPeriodEndBasisPair Month = new(timeStep.Month, PeriodEndBasis.ModelYearEnd);
+	public static readonly TimeStepPeriodEndBasisPair Quarter = new(timeStep.Quarter, PeriodEndBasis.ModelYearEnd);
+	public static readonly TimeStepPeriodEndBasisPair SemiAnnual = new(timeStep.SemiAnnual, PeriodEndBasis.ModelYearEnd);
+	public static readonly TimeStepPeriodEndBasisPair YearModel = new(timeStep.Year, PeriodEndBasis.ModelYearEnd);
+	public static readonly TimeStepPeriodEndBasisPair YearCalendar = new(timeStep.Year, PeriodEndBasis.CalendarYearEnd);
+	public static readonly TimeStepPeriodEndBasisPair YearFinancial = new(timeStep.Year, PeriodEndBasis.FinancialYearEnd);
 }
 
 public class TimeStepPeriodEndBasisPairViewModel : ViewModelBase

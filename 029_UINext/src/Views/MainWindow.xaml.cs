@@ -1,4 +1,5 @@
 using ModelMaker.ViewServiceProvider;
+using ModelMaker;
 using FenbeRo;
 using Syncfusion.Windows.Tools.Controls;
 using System;

@@ -64,7 +64,7 @@ namespace UINext.Views
             }
             
             rdoMonths.IsChecked = true;
-            DurationChosen = timeStep.eMonthly;
+            DurationChosen = timeStep.Month;
 
             enableCorrectTimeOptions();
             chkIncludeActuals.IsChecked = false;
@@ -72,28 +72,28 @@ namespace UINext.Views
         private void RdoYear_Checked(object sender, RoutedEventArgs e)
         {
             DurationUnitsBox.Text = "(Years):";
-            DurationChosen = timeStep.eAnnual;
+            DurationChosen = timeStep.Year;
             setTimeLabelsAndFormat(true);
         }
 
         private void RdoSemi_Checked(object sender, RoutedEventArgs e)
         {
             DurationUnitsBox.Text = "(Half years):";
-            DurationChosen = timeStep.eSemiAnn;
+            DurationChosen = timeStep.SemiAnnual;
             setTimeLabelsAndFormat(true);
         }
 
         private void RdoQuarters_Checked(object sender, RoutedEventArgs e)
         {
             DurationUnitsBox.Text = "(Quarters):";
-            DurationChosen = timeStep.eQuarterly;
+            DurationChosen = timeStep.Quarter;
             setTimeLabelsAndFormat(true);
         }
 
         private void RdoMonths_Checked(object sender, RoutedEventArgs e)
         {
             DurationUnitsBox.Text = "(Months):";
-            DurationChosen = timeStep.eMonthly;
+            DurationChosen = timeStep.Month;
             setTimeLabelsAndFormat(true);
         }
 
@@ -441,24 +441,24 @@ namespace UINext.Views
             {
                 // Daily, weekly and minute timelines have no period-end months to line up with, so
                 // any year-end month is accepted.
-                case timeStep.eDaily:
-                case timeStep.eWeekly:
-                case timeStep.eInvalid:
-                case timeStep.eMinute:
+                case timeStep.Day:
+                case timeStep.Week:
+                case timeStep.Unknown:
+                case timeStep.Minute:
                     return true;
-                case timeStep.eMonthly:
+                case timeStep.Month:
                     // Each period ends one day before the next period starts. For example, a
                     // quarterly model starting 1 April ends its first period on 30 June. The loop
                     // below then steps through September, December and March.
                     numberOfMonths = 1;
                     break;
-                case timeStep.eQuarterly:
+                case timeStep.Quarter:
                     numberOfMonths = 3;
                     break;
-                case timeStep.eSemiAnn:
+                case timeStep.SemiAnnual:
                     numberOfMonths = 6;
                     break;
-                case timeStep.eAnnual:
+                case timeStep.Year:
                     numberOfMonths = 12;
                     break;
                 default:
@@ -482,13 +482,13 @@ namespace UINext.Views
         private void rdoDays_Checked(object sender, RoutedEventArgs e)
         {
             DurationUnitsBox.Text = "(Days):";
-            DurationChosen = timeStep.eDaily;
+            DurationChosen = timeStep.Day;
             setTimeLabelsAndFormat(false);
         }
         private void rdoWeeks_Checked(object sender, RoutedEventArgs e)
         {
             DurationUnitsBox.Text = "(Weeks):";
-            DurationChosen = timeStep.eWeekly;
+            DurationChosen = timeStep.Week;
             setTimeLabelsAndFormat(false);
         }
         /// <summary>

@@ -35,6 +35,12 @@ namespace NetOffice.ExcelApi
 			}
 		}
 
+		/// <summary>Excel's Names.Item(Index, IndexLocal, RefersTo): by name or position, by local name (the
+		/// same here), or else by the formula the name refers to; an unknown one throws, as in Excel.</summary>
+		public Name this[object index, object indexLocal, object refersTo] =>
+			index != null ? this[index] : indexLocal != null ? this[indexLocal]
+			: this.FirstOrDefault(n => Equals(n.RefersTo, refersTo)) ?? throw new COMException("There is no such name.");
+
 		/// <summary>Defines a name; refersTo is a formula ("=Sheet1!$A$1", "=LAMBDA(...)") or a Range.</summary>
 		public Name Add(object name = null, object refersTo = null, object visible = null, object macroType = null,
 			object shortcutKey = null, object category = null, object nameLocal = null, object refersToLocal = null,

@@ -478,8 +478,12 @@ namespace NetOffice.ExcelApi
 			return true;
 		}
 
-		/// <summary>The stand-in holds no pivot tables, so, as in Excel outside one, this throws.</summary>
-		public PivotCell PivotCell => throw new COMException("The cell is not in a PivotTable.");
+		/// <summary>The pivot cell placed on the range's first cell; elsewhere, as in Excel outside a pivot table, this throws.</summary>
+		public PivotCell PivotCell
+		{
+			get => Ws.PivotCells.TryGetValue((R0, C0), out PivotCell cell) ? cell : throw new COMException("The cell is not in a PivotTable.");
+			set => Ws.PivotCells[(R0, C0)] = value;
+		}
 
 		public PivotTable PivotTable => throw new COMException("The cell is not in a PivotTable.");
 

@@ -208,11 +208,19 @@ namespace NetOffice.ExcelApi
 		public string Text { get; set; } = "";
 	}
 
-	/// <summary>Pivot table objects: the stand-in holds no pivot tables, so none of these is ever handed out.</summary>
+	/// <summary>Pivot table objects: the stand-in builds no pivot tables; a caller places a pivot cell on a
+	/// cell (Range.PivotCell), and the stand-in hands it back as Excel would for a cell of a pivot report.</summary>
 	public class PivotTable : COMObject { }
 
 	public class PivotCell : COMObject
 	{
+		public PivotCell(PivotField dataField, PivotItemList rowItems, PivotItemList columnItems)
+		{
+			DataField = dataField;
+			RowItems = rowItems;
+			ColumnItems = columnItems;
+		}
+
 		public PivotField DataField { get; }
 
 		public PivotItemList RowItems { get; }
@@ -222,11 +230,19 @@ namespace NetOffice.ExcelApi
 
 	public class PivotField : COMObject
 	{
+		public PivotField(string name) => Name = name;
+
 		public string Name { get; }
 	}
 
 	public class PivotItem : COMObject
 	{
+		public PivotItem(string name, PivotField parent)
+		{
+			Name = name;
+			Parent = parent;
+		}
+
 		public string Name { get; }
 
 		public object Parent { get; }
@@ -234,9 +250,16 @@ namespace NetOffice.ExcelApi
 
 	public class PivotItemList : COMObject, IEnumerable<PivotItem>
 	{
-		public int Count => 0;
+		private readonly List<PivotItem> _items;
 
-		public IEnumerator<PivotItem> GetEnumerator() => Enumerable.Empty<PivotItem>().GetEnumerator();
+		public PivotItemList(params PivotItem[] items) => _items = items.ToList();
+
+		public int Count => _items.Count;
+
+		/// <summary>1-based, as in Excel.</summary>
+		public PivotItem this[int index] => _items[index - 1];
+
+		public IEnumerator<PivotItem> GetEnumerator() => _items.GetEnumerator();
 		IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
 	}
 }

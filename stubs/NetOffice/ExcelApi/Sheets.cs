@@ -80,6 +80,9 @@ namespace NetOffice.ExcelApi
 
 		public bool Visible { get; set; } = true;
 
+		/// <summary>The zoom in percent; a plain setting, as nothing is drawn here.</summary>
+		public object Zoom { get; set; } = 100;
+
 		public bool DisplayGridlines
 		{
 			get => (_book.ActiveSheet as Worksheet)?.Sheet.WindowInfo.DisplayGridlines ?? true;

@@ -1,6 +1,6 @@
 // Stand-in for Excel's Worksheet object (NetOffice.ExcelApi.Worksheet): a SpreadsheetGear worksheet
 // of the 024 core. What Excel keeps beside the cells and the core does not (custom properties,
-// tables, shapes, charts, outline settings) is held by the stand-in for the
+// tables, shapes, charts, outline settings, pivot cells) is held by the stand-in for the
 // workbook's life, and is not written to the file.
 using System;
 using System.Collections.Generic;
@@ -28,6 +28,7 @@ namespace NetOffice.ExcelApi
 		internal readonly SG.IWorksheet Sheet;
 		internal bool Deleted;
 		private Range _selection;
+		internal readonly Dictionary<(int, int), PivotCell> PivotCells = new Dictionary<(int, int), PivotCell>();
 
 		internal Worksheet(Workbook book, SG.IWorksheet sheet)
 		{

@@ -56,10 +56,10 @@ namespace UINext.Views.Windows
                 case FlagType.UntilDate:
                 case FlagType.OnDate:
                     return _flagDescriber.Create(txtName.Text, type, DateTime.Now, "", _diag);
-                case FlagType.Every:
+                case FlagType.Periodic:
                     int n = 1;
                     return _flagDescriber.Create(txtName.Text, DateTime.Now, n, "", _diag);
-                case FlagType.BetweenDates:
+                case FlagType.BetweenDate:
                     return _flagDescriber.Create(txtName.Text, DateTime.Now, DateAndTime.DateAdd(DateInterval.Day, 1d, DateAndTime.Now), "", _diag);
                 default:
                     return null;
@@ -99,11 +99,11 @@ namespace UINext.Views.Windows
             }
             if (rdoPeriodic.IsChecked.GetValueOrDefault())
             {
-                _newFlag = newFlag(FlagType.Every);
+                _newFlag = newFlag(FlagType.Periodic);
             }
             if (rdoBetweenDates.IsChecked.GetValueOrDefault())
             {
-                _newFlag = newFlag(FlagType.BetweenDates);
+                _newFlag = newFlag(FlagType.BetweenDate);
             }
             if (_newFlag == null)
             {

@@ -45,26 +45,26 @@ namespace UINext.Views.Windows
             dontShowReportMessage = true;
             switch (pPrimary.TimeStep)
             {
-                case timeStep.day:
+                case timeStep.Day:
                     rdoDayPrimary.IsChecked = true;
                     setTimeLabelsAndFormat(false);
                     break;
 
-                case timeStep.week:
+                case timeStep.Week:
                     rdoWeekPrimary.IsChecked = true;
                     setTimeLabelsAndFormat(false);
                     break;
-                case timeStep.month:
+                case timeStep.Month:
                     rdoMonthsPrimary.IsChecked = true;
                     setTimeLabelsAndFormat(true);
                     break;
 
-                case timeStep.quarter:
+                case timeStep.Quarter:
                     rdoQuartersPrimary.IsChecked = true;
                     setTimeLabelsAndFormat(true);
                     break;
 
-                case timeStep.semester:
+                case timeStep.SemiAnnual:
                     rdoSemiAnnualPrimary.IsChecked = true;
                     setTimeLabelsAndFormat(true);
                     break;
@@ -93,15 +93,15 @@ namespace UINext.Views.Windows
                 chkUseHybrid.IsEnabled = true;
                 switch (pSecondary.TimeStep)
                 {
-                    case timeStep.month:
+                    case timeStep.Month:
                         rdoMonthsSecondary.IsChecked = true;
                         break;
 
-                    case timeStep.quarter:
+                    case timeStep.Quarter:
                         rdoQuartersSecondary.IsChecked = true;
                         break;
 
-                    case timeStep.semester:
+                    case timeStep.SemiAnnual:
                         rdoSemiAnnualSecondary.IsChecked = true;
                         break;
 
@@ -132,23 +132,23 @@ namespace UINext.Views.Windows
 
         private timeStep getPrimaryTimePeriod()
         {
-            if (rdoDayPrimary.IsChecked == true) return timeStep.day;
-            if (rdoWeekPrimary.IsChecked == true) return timeStep.week;
-            if (rdoMonthsPrimary.IsChecked == true) return timeStep.month;
-            if (rdoQuartersPrimary.IsChecked == true) return timeStep.quarter;
-            if (rdoSemiAnnualPrimary.IsChecked == true) return timeStep.semester;
-            if (rdoYearsPrimary.IsChecked == true) return timeStep.year;
-            if (rdoCustomPrimary.IsChecked == true) return timeStep.custom;
+            if (rdoDayPrimary.IsChecked == true) return timeStep.Day;
+            if (rdoWeekPrimary.IsChecked == true) return timeStep.Week;
+            if (rdoMonthsPrimary.IsChecked == true) return timeStep.Month;
+            if (rdoQuartersPrimary.IsChecked == true) return timeStep.Quarter;
+            if (rdoSemiAnnualPrimary.IsChecked == true) return timeStep.SemiAnnual;
+            if (rdoYearsPrimary.IsChecked == true) return timeStep.Year;
+            if (rdoCustomPrimary.IsChecked == true) return timeStep.Custom;
             // When no button is checked, the result is the enum's zero value.
             return new timeStep();
         }
 
         private timeStep getSecondaryTimePeriod()
         {
-            if (rdoMonthsSecondary.IsChecked == true) return timeStep.month;
-            if (rdoQuartersSecondary.IsChecked == true) return timeStep.quarter;
-            if (rdoSemiAnnualSecondary.IsChecked == true) return timeStep.semester;
-            if (rdoYearsSecondary.IsChecked == true) return timeStep.year;
+            if (rdoMonthsSecondary.IsChecked == true) return timeStep.Month;
+            if (rdoQuartersSecondary.IsChecked == true) return timeStep.Quarter;
+            if (rdoSemiAnnualSecondary.IsChecked == true) return timeStep.SemiAnnual;
+            if (rdoYearsSecondary.IsChecked == true) return timeStep.Year;
             return new timeStep();
         }
 
@@ -244,16 +244,16 @@ namespace UINext.Views.Windows
             int extra;
             switch (periodChosen)
             {
-                case timeStep.month:
+                case timeStep.Month:
                     extra = 1;
                     break;
-                case timeStep.quarter:
+                case timeStep.Quarter:
                     extra = 3;
                     break;
-                case timeStep.semester:
+                case timeStep.SemiAnnual:
                     extra = 6;
                     break;
-                case timeStep.year:
+                case timeStep.Year:
                     extra = 12;
                     break;
                 default:
@@ -280,13 +280,13 @@ namespace UINext.Views.Windows
 
             switch (periodicity)
             {
-                case FenbeRo.timeStep.month:
+                case FenbeRo.timeStep.Month:
                     return noOfPeriodsMonth(startDate, endDate);
-                case FenbeRo.timeStep.quarter:
+                case FenbeRo.timeStep.Quarter:
                     return noOfPeriodsMonth(startDate, endDate) / 3;
-                case FenbeRo.timeStep.semester:
+                case FenbeRo.timeStep.SemiAnnual:
                     return noOfPeriodsMonth(startDate, endDate) / 6;
-                case FenbeRo.timeStep.year:
+                case FenbeRo.timeStep.Year:
                     return noOfPeriodsMonth(startDate, endDate) / 12;
                 default:
                     throw new NotImplementedException();
@@ -352,8 +352,8 @@ namespace UINext.Views.Windows
             }
 
             primaryTimeNode.StartDate = modelStartDate;
-            primaryTimeNode.Axis = TimeAxis.PrimaryAxis;
-            _timeNodes.Add(TimeAxis.PrimaryAxis,primaryTimeNode);
+            primaryTimeNode.Axis = TimeAxis.Primary;
+            _timeNodes.Add(TimeAxis.Primary,primaryTimeNode);
 
             if (_chkEnableSecondary.IsChecked == true)
             {
@@ -393,8 +393,8 @@ namespace UINext.Views.Windows
                 }
 
                 secondaryTimeNode.StartDate = modelStartDate;
-                secondaryTimeNode.Axis = TimeAxis.SecondaryAxis;
-                _timeNodes.Add(TimeAxis.SecondaryAxis, secondaryTimeNode);
+                secondaryTimeNode.Axis = TimeAxis.Secondary;
+                _timeNodes.Add(TimeAxis.Secondary, secondaryTimeNode);
             }
 
             UseHybridTimeline = chkUseHybrid.IsChecked == true;
@@ -447,7 +447,7 @@ namespace UINext.Views.Windows
         {
             // If the user answers No, the selection falls back to Months, not to the previous
             // choice.
-            if (!userSureToResetReports(timeStep.day))
+            if (!userSureToResetReports(timeStep.Day))
             {
                 rdoMonthsPrimary.IsChecked = true;
                 return;
@@ -470,7 +470,7 @@ namespace UINext.Views.Windows
 
         private void rdoWeekPrimary_Checked(object sender, RoutedEventArgs e)
         {
-            if (!userSureToResetReports(timeStep.week))
+            if (!userSureToResetReports(timeStep.Week))
             {
                 rdoMonthsPrimary.IsChecked = true;
                 return;

@@ -1,0 +1,13 @@
+using System;
+
+namespace FenbeRo
+{
+    /// <summary>
+    /// Marks code that the ModelMaker manual describes. MultiCellRangeParser imports it with
+    /// "using static"; nothing in the first commit reads a member of it.
+    /// </summary>
+    [AttributeUsage(AttributeTargets.All, AllowMultiple = true)]
+    public class ModelMakerManualAttribute : Attribute
+    {
+    }
+}

@@ -1,0 +1,91 @@
+using System.Collections.Generic;
+using System.Linq;
+using Ingestor;
+using SpreadsheetGear;
+using Xunit;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+public class IngestorTests
+{
+	// Column A names, B units, C constants, D:F three periods.
+	private static IWorksheet modelSheet()
+	{
+		IWorksheet s = Factory.GetWorkbook().Worksheets[0];
+		s.Name = "Calcs";
+		s.Cells["A2"].Value = "Price"; s.Cells["B2"].Value = "$"; s.Cells["D2"].Value = 10; s.Cells["E2"].Value = 11; s.Cells["F2"].Value = 12;
+		s.Cells["A3"].Value = "Volume"; s.Cells["B3"].Value = "units"; s.Cells["D3"].Value = 5; s.Cells["E3"].Value = 6; s.Cells["F3"].Value = 7;
+		s.Cells["A4"].Value = "Revenue"; s.Cells["B4"].Value = "$"; s.Cells["D4:F4"].Formula = "=D2*D3";
+		s.Cells["A5"].Value = "Costs"; s.Cells["B5"].Value = "$"; s.Cells["D5:F5"].Formula = "=D4-D2+D3";
+		s.Cells["A6"].Value = "Total"; s.Cells["B6"].Value = "$"; s.Cells["D6:F6"].Formula = "=SUM(D4:D5)";
+		// A balance: the opening row takes the previous closing value, the closing row adds the flow.
+		s.Cells["A8"].Value = "Cash open"; s.Cells["B8"].Value = "$"; s.Cells["D8:F8"].Formula = "=C10";
+		s.Cells["A9"].Value = "Cash in"; s.Cells["B9"].Value = "$"; s.Cells["D9:F9"].Formula = "=D4";
+		s.Cells["A10"].Value = "Cash close"; s.Cells["B10"].Value = "$"; s.Cells["C10"].Value = 100; s.Cells["D10:F10"].Formula = "=D8+D9";
+		s.Cells["A11"].Value = "Interest"; s.Cells["B11"].Value = "$"; s.Cells["D11:F11"].Formula = "=D8*0.1";
+		return s;
+	}
+
+	[Fact]
+	public void BlockIngesterTurnsABlockIntoLineItems()
+	{
+		IWorksheet s = modelSheet();
+		// As 010's IngestorManager does: the sheet's names and units first, then the block.
+		RowNameReader.ProcessNamesAndUnitsForBlock(new WorksheetEither(s).TopLeftToLastCell(true), 1, 2, 4);
+		var ingester = new BlockIngester(new RangeEither(s.Cells["A2:F11"]), 1, 3, 4, 6, -1, 2, 2, new Dictionary<string, NameEither>());
+		ingester.Parse(new List<string>());
+		ingester.CheckForOpeningBalanceRefs();
+
+		Assert.Equal(new[] { "10,11,12 $", "5,6,7 units" }, ingester.SeriesInputValues.Values.Select(v => string.Join(",", v.values) + " " + v.Unit));
+		var items = ingester.ParsedFormulas.ToDictionary(p => p.Name, p => p.Formula);
+		Assert.Equal("[Price]*[Volume]", items["Revenue"]);
+		Assert.Equal("[Revenue]-[Price]+[Volume]", items["Costs"]);
+		Assert.Equal("SUM([Revenue],[Costs])", items["Total"]);
+		// Opening, flow and closing rows become one balance; a reference to the opening row reads the closing balance's start.
+		Assert.False(items.ContainsKey("Cash open"));
+		Assert.Equal("BEG()+[Cash in]", items["Cash close"]);
+		Assert.True(ingester.ParsedFormulas.Single(p => p.Name == "Cash close").IsBalance);
+		Assert.Equal("BEG([Cash close])*0.1", items["Interest"]);
+		Assert.Equal("$", ingester.ParsedFormulas.Single(p => p.Name == "Revenue").Units);
+		Assert.False(ingester.ErrorsFoundDuringIngestion);
+	}
+
+	[Fact]
+	public void BlockIngesterReadsAWorkbookOpenInExcel()
+	{
+		IWorksheet s = modelSheet();
+		string path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.Guid.NewGuid().ToString("N") + ".xlsx");
+		s.Workbook.SaveAs(path, FileFormat.OpenXMLWorkbook);
+		var sheet = (NetOffice.ExcelApi.Worksheet)new NetOffice.ExcelApi.Application().Workbooks.Open(path).Worksheets[1];
+		RowNameReader.ProcessNamesAndUnitsForBlock(new WorksheetEither(sheet).TopLeftToLastCell(true), 1, 2, 4);
+		var ingester = new BlockIngester(new RangeEither(sheet.Range("A2:F6")), 1, 3, 4, 6, -1, 2, 2, new Dictionary<string, NameEither>());
+		ingester.Parse(new List<string>());
+		Assert.Equal(new[] { "Price", "Volume" }, ingester.SeriesInputValues.Keys);
+		Assert.Equal(new[] { "Revenue: [Price]*[Volume]", "Costs: [Revenue]-[Price]+[Volume]", "Total: SUM([Revenue],[Costs])" },
+			ingester.ParsedFormulas.Select(p => p.Name + ": " + p.Formula));
+	}
+
+	[Fact]
+	public void PreChecksListDuplicateLabelsAndUnpairedPOSLines()
+	{
+		IWorksheet s = modelSheet();
+		var book = new WorkbookEither(s.Workbook);
+		var checks = new WorkbookPreChecks(book, 1);
+		Assert.Null(checks.ListOfDuplicateLabels());
+		Assert.Null(checks.ListOfPOSMisMatches());
+
+		s.Cells["A13"].Value = "Price";
+		s.Cells["A14"].Value = "Revenue POS";   // not beside "Revenue"
+		s.Cells["A12"].Value = "Interest POS";  // directly below "Interest": paired
+		WorksheetEither duplicates = checks.ListOfDuplicateLabels();
+		Assert.Equal("Price", duplicates.Cells(2, 1).Formula);
+		Assert.EndsWith("!$A$2", duplicates.Cells(2, 2).Formula);
+		Assert.EndsWith("!$A$13", duplicates.Cells(2, 3).Formula);
+		Assert.Equal("", duplicates.Cells(3, 1).Formula);
+
+		WorksheetEither pos = checks.ListOfPOSMisMatches();
+		Assert.Equal("Revenue POS", pos.Cells(2, 1).Formula);
+		Assert.Equal("", pos.Cells(3, 1).Formula);
+		Assert.Throws<System.ArgumentOutOfRangeException>(() => new WorkbookPreChecks(book, 0));
+	}
+}
