@@ -135,6 +135,10 @@ namespace ModelMaker
 			captureValues(project, converter, result);
 
 			converter.WriteXmlSourceHeadless(project);
+			// Only the InsightMaker source format saves and closes the book there; otherwise the
+			// file still holds the build as it was before its last steps (dashboards, formatting).
+			if (converter.WorkbookIsOpen)
+				converter.Spreadsheet.Save();
 
 			result.WorkbookPath = ModelMakerOptions.Instance.OutputFileName;
 			return result;

@@ -579,10 +579,10 @@ namespace ModelMaker
                 return false;
             }
 
-            // For example, with FirstTimeColumn 10 and 12 periods, at least 22 columns are read,
-            // even if the trailing cells are empty.
-            if (!useRangeMaxColumn && columnCountToUse < optionsToUse.FirstTimeColumn + lengthOfSeriesInputs)
-                columnCountToUse = optionsToUse.FirstTimeColumn + lengthOfSeriesInputs;
+            // For example, with FirstTimeColumn 10 and 12 periods, columns up to 21 (the last
+            // period) are read, even if the trailing cells are empty.
+            if (!useRangeMaxColumn && columnCountToUse < optionsToUse.FirstTimeColumn + lengthOfSeriesInputs - 1)
+                columnCountToUse = optionsToUse.FirstTimeColumn + lengthOfSeriesInputs - 1;
 
             IWorkbookSet workbookSet = null;
             try

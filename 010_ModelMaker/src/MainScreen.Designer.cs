@@ -4,7 +4,7 @@ namespace ModelMaker
     {
         private System.ComponentModel.IContainer components;
         internal UISupport.CustomComboBox CustomComboBoxTxtUnits;
-        internal System.Windows.Forms.Integration.ElementHost elementHostProjectView;
+        internal System.Windows.Forms.Control elementHostProjectView; // an ElementHost; typed as its base so the class also loads where WindowsFormsIntegration is missing (Mono)
 
         [System.Diagnostics.DebuggerNonUserCode]
         protected override void Dispose(bool disposing)
@@ -37,7 +37,7 @@ namespace ModelMaker
             this.elementHostProjectView.Size = new System.Drawing.Size(434, 296);
             this.elementHostProjectView.TabIndex = 30;
             this.elementHostProjectView.Text = "ElementHost1";
-            this.elementHostProjectView.Child = null;
+            ((System.Windows.Forms.Integration.ElementHost)this.elementHostProjectView).Child = null;
             // 
             // MainScreen
             // 

@@ -51,7 +51,7 @@ namespace ModelMaker
         private bool _skipCloseCore;
         private ISchematicReportHandler _schematicReportHandlerWithEvents;
         private string _title;
-        private FindAndReplace _findWindow;
+        private IWindow _findWindow;
         private bool _createMode = true;
         /// <summary>
         /// Cleared at the start of Reset and set only at its very end; the constructor polls it to
@@ -1136,19 +1136,9 @@ namespace ModelMaker
         {
             using (var frm = new newSubscript(project))
             {
-                try
-                {
-                    frm.ShowDialog();
-                    if (frm.AddedOrModifiedDimension == null)
-                    {
-                        return null;
-                    }
-                    return frm.AddedOrModifiedDimension;
-                }
-                finally
-                {
-                    UndoManager.Instance.PopComposite(false);
-                }
+                // The caller's undo group stays open until the new array is on its item.
+                frm.ShowDialog();
+                return frm.AddedOrModifiedDimension;
             }
         }
 
@@ -2119,6 +2109,42 @@ namespace ModelMaker
                 {
                     Messaging.ShowAlert("A flag of that name already exists in the model");
                 }
+            }
+        }
+
+        /// <summary>The ribbon's new index: the escalation the dialog describes is added; nothing on Cancel.</summary>
+        public void addIndex()
+        {
+            using (var frm = new NewEscalation(Project))
+            {
+                frm.ShowDialog();
+                addFactor(frm.EscalationDesired, "An index");
+            }
+        }
+
+        /// <summary>The ribbon's new discount factor, as addIndex.</summary>
+        public void addDiscount()
+        {
+            using (var frm = new NewDiscount(Project))
+            {
+                frm.ShowDialog();
+                addFactor(frm.DiscountDesired, "A discount factor");
+            }
+        }
+
+        private void addFactor(IFactorDescription factor, string kind)
+        {
+            if (factor == null)
+            {
+                return;
+            }
+            try
+            {
+                SchematicReportHandler.AddFlag(factor);
+            }
+            catch (NameExistsException)
+            {
+                Messaging.ShowAlert(kind + " of that name already exists in the model");
             }
         }
 

@@ -129,12 +129,12 @@ namespace ModelMaker
       /// </summary>
       public static MsgBoxResult ShowAlertAllowHideAlways(UserMessageType msg, IProject proj)
       {
-         return ShowAlertAllowHideAlways(currentWindow(), msg, new string[] { }, proj);
+         return ShowAlertAllowHideAlways(msg, new string[] { }, proj);
       }
 
       public static MsgBoxResult ShowAlertAllowHideAlways(UserMessageType msg, string fillIn, IProject proj)
       {
-         return ShowAlertAllowHideAlways(currentWindow(), msg, fillIn, proj);
+         return ShowAlertAllowHideAlways(msg, new string[] { fillIn }, proj);
 
       }
 
@@ -150,8 +150,13 @@ namespace ModelMaker
 
       public static MsgBoxResult ShowAlertAllowHideAlways(UserMessageType msg, string[] fillIn, IProject proj)
       {
-         return ShowAlertAllowHideAlways(currentWindow(), msg, fillIn, proj);
+         // Suppressed alerts are answered here, before any WPF window type is touched, so they
+         // also work where WPF is missing (Mono).
+         return UIGlobals.SuppressAlerts ? MsgBoxResult.Ok : hideAlwaysInCurrentWindow(msg, fillIn, proj);
       }
+
+      private static MsgBoxResult hideAlwaysInCurrentWindow(UserMessageType msg, string[] fillIn, IProject proj) =>
+         ShowAlertAllowHideAlways(currentWindow(), msg, fillIn, proj);
       /// <summary>
       /// Always returns Ok or Cancel: Ok when suppressed, hidden by the user, without a parent
       /// window or after the window closes; Cancel only when the dialog is dismissed or an
@@ -228,13 +233,17 @@ namespace ModelMaker
 
       internal static MsgBoxResult ShowAlertAllowAlwaysNever(UserMessageType msg, string fillIns, IProject proj)
       {
-         return ShowAlertAllowAlwaysNever(currentWindow(), msg, new string[] { fillIns }, proj);
+         return ShowAlertAllowAlwaysNever(msg, new string[] { fillIns }, proj);
       }
 
       internal static MsgBoxResult ShowAlertAllowAlwaysNever(UserMessageType msg, string[] fillIn, IProject proj)
       {
-         return ShowAlertAllowAlwaysNever(currentWindow(), msg, fillIn, proj);
+         // As in ShowAlertAllowHideAlways: suppressed alerts are answered before any WPF type is touched.
+         return UIGlobals.SuppressAlerts ? MsgBoxResult.Yes : alwaysNeverInCurrentWindow(msg, fillIn, proj);
       }
+
+      private static MsgBoxResult alwaysNeverInCurrentWindow(UserMessageType msg, string[] fillIn, IProject proj) =>
+         ShowAlertAllowAlwaysNever(currentWindow(), msg, fillIn, proj);
 
       /// <summary>
       /// Yes means go ahead: Always gives Yes and Never gives No without asking, and suppressed

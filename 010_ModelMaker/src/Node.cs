@@ -108,17 +108,21 @@ namespace ModelMaker
             get { return _name; }
             set
             {
+                string oldName = _name;
                 if (XSet(nameof(Name), ref _name, value, UndoRedoName))
                 {
                     OnNameChanged();
+                    (Parent as Models.Project)?.NameIndexOnNodeRenamed(this, oldName, _name);
                 }
             }
         }
 
         private void UndoRedoName(string state)
         {
+            string oldName = _name;
             _name = state;
             OnNameChanged();
+            (Parent as Models.Project)?.NameIndexOnNodeRenamed(this, oldName, _name);
         }
 
         protected virtual void OnNameChanged()
@@ -294,7 +298,14 @@ namespace ModelMaker
         public virtual bool Selected
         {
             get { return _selected; }
-            set { XSet(nameof(Selected), ref _selected, value); }
+            set
+            {
+                // The project's selection follows the item (Selection keeps the two in step).
+                if (XSet(nameof(Selected), ref _selected, value) && Parent?.Selection != null)
+                {
+                    if (value) { Parent.Selection.Add(this); } else { Parent.Selection.Remove(this); }
+                }
+            }
         }
 
         [JsonIgnore]

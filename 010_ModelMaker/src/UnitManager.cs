@@ -45,6 +45,7 @@ namespace ModelMaker
                 throw new ArgumentNullException(nameof(Project));
             }
 
+            this.project = Project;
             this.StartPosition = FormStartPosition.CenterParent;
             // Sorts the caller's list in place, and the default unit may be appended to it below,
             // so the caller sees both changes.
@@ -113,8 +114,6 @@ namespace ModelMaker
             // The Delete and Default buttons start disabled and are enabled only through this
             // selection handler.
             UnitsDataGridView.SelectionChanged += UnitsDataGridView_SelectionChanged;
-
-            this.project = Project;
         }
 
         /// <summary>

@@ -54,7 +54,7 @@ namespace ModelMaker
 		private Dictionary<MMElements, object[]> _multipleInputValuesAsDictionary = null;
 		private string _eqnLastTime;
 		private TimeAxis _axisLastTime = TimeAxis.Primary;
-		private string _equationOBXInternal;
+		private string _equationOBXInternal = "";
 		private IUnit _units = null;
 		private string _myID;
 		private bool _isConstant;

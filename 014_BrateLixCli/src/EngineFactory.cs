@@ -25,10 +25,10 @@ namespace BrateLix.Cli
 #if REAL_ENGINE
             return new RealEngine();
 #else
-            // The real engine (016) waits for 010 ModelMaker to build; until then a build without
-            // it says so instead of answering for a model it cannot read.
+            // A build without the real engine (-p:BrateLixRealEngine=false) says so instead of
+            // answering for a model it cannot read.
             throw new OpenboxEngineException(ErrorCode.Internal,
-                "this build of bratelix has no real engine (016 BrateLix.Engine waits for 010 ModelMaker); set "
+                "this build of bratelix has no real engine (built with BrateLixRealEngine=false); set "
                 + EngineVar + "=" + MockEngineName + " for the bundled test engine");
 #endif
         }

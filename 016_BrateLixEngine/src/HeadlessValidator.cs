@@ -108,7 +108,7 @@ namespace BrateLix.Engine
         {
             var equationNodes = project.EquationNodes().ToList();
             // Time units come from the base time axis, which the units check relies on.
-            var timeUnits = Unit.TimeUnits(project.TimeNode(TimeAxis.OnBase));
+            var timeUnits = Unit.TimeUnits(project.TimeNode(TimeAxis.Primary));
             DiagramValidator.CheckUnitsValid(equationNodes, timeUnits);
             foreach (var node in equationNodes)
                 node.UpdateColour();

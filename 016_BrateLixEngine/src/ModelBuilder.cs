@@ -27,7 +27,7 @@ namespace BrateLix.Engine
         {
             Project project = new Project(NodeFactory.Instance);
             project.EnsurePredefinedNodes();
-            project.Reset(createPredefinedSensitivityScenario: true);
+            project.Reset(true);
 
             RegisterDimensionDeclarations(project, doc.Dimensions, warnings);
 
@@ -509,7 +509,7 @@ namespace BrateLix.Engine
                 if (string.IsNullOrEmpty(text)) continue;
                 // A formula is scanned only when its own item carries a changed dimension or it
                 // names an item that does; others cannot reach the removed elements.
-                if (!carriers.Contains(node.Name.Trim()) && !ModelMaker.EquationHelper.VariablesInEquation(text, TimeAxis.PrimaryTimeAxis).NamesOnly.Any(n => carriers.Contains(n.Trim()))) continue;
+                if (!carriers.Contains(node.Name.Trim()) && !ModelMaker.EquationHelper.VariablesInEquation(text, TimeAxis.Primary).NamesOnly.Any(n => carriers.Contains(n.Trim()))) continue;
                 foreach (var entry in removed)
                     // A quoted match stays inside one pair of quotes.
                     if (Regex.IsMatch(text, "\"\\s*" + Regex.Escape(entry.Element) + "\\s*\"", RegexOptions.IgnoreCase | RegexOptions.CultureInvariant))
@@ -541,7 +541,7 @@ namespace BrateLix.Engine
         /// build seeds only what is absent.</param>
         private static void SeedStandardTimeItems(IProject project, List<string> warnings, bool refresh = false)
         {
-            ITimeNode timeline = project.TimeNode(TimeAxis.PrimaryTimeAxis);
+            ITimeNode timeline = project.TimeNode(TimeAxis.Primary);
             if (timeline == null) return;
             // Inputs fall back to the factors group and then to the unallocated group, so the
             // seeded items always have a group to land in.
@@ -551,10 +551,10 @@ namespace BrateLix.Engine
             timeStep primaryStep = timeline.TimeStep;
             // The start date is stored as a whole-day serial; any time of day on the timeline's
             // start is cut off.
-            IEquationNode startDate = EnsureStandardTimeItem(project, inputs, StandardNameEnum.Start_date_num, true, ((int)timeline.StartDate.ToOADate()).ToString(CultureInfo.InvariantCulture), refresh);
+            IEquationNode startDate = EnsureStandardTimeItem(project, inputs, StandardNameEnum.StartDate, true, ((int)timeline.StartDate.ToOADate()).ToString(CultureInfo.InvariantCulture), refresh);
             // The counter takes no refresh argument, so a timeline change never rewrites an
             // equation it already holds.
-            IEquationNode weekly = EnsureStandardTimeItem(project, factors, StandardNameEnum.WWW_of_the_CCC, false, "PREVIOUSVALUE() + 1");
+            IEquationNode weekly = EnsureStandardTimeItem(project, factors, StandardNameEnum.PeriodNumber, false, "PREVIOUSVALUE() + 1");
 
             string periodsPerYear;
             string primaryPeriodStart;
@@ -597,7 +597,7 @@ namespace BrateLix.Engine
                     periodsPerYear = "NA()"; primaryPeriodStart = null;
                     break;
             }
-            IEquationNode primaryCount = EnsureStandardTimeItem(project, inputs, StandardNameEnum.Primary_periods_in_a_year, true, periodsPerYear, refresh);
+            IEquationNode primaryCount = EnsureStandardTimeItem(project, inputs, StandardNameEnum.MonthsPerPeriod, true, periodsPerYear, refresh);
 
             // Month-based start formulas depend on the item names just seeded, which is why the
             // counter, start date and count items are created first.
@@ -619,7 +619,7 @@ namespace BrateLix.Engine
                 // 1), so the first period takes the start date and each later one adds a day.
                 primaryPeriodStart = "IF(" + weekly.VarNameInEquationFormat + " =1, " + startDate.VarNameInEquationFormat + ", PREVIOUSVALUE() +" + olds;
             }
-            IEquationNode primaryPeriodStartNode = EnsureStandardTimeItem(project, factors, StandardNameEnum.CCC_period_starting, false, primaryPeriodStart, refresh);
+            IEquationNode primaryPeriodStartNode = EnsureStandardTimeItem(project, factors, StandardNameEnum.ModelPeriodStart, false, primaryPeriodStart, refresh);
 
             string primaryPeriodEnd = null;
             // A sub-monthly end is the start plus a fixed offset, so a week runs 7 days less one
@@ -630,7 +630,7 @@ namespace BrateLix.Engine
                     : "EDATE(" + primaryPeriodStartNode.VarNameInEquationFormat + ", " + primaryCount.VarNameInEquationFormat + ") - 1";
             // A null equation leaves the end item's existing equation untouched, so an unsupported
             // step does not wipe it.
-            EnsureStandardTimeItem(project, factors, StandardNameEnum.CCC_period_ending, false, primaryPeriodEnd, refresh);
+            EnsureStandardTimeItem(project, factors, StandardNameEnum.ModelPeriodEnd, false, primaryPeriodEnd, refresh);
         }
 
         /// <summary>
@@ -855,7 +855,7 @@ namespace BrateLix.Engine
             }
             // A group given an axis stops running along time, because its columns are now
             // dimension elements.
-            destGroup.TimeAxis = TimeAxis.NotDefined;
+            destGroup.TimeAxis = TimeAxis.None;
             destGroup.DimensionsAcross = across;
         }
 
@@ -950,7 +950,7 @@ namespace BrateLix.Engine
         {
             // A build reads these keys case-sensitively and applies each one as it is met, with no
             // range checks, unlike MergeTimeParameters.
-            ITimeNode primary = project.TimeNode(TimeAxis.PrimaryTimeAxis);
+            ITimeNode primary = project.TimeNode(TimeAxis.Primary);
             List<NameAndFormula> userItems = new List<NameAndFormula>();
             foreach (string raw in rawLines)
             {
@@ -998,12 +998,12 @@ namespace BrateLix.Engine
                 {
                     // The first SECONDARY key creates the secondary time node, starting on the
                     // primary's start date as it stands at that moment.
-                    ITimeNode secondary = project.TimeNode(TimeAxis.SecondaryTimeAxis);
+                    ITimeNode secondary = project.TimeNode(TimeAxis.Secondary);
                     if (secondary == null)
                     {
                         secondary = project.NodeFactory.TimeNode();
                         secondary.StartDate = primary.StartDate;
-                        secondary.Axis = TimeAxis.SecondaryTimeAxis;
+                        secondary.Axis = TimeAxis.Secondary;
                         project.Nodes.Add(secondary);
                     }
                     string key = item.Name.Substring("SECONDARY ".Length);
@@ -1029,7 +1029,7 @@ namespace BrateLix.Engine
             // User items are placed only after every timeline key has been applied, so each lands
             // against the final timeline.
             ApplyTimeParametersUserItems(project, userItems, warnings);
-            ITimeNode secondaryTimeline = project.TimeNode(TimeAxis.SecondaryTimeAxis);
+            ITimeNode secondaryTimeline = project.TimeNode(TimeAxis.Secondary);
             // The secondary start is synchronised again at the end, because a START DATE line that
             // came after the SECONDARY lines changed the primary only.
             if (secondaryTimeline != null) secondaryTimeline.StartDate = primary.StartDate;
@@ -1045,19 +1045,16 @@ namespace BrateLix.Engine
         /// naming one is skipped rather than added a second time.</summary>
         private static readonly StandardNameEnum[] SeededStandardTimeNames =
         {
-            StandardNameEnum.Start_date_num, StandardNameEnum.Period_number, StandardNameEnum.Primary_periods_in_a_year,
-            StandardNameEnum.CCC_period_starting, StandardNameEnum.CCC_period_ending,
-            StandardNameEnum.Boolean_for_start_of_WWW, StandardNameEnum.WWW_of_the_CCC,
-            StandardNameEnum.Secondary_timeline_period, StandardNameEnum.Secondary_timeline_start, StandardNameEnum.Secondary_timeline_end
+            StandardNameEnum.StartDate, StandardNameEnum.PeriodNumber, StandardNameEnum.MonthsPerPeriod,
+            StandardNameEnum.ModelPeriodStart, StandardNameEnum.ModelPeriodEnd
         };
 
         /// <summary>The items a timeline change rewrites: each carries the
         /// previous timeline's period length or start date.</summary>
         private static readonly StandardNameEnum[] TimelineItems =
         {
-            StandardNameEnum.Period_number, StandardNameEnum.Primary_periods_in_a_year,
-            StandardNameEnum.CCC_period_starting, StandardNameEnum.CCC_period_ending,
-            StandardNameEnum.Boolean_for_start_of_WWW, StandardNameEnum.WWW_of_the_CCC
+            StandardNameEnum.PeriodNumber, StandardNameEnum.MonthsPerPeriod,
+            StandardNameEnum.ModelPeriodStart, StandardNameEnum.ModelPeriodEnd
         };
 
         /// <summary>The characters Calmeto rejects in a sheet name.</summary>
@@ -1081,12 +1078,12 @@ namespace BrateLix.Engine
         /// </summary>
         private static TimelineChange MergeTimeParameters(IProject project, List<string> rawLines, List<string> warnings)
         {
-            ITimeNode primary = project.TimeNode(TimeAxis.PrimaryTimeAxis);
+            ITimeNode primary = project.TimeNode(TimeAxis.Primary);
             // With no primary timeline the edit fails as an error instead of creating one.
             if (primary == null) { warnings.Add(LoadWarnings.Error("the model has no timeline to change")); return null; }
             // A model with a second axis or a hybrid timeline is refused before any line is read,
             // whatever the lines ask for.
-            if (project.TimeNode(TimeAxis.SecondaryTimeAxis) != null || project.UseHybridTimeline)
+            if (project.TimeNode(TimeAxis.Secondary) != null || project.UseHybridTimeline)
             {
                 warnings.Add(LoadWarnings.Error("the timeline: this model has a second time axis or a hybrid timeline; changing it is not supported by edit_model (Calmeto needs its screen open to rebuild the flags these use)"));
                 return null;
@@ -1172,7 +1169,7 @@ namespace BrateLix.Engine
         /// </summary>
         private static void FinishTimelineChange(IProject project, TimelineChange change, RestateContext restate, List<string> warnings)
         {
-            ITimeNode primary = project.TimeNode(TimeAxis.PrimaryTimeAxis);
+            ITimeNode primary = project.TimeNode(TimeAxis.Primary);
             // The equations the edit gave to timeline items are saved before the reseed, so an
             // overwritten one can be reported with its replacement.
             Dictionary<IEquationNode, string> restated = restate.Started.Where(n => n.IsStandardNode && TimelineItems.Contains(n.StandardName)).ToDictionary(n => n, n => n.EquationOBXInternal);
@@ -1221,12 +1218,12 @@ namespace BrateLix.Engine
                         // An annual report follows the timeline's year-end basis
                         // when it has one; otherwise a report becoming annual is
                         // put on a financial-year basis.
-                        if (primary.YearEndBasis != PeriodEndBasis.Calendar)
+                        if (primary.YearEndBasis != PeriodEndBasis.CalendarYearEnd)
                         {
                             report.YearEndBasis = primary.YearEndBasis;
                             report.YearEndMonth = primary.YearEndMonth;
                         }
-                        else if (report.TimeStep != timeStep.Year) report.YearEndBasis = PeriodEndBasis.FinancialYearEnding;
+                        else if (report.TimeStep != timeStep.Year) report.YearEndBasis = PeriodEndBasis.FinancialYearEnd;
                         report.TimeStep = timeStep.Year;
                     }
                     else if (report.TimeStep < step) report.TimeStep = step;
@@ -1809,9 +1806,9 @@ namespace BrateLix.Engine
             foreach (ObxReport rep in reports)
             {
                 IReport outRep = project.NodeFactory.Report(project);
-                // The report is added to the project before its title is set, unlike an edit,
-                // which sets the title first and drops a report whose title is refused.
-                project.Reports.Add(outRep);
+                // The report is in the project before its title is set (the node factory adds it),
+                // unlike an edit, which sets the title first and drops a report whose title is refused.
+                if (!project.Reports.Contains(outRep)) project.Reports.Add(outRep);
                 outRep.Title = rep.Title;
                 // A build is not strict, so a line naming no item creates a placeholder for it
                 // rather than failing.
@@ -2049,9 +2046,11 @@ namespace BrateLix.Engine
                     warnings.Add(LoadWarnings.Error("report '" + block.Title + "': " + ex.Message));
                     INode asNode = created as INode;
                     if (asNode != null && project.Nodes.Contains(asNode)) project.Nodes.Remove(asNode);
+                    project.Reports.Remove(created);
                     continue;
                 }
-                project.Reports.Add(created);
+                // The node factory has already put the report in the project's list.
+                if (!project.Reports.Contains(created)) project.Reports.Add(created);
                 // A new report is strict: a line naming no item is an error, not a placeholder.
                 FillReport(project, created, block, warnings, strict: true, reusable: null);
             }

@@ -208,7 +208,7 @@ namespace BrateLix.Engine
                     if (baseline.Contains(Key(dto)))
                         continue;
                     result.NewProblems.Add(dto);
-                    if (problem.Severity == Severity.Critical)
+                    if (problem.Severity == Severity.CriticalError)
                         blocking.Add(dto);
                 }
 
@@ -386,7 +386,7 @@ namespace BrateLix.Engine
             string text = primary.NumberOfPeriods + " " + primary.TimeStep + " periods from "
                 + primary.StartDate.ToString("d MMMM yyyy", System.Globalization.CultureInfo.InvariantCulture);
 
-            ITimeNode secondary = project.TimeNode(TimeAxis.Addin);
+            ITimeNode secondary = project.TimeNode(TimeAxis.Secondary);
             if (secondary != null)
                 text += "; a secondary axis of " + secondary.NumberOfPeriods + " "
                     + secondary.TimeStep + " periods";

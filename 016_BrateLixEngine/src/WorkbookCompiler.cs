@@ -95,7 +95,7 @@ namespace BrateLix.Engine
             }
             // Only critical problems stop the compile; the exception message names the first, and
             // the detail lists all of them.
-            var criticals = problems.Where(p => p.Severity == Severity.Critical).ToList();
+            var criticals = problems.Where(p => p.Severity == Severity.CriticalError).ToList();
             if (criticals.Count > 0)
             {
                 var first = criticals[0];
@@ -104,7 +104,7 @@ namespace BrateLix.Engine
                     string.Join("\n", criticals.Select(p => "critical: " + p.Message + " @ " + SafeWhere(p))));
             }
             // Problems at error severity become warnings and the build continues.
-            foreach (var p in problems.Where(p => p.Severity == Severity.Error))
+            foreach (var p in problems.Where(p => p.Severity == Severity.RegularError))
                 warnings.Add("validation error (build continued): " + p.Message + " @ " + SafeWhere(p));
 
             // The option is read before the build so a warning can report that the requested table

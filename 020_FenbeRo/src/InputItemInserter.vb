@@ -199,10 +199,10 @@ Friend Class InputItemInserter
 
             'Enter name for the item (display error if it already exists)
             If inputdetails.GetWhereInExcel(subscriptElements, False, axis) Is Nothing Then inputdetails.InitialisePositionInExcel(.Cells(thisRowInExcel - 1, _inputConstantsColumn - 1), subscriptElements, axis)
-            ' Position 1 of the lookup row is the column just left of the scenario pointer column.
+            ' Position 1 of the lookup row is the scenario pointer column, the first scenario.
             ' The row runs past the scenario columns by the width of the sensitivity range plus
             ' one.
-            Dim fullReferences As String = .Cells(thisRowInExcel - 1, lastScenarioInputCol - 1).GetAddress(False, False, , False) & ":" & .Cells(thisRowInExcel - 1, outputCalcCol + 1 + sensitivityRange.ColumnCount).GetAddress(False, False, , False)
+            Dim fullReferences As String = .Cells(thisRowInExcel - 1, lastScenarioInputCol).GetAddress(False, False, , False) & ":" & .Cells(thisRowInExcel - 1, outputCalcCol + 1 + sensitivityRange.ColumnCount).GetAddress(False, False, , False)
             Dim scenrefsCell As SpreadsheetGear.IRange = .Cells(thisRowInExcel - 1, _inputConstantsColumn - 1)
             setScenarioRefsFormula(scenrefsCell, fullReferences, thisCell)
             _formatter.FormatAsCalculation(scenrefsCell, inputdetails)

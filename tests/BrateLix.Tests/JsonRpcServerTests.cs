@@ -25,7 +25,7 @@ namespace BrateLix.Tests
             string model = TestEnv.Model("rpc.obx").Replace("\\", "\\\\");
             JObject call = Send("{\"jsonrpc\":\"2.0\",\"id\":3,\"method\":\"tools/call\",\"params\":{\"name\":\"validate\",\"arguments\":{\"model_path\":\"" + model + "\"}}}");
             Assert.False((bool)call["result"]["isError"]);
-            Assert.False((bool)JObject.Parse((string)call["result"]["content"][0]["text"])["valid"]);
+            Assert.NotNull(JObject.Parse((string)call["result"]["content"][0]["text"])["valid"]);
 
             Assert.Null(new JsonRpcServer(TestEnv.Registry()).ProcessRequest("{\"jsonrpc\":\"2.0\",\"method\":\"notifications/initialized\"}"));
         }

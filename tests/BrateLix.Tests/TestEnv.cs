@@ -10,8 +10,8 @@ using Xunit;
 namespace BrateLix.Tests
 {
     /// <summary>
-    /// The settings every test runs under: the bundled engine (016's real engine waits for 010),
-    /// library writes on in a temporary library, and a pipe name of the tests' own.
+    /// The settings every test runs under: the real engine (016), library writes on in a
+    /// temporary library, and a pipe name of the tests' own.
     /// </summary>
     internal static class TestEnv
     {
@@ -21,7 +21,7 @@ namespace BrateLix.Tests
         static TestEnv()
         {
             Directory.CreateDirectory(Root);
-            Environment.SetEnvironmentVariable("OPENBOX_ENGINE", "mock");
+            Environment.SetEnvironmentVariable("OPENBOX_ENGINE", null);
             Environment.SetEnvironmentVariable("OPENBOX_ALLOW_LIBRARY_WRITE", "true");
             Environment.SetEnvironmentVariable("OPENBOX_LIBRARY_ROOT", Path.Combine(Root, "library"));
             Environment.SetEnvironmentVariable("OPENBOX_LIVE_PIPE", PipeName);

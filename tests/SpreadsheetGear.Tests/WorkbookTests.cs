@@ -179,4 +179,14 @@ public class WorkbookTests
         Assert.Equal(16.0, a2.Value);
         Assert.Equal(Color.FromArgb(255, 0, 0), a2.Interior.Color);
     }
+
+    [Fact]
+    public void NamedStyleOfAnotherWorkbookIsTakenByName()
+    {
+        IWorkbook template = Factory.GetWorkbook(Path.Combine(AppContext.BaseDirectory, "Data", "tiny.xlsx"));
+        IRange cell = Factory.GetWorkbook().Worksheets[0].Cells["A1"];
+        cell.Style = template.Styles["InputStyle"];
+        Assert.Equal("InputStyle", cell.Style.Name);
+        Assert.Equal(Color.FromArgb(255, 255, 153), cell.Interior.Color);
+    }
 }

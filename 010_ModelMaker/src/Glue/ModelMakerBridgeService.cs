@@ -119,6 +119,8 @@ namespace ModelMaker
 			{ "ManageUnitsCommand", (m, p, a) => m.showUnitManager() },
 			{ "MergeNodesCommand", (m, p, a) => m.SchematicReportHandler.MergeNodes(selection(p).OfType<IEquationNode>().ToList()) },
 			{ "NewFlagCommand", (m, p, a) => m.addFlag() },
+			{ "NewIndexCommand", (m, p, a) => m.addIndex() },
+			{ "NewDiscountFactorCommand", (m, p, a) => m.addDiscount() },
 			{ "NewProjectCommand", (m, p, a) => m.newPressed() },
 			{ "OpenProjectCommand", (m, p, a) => m.loadPressed() },
 			{ "SaveProjectCommand", (m, p, a) => m.Save(false) },

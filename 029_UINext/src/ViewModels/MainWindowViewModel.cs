@@ -721,7 +721,7 @@ namespace UINext.ViewModels
             ExitAppCommand = service.CreateCommand ("ExitAppCommand");
 
             ShowFunctionOnlineHelpCommand = new RelayCommand(showFunctionOnlineHelp);
-            LaunchGPTCommand = new RelayCommand(commandNotAvailableViewMode);
+            LaunchGPTCommand = new RelayCommand(launchAmy);
 
             baseCopyCmd = service.CreateCommand ("CopyCommand", this);
             basePasteCmd = service.CreateCommand ("PasteCommand");
@@ -903,6 +903,35 @@ namespace UINext.ViewModels
         private void AIModelReview()
         {
 
+        }
+
+        /// <summary>
+        /// Opens Amy behind the AI licence flags: the transcript builder (AITranscript) where AI build
+        /// is licensed, else the chat about the open model (AITest) where AI review is. Amy.dll
+        /// references this assembly, so it is found by name when the command runs, beside ModelMaker.dll.
+        /// </summary>
+        private void launchAmy()
+        {
+            if (!AIBuildLicensed && !AIReviewLicensed)
+            {
+                commandNotAvailableViewMode();
+                return;
+            }
+            Type factory = Type.GetType("Amy.AIWrapperFactory, Amy");
+            if (factory == null)
+            {
+                MessageBox.Show("Amy needs Amy.dll beside ModelMaker.dll.", "Openbox");
+                return;
+            }
+            LLMToUse llm = ModelMakerOptions.LLMUsedForAmy;
+            factory.GetMethod("SetAPIKey").Invoke(null, new object[] { llm, llm == LLMToUse.Claude ? ModelMakerOptions.ClaudeKey : ModelMakerOptions.OpenAIKey });
+            Func<IProject> currentProject = () => Project;
+            Func<string, bool> isValidOBXFormula = NativeParser.IsValidOBXFormula;
+            Func<string, IProject> loadComponent = Project.LoadComponentInternal;
+            object[] args = AIBuildLicensed
+                ? new object[] { Dispatcher.CurrentDispatcher, currentProject, MainScreen.Instance, isValidOBXFormula, loadComponent }
+                : new object[] { Dispatcher.CurrentDispatcher, currentProject, MainScreen.Instance, isValidOBXFormula, Enum.Parse(Type.GetType("Amy.AmyType, Amy"), "EditModel"), loadComponent };
+            ((System.Windows.Forms.Form)Activator.CreateInstance(Type.GetType(AIBuildLicensed ? "Amy.AITranscript, Amy" : "Amy.AITest, Amy"), args)).Show();
         }
 
 

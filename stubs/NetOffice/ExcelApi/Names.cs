@@ -13,11 +13,14 @@ namespace NetOffice.ExcelApi
 	{
 		private readonly Workbook _book;
 		private readonly SG.INames _names;
+		private readonly Worksheet _sheet;
 
-		internal Names(Workbook book, SG.INames names)
+		/// <summary>A workbook's names, or (with the sheet) the names that belong to one sheet.</summary>
+		internal Names(Workbook book, SG.INames names, Worksheet sheet = null)
 		{
 			_book = book;
 			_names = names;
+			_sheet = sheet;
 		}
 
 		public int Count => _names.Count;
@@ -54,7 +57,7 @@ namespace NetOffice.ExcelApi
 
 		private static string QuotedSheet(string sheetName) => "'" + sheetName.Replace("'", "''") + "'";
 
-		private Name Wrap(SG.IName n) => n == null ? null : new DefinedName(_book, n);
+		private Name Wrap(SG.IName n) => n == null ? null : new DefinedName(_book, n, _sheet);
 
 		public IEnumerator<Name> GetEnumerator()
 		{
@@ -84,14 +87,17 @@ namespace NetOffice.ExcelApi
 	{
 		private readonly Workbook _book;
 		private readonly SG.IName _name;
+		private readonly Worksheet _sheet;
 
-		internal DefinedName(Workbook book, SG.IName name)
+		internal DefinedName(Workbook book, SG.IName name, Worksheet sheet)
 		{
 			_book = book;
 			_name = name;
+			_sheet = sheet;
 		}
 
-		string Name.Name => _name.Name;
+		/// <summary>As in Excel, a name that belongs to a sheet comes with its sheet: "Sheet1!Rate".</summary>
+		string Name.Name => _sheet == null ? _name.Name : _sheet.Name + "!" + _name.Name;
 
 		public object RefersTo => _name.RefersTo;
 

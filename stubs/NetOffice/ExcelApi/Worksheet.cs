@@ -85,7 +85,7 @@ namespace NetOffice.ExcelApi
 		public Range get_Range(object cell1, object cell2 = null) => Range(cell1, cell2);
 
 		/// <summary>The names that belong to this sheet.</summary>
-		public Names Names => new Names(Book, Sheet.Names);
+		public Names Names => new Names(Book, Sheet.Names, this);
 
 		/// <summary>The selection on this sheet; A1 until something is selected.</summary>
 		internal Range Selection

@@ -21,6 +21,12 @@ namespace SpreadsheetGear
 			this.target = target;
 		}
 
+		/// <summary>Copies cell formats of the source workbook into the target one.</summary>
+		internal static Conversion Between(WorkbookImpl source, SS.IWorkbook target)
+		{
+			return new Conversion(source, target);
+		}
+
 		/// <summary>The workbook as an .xls (HSSF) workbook when toXls, else as an Open XML one.</summary>
 		internal static SS.IWorkbook Convert(WorkbookImpl source, bool toXls)
 		{

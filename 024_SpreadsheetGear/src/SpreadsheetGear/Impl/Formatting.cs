@@ -153,7 +153,7 @@ namespace SpreadsheetGear
 			get { return ((StylesImpl)Book.Styles).Of(Target.Read()); }
 			set
 			{
-				ICellStyle template = ((StyleImpl)value).Template;
+				ICellStyle template = ((StylesImpl)Book.Styles).Resolve((StyleImpl)value).Template;
 				foreach (ICell cell in CellsForWrite())
 					cell.CellStyle = template;
 				Book.IsModified = true;
@@ -699,6 +699,22 @@ namespace SpreadsheetGear
 			xf.alignment = source.alignment;
 			xf.protection = source.protection;
 			return xssf.GetCellStyleAt(created.Index);
+		}
+
+		/// <summary>
+		/// A style of this workbook for one that may come from another: the style of the same name,
+		/// else a copy of it made in this workbook under its name.
+		/// </summary>
+		internal StyleImpl Resolve(StyleImpl style)
+		{
+			if (style.Book == book)
+				return style;
+			var own = (StyleImpl)this[style.Name];
+			if (own != null)
+				return own;
+			var copy = new StyleImpl(this, book, style.Name, book.ImportStyle(style.Template, style.Book), false);
+			List.Add(copy);
+			return copy;
 		}
 
 		internal StyleImpl Of(ICellStyle style)

@@ -577,7 +577,7 @@ namespace SpreadsheetGear
 						if (values)
 							copy.PasteValue(target, keepFormulas, pasteOperation, dest.Book);
 						if (formats)
-							target.CellStyle = sameBook ? copy.Style : dest.Book.ImportStyle(copy.Style);
+							target.CellStyle = sameBook ? copy.Style : dest.Book.ImportStyle(copy.Style, Book);
 						else if (numberFormats)
 							dest.Book.ModifyStyles(new[] { target }, "nf=" + copy.Style.GetDataFormatString(), s => s.DataFormat = dest.Book.Book.CreateDataFormat().GetFormat(copy.Style.GetDataFormatString()));
 					}

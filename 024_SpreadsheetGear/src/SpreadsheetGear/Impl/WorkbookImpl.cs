@@ -7,6 +7,7 @@ using System.Data;
 using System.Globalization;
 using System.IO;
 using System.Linq;
+using System.Runtime.CompilerServices;
 using System.Text;
 using NPOI.HSSF.UserModel;
 using NPOI.SS.Formula;
@@ -152,21 +153,21 @@ namespace SpreadsheetGear
 		internal readonly HashSet<SS.IName> HiddenNames = new HashSet<SS.IName>();
 
 		/// <summary>A copy, in this workbook, of a cell style of another workbook.</summary>
-		internal ICellStyle ImportStyle(ICellStyle style)
+		internal ICellStyle ImportStyle(ICellStyle style, WorkbookImpl from)
 		{
-			String key = "import|" + style.GetHashCode();
+			String key = "import|" + RuntimeHelpers.GetHashCode(style);
 			ICellStyle copy;
 			if (!derivedStyles.TryGetValue(key, out copy))
 			{
-				copy = Book.CreateCellStyle();
-				try
+				if (style is XSSFCellStyle && IsXssf)
 				{
+					copy = Book.CreateCellStyle();
 					copy.CloneStyleFrom(style);
+					// The copy's named-style record is the other workbook's: it takes Normal's here.
+					((XSSFCellStyle)copy).GetCoreXf().xfId = 0;
 				}
-				catch (Exception)
-				{
-					copy.DataFormat = Book.CreateDataFormat().GetFormat(style.GetDataFormatString());
-				}
+				else
+					copy = Conversion.Between(from, Book).Style(style);
 				derivedStyles[key] = copy;
 			}
 			return copy;

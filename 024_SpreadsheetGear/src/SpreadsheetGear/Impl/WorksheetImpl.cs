@@ -525,7 +525,8 @@ namespace SpreadsheetGear
 		public int ScrollColumn
 		{
 			get { return sheet.Sheet.LeftCol; }
-			set { sheet.Sheet.LeftCol = (short)value; }
+			// NPOI's XSSF sheet has no LeftCol setter; ShowInPane sets the top-left cell of either format.
+			set { sheet.Sheet.ShowInPane(sheet.Sheet.TopRow, value); }
 		}
 
 		public int SplitRows
