@@ -33,7 +33,12 @@ namespace Amy.Tests
         public void Dispose() => Server.Dispose();
     }
 
-    public class ChatTests : IClassFixture<ServerFixture>
+    /// <summary>One stand-in server for all the test classes: the settings point at one address.</summary>
+    [CollectionDefinition("server")]
+    public class ServerCollection : ICollectionFixture<ServerFixture> { }
+
+    [Collection("server")]
+    public class ChatTests
     {
         const string LongReply = "Here is a formula for revenue: <f>[Revenue] = [Sales volume] * [Price per unit]</f> and the price is an input.";
         readonly LanguageModelServer.Server server;
@@ -43,7 +48,7 @@ namespace Amy.Tests
         static AmyWrapperBase amy(LLMToUse llm, string key = "test-key")
         {
             AIWrapperFactory.SetAPIKey(llm, key);
-            return AIWrapperFactory.AI(AmyType.EditModel, null);
+            return AIWrapperFactory.AI(AmyType.EditModel, path => null);
         }
 
         [Theory]

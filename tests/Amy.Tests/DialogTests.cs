@@ -1,3 +1,4 @@
+using System;
 using System.Linq;
 using System.Windows.Forms;
 using System.Windows.Threading;
@@ -14,7 +15,11 @@ namespace Amy.Tests
             AIWrapperFactory.SetAPIKey(LLMToUse.Claude, "test-key");
             IProject project = new ModelMaker.Models.Project();
 
-            using (var chat = new AITest(Dispatcher.CurrentDispatcher, () => project, null, s => true, AmyType.EditModel, null))
+            // made as the ribbon's LaunchGPTCommand makes them: by name, with its arguments (029 MainWindowViewModel.launchAmy)
+            Func<IProject> currentProject = () => project;
+            Func<string, bool> isValid = s => true;
+            Func<string, IProject> loadComponent = project.LoadComponentInternal;
+            using (var chat = (AITest)Activator.CreateInstance(Type.GetType("Amy.AITest, Amy"), Dispatcher.CurrentDispatcher, currentProject, null, isValid, Enum.Parse(Type.GetType("Amy.AmyType, Amy"), "EditModel"), loadComponent))
             {
                 chat.Show();
                 Application.DoEvents();
@@ -24,7 +29,7 @@ namespace Amy.Tests
                 Assert.NotNull(chat.Icon);
             }
 
-            using (var transcript = new AITranscript(Dispatcher.CurrentDispatcher, () => project, null, s => true, null))
+            using (var transcript = (AITranscript)Activator.CreateInstance(Type.GetType("Amy.AITranscript, Amy"), Dispatcher.CurrentDispatcher, currentProject, null, isValid, loadComponent))
             {
                 transcript.Show();
                 Application.DoEvents();
