@@ -213,9 +213,11 @@ namespace ModelMaker
             if (diagram != null) { diagram.Nodes.Add(node); }
         }
 
+        /// <summary>
+        /// A report is not a node: its callers add it to the project's Reports themselves.
+        /// </summary>
         private static void addToParent(IProject diagram, IReport report)
         {
-            if (diagram != null) { diagram.Reports.Add(report); }
         }
 
 

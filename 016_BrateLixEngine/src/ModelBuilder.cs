@@ -1806,9 +1806,9 @@ namespace BrateLix.Engine
             foreach (ObxReport rep in reports)
             {
                 IReport outRep = project.NodeFactory.Report(project);
-                // The report is in the project before its title is set (the node factory adds it),
-                // unlike an edit, which sets the title first and drops a report whose title is refused.
-                if (!project.Reports.Contains(outRep)) project.Reports.Add(outRep);
+                // The report is added to the project before its title is set, unlike an edit,
+                // which sets the title first and drops a report whose title is refused.
+                project.Reports.Add(outRep);
                 outRep.Title = rep.Title;
                 // A build is not strict, so a line naming no item creates a placeholder for it
                 // rather than failing.
@@ -2046,11 +2046,9 @@ namespace BrateLix.Engine
                     warnings.Add(LoadWarnings.Error("report '" + block.Title + "': " + ex.Message));
                     INode asNode = created as INode;
                     if (asNode != null && project.Nodes.Contains(asNode)) project.Nodes.Remove(asNode);
-                    project.Reports.Remove(created);
                     continue;
                 }
-                // The node factory has already put the report in the project's list.
-                if (!project.Reports.Contains(created)) project.Reports.Add(created);
+                project.Reports.Add(created);
                 // A new report is strict: a line naming no item is an error, not a placeholder.
                 FillReport(project, created, block, warnings, strict: true, reusable: null);
             }

@@ -78,6 +78,7 @@ namespace Amy.Tests
 
             // the model to build: a report whose line has no formula yet
             IReport report = project.NodeFactory.Report(project);
+            project.Reports.Add(report);
             report.Title = "Income statement";
             IEquationNode revenue = project.AddNewVariable();
             revenue.Name = "Revenue";
