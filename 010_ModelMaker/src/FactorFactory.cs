@@ -57,9 +57,8 @@ namespace ModelMaker
         /// <param name="libraryPath">The location of the flag files.</param>
         public FactorFactory(string libraryPath)
         {
-            // The path is built by plain concatenation, so libraryPath is expected without a
-            // trailing backslash. For example, "C:\\Lib" gives "C:\\Lib\\Flags\\".
-            _flagsPath = libraryPath + "\\Flags\\";
+            // For example, "C:\\Lib" gives "C:\\Lib\\Flags\\".
+            _flagsPath = System.IO.Path.Combine(libraryPath, "Flags") + System.IO.Path.DirectorySeparatorChar;
         }
 
         /// <summary>

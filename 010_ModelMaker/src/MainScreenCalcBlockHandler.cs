@@ -684,6 +684,7 @@ namespace ModelMaker
                 }
 
                 _myTimeLines = myConverter.TimePeriods;
+                _functionTree = myConverter.FunctionTree;
 
                 if (!UIGlobals.SuppressAlerts)
                 {
@@ -1257,6 +1258,23 @@ namespace ModelMaker
         /// </summary>
         public Boolean TrackChanges { get; set; }
         public IResultsOfModels ScenariosWithResults { get; set; }
+
+        private SourceModelVariables _functionTree;
+
+        /// <summary>
+        /// Calculates the named scenarios of the model on a copy of the preview workbook (null
+        /// before a preview is built).
+        /// </summary>
+        internal IResultsOfModels CalculateScenarios(List<string> scenarioNames)
+        {
+            IWorkbook book = _workbookView?.ActiveWorkbook;
+            if (book == null || _functionTree == null || _project == null) { return null; }
+            var run = new RunSpreadsheetInBackGround(book, _functionTree.Values);
+            var task = run.CalculateResults(new List<int>(), scenarioNames.Select(n => _project.ScenariosInModel.IndexOf(n)).Where(i => i >= 0).ToList(),
+                _project.CasesInModel, _project.ScenariosInModel, _project.NumberOfPeriods(TimeAxis.Primary));
+            task.Start();
+            return task.Result;
+        }
 
         /// <summary>displays varToDisplay on the block highlight</summary>
         internal Boolean DisplayVariable(IEquationNode varToDisplay)

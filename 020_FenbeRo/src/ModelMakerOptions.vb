@@ -268,14 +268,18 @@ Public Class ModelMakerOptions
     ''' Compute the default location for component libraries:
     '''   1. My Documents / "OBX components"
     '''   2. The user's home directory / "OBX components"
+    ''' Until the user has an "OBX components" folder there, the library shipped beside the program
+    ''' (its flag, index and discount templates) is used.
     ''' Raises CalmetoReportException only when neither location is usable.
     ''' </summary>
     Public Shared Function DefaultLibraryLocation() As String
-        ' Only returns a path; the "OBX components" folder itself is neither created nor checked.
+        ' The "OBX components" folder itself is never created.
         ' If My Documents is empty or missing, an issue is sent through Telemetry before the user
         ' profile is tried.
+        Dim shipped As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(ModelMakerOptions).Assembly.CodeBase).LocalPath), "OBX components")
         Dim myDocs As String = FileIO.SpecialDirectories.MyDocuments
         If Not String.IsNullOrEmpty(myDocs) AndAlso Directory.Exists(myDocs) Then
+            If Not Directory.Exists(Path.Combine(myDocs, "OBX components")) AndAlso Directory.Exists(shipped) Then Return shipped
             Return Path.Combine(myDocs, "OBX components")
         End If
 

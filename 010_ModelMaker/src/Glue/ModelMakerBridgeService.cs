@@ -1,5 +1,7 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
+using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Windows.Input;
@@ -44,7 +46,11 @@ namespace ModelMaker
 			var type = commandType(commandName);
 			if (type != null)
 			{
-				return (ICommand)Activator.CreateInstance(type, BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic, null, args ?? new object[0], null);
+				// The window hands itself to some commands (ImportComponentCommand, ...) that take no
+				// arguments: those are built without it.
+				var flags = BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic;
+				bool takesArgs = args != null && args.Length > 0 && type.GetConstructors(flags).Any(c => c.GetParameters().Length == args.Length);
+				return (ICommand)Activator.CreateInstance(type, flags, null, takesArgs ? args : new object[0], null);
 			}
 			if (actions.TryGetValue(commandName, out var action))
 			{
@@ -55,9 +61,9 @@ namespace ModelMaker
 
 		private static Type commandType(string name)
 		{
-			return typeof(ModelMakerBridgeService).Assembly.GetTypes()
-				.FirstOrDefault(t => t.Name == name && !t.IsAbstract && typeof(ICommand).IsAssignableFrom(t)
-					&& (t.Namespace == "ModelMaker.Commands" || t.Namespace == "ModelMaker"));
+			var assembly = typeof(ModelMakerBridgeService).Assembly;
+			return new[] { "ModelMaker.Commands.", "ModelMaker." }.Select(ns => assembly.GetType(ns + name))
+				.FirstOrDefault(t => t != null && !t.IsAbstract && typeof(ICommand).IsAssignableFrom(t));
 		}
 
 		#region The MainScreen's actions
@@ -91,7 +97,70 @@ namespace ModelMaker
 					var parent = p as IGroupNode ?? m.SchematicReportHandler.SelectedTLG(false);
 					if (parent == null) { m.SchematicReportHandler.AddGroup(); } else { m.SchematicReportHandler.AddGroup(parent); }
 				} },
+			{ "AddActualsOneEquationNode", (m, p, a) =>
+				{
+					var helper = new ActualsHelper(m.Project);
+					foreach (var node in selection(p).OfType<IEquationNode>().ToList()) { helper.AddActualsForOneEquationNode(node); }
+				} },
 			{ "AddCommentCommand", (m, p, a) => m.AddComment() },
+			{ "AddExternalLinkCommand", (m, p, a) =>
+				{
+					var window = ApplicationServiceProvider.Instance.GetService<UINext.IWindowService>().CreateWindow(UINext.WindowKinds.ExternalLinksEditorWindow);
+					((UINext.IView)window).DataContext = new UINext.ViewModels.ExternalLinksEditorViewModel(m.Project);
+					window.Show();
+				} },
+			{ "ApplyDateUnitsCommand", (m, p, a) => MainScreen.cmdApplyDateUnits(selection(p)) },
+			{ "ApplyFactorUnitsCommand", (m, p, a) => MainScreen.cmdApplyFactorUnits(selection(p)) },
+			{ "ApplyPercentUnitsCommand", (m, p, a) => MainScreen.cmdApplyPercentUnits(selection(p)) },
+			{ "ApplyStandardNumberFormatCommand", (m, p, a) => MainScreen.cmdApplyStandardNumberFormat(selection(p)) },
+			{ "BrowseForComponentCommand", (m, p, a) => new Commands.ImportComponentCommand().Execute(ModuleMaker.GetModuleToLoad()) },
+			{ "DataTableImportCommand", (m, p, a) => m.cmdDataTableImport() },
+			{ "DocumentInExcelCommand", (m, p, a) => documentIn(m, "excel.exe") },
+			{ "DocumentInPowerPointCommand", (m, p, a) => documentIn(m, "powerpnt.exe") },
+			{ "DocumentInWordCommand", (m, p, a) => documentIn(m, "winword.exe") },
+			{ "EmailSupportCommand", (m, p, a) => Process.Start("mailto:support@product-site.example") },
+			{ "ExitAppCommand", (m, p, a) => m.Close(true) },
+			{ "OpenCourseCommand", (m, p, a) => Process.Start(GlobalConstants.CalmetoHomePage) },
+			{ "OpenDocumentationCommand", (m, p, a) => Process.Start("https://docs.example/documentation/") },
+			{ "ShowQuickStartPageCommand", (m, p, a) => Process.Start("https://docs.example/documentation/") },
+			{ "SelectScenariosCommand", (m, p, a) =>
+				{
+					var names = (p as IEnumerable<string>)?.ToList() ?? m.Project.ScenariosInModel;
+					m.Project.ScenariosWithResults = (m.Project.ResultHandler as MainScreenCalcBlockHandler)?.CalculateScenarios(names);
+				} },
+			{ "SelectComparisonScenarioCommand", (m, p, a) =>
+				{
+					// The comparison scenario's results join those of the selected scenarios.
+					var name = p as string ?? m.Project.ScenariosInModel.FirstOrDefault();
+					var results = (m.Project.ResultHandler as MainScreenCalcBlockHandler)?.CalculateScenarios(new List<string> { name });
+					if (results == null) { return; }
+					if (m.Project.ScenariosWithResults == null) { m.Project.ScenariosWithResults = results; return; }
+					foreach (var pair in results) { m.Project.ScenariosWithResults[pair.Key] = pair.Value; }
+				} },
+			{ "SetMeaningCommand", (m, p, a) =>
+				{
+					var meaning = p as INodeMeaning;
+					if (meaning == null)
+					{
+						var choose = new UINext.Views.ChooseDescription(NodeMeaning.Root, name => NodeMeaning.Root.AddSubMeaning(name));
+						if (choose.ShowDialog() != true) { return; }
+						meaning = choose.SelectedMeaning;
+					}
+					foreach (var node in selection(p is INodeMeaning ? null : p).OfType<IEquationNode>()) { node.StandardDescription = meaning; }
+				} },
+			{ "TogglePreviewCommand", (m, p, a) =>
+				{
+					if (m.SpreadsheetPreviewManager.IsVisible) { m.SpreadsheetPreviewManager.Hide(); } else { m.SpreadsheetPreviewManager.Show(); }
+				} },
+			{ "UnpinChartsCommand", (m, p, a) =>
+				{
+					// A chart stays pinned (is shown again after each recalculation) until this.
+					var finder = ((m.WpfWindow as IMainWindowServiceProvider)?.DataContext as UINext.ViewModels.MainWindowViewModel)?.ChildViewModel as UINext.ViewModels.IViewModelFinder;
+					foreach (var node in m.Project.EquationNodes())
+					{
+						(finder?.TryFindViewModel(node) as UINext.ViewModels.EquationNodeViewModel)?.UnpinChart();
+					}
+				} },
 			{ "AddOrEditSubscriptCommand", (m, p, a) => m.AddOrEditSubscript(null, p as IEquationNode) },
 			{ "ArraysManageSelectionCommand", (m, p, a) => m.ArraysManage(selection(p)) },
 			{ "BreakByArrayCommand", (m, p, a) => m.BreakByArray(selection(p)) },
@@ -143,6 +212,18 @@ namespace ModelMaker
 			{ "TotalCommand", (m, p, a) => m.CmdTotal(selection(p).OfType<IEquationNode>()) },
 			{ "ValidateCommand", (m, p, a) => m.cmdDiagramValidation() },
 		};
+
+		/// <summary>
+		/// Writes the model's items and formulas as text (as Copy formulas does) beside the model and
+		/// opens it in the given Office program.
+		/// </summary>
+		private static void documentIn(MainScreen m, string program)
+		{
+			string folder = string.IsNullOrEmpty(m.Project.FilePath) ? Path.GetTempPath() : Path.GetDirectoryName(m.Project.FilePath);
+			string path = Path.Combine(folder, Path.GetFileNameWithoutExtension(m.Project.FilePath ?? "") + " documentation.txt");
+			File.WriteAllText(path, new global::Commands.CopyFormulasCommand(m.Project).GenerateText());
+			Process.Start(program, "\"" + path + "\"");
+		}
 
 		/// <summary>A MainScreen action as a command.</summary>
 		private sealed class MainScreenCommand : ICommand

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
 using FenbeRo;
@@ -44,7 +45,9 @@ namespace ModelMaker.Scenarios
 
         private void populateVariableToRangeMapping(IWorkbook bookToRun, ICollection<ISourceModelVariable> functionTree)
         {
-            foreach (var item in functionTree)
+            // A report line is the same variable under a second key of the function tree, so each
+            // variable is taken once.
+            foreach (var item in functionTree.Distinct())
             {
                 // Only time-based variables are collected; other axes are skipped entirely.
                 if (item.MainAxis != TimeAxis.Primary && item.MainAxis != TimeAxis.Secondary)

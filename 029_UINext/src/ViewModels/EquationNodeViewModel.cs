@@ -213,6 +213,9 @@ namespace UINext.ViewModels
             }
         }
 
+        /// <summary>The node's chart is no longer shown again after each recalculation.</summary>
+        internal void UnpinChart() => _chartShown = false;
+
         public override string ToString() => "EquationNodeViewModel " + Name;
 
         private void ShowChart()

@@ -1,0 +1,223 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Runtime.Serialization;
+using ComponentSuggester;
+using FenbeRo;
+using ModelMaker.Commands;
+using ModelMaker.Models;
+using UINext.Compatibility;
+using Xunit;
+
+namespace ModelMaker.Tests
+{
+	/// <summary>Jobs 9 and 10: components, compare and merge, blueprint, issues log, Scrubber, dashboards.</summary>
+	public class ComponentsAndCompareTests
+	{
+		/// <summary>The small model, with its report once (SmallModel adds it again after NodeFactory.Report has added it).</summary>
+		private static Project model()
+		{
+			Project project = SmallModel.Build();
+			if (project.Reports.Count > 1 && project.Reports[project.Reports.Count - 1] == project.Reports[project.Reports.Count - 2])
+				project.Reports.RemoveAt(project.Reports.Count - 1);
+			return project;
+		}
+
+		private static IGroupNode section(Project project, string name, params string[] items)
+		{
+			IGroupNode group = project.NodeFactory.GroupNode(project);
+			group.Name = name;
+			project.TopLevelNodes.Add(group);
+			foreach (string item in items)
+				SmallModel.Item(project, item).MoveToGroup(group);
+			return group;
+		}
+
+		[Fact]
+		public void SectionExportedAsComponentIsIndexedAndImportedIntoAnotherModel()
+		{
+			// Export: the section "Sales" of the small model, through the ribbon's Exporter.
+			Project source = model();
+			IGroupNode sales = section(source, "Sales", "Revenue");
+			source.Selection.DeselectAllItems(false);
+			sales.Selected = true;
+			var handler = new ProjectReportHandler();
+			handler.SetProject(source, false);
+			string temp = Path.GetTempPath();
+			var before = new HashSet<string>(Directory.GetFiles(temp, "*.tmp"));
+			new Exporter(source, handler, ModelMakerOptions.Instance, new List<string>()).Execute("Sales from price and volume");
+			string saved = Directory.GetFiles(temp, "*.tmp").Single(f => !before.Contains(f) && new FileInfo(f).Length > 0);
+
+			// Index: the component library holds it under the name of its calculated item.
+			string library = Path.Combine(temp, Guid.NewGuid().ToString("N"));
+			Directory.CreateDirectory(library);
+			File.Move(saved, Path.Combine(library, "Sales.obc"));
+			ComponentMenuHandler.CreateComponentIndex(new DirectoryInfo(library));
+			IComponentLibraryItem item = ComponentMenuHandler.ComponentIndex.Suggest("revenue").Single();
+			Assert.Equal("Sales from price and volume", item.Description);
+
+			// Import: the library item asks the open model to load it; the main screen imports it.
+			Project target = new Project(NodeFactory.Instance);
+			target.EnsurePredefinedNodes();
+			target.Reset(true);
+			SmallModel.Variable(target, "Price", "12", "$/unit");
+			SmallModel.Variable(target, "Volume", "1, 2, 3, 4", "unit/year");
+			// MainScreen holds a WPF host (no WPF under Mono): the screen is taken without its
+			// controls, given the project and report handler its Reset would give it.
+			var screen = (MainScreen)FormatterServices.GetUninitializedObject(typeof(MainScreen));
+			screen.Project = target;
+			typeof(MainScreen).GetProperty("_schematicReportHandler", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+				.SetValue(screen, handler);
+			handler.SetProject(target, false);
+			MainScreen.Instance = screen;
+			try
+			{
+				item.RunOnClick(target).Execute(null);
+			}
+			finally
+			{
+				MainScreen.Instance = null;
+			}
+
+			IEquationNode revenue = SmallModel.Item(target, "Revenue");
+			Assert.Equal("Sales", revenue.Group.Name);
+			Assert.Equal(new[] { "Price", "Revenue", "Volume" }, target.EquationNodes().Where(n => !n.IsBuiltInTimeNode && n.StandardName == StandardNameEnum.None).Select(n => n.Name).OrderBy(n => n));
+		}
+
+		[Fact]
+		public void ComparedProjectsCountTheChangedAddedAndDeletedItems()
+		{
+			Project original = model();
+			Project changed = model();
+			SmallModel.Item(changed, "Revenue").EquationLocal = "[Price] * [Volume] * 2";
+			SmallModel.Variable(changed, "Costs", "5", "$/year");
+			var originalParser = new NativeParser(original);
+			var changedParser = new NativeParser(changed);
+			originalParser.ParseFile(true);
+			changedParser.ParseFile(true);
+			var compare = new CompareModels();
+
+			compare.Compare(originalParser, changedParser);
+
+			Dictionary<string, object> report = compare.GetReportProperties();
+			Assert.Equal(1, report["VariablesWithModifiedFormula"]);
+			Assert.Equal(1, report["AddedVariables"]);
+			Assert.Equal(0, report["DeletedVariables"]);
+		}
+
+		[Fact]
+		public void MergeKeepsOneItemAndRefusesABalanceWithACalculation()
+		{
+			Project project = SmallModel.Build();
+			IEquationNode unitPrice = SmallModel.Variable(project, "Unit Price", "", "$/unit");
+			SmallModel.Item(project, "Revenue").EquationLocal = "[Unit Price] * [Volume]";
+			var helper = new MergeHelper();
+			string why = "";
+
+			IEquationNode kept = helper.DoMerge(unitPrice, SmallModel.Item(project, "Price"), ref why);
+
+			// The placeholder goes; the formulas that used it now use the input.
+			Assert.Equal("Price", kept.Name);
+			Assert.Equal("10", kept.EquationLocal);
+			Assert.Equal("[Price] * [Volume]", SmallModel.Item(project, "Revenue").EquationLocal);
+			Assert.DoesNotContain(project.EquationNodes(), n => n.Name == "Unit Price");
+			Assert.Null(helper.DoMerge(SmallModel.Item(project, "Cash"), SmallModel.Item(project, "Revenue"), ref why));
+			Assert.Equal("Cash is a balance but Revenue is not, and so they cannot be merged", why);
+		}
+
+		private static LineItem lineItem(string label) => new LineItem("", new List<string>(), label, label, new Dictionary<string, string>(), "$", false);
+
+		[Fact]
+		public void BlueprintWithDuplicateLineItemsIsRefusedBeforeAnythingChanges()
+		{
+			UIGlobals.SuppressAlerts = false;
+			var setup = new SetupParameters("USD", null, new DateTime(2024, 1, 1), "Demo", 4, "", timeStep.Year, "Base", "Demo.xlsx", null);
+			var items = new List<LineItem> { lineItem("Revenue"), lineItem(" revenue ") };
+			var blueprint = new ModelBlueprintv2(items, new List<Output>(), setup);
+
+			var ex = Assert.Throws<InvalidOperationException>(() => new MakeModelCommand(new NetOffice.ExcelApi.Application()).Execute(blueprint));
+
+			Assert.Equal("Duplicate line item names", ex.Message);
+			Assert.False(UIGlobals.SuppressAlerts);
+			UIGlobals.SuppressAlerts = true;
+		}
+
+		[Fact]
+		public void IssuesLogIsFoundByItsNameAndScrubberSavesACleanCopy()
+		{
+			string folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+			Directory.CreateDirectory(folder);
+			string path = Path.Combine(folder, "Model.xlsx");
+			var xl = new NetOffice.ExcelApi.Application();
+			try
+			{
+				var book = xl.Workbooks.Add();
+				book.SaveAs(path);
+				book.Close(false);
+				var writer = new CustomXMLStorerAndRetriever(path) { RawNativeSourceModelDefn = "{}" };
+				writer.WriteToCustomXML(new FilePointer(path));
+				book = xl.Workbooks.Open(path);
+				Assert.Null(Issues.IssueHandler.GetIssuesLog(book));
+				Assert.False(Issues.IssueHandler.AddIssuesLog(book, xl.Workbooks.Add()));
+				var log = (NetOffice.ExcelApi.Worksheet)book.Worksheets.Add();
+				log.Name = "Issues";
+				log.Range("B3").Value = "Index";
+				book.Names.Add("obxIssuesLog", "='Issues'!$B$3");
+				((NetOffice.ExcelApi.Worksheet)book.Worksheets[2]).Activate();
+
+				Issues.IssueHandler.FlipToIssuesLog(book);
+
+				Assert.Equal("Issues", ((NetOffice.ExcelApi.Worksheet)book.ActiveSheet).Name);
+				Assert.NotNull(Scrubber.CalmeToXMLPart(book));
+
+				Assert.True(new Scrubber(book).RemoveAll());
+
+				var clean = xl.Workbooks.Open(Path.Combine(folder, "Model clean.xlsx"));
+				Assert.Null(Scrubber.CalmeToXMLPart(clean));
+				Assert.Equal("Index", Issues.IssueHandler.GetIssuesLog(clean).Value);
+			}
+			finally
+			{
+				xl.Quit();
+				Directory.Delete(folder, true);
+			}
+		}
+
+		[Fact]
+		public void DashboardCellsOfTheRealProjectAreLinkedToItsItems()
+		{
+			// A template whose dashboard sheet asks for model values: the workbook built from it links them.
+			string folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+			Directory.CreateDirectory(folder);
+			string template = Path.Combine(folder, "Dashboard template.xlsx");
+			var book = SpreadsheetGear.Factory.GetWorkbook(ModelMakerOptions.ExcelTemplateLocation);
+			var sheet = (SpreadsheetGear.IWorksheet)book.Worksheets.Add();
+			sheet.Name = "Dashboard";
+			sheet.MoveBefore(book.Worksheets[0]);
+			sheet.Cells["A1"].Formula = "=OBXVALUES(\"Revenue\")*2";
+			sheet.Cells["A2"].Formula = "=OBXVALUES(\"Missing\")";
+			book.SaveAs(template, SpreadsheetGear.FileFormat.OpenXMLWorkbook);
+			// The template's place and the layout are stored settings: they are put back as they were.
+			string shipped = ModelMakerOptions.ExcelTemplateLocation;
+			var layout = ModelMakerOptions.Instance.ResultSheetLayout;
+			ModelMakerOptions.ExcelTemplateLocation = template;
+			ModelMakerOptions.Instance.ResultSheetLayout = LayoutOption.OneSheet;
+			try
+			{
+				HeadlessBuildResult result = HeadlessWorkbookBuilder.BuildWorkbook(model(), Path.Combine(folder, "Model.xlsx"), false);
+
+				Assert.Null(result.FailureReason);
+				var built = SpreadsheetGear.Factory.GetWorkbook(result.WorkbookPath).Worksheets["Dashboard"];
+				Assert.Equal("=Revenue*2", built.Cells["A1"].Formula);
+				Assert.Equal("=OBXVALUES(\"Missing\")", built.Cells["A2"].Formula);
+			}
+			finally
+			{
+				ModelMakerOptions.Instance.ResultSheetLayout = layout;
+				ModelMakerOptions.ExcelTemplateLocation = shipped;
+				Directory.Delete(folder, true);
+			}
+		}
+	}
+}

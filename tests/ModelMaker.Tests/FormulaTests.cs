@@ -1,0 +1,58 @@
+using System.Linq;
+using FenbeRo;
+using ModelMaker;
+using Xunit;
+
+namespace ModelMaker.Tests
+{
+	public class FormulaTests
+	{
+		[Fact]
+		public void ModelFormulasParseAndTranslate()
+		{
+			Assert.True(NativeParser.IsValidOBXFormula("[Price] * [Volume]"));
+			Assert.False(NativeParser.IsValidOBXFormula("[Price] * "));
+
+			var parser = new NativeParser(SmallModel.Build());
+			parser.ParseFile(false);
+
+			Assert.False(parser.HadErrorsDuringParsing);
+			Assert.Empty(parser.ParseErrors.Where(p => p.Severity == Severity.CriticalError || p.Severity == Severity.RegularError));
+		}
+
+		[Fact]
+		public void FunctionWithTooFewArgumentsIsReportedAgainstItsItem()
+		{
+			const string formula = "ROUND([Price])";
+			var project = SmallModel.Build();
+			var revenue = SmallModel.Item(project, "Revenue");
+			revenue.EquationOBXInternal = formula;
+
+			var parser = new NativeParser(project);
+			parser.ParseFile(false);
+
+			Assert.Contains(parser.ParseErrors, p => p.FriendlyWhere == "Revenue" && p.Severity == Severity.CriticalError);
+			Assert.DoesNotContain(parser.ParseErrors, p => p.FriendlyWhere == "Price");
+		}
+	}
+
+	public class UnitTests
+	{
+		[Fact]
+		public void UnitTextParsesIntoTopAndBottom()
+		{
+			var rate = Unit.ValidateUnitsNew("dollars per tonne");
+			Assert.Equal("dollars|tonne", string.Join(",", rate.ItemsOnTop) + "|" + string.Join(",", rate.ItemsOnBottom));
+			Assert.True(new Unit("dollars").Equivalent(rate.Multiply(new Unit("tonne"))));
+		}
+
+		[Fact]
+		public void SpecialUnitsAreRecognised()
+		{
+			Assert.True(new Unit("%").IsPercent);
+			Assert.True(new Unit("date").IsDate);
+			Assert.True(new Unit("factor").IsFactor);
+			Assert.False(new Unit("$").IsPercent || new Unit("$").IsDate || new Unit("$").IsFactor);
+		}
+	}
+}

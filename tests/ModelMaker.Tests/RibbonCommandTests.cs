@@ -1,0 +1,56 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Text.RegularExpressions;
+using FenbeRo;
+using Xunit;
+
+namespace ModelMaker.Tests
+{
+	/// <summary>The ribbon's commands, made by name by the bridge service, and the factors the ribbon adds.</summary>
+	public class RibbonCommandTests
+	{
+		[Fact]
+		public void EveryCommandTheMainWindowAsksForIsMade()
+		{
+			string dir = AppDomain.CurrentDomain.BaseDirectory;
+			while (!File.Exists(Path.Combine(dir, "Enterprise.sln"))) { dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar)); }
+			string window = File.ReadAllText(Path.Combine(dir, "029_UINext", "src", "ViewModels", "MainWindowViewModel.cs"));
+			var asked = Regex.Matches(window, @"CreateCommand\s*\(\s*""(\w+)""\s*(, this)?\)").Cast<Match>().ToList();
+			Assert.True(asked.Count > 70);
+
+			AppContainer.InitApplicationServiceProvider(true);
+			var bridge = ApplicationServiceProvider.Instance.GetService<IModelMakerBridgeService>();
+			foreach (Match name in asked)
+			{
+				// The window hands itself to some commands.
+				object[] args = name.Groups[2].Success ? new object[] { new object() } : new object[0];
+				Assert.NotNull(bridge.CreateCommand(name.Groups[1].Value, args));
+			}
+			Assert.Throws<ArgumentException>(() => bridge.CreateCommand("NoSuchCommand"));
+		}
+
+		[Fact]
+		public void AnIndexAndADiscountFactorComeFromTheShippedTemplates()
+		{
+			var project = SmallModel.Build();
+			var factory = new FactorFactory(ModelMakerOptions.LibraryLocation);
+
+			var index = new EscalationDescription("Costs", project) { BaseDate = new DateTime(2024, 1, 1), FirstEscalationDate = new DateTime(2025, 1, 1), EscalationRate = 0.03 };
+			IGroupNode indexGroup = factory.LoadEscalationOfType(index, project);
+			Assert.Equal("Costs index", indexGroup.Name);
+			Assert.Equal("Costs Escalation indexation factor", index.FactorNode.Name);
+			Assert.Equal("3%", SmallModel.Item(project, "Annual Costs Escalation Rate").EquationOBXInternal);
+
+			var discount = new DiscountDescription("Project", new DateTime(2024, 1, 1), 0.1, PeriodBasis.BasisMid, project);
+			IGroupNode discountGroup = factory.LoadDiscountOfType(discount, project);
+			Assert.Equal("Project discount", discountGroup.Name);
+			Assert.Equal("Discount factor Project", discount.FactorNode.Name);
+			Assert.Equal("-1", SmallModel.Item(project, "Period basis Project").EquationOBXInternal);
+			// The factor's formula names the model's own period end, not a copy of it.
+			Assert.Contains("[Model period end]", discount.FactorNode.EquationOBXInternal);
+			Assert.Equal(4, discountGroup.Children.Count);
+			Assert.Single(project.EquationNodes(), n => n.Name == "Model period end");
+		}
+	}
+}

@@ -1,0 +1,125 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using FenbeRo;
+using ModelMaker.Scenarios;
+using SpreadsheetGear;
+using UINext.Compatibility;
+using Xunit;
+
+namespace ModelMaker.Tests
+{
+	public class ScenarioAndIngestTests
+	{
+		// The preview's calculation as MainScreenCalcBlockHandler.CalculateModel runs it (its
+		// WorkbookView is WPF): parse, read the functions, then NativeModelConverter.GetResultsOnly.
+		internal static NativeModelConverter Preview(IProject project)
+		{
+			var options = ModelMakerOptions.Instance;
+			options.SourceModelFormat = SourceModelFormat.ModelMaker;
+			var layout = options.ResultSheetLayout;
+			options.ResultSheetLayout = LayoutOption.OneSheet;
+			using (FormulaConstancy.Use(FormulaConstancy.InUseOrWorkOut(project)))
+			{
+				var parser = new NativeParser(project);
+				project.Parser = parser;
+				ExcelMaker.RemoveDuplicateReportNodes(project);
+				ExcelMaker.AddDuplicateReportNodes(project, options.AllReportTimelines);
+				try
+				{
+					Assert.False(parser.ParseFile(false));
+					Assert.False(parser.HadErrorsDuringParsing, string.Join("; ", parser.ParseErrors.Select(p => p.Message + " @ " + p.FriendlyWhere)));
+					var converter = new NativeModelConverter(null);
+					Assert.True(converter.ReadFunctionsDimensionsOK(parser));
+					Assert.NotNull(converter.GetResultsOnly(options, project, new ContentsPageHandler(), ExcelMaker.GetHeaderNames(options.TemplateBook, project), parser.TimeCompressionFactorVariables));
+					return converter;
+				}
+				finally
+				{
+					ExcelMaker.RemoveDuplicateReportNodes(project);
+					options.ResultSheetLayout = layout;
+				}
+			}
+		}
+
+		[Fact]
+		public void TwoScenariosCalculateInTheBackground()
+		{
+			var project = SmallModel.Build();
+			project.CasesInModel = new List<string> { "Base", "High" };
+			IEquationNode price = SmallModel.Item(project, "Price");
+			price.IsConstant = true;
+			price.AddMultipleInputValues(null, new object[] { 10d, 20d });
+			var converter = Preview(project);
+			var book = converter.Spreadsheet;
+
+			var run = new RunSpreadsheetInBackGround(book, converter.FunctionTree.Values);
+			var task = run.CalculateResults(new List<int>(), new List<int> { 0, 1 }, project.CasesInModel, project.CasesInModel, 4);
+			task.Start();
+			IResultsOfModels results = task.Result;
+
+			Assert.Equal(new[] { "Base", "High" }, ((ResultsOfModels)results).ScenarioNames);
+			Assert.Equal(new double[] { 20, 30, 40, 50 }, results["Base"]["Revenue"][new MMElements()].TimeValue);
+			Assert.Equal(new double[] { 40, 60, 80, 100 }, results["High"]["Revenue"][new MMElements()].TimeValue);
+		}
+
+		// A block in the template's columns: Price (constant), Volume (series) and Revenue (formula).
+		private static IWorksheet changedBlock(out string address)
+		{
+			var o = ModelMakerOptions.Instance;
+			int r = o.FirstInputFunctionRow - 1, name = o.InputNameColumn - 1, units = o.InputUnitsColumn - 1, k = o.ConstantsColumn - 1, t = o.FirstTimeColumn - 1;
+			IWorksheet s = Factory.GetWorkbook().Worksheets[0];
+			s.Name = "Calcs";
+			s.Cells[r, name].Value = "Price"; s.Cells[r, units].Value = "$/unit"; s.Cells[r, k].Value = 12;
+			s.Cells[r + 1, name].Value = "Volume"; s.Cells[r + 1, units].Value = "unit/year";
+			for (int p = 0; p < 4; p++) s.Cells[r + 1, t + p].Value = 3 + p;
+			s.Cells[r + 2, name].Value = "Revenue"; s.Cells[r + 2, units].Value = "$/year";
+			s.Cells[r + 2, t, r + 2, t + 3].Formula = "=" + s.Cells[r, k].GetAddress(true, true, ReferenceStyle.A1, false) + "*" + s.Cells[r + 1, t].GetAddress(false, false, ReferenceStyle.A1, false) + "*2";
+			address = s.Cells[r, 0, r + 2, t + 3].Address;
+			return s;
+		}
+
+		// As ExcelEditor does for each changed block: the sheet's row names, then the block into the model.
+		private static IProject ingest(RangeEither block)
+		{
+			var o = ModelMakerOptions.Instance;
+			var project = SmallModel.Build();
+			var handler = new ProjectReportHandler();
+			handler.SetProject(project, false);
+			RowNameReader.Reset();
+			RowNameReader.ProcessNamesAndUnitsForBlock(block.Worksheet.TopLeftToLastCell(true), o.InputNameColumn, o.InputUnitsColumn, o.FirstTimeColumn);
+			Assert.True(IngestorManager.IngestUserModifications(block, o, project, handler));
+			Assert.Equal("12", SmallModel.Item(project, "Price").EquationLocal);
+			Assert.Equal("{3,4,5,6}", SmallModel.Item(project, "Volume").EquationOBXInternal);
+			Assert.Equal("[Price]*[Volume]*2", SmallModel.Item(project, "Revenue").EquationOBXInternal);
+			return project;
+		}
+
+		[Fact]
+		public void IngestorTakesAChangedBlockOfASpreadsheetGearWorkbookIntoTheModel()
+		{
+			IWorksheet sheet = changedBlock(out string address);
+			ingest(new RangeEither(sheet.Range[address]));
+		}
+
+		[Fact]
+		public void RowsMarkedInExcelAreReadIntoTheModel()
+		{
+			IWorksheet sheet = changedBlock(out string address);
+			string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".xlsx");
+			sheet.Workbook.SaveAs(path, FileFormat.OpenXMLWorkbook);
+			var book = new NetOffice.ExcelApi.Application().Workbooks.Open(path);
+			var excelSheet = (NetOffice.ExcelApi.Worksheet)book.Worksheets[1];
+			excelSheet.CustomProperties.Add("MMSheetType", MMSheetType.InputSheet);
+			var marked = excelSheet.Range(address);
+			for (int i = 1; i <= 3; i++)
+				Assert.Equal("", ExcelChangeMarker.FillExcelRowColorForSelection((NetOffice.ExcelApi.Range)marked.Cells[i, 1], UserChangesType.NewModified, false) ?? "");
+
+			UserChanges changes = ExcelEditor.WorkbookUserChanges(book, ModelMakerOptions.Instance);
+			RowMinMaxPair rows = changes[UserChangesType.NewModified].BlocksForSheet("Calcs").Single();
+			Assert.Equal((marked.Row, marked.Row + 2), (rows.Min, rows.Max));
+			ingest(new WorkbookEither(book).Worksheets["Calcs"].TopLeftToLastCell(false).RowNumber(rows.Min, rows.Max));
+		}
+	}
+}
