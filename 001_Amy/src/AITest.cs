@@ -440,7 +440,7 @@ namespace Amy
 					// to the UI dispatcher.
 					Task previewTask = new Task(() =>
 					{
-						uIDispatcher.Invoke(() =>
+						uIDispatcher.InvokeAndWait(() =>
 						{
 							TextConverter.PreviewCurrentModel(mainScreen, false);
 						});

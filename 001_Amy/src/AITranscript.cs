@@ -412,7 +412,7 @@ namespace Amy
             if (matches.Count > 0)
             {
                 newReport = proj.NodeFactory.Report(proj);
-                uIDispatcher.Invoke(new Action(() => { proj.Reports.Add(newReport); }));
+                uIDispatcher.InvokeAndWait(new Action(() => { proj.Reports.Add(newReport); }));
             }
 
             foreach (Match match in matches)
@@ -438,7 +438,7 @@ namespace Amy
                     IMergeHelper merge = ModelMaker.ModelMakerBridgeService.CreateMergeHelperStatic();
                     string mergeIssue = "";
                     IEquationNode merged = null;
-                    uIDispatcher.Invoke(() => merged = merge.DoMerge(merge1, merge2, ref mergeIssue));
+                    uIDispatcher.InvokeAndWait(() => merged = merge.DoMerge(merge1, merge2, ref mergeIssue));
                     // Both items leave the delete list even when the merge fails, so a failed
                     // merge keeps both items in the model.
                     if (merged == null) Telemetry.SubmitIssue("Could not merge because " + mergeIssue, null);
@@ -452,7 +452,7 @@ namespace Amy
             {
                 // Removing nodes changes the project, so it runs on the UI dispatcher like the
                 // other model edits here.
-                uIDispatcher.Invoke(new Action(() => { deleteUnused(proj, unusedItemsList); }));
+                uIDispatcher.InvokeAndWait(new Action(() => { deleteUnused(proj, unusedItemsList); }));
             }
         }
         private static void deleteUnused(IProject project, List<IEquationNode> unusedItemsList)
@@ -473,7 +473,7 @@ namespace Amy
                 IEquationNode eNode = project.FindEqnNodeByName(item.Key, false);
                 if (eNode != null)
                 {
-                    uIDispatcher.Invoke(new Action(() => { TextConverter.moveToGroup(eNode, item.Value, project, 3); }));
+                    uIDispatcher.InvokeAndWait(new Action(() => { TextConverter.moveToGroup(eNode, item.Value, project, 3); }));
                 }
             }
         }
@@ -547,7 +547,7 @@ namespace Amy
             addAssumptionsToModel(response.Result);
 
             //dump placeholders back after the build
-            Task t = new Task(() => {uIDispatcher.Invoke(new Action(() => {  mainScreen.PlaceholdersToInputs(false); mainScreen.cmdAutoUnits(); TextConverter.ValidateCurrentModel(mainScreen, false); }));  });
+            Task t = new Task(() => {uIDispatcher.InvokeAndWait(new Action(() => {  mainScreen.PlaceholdersToInputs(false); mainScreen.cmdAutoUnits(); TextConverter.ValidateCurrentModel(mainScreen, false); }));  });
             t.Start();
             t.Wait(taskTimeOut);
         }
@@ -599,7 +599,7 @@ namespace Amy
 
             // The settings are applied on the UI dispatcher. The return value is only whether that
             // finished within taskTimeOut.
-            Task t = new Task(() => {uIDispatcher.Invoke(new Action(() => { TextConverter.SetTimeSettings(_project.Invoke(), mainScreen, startDate, modelDuration, modelTimeStep);; })); });
+            Task t = new Task(() => {uIDispatcher.InvokeAndWait(new Action(() => { TextConverter.SetTimeSettings(_project.Invoke(), mainScreen, startDate, modelDuration, modelTimeStep);; })); });
             t.Start();
             return t.Wait(taskTimeOut);
         }
@@ -634,7 +634,7 @@ namespace Amy
             appendFormulasToGrid(formulasOrAssumptions);
 
             //Model building on thread
-            Task t = new Task(() => { uIDispatcher.Invoke(new Action(() => {
+            Task t = new Task(() => { uIDispatcher.InvokeAndWait(new Action(() => {
                 TextConverter.AddFormulasToOpenbox(_project.Invoke(), mainScreen, formulasOrAssumptions, isValidOBXFormula, overwriteExistingFormulas);
                 if (FenbeRo.ModelMakerOptions.AutoCreatePreviewForNewModel)
                 {

@@ -1243,7 +1243,7 @@ namespace Amy
             // Dimensions are declared first so that <a> lines can resolve them.
             var thread = Task.Run(() =>
             {
-                uIDispatcher.Invoke(() =>
+                uIDispatcher.InvokeAndWait(() =>
                 {
                   processDimensionDeclarations(text, project);
                   AddFormulasToOpenbox(project, mainScreen, formulas, IsValidOBXExpression, overwriteExisting);
@@ -1524,7 +1524,7 @@ namespace Amy
 
                 var thread = new Task(() =>
                 {
-                    uIDispatcher.Invoke(() =>
+                    uIDispatcher.InvokeAndWait(() =>
                     {
                         AddReportToOpenbox(project, mainScreen, reports, isValidOBXFormula);
                     });

@@ -231,6 +231,9 @@ namespace ModelMaker
             // caught above). From this point queued invocations may run.
             _initializationWaitHandle.Set();
             WaitForm.CloseWaitForm();
+            // bratelix's live session (open_in_openbox) reaches the open model over a named pipe while the window runs.
+            var liveSession = ModelMakerOptions.EnableMCPServer ? new LiveSessionPipeServer(new LiveSessionTarget(this)) : null;
+            liveSession?.Start();
             try
             {
                 // Blocks on this thread's message loop until the dispatcher shuts down, for
@@ -252,6 +255,7 @@ namespace ModelMaker
             // The code below runs only after the message loop has ended. It clears Instance for
             // this thread and releases anyone waiting in WaitOnClose.
             Instance = null;
+            liveSession?.Dispose();
             CloseWaitHandle.Set();
             if (disp != null)
                 disp.UnhandledException -= Dispatcher_UnhandledException;

@@ -227,43 +227,53 @@ namespace ModelMaker
                 { //ignore
                     return true;
                 }
-                UnusedItemForm uiHandler = new UnusedItemForm(pNode, diag);
-                // A dialog result other than true is treated like Cancel.
-                bool? dr = uiHandler.ShowDialog();
-                if (dr == true)
-                {
-                    switch (uiHandler.UserChoice)
-                    {
-                        case UnusedButtonPressed.AddToReport:
-                            addToReport(pNode, uiHandler.ReportToAddTo);
-                            break;
-                        case UnusedButtonPressed.Delete:
-                            removeUnusedNode(pNode);
-                            break;
-                        case UnusedButtonPressed.Unknown:
-                            return false;
-                        case UnusedButtonPressed.Ignore:
-                            break;
-                        case UnusedButtonPressed.IgnoreAllForNow:
-                            _ignoreAllUnused = true;
-                            break;
-                        case UnusedButtonPressed.IgnoreAllInModel:
-                            _ignoreAllUnused = true;
-                            diag.SetMessagesChoice(UserMessageType.UnusedItems.ToString(), 2);
-                            break;
-                        // An unlisted choice is reported to telemetry and then throws, rather than
-                        // being taken as used.
-                        default:
-                            Telemetry.SubmitIssue("Unknown choice of action " + uiHandler.UserChoice.ToString(), pNode);
-                            throw new InvalidOperationException();
-                    }
-                }
-                else
-                {
-                    return false;
-                }
-
+                return askAboutUnusedItem(pNode, diag);
             }
+            return true;
+        }
+
+        /// <summary>
+        /// The unused-item dialog (WPF), in a method of its own so that the check above runs where WPF
+        /// is missing (Mono) when alerts are suppressed.
+        /// </summary>
+        private bool askAboutUnusedItem(IEquationNode pNode, IProject diag)
+        {
+            UnusedItemForm uiHandler = new UnusedItemForm(pNode, diag);
+            // A dialog result other than true is treated like Cancel.
+            bool? dr = uiHandler.ShowDialog();
+            if (dr == true)
+            {
+                switch (uiHandler.UserChoice)
+                {
+                    case UnusedButtonPressed.AddToReport:
+                        addToReport(pNode, uiHandler.ReportToAddTo);
+                        break;
+                    case UnusedButtonPressed.Delete:
+                        removeUnusedNode(pNode);
+                        break;
+                    case UnusedButtonPressed.Unknown:
+                        return false;
+                    case UnusedButtonPressed.Ignore:
+                        break;
+                    case UnusedButtonPressed.IgnoreAllForNow:
+                        _ignoreAllUnused = true;
+                        break;
+                    case UnusedButtonPressed.IgnoreAllInModel:
+                        _ignoreAllUnused = true;
+                        diag.SetMessagesChoice(UserMessageType.UnusedItems.ToString(), 2);
+                        break;
+                    // An unlisted choice is reported to telemetry and then throws, rather than
+                    // being taken as used.
+                    default:
+                        Telemetry.SubmitIssue("Unknown choice of action " + uiHandler.UserChoice.ToString(), pNode);
+                        throw new InvalidOperationException();
+                }
+            }
+            else
+            {
+                return false;
+            }
+
             return true;
         }
 

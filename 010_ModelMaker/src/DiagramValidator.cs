@@ -192,7 +192,6 @@ namespace ModelMaker
                 else
                 {
                     bool? userChoseDontBreak = false;
-                    CircularRefHandler circularRefHandlerBox = null;
                     IEquationNode nodeToBreakAt;
                     // Without a dialog, the node is split only when autoBreakCircularReferences is
                     // set. Suppressed alerts alone leave the cycle reported as fatal.
@@ -203,29 +202,11 @@ namespace ModelMaker
                     }
                     else
                     {
-                        circularRefHandlerBox = new CircularRefHandler(smallestRefFound, allowIgnore, new VBAUDFGenerator(1000, 0.00001));
-                        userChoseDontBreak = circularRefHandlerBox.ShowDialog();
-                        // After a UDF has been inserted the model has changed. This returns at
-                        // once and skips the self-reference checks until the rerun.
-                        if (circularRefHandlerBox.UDFInserted)
+                        List<IProblem> answered = askAboutCircularRef(smallestRefFound, allowIgnore, out userChoseDontBreak, out nodeToBreakAt);
+                        if (answered != null)
                         {
-                            res.Add(new Problem(Severity.Warning, "Circularity", "You must rerun validation after breaking a circular reference", "references"));
-                            return res;
+                            return answered;
                         }
-                        if (circularRefHandlerBox.UserChoseToIgnore)
-                        {
-                            // Ignoring returns an empty list, which also skips the self-reference
-                            // checks. Callers that disallow ignoring get an exception instead.
-                            if (allowIgnore)
-                            {
-                                return new List<IProblem>();
-                            }
-                            else
-                            {
-                                throw new InvalidOperationException("Tried to ignore circular reference but this is not allowed");
-                            }
-                        }
-                        nodeToBreakAt = circularRefHandlerBox.BreakHere;
                     }
                     // A true result means the node is split. A false or null dialog result leaves
                     // a fatal problem.
@@ -242,6 +223,39 @@ namespace ModelMaker
             }
             res.AddRange(selfReferenceIssues(eqnNodes));
             return res;
+        }
+
+        /// <summary>
+        /// The circular-reference dialog (WPF), in a method of its own so that CircularRefsFound runs
+        /// where WPF is missing (Mono) when alerts are suppressed. Returns the problems to return at
+        /// once, or null to go on and break at nodeToBreakAt if userChoseDontBreak is true.
+        /// </summary>
+        private static List<IProblem> askAboutCircularRef(List<IEquationNode> smallestRefFound, bool allowIgnore, out bool? userChoseDontBreak, out IEquationNode nodeToBreakAt)
+        {
+            nodeToBreakAt = null;
+            CircularRefHandler circularRefHandlerBox = new CircularRefHandler(smallestRefFound, allowIgnore, new VBAUDFGenerator(1000, 0.00001));
+            userChoseDontBreak = circularRefHandlerBox.ShowDialog();
+            // After a UDF has been inserted the model has changed. This returns at
+            // once and skips the self-reference checks until the rerun.
+            if (circularRefHandlerBox.UDFInserted)
+            {
+                return new List<IProblem> { new Problem(Severity.Warning, "Circularity", "You must rerun validation after breaking a circular reference", "references") };
+            }
+            if (circularRefHandlerBox.UserChoseToIgnore)
+            {
+                // Ignoring returns an empty list, which also skips the self-reference
+                // checks. Callers that disallow ignoring get an exception instead.
+                if (allowIgnore)
+                {
+                    return new List<IProblem>();
+                }
+                else
+                {
+                    throw new InvalidOperationException("Tried to ignore circular reference but this is not allowed");
+                }
+            }
+            nodeToBreakAt = circularRefHandlerBox.BreakHere;
+            return null;
         }
 
         private static List<IEquationNode> getShortestCycleOrNull(IEnumerable<List<IEquationNode>> enumerable)

@@ -10,7 +10,7 @@ namespace ModelMaker
     /// <summary>
     /// What the running program does for each call that arrives over the live-session pipe. Each
     /// method returns the text the caller is shown: a load that fails starts with "Error", and a
-    /// rendered preview starts with "Preview rendered".
+    /// rendered preview starts with "Preview rendered"; with no open model a load answers "There is no current model".
     /// </summary>
     public interface ILiveSessionTarget
     {
@@ -33,7 +33,8 @@ namespace ModelMaker
     /// message a line. It answers initialize, ignores notifications, and runs tools/call for
     /// new_model, update_model (the OBX text in the "scope" argument), focus_tree, preview_model and
     /// current_issues against the running program. One client at a time; each connection is served
-    /// until the client closes it.
+    /// until the client closes it. The program (AppContainer.RunCore) serves its LiveSessionTarget while
+    /// the main window runs, when the option EnableMCPServer is on.
     /// </summary>
     public sealed class LiveSessionPipeServer : IDisposable
     {

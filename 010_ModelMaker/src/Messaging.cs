@@ -1,6 +1,7 @@
 using ModelMaker.ViewServiceProvider;
 using FenbeRo;
 using System;
+using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
 using UINext;
 using UINext.Compatibility;
@@ -155,6 +156,7 @@ namespace ModelMaker
          return UIGlobals.SuppressAlerts ? MsgBoxResult.Ok : hideAlwaysInCurrentWindow(msg, fillIn, proj);
       }
 
+      [MethodImpl(MethodImplOptions.NoInlining)] // Mono would load the WPF Window type to inline it, and say so on stdout
       private static MsgBoxResult hideAlwaysInCurrentWindow(UserMessageType msg, string[] fillIn, IProject proj) =>
          ShowAlertAllowHideAlways(currentWindow(), msg, fillIn, proj);
       /// <summary>
@@ -242,6 +244,7 @@ namespace ModelMaker
          return UIGlobals.SuppressAlerts ? MsgBoxResult.Yes : alwaysNeverInCurrentWindow(msg, fillIn, proj);
       }
 
+      [MethodImpl(MethodImplOptions.NoInlining)] // Mono would load the WPF Window type to inline it, and say so on stdout
       private static MsgBoxResult alwaysNeverInCurrentWindow(UserMessageType msg, string[] fillIn, IProject proj) =>
          ShowAlertAllowAlwaysNever(currentWindow(), msg, fillIn, proj);
 

@@ -453,9 +453,10 @@ namespace ModelMaker
             return OutgoingLinks == null ? Enumerable.Empty<IMMLink>() : OutgoingLinks.Cast<IMMLink>();
         }
 
+        /// <summary>A copy of the links in and out, so a caller may unlink while going through them.</summary>
         public IEnumerable<IMMLink> GetAllLinks()
         {
-            return GetAllIncomingLinks().Concat(GetAllOutgoingLinks());
+            return GetAllIncomingLinks().Concat(GetAllOutgoingLinks()).ToList();
         }
 
         /// <summary>

@@ -1,4 +1,6 @@
 using System.Collections.Generic;
+using System.Linq;
+using BrateLix.Core.Tools;
 using FenbeRo;
 
 namespace BrateLix.Engine
@@ -23,6 +25,20 @@ namespace BrateLix.Engine
                 HeadlessValidator.Validate(project, warnings);
                 return project;
             }
+        }
+
+        /// <summary>
+        /// Merges OBX text into an open project as edit_model merges its changes (the running program's
+        /// update_model). Returns the warnings; the merge is not tried when the text has an error ("error: ").
+        /// </summary>
+        public static List<string> Merge(IProject project, string markup)
+        {
+            var warnings = new List<string>();
+            ObxDocument doc = ObxMarkup.ParseText(markup, "utf-8", warnings);
+            if (warnings.Any(LoadWarnings.IsError)) return warnings;
+            ModelBuilder.Merge(project, doc, warnings);
+            project.RefreshLinks();
+            return warnings;
         }
     }
 }

@@ -398,7 +398,7 @@ Public Class FormulaInserter
 
     Private Sub insertResults(reportList As ReportSheets, contentsPagerHandler As ContentsPageHandler, baseTimePeriod As TimePeriod, options As ModelMakerOptions, timeCompressionFunctions As Dictionary(Of TimeCompressionFactorPair, ISourceModelVariable))
         Select Case _myOptions.ResultSheetLayout
-            Case LayoutOption.OneSheet, LayoutOption.OneSheetForConstantsOneForSeries
+            Case LayoutOption.OneSheet, LayoutOption.OneSheetPerGroup, LayoutOption.OneSheetForConstantsOneForSeries
                 ' This needs a primary timeline in _timeLines, since Item throws when the key is
                 ' missing.
                 Dim RepCreator As New ReportCreator(_ssPopulator, contentsPagerHandler, _functionTree, options, baseTimePeriod, timeCompressionFunctions, _timeLines.Item(TimeAxis.Primary))

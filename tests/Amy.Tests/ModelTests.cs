@@ -2,7 +2,10 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Reflection;
+using System.Runtime.Serialization;
 using System.Threading;
+using System.Windows.Threading;
 using ComponentSuggester;
 using FenbeRo;
 using ModelMaker;
@@ -12,9 +15,7 @@ using Xunit;
 namespace Amy.Tests
 {
     /// <summary>
-    /// Amy's edits of a model made in the test. The dialogs hand these steps to the UI dispatcher
-    /// (Dispatcher.Invoke(Action), which Mono's WindowsBase lacks), so the tests run the steps as the
-    /// dispatcher would: TextConverter.AddFormulasToOpenbox and AmyFormulaWriter, on this thread.
+    /// Amy's edits of a model made in the test, handed to a UI dispatcher on its own thread as the dialogs do.
     /// </summary>
     [Collection("server")]
     public class ModelTests
@@ -34,19 +35,33 @@ namespace Amy.Tests
 
         static IEquationNode item(IProject project, string name) => project.EquationNodes().Single(n => n.Name == name);
 
+        /// <summary>A UI thread of its own, pumping its dispatcher, for the edits the dialogs hand to it.</summary>
+        static readonly Lazy<Dispatcher> ui = new Lazy<Dispatcher>(() =>
+        {
+            Dispatcher dispatcher = null;
+            using (var ready = new ManualResetEventSlim())
+            {
+                new Thread(() => { dispatcher = Dispatcher.CurrentDispatcher; ready.Set(); Dispatcher.Run(); }) { IsBackground = true }.Start();
+                ready.Wait();
+            }
+            return dispatcher;
+        });
+
         [Fact]
-        public void FormulasInARepliedTextGoIntoTheProject()
+        public void FormulasAndReportsOfARepliedTextGoIntoTheProject()
         {
             IProject project = newProject();
             IEquationNode price = project.AddNewVariable();
             price.Name = "Price";
             price.EquationLocal = "[Unit cost] * 1.2";
             AIWrapperFactory.SetAPIKey(LLMToUse.Claude, "test-key");
-            server.AddReplies("Revenue is volume times price:\n<f>[Revenue] = [Volume] * [Price] {$}</f>\n<f>[Volume] = 100 {unit} constant</f>\n<f>[Price] = 12</f>");
+            server.AddReplies("Revenue is volume times price:\n<s>Revenue model.Drivers</s>\n<f>[Revenue] = [Volume] * [Price] {$}</f>\n<f>[Volume] = 100 {unit} constant</f>\n<f>[Price] = 12</f>\n" +
+                "<s>Income statement</s>\n<r>\n<h>Sales</h>\nRevenue\nCosts\n<t>Profit</t>\n</r>");
             string reply = AIWrapperFactory.AI(AmyType.EditModel, null).GetResponse("How is revenue worked out?", false).Result;
 
-            // AddFormulasToModel's step: the <f> formulas of the reply, by section, not overwriting formulas
-            TextConverter.AddFormulasToOpenbox(project, null, new Dictionary<string, List<string>> { { "Revenue model.Drivers", TextConverter.GetFormulas(reply) } }, NativeParser.IsValidOBXFormula, false);
+            // as AITest's "send formulas to the model": the edits go to the UI dispatcher from another thread
+            TextConverter.AddFormulasToModel(reply, null, project, ui.Value, NativeParser.IsValidOBXFormula, true, false);
+            TextConverter.AddReportsToModel(reply, ui.Value, project, null, NativeParser.IsValidOBXFormula);
 
             Assert.Equal("[Volume] * [Price]", item(project, "Revenue").EquationLocal);
             Assert.Equal("$", item(project, "Revenue").Units.ToString());
@@ -56,10 +71,15 @@ namespace Amy.Tests
             Assert.Equal("Revenue model", item(project, "Revenue").Group.Group.Name);
             // Price had a formula already and keeps it
             Assert.Equal("[Unit cost] * 1.2", item(project, "Price").EquationLocal);
+            // the report: a heading, the existing item, a new item for an unknown name, a total
+            IReport report = project.Reports.Single(r => r.Title == "Income statement");
+            Assert.Equal(new[] { "Sales", "Revenue", "Costs", "Profit" }, report.ReportLines.Select(l => l.Name));
+            Assert.Same(item(project, "Revenue"), report.ReportLines[1].AssociatedSchematicNode);
+            Assert.Equal("ReportTotal", report.ReportLines[3].ReportFormatName);
         }
 
         [Fact]
-        public void FormulasAreWrittenForEachReportLineWithExamplesFromLoadedComponents()
+        public void BuildModelWritesFormulasForTheReportTidiesAndSetsInputsAndTime()
         {
             // a component library with one component, embedded through the stand-in
             string library = Path.Combine(Path.GetTempPath(), "amy-lib-" + Guid.NewGuid().ToString("N"));
@@ -76,32 +96,69 @@ namespace Amy.Tests
             while (!ComponentEmbeddingManager.ComponentsScanned) Thread.Sleep(20);
             Thread.Sleep(200);
 
-            // the model to build: a report whose line has no formula yet
+            // the model to build: a report whose line has no formula yet, and an item nothing uses
             IReport report = project.NodeFactory.Report(project);
             project.Reports.Add(report);
             report.Title = "Income statement";
             IEquationNode revenue = project.AddNewVariable();
             revenue.Name = "Revenue";
             report.AddLine(project.NodeFactory.ReportLine(revenue, report));
+            IEquationNode old = project.AddNewVariable();
+            old.Name = "Old item";
+            old.EquationLocal = "[Revenue] * 2";
+            project.UpdateNodeColours(); // as opening a model does: Old item shows as unused
+
+            // MainScreen holds a WPF host (no WPF under Mono): the screen is taken without its controls, with the project
+            var screen = (MainScreen)FormatterServices.GetUninitializedObject(typeof(MainScreen));
+            GC.SuppressFinalize(screen);
+            screen.Project = project;
+            typeof(MainScreen).GetProperty("_schematicReportHandler", BindingFlags.Instance | BindingFlags.NonPublic).SetValue(screen, new UINext.Compatibility.ProjectReportHandler());
 
             AIWrapperFactory.SetAPIKey(LLMToUse.Claude, "test-key");
-            AmyWrapperBase amy = AIWrapperFactory.AI(AmyType.FromTranscript, project.LoadComponentInternal);
-            server.AddReplies("Revenue is volume times price.\n%%\n<f>[Revenue] = [Volume] * [Price] {$}</f>\n%%\n<f>[Volume] = 100 {unit}</f>\n%%\n<f>[Price] = 5 {$/unit}</f>");
+            server.AddReplies(string.Join("\n%%\n",
+                "Revenue is volume times price.",                           // summary for the report line
+                "<f>[Revenue] = [Volume] * [Price] {$}</f>",                // its formula, then the items it names
+                "<f>[Volume] = 100 {unit}</f>",
+                "The price is an input.",
+                "The model works out revenue from volume and price.",       // general review: summary, review
+                "Looks right.",
+                "No issues.",                                               // specific review
+                "None of these is needed.",                                 // unused items
+                "[Price] = 12 {$/unit} constant",                           // sensible values
+                "[Start date] = 2025-01-01\n[Model duration] = 24\n[Time step] = Month"));
             int before = server.Requests.Count;
-
-            // buildModel's first step, with its addFormulasModel as the dispatcher runs it
-            AmyFormulaWriter.addFormulasForReportLines(amy, project, _ => { },
-                (text, overwrite) => TextConverter.AddFormulasToOpenbox(project, null, TextConverter.GetFormulas(text), NativeParser.IsValidOBXFormula, overwrite));
-            project.FilePath = Path.Combine(library, "Built.obz");
-            Assert.True(project.Save());
+            MainScreen.Instance = screen;
+            try
+            {
+                using (var transcript = new AITranscript(ui.Value, () => project, screen, NativeParser.IsValidOBXFormula, project.LoadComponentInternal))
+                {
+                    typeof(AITranscript).GetMethod("buildModel", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(transcript, new object[] { project });
+                }
+            }
+            finally { MainScreen.Instance = null; }
 
             // the formula request carried the loaded component's formulas as an example
             Assert.Contains(server.Requests.Skip(before), r => r.Contains("Here is example number 1") && r.Contains("[Units sold] * [Unit price]"));
-            IProject saved = Project.Load(project.FilePath, true, false);
-            Assert.Equal("[Volume] * [Price]", item(saved, "Revenue").EquationLocal);
-            Assert.Equal("100", item(saved, "Volume").EquationLocal);
-            Assert.Equal("5", item(saved, "Price").EquationLocal);
-            Assert.Equal("Revenue", saved.Reports.Single(r => r.Title == "Income statement" && !(r is IDashboard)).ReportLines.Single().Name);
+            Assert.Equal("[Volume] * [Price]", item(project, "Revenue").EquationLocal);
+            Assert.Equal("100", item(project, "Volume").EquationLocal);
+            // the sensible value, made an input; the unused item deleted; the time settings of the reply
+            Assert.Equal("12", item(project, "Price").EquationLocal);
+            Assert.True(item(project, "Price").IsInput);
+            Assert.DoesNotContain(project.EquationNodes(), n => n.Name == "Old item");
+            Assert.Equal(24, project.TimeNode(TimeAxis.Primary).NumberOfPeriods);
+            Assert.Equal(new DateTime(2025, 1, 1), project.TimeNode(TimeAxis.Primary).StartDate);
+            // then validation (MainScreen.cmdDiagramValidation) needs WPF: under Mono the sections and the save are not reached (README)
+        }
+
+        [Fact]
+        public void WithoutALibraryFolderAmyHasNoExamples()
+        {
+            // as the program opens Amy where the options' library folder is missing
+            ComponentEmbeddingManager.Initialize("test-key", new DirectoryInfo(Path.Combine(Path.GetTempPath(), "amy-none-" + Guid.NewGuid().ToString("N"))), ".obc", path => null);
+            while (!ComponentEmbeddingManager.ComponentsScanned) Thread.Sleep(20);
+            Thread.Sleep(200);
+            AIWrapperFactory.SetAPIKey(LLMToUse.Claude, "test-key");
+            Assert.Equal("Sorry I don't have any examples. Please use your best judgement.", AIWrapperFactory.AI(AmyType.FromTranscript, null).FewShotComponents("Revenue", 0d, 3));
         }
     }
 }

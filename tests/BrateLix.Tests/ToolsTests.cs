@@ -19,10 +19,6 @@ namespace BrateLix.Tests
 
         private static readonly string ModelA = TestEnv.Model("a.obx", Solar);
 
-        // Blocked in another part (see /work/notes/bratelix-needs-sg.md): the headless workbook build
-        // stops in 020/024 under Mono.
-        private const string NeedsSg = "020/024: the headless workbook build fails under Mono";
-
         [Fact]
         public void ValidateReportsUnreadableFiles()
         {
@@ -71,14 +67,15 @@ namespace BrateLix.Tests
             Assert.Contains("[Tariff]", (string)json["graph"]);
         }
 
-        [Fact(Skip = NeedsSg)]
+        [Fact]
         public void CompileAndGetValuesMatch()
         {
             string workbook = Path.Combine(TestEnv.Root, "a.xlsx");
             JObject compiled = TestEnv.Call("compile", new JObject { ["model_path"] = ModelA, ["output_path"] = workbook, ["overwrite"] = true });
             Assert.True(File.Exists((string)compiled["workbook_path"]));
-            JObject values = TestEnv.Call("get_values", new JObject { ["model_path"] = ModelA, ["names"] = new JArray("Revenue"), ["periods"] = "1:2" });
-            Assert.Equal(new[] { 12045.0, 12045.0 }, values["series"].Single()["values"].Select(v => (double)v));
+            // Revenue = 100 MW x 2190 h x 55 USD/MWh / 1000, a constant: one value.
+            JObject values = TestEnv.Call("get_values", new JObject { ["model_path"] = ModelA, ["names"] = new JArray("Revenue") });
+            Assert.Equal(new[] { 12045.0 }, values["series"].Single()["values"].Select(v => (double)v));
         }
 
         [Fact]

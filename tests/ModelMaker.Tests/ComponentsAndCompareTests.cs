@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Runtime.Serialization;
 using ComponentSuggester;
 using FenbeRo;
 using ModelMaker.Commands;
@@ -34,8 +33,7 @@ namespace ModelMaker.Tests
 			return group;
 		}
 
-		// Passes alone; in one process after ValidationTests it hangs (open question, see README).
-		[Fact(Skip = "hangs when run after ValidationTests in the same process; run it alone with --filter")]
+		[Fact]
 		public void SectionExportedAsComponentIsIndexedAndImportedIntoAnotherModel()
 		{
 			// Export: the section "Sales" of the small model, through the ribbon's Exporter.
@@ -64,14 +62,8 @@ namespace ModelMaker.Tests
 			target.Reset(true);
 			SmallModel.Variable(target, "Price", "12", "$/unit");
 			SmallModel.Variable(target, "Volume", "1, 2, 3, 4", "unit/year");
-			// MainScreen holds a WPF host (no WPF under Mono): the screen is taken without its
-			// controls, given the project and report handler its Reset would give it.
-			var screen = (MainScreen)FormatterServices.GetUninitializedObject(typeof(MainScreen));
-			screen.Project = target;
-			typeof(MainScreen).GetProperty("_schematicReportHandler", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
-				.SetValue(screen, handler);
 			handler.SetProject(target, false);
-			MainScreen.Instance = screen;
+			MainScreen.Instance = SmallModel.Screen(target, handler);
 			try
 			{
 				item.RunOnClick(target).Execute(null);
@@ -137,11 +129,18 @@ namespace ModelMaker.Tests
 			var items = new List<LineItem> { lineItem("Revenue"), lineItem(" revenue ") };
 			var blueprint = new ModelBlueprintv2(items, new List<Output>(), setup);
 
-			var ex = Assert.Throws<InvalidOperationException>(() => new MakeModelCommand(new NetOffice.ExcelApi.Application()).Execute(blueprint));
+			try
+			{
+				var ex = Assert.Throws<InvalidOperationException>(() => new MakeModelCommand(new NetOffice.ExcelApi.Application()).Execute(blueprint));
 
-			Assert.Equal("Duplicate line item names", ex.Message);
-			Assert.False(UIGlobals.SuppressAlerts);
-			UIGlobals.SuppressAlerts = true;
+				Assert.Equal("Duplicate line item names", ex.Message);
+				Assert.False(UIGlobals.SuppressAlerts);
+			}
+			finally
+			{
+				// Later tests run with alerts suppressed (an alert or WPF dialog would wait for a click).
+				UIGlobals.SuppressAlerts = true;
+			}
 		}
 
 		[Fact]

@@ -34,6 +34,18 @@ namespace ModelMaker.Tests
 			Assert.Contains(parser.ParseErrors, p => p.FriendlyWhere == "Revenue" && p.Severity == Severity.CriticalError);
 			Assert.DoesNotContain(parser.ParseErrors, p => p.FriendlyWhere == "Price");
 		}
+
+		[Fact]
+		public void FormulaNamingAnUnknownItemAddsItAsAPlaceholder()
+		{
+			var project = SmallModel.Build();
+			var revenue = SmallModel.Item(project, "Revenue");
+			revenue.EquationLocal = "[Price] * [Nowhere]";
+
+			var nowhere = SmallModel.Item(project, "Nowhere");
+			Assert.True(nowhere.IsPlaceholder);
+			Assert.Contains(nowhere, revenue.Precedents);
+		}
 	}
 
 	public class UnitTests

@@ -121,5 +121,72 @@ namespace ModelMaker.Tests
 			Assert.Equal((marked.Row, marked.Row + 2), (rows.Min, rows.Max));
 			ingest(new WorkbookEither(book).Worksheets["Calcs"].TopLeftToLastCell(false).RowNumber(rows.Min, rows.Max));
 		}
+
+		[Fact]
+		public void RowMarkedDeletedInExcelTakesItsItemOutOfTheModel()
+		{
+			// Through the main screen's ingest, as for the user's marked rows. Only deleted rows here: rows
+			// marked new or modified go through an IngestorManager that asks for a running AppContainer,
+			// whose thread is a WPF Dispatcher (the test above takes those rows the rest of their way).
+			var o = ModelMakerOptions.Instance;
+			IWorksheet sheet = changedBlock(out string address);
+			string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".xlsx");
+			sheet.Workbook.SaveAs(path, FileFormat.OpenXMLWorkbook);
+			var xl = new NetOffice.ExcelApi.Application();
+			var excelSheet = (NetOffice.ExcelApi.Worksheet)xl.Workbooks.Open(path).Worksheets[1];
+			excelSheet.CustomProperties.Add("MMSheetType", MMSheetType.InputSheet);
+			ExcelChangeMarker.FillExcelRowColorForSelection((NetOffice.ExcelApi.Range)excelSheet.Range(address).Cells[2, 1], UserChangesType.Deleted, false);
+			var project = SmallModel.Build();
+			var handler = new ProjectReportHandler();
+			handler.SetProject(project, false);
+
+			Assert.True(ExcelEditor.IngestUserChanges(xl, SmallModel.Screen(project, handler), o));
+
+			Assert.DoesNotContain(project.EquationNodes(), n => n.Name == "Volume");
+			File.Delete(path);
+		}
+
+		private static NetOffice.ExcelApi.Workbook modelBook(NetOffice.ExcelApi.Application xl, string path, string content, params string[] userSheets)
+		{
+			var book = xl.Workbooks.Add();
+			var inputs = (NetOffice.ExcelApi.Worksheet)book.Worksheets[1];
+			inputs.Name = "Inputs";
+			var calcs = (NetOffice.ExcelApi.Worksheet)book.Worksheets.Add(null, inputs);
+			calcs.Name = "Calcs";
+			foreach (var sheet in new[] { inputs, calcs })
+			{
+				sheet.CustomProperties.Add("MMSheetType", sheet == inputs ? MMSheetType.InputSheet : MMSheetType.CalculationSheet);
+				sheet.Range("A1").Value = content;
+			}
+			foreach (string name in userSheets)
+			{
+				var user = (NetOffice.ExcelApi.Worksheet)book.Worksheets.Add(null, inputs);
+				user.Name = name;
+				user.Range("A1").Value = "mine";
+			}
+			book.SaveAs(path);
+			return book;
+		}
+
+		[Fact]
+		public void RebuiltModelTakesTheUsersWorkbookWithItsOwnSheetsInPlace()
+		{
+			// As ExcelMaker hands a rebuilt model to the user's open workbook (the rebuild itself runs through Excel).
+			string folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+			Directory.CreateDirectory(folder);
+			var xl = new NetOffice.ExcelApi.Application();
+			modelBook(xl, Path.Combine(folder, "Model.xlsx"), "old", "Notes");
+			var rebuilt = modelBook(xl, Path.Combine(folder, "Rebuilt.xlsx"), "new");
+
+			var book = ExcelEditor.UpdateWorkbook(xl, rebuilt, "Model.xlsx", ModelMakerOptions.Instance, "{}");
+
+			Assert.Equal(Path.Combine(folder, "Model.xlsx"), book.FullName);
+			Assert.Equal(new[] { "Model.xlsx" }, Directory.GetFiles(folder).Select(Path.GetFileName));
+			var saved = Factory.GetWorkbook(book.FullName);
+			Assert.Equal(new[] { "Inputs", "Notes", "Calcs" }, Enumerable.Range(0, saved.Worksheets.Count).Select(i => saved.Worksheets[i].Name));
+			Assert.Equal(new object[] { "new", "mine", "new" }, Enumerable.Range(0, 3).Select(i => saved.Worksheets[i].Cells["A1"].Value));
+			xl.Quit();
+			Directory.Delete(folder, true);
+		}
 	}
 }

@@ -52,5 +52,18 @@ namespace ModelMaker.Tests
 
 		internal static IEquationNode Item(IProject project, string name) =>
 			project.EquationNodes().Single(n => n.Name == name);
+
+		/// <summary>
+		/// The main screen for a project. MainScreen holds a WPF host (no WPF under Mono): it is taken
+		/// without its controls, given the project and the report handler its Reset would give it.
+		/// </summary>
+		internal static MainScreen Screen(IProject project, UINext.Compatibility.ISchematicReportHandler handler)
+		{
+			var screen = (MainScreen)System.Runtime.Serialization.FormatterServices.GetUninitializedObject(typeof(MainScreen));
+			screen.Project = project;
+			typeof(MainScreen).GetProperty("_schematicReportHandler", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+				.SetValue(screen, handler);
+			return screen;
+		}
 	}
 }

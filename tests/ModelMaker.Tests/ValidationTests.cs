@@ -13,13 +13,46 @@ namespace ModelMaker.Tests
 			var project = SmallModel.Build();
 			var mixed = SmallModel.Variable(project, "Mixed", "[Price] + [Volume]", "$/unit");
 
-			// Unused items are asked about in a WPF dialog (with alerts suppressed every item counts as used), so that
-			// check is left out here.
+			// Unused items are left out here (with alerts suppressed every item counts as used).
 			List<IProblem> problems = new DiagramValidator().ValidateDiagram(project, null, ModelMakerOptions.Instance, false, false, false, true, false, false, false);
 
 			Assert.False(mixed.UnitsValid);
 			Assert.Contains(problems, p => ReferenceEquals(p.Where, mixed) && p.Check == "units");
 			Assert.DoesNotContain(problems, p => ReferenceEquals(p.Where, SmallModel.Item(project, "Revenue")) && p.Check == "units");
+		}
+
+		[Fact]
+		public void ValidatorListsACircularReference()
+		{
+			var project = SmallModel.Build();
+			var a = SmallModel.Variable(project, "Loop A", "1", "$");
+			SmallModel.Variable(project, "Loop B", "[Loop A] + 1", "$");
+			a.EquationLocal = "[Loop B] + 1";
+
+			List<IProblem> problems = new DiagramValidator().ValidateDiagram(project, null, ModelMakerOptions.Instance, false, false, false, true, false, false, false);
+
+			Assert.Contains(problems, p => p.Severity == Severity.CriticalError && p.Check == "references" && p.Message.Contains("circular reference"));
+		}
+
+		[Fact]
+		public void ValidatorListsAnUnusedItemWithoutAsking()
+		{
+			var project = SmallModel.Build();
+			var spare = SmallModel.Variable(project, "Spare", "5", "$");
+			// As the headless programs run it: no dialog, an unused item is reported instead.
+			bool autoFix = UIGlobals.SuppressAutoFix;
+			UIGlobals.SuppressAutoFix = true;
+			try
+			{
+				List<IProblem> problems = new DiagramValidator().ValidateDiagram(project, null, ModelMakerOptions.Instance, false, true, false, true, false, false, false);
+
+				Assert.Contains(problems, p => ReferenceEquals(p.Where, spare) && p.Check == "unused");
+				Assert.DoesNotContain(problems, p => ReferenceEquals(p.Where, SmallModel.Item(project, "Price")) && p.Check == "unused");
+			}
+			finally
+			{
+				UIGlobals.SuppressAutoFix = autoFix;
+			}
 		}
 	}
 }

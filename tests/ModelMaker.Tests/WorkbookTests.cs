@@ -11,8 +11,6 @@ namespace ModelMaker.Tests
 		public void ModelBuildsIntoAWorkbookWithTheRightValues()
 		{
 			var path = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".xlsx");
-			// The options are kept per user; the results layout is the one the shipped template has.
-			FenbeRo.ModelMakerOptions.Instance.ResultSheetLayout = FenbeRo.LayoutOption.OneSheet;
 
 			HeadlessBuildResult result = HeadlessWorkbookBuilder.BuildWorkbook(SmallModel.Build(), path, false);
 

@@ -43,9 +43,9 @@ namespace ComponentSuggester
             // during the scan can run alongside the scan's writes.
             processComponents = new Task(() => { ScanAndProcessNewComponentsAsync(embeddings, ComponentsDirectory.FullName, OpenAIKey, ComponentsExtension, LoadComponentAsProject); });
             processComponents.Start();
-            // After the scan the map is reloaded from disk; if nothing new was found no file is
-            // written, and the reload can return null when no file exists.
-            processComponents.ContinueWith(t => { embeddings = LoadEmbeddingsFromFile(ComponentsDirectory.FullName); });
+            // After the scan the map is reloaded from disk; where there is no file (the folder holds
+            // no component, or is missing) the map stays as it was.
+            processComponents.ContinueWith(t => { embeddings = LoadEmbeddingsFromFile(ComponentsDirectory.FullName) ?? embeddings; });
         }
 
         /// <summary>

@@ -85,7 +85,7 @@ namespace ModelMaker
 
 				if (!createMode && !string.IsNullOrEmpty(sourceWorkbook))
 				{
-					book = ExcelEditor.UpdateWorkbook(_excelApp, book, _excelApp.Workbooks[sourceWorkbook].FullName, options, OBZLoadSave.ToJson(project));
+					book = ExcelEditor.UpdateWorkbook(_excelApp, book, sourceWorkbook, options, OBZLoadSave.ToJson(project));
 					if (book == null) { return null; }
 				}
 				if (tryFixRefErrors)

@@ -928,6 +928,8 @@ namespace UINext.ViewModels
             Func<IProject> currentProject = () => Project;
             Func<string, bool> isValidOBXFormula = NativeParser.IsValidOBXFormula;
             Func<string, IProject> loadComponent = Project.LoadComponentInternal;
+            // the component library's examples for Amy (FewShotComponents), embedded in the background
+            Type.GetType("ComponentSuggester.ComponentEmbeddingManager, ComponentSuggester").GetMethod("Initialize").Invoke(null, new object[] { ModelMakerOptions.OpenAIKey, new DirectoryInfo(ModelMakerOptions.LibraryLocation), ".obc", loadComponent });
             object[] args = AIBuildLicensed
                 ? new object[] { Dispatcher.CurrentDispatcher, currentProject, MainScreen.Instance, isValidOBXFormula, loadComponent }
                 : new object[] { Dispatcher.CurrentDispatcher, currentProject, MainScreen.Instance, isValidOBXFormula, Enum.Parse(Type.GetType("Amy.AmyType, Amy"), "EditModel"), loadComponent };

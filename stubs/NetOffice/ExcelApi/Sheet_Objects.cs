@@ -17,6 +17,8 @@ namespace NetOffice.ExcelApi
 	{
 		private readonly List<CustomProperty> _items = new List<CustomProperty>();
 
+		internal IEnumerable<CustomProperty> Items => _items;
+
 		public int Count => _items.Count;
 
 		public CustomProperty this[object index] => _items[Convert.ToInt32(index) - 1];

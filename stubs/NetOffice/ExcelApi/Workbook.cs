@@ -4,6 +4,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Runtime.InteropServices;
 using NetOffice.ExcelApi.Enums;
 using NetOffice.OfficeApi;
@@ -76,6 +77,10 @@ namespace NetOffice.ExcelApi
 		/// <summary>The format the workbook was last saved in, or that its file name says.</summary>
 		public XlFileFormat FileFormat => _fileFormat ?? FormatOf(FullName);
 
+		/// <summary>The stand-in of the named sheet if one was made, else null.</summary>
+		internal Worksheet KnownSheet(string name) =>
+			_sheets.Values.FirstOrDefault(ws => !ws.Deleted && string.Equals(ws.Name, name, StringComparison.OrdinalIgnoreCase));
+
 		/// <summary>The stand-in of the given core sheet, one per sheet for the workbook's life.</summary>
 		internal Worksheet SheetOf(SG.IWorksheet sheet)
 		{
@@ -102,6 +107,7 @@ namespace NetOffice.ExcelApi
 			var format = fileFormat == null ? FormatOf(path) : (XlFileFormat)Convert.ToInt32(fileFormat);
 			Book.SaveAs(path, CoreFormat(format));
 			CustomXMLParts.WriteTo(path);
+			SheetCustomPropertiesFile.WriteTo(path, this);
 			_fileFormat = format;
 			Saved = true;
 		}
@@ -112,6 +118,7 @@ namespace NetOffice.ExcelApi
 			var path = Path.GetFullPath((string)filename);
 			File.WriteAllBytes(path, Book.SaveToMemory(CoreFormat(FormatOf(path))));
 			CustomXMLParts.WriteTo(path);
+			SheetCustomPropertiesFile.WriteTo(path, this);
 		}
 
 		/// <summary>Closes the workbook, saving it first when told to.</summary>

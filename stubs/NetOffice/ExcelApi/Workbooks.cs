@@ -59,6 +59,7 @@ namespace NetOffice.ExcelApi
 			if (!File.Exists(fullName)) throw new COMException("'" + filename + "' could not be found.");
 			var wb = Added(_app.Set.Workbooks.Open(fullName));
 			wb.CustomXMLParts.ReadFrom(fullName);
+			SheetCustomPropertiesFile.ReadFrom(fullName, wb);
 			return wb;
 		}
 

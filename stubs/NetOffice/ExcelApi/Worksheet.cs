@@ -169,8 +169,12 @@ namespace NetOffice.ExcelApi
 				if (before != null) Sheet.MoveBefore(target.Sheet); else Sheet.MoveAfter(target.Sheet);
 				return;
 			}
-			if (before != null) Sheet.CopyBefore(target.Sheet); else Sheet.CopyAfter(target.Sheet);
-			Delete();
+			var copy = (SG.IWorksheet)(before != null ? Sheet.CopyBefore(target.Sheet) : Sheet.CopyAfter(target.Sheet));
+			// The sheet takes its custom properties with it, as in Excel.
+			foreach (CustomProperty p in CustomProperties.Items)
+				target.Book.SheetOf(copy).CustomProperties.Add(p.Name, p.Value);
+			// A workbook whose last sheet moves out is closed, as in Excel.
+			if (Book.Book.Worksheets.Count == 1) Book.Close(false); else Delete();
 		}
 
 		public bool ProtectContents => Sheet.ProtectContents;

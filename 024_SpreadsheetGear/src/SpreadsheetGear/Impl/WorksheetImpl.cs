@@ -156,11 +156,27 @@ namespace SpreadsheetGear
 			return CopyTo(sheet, 0);
 		}
 
-		/// <summary>Copies this sheet beside a sheet of the same workbook, under a free name like "Name (2)".</summary>
+		/// <summary>
+		/// Copies this sheet beside a sheet of the same workbook, under a free name like "Name (2)"; into
+		/// another workbook (.xlsx) it keeps its name where that is free there.
+		/// </summary>
 		private ISheet CopyTo(ISheet sheet, int after)
 		{
 			if (sheet.Workbook != Book)
-				throw new NotSupportedException("A worksheet can only be copied within its workbook.");
+			{
+				var destBook = sheet.Workbook as WorkbookImpl;
+				if (destBook == null || !(Sheet is XSSFSheet source) || !destBook.IsXssf)
+					throw new NotSupportedException("A worksheet can only be copied between .xlsx workbooks.");
+				String free = Name;
+				for (int k = 2; destBook.SheetList.Any(s => String.Equals(s.Name, free, StringComparison.OrdinalIgnoreCase)); k++)
+					free = (Name.Length > 25 ? Name.Substring(0, 25) : Name) + " (" + k + ")";
+				source.CopyTo(destBook.Book, free, true, true);
+				var moved = new WorksheetImpl(destBook, destBook.Book.GetSheet(free));
+				destBook.SheetList.Add(moved);
+				destBook.Book.SetSheetOrder(free, sheet.Index + after);
+				destBook.Changed();
+				return moved;
+			}
 			int position = sheet.Index + after;
 			var copy = new WorksheetImpl(Book, Book.Book.CloneSheet(Index));
 			Book.SheetList.Add(copy);
