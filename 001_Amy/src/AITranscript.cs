@@ -421,7 +421,7 @@ namespace Amy
                 IEquationNode eq = proj.FindEqnNodeByName(name, false);
                 if (eq != null)
                 {
-                    new ModelMaker.ReportLine(eq, newReport);
+                    uIDispatcher.InvokeAndWait(() => newReport.AddLine(new ModelMaker.ReportLine(eq, newReport)));
                     unusedItemsList.Remove(eq);
                 }
             }

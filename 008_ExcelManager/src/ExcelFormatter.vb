@@ -79,9 +79,9 @@ Public Class ExcelFormatter
             Dim tSourceRange As Range
 
             Try
-                ' SpecialCells raises an error when the sheet has no constant cells. The sheet is
-                ' then left as it is.
-                tSourceRange = tSheetToStripFrom.Cells.SpecialCells(XlCellType.xlCellTypeConstants)
+                ' The wrapped inputs are formulas (=ExcelLink("...")). SpecialCells raises an error
+                ' when the sheet has no formula cells. The sheet is then left as it is.
+                tSourceRange = tSheetToStripFrom.Cells.SpecialCells(XlCellType.xlCellTypeFormulas)
             Catch ex As Exception
                 Return
             End Try

@@ -1182,6 +1182,20 @@ namespace ModelMaker
 
             if (newValidation == null || !newValidation.Any(p => p.Severity == Severity.CriticalError))
             {
+                calculateAndPreview(contentsPageHandler, validator, newValidation);
+            }
+
+            WindowStatusBar = WindowStatusBarState.Ready;
+            return newValidation;
+        }
+
+        /// <summary>
+        /// The calculation and the spreadsheet preview (WPF), in a method of their own so that the
+        /// validation above runs where WPF is missing (Mono).
+        /// </summary>
+        private void calculateAndPreview(ContentsPageHandler contentsPageHandler, DiagramValidator validator, List<IProblem> newValidation)
+        {
+            {
                 List<IProblem> viewResults;
                 var unused = ModelMakerOptions.Instance;
                 var ignorelist = varsWithConstantsToIgnore;
@@ -1208,9 +1222,6 @@ namespace ModelMaker
                     this.SpreadsheetPreviewManager.Show();
                 }
             }
-
-            WindowStatusBar = WindowStatusBarState.Ready;
-            return newValidation;
         }
 
         private void checkReportTimeBaseOK()

@@ -106,13 +106,16 @@ namespace Amy.Tests
             IEquationNode old = project.AddNewVariable();
             old.Name = "Old item";
             old.EquationLocal = "[Revenue] * 2";
-            project.UpdateNodeColours(); // as opening a model does: Old item shows as unused
+            DiagramValidator.ValidateStandardTimeItems(project, null, true, false); // its standard time items
+            project.UpdateNodeColours(); // as opening a model does: Old item and Period number show as unused
 
             // MainScreen holds a WPF host (no WPF under Mono): the screen is taken without its controls, with the project
             var screen = (MainScreen)FormatterServices.GetUninitializedObject(typeof(MainScreen));
             GC.SuppressFinalize(screen);
             screen.Project = project;
-            typeof(MainScreen).GetProperty("_schematicReportHandler", BindingFlags.Instance | BindingFlags.NonPublic).SetValue(screen, new UINext.Compatibility.ProjectReportHandler());
+            var handler = new UINext.Compatibility.ProjectReportHandler();
+            handler.SetProject(project, false);
+            typeof(MainScreen).GetProperty("_schematicReportHandler", BindingFlags.Instance | BindingFlags.NonPublic).SetValue(screen, handler);
 
             AIWrapperFactory.SetAPIKey(LLMToUse.Claude, "test-key");
             server.AddReplies(string.Join("\n%%\n",
@@ -123,7 +126,7 @@ namespace Amy.Tests
                 "The model works out revenue from volume and price.",       // general review: summary, review
                 "Looks right.",
                 "No issues.",                                               // specific review
-                "None of these is needed.",                                 // unused items
+                "**Items to go on a report**\n[Period number]",            // unused items: one reported, the rest deleted
                 "[Price] = 12 {$/unit} constant",                           // sensible values
                 "[Start date] = 2025-01-01\n[Model duration] = 24\n[Time step] = Month"));
             int before = server.Requests.Count;
@@ -141,13 +144,16 @@ namespace Amy.Tests
             Assert.Contains(server.Requests.Skip(before), r => r.Contains("Here is example number 1") && r.Contains("[Units sold] * [Unit price]"));
             Assert.Equal("[Volume] * [Price]", item(project, "Revenue").EquationLocal);
             Assert.Equal("100", item(project, "Volume").EquationLocal);
-            // the sensible value, made an input; the unused item deleted; the time settings of the reply
+            // the sensible value, made an input; of the unused items one deleted, one reported; the time settings of the reply
             Assert.Equal("12", item(project, "Price").EquationLocal);
             Assert.True(item(project, "Price").IsInput);
             Assert.DoesNotContain(project.EquationNodes(), n => n.Name == "Old item");
+            Assert.Contains(project.Reports, r => r.ReportLines.Any(l => l.AssociatedSchematicNode == item(project, "Period number")));
             Assert.Equal(24, project.TimeNode(TimeAxis.Primary).NumberOfPeriods);
             Assert.Equal(new DateTime(2025, 1, 1), project.TimeNode(TimeAxis.Primary).StartDate);
-            // then validation (MainScreen.cmdDiagramValidation) needs WPF: under Mono the sections and the save are not reached (README)
+            // then the validation: it passes under Mono; the calculation after it needs WPF, so the sections and the save are not reached here (README)
+            var problems = (IList<IProblem>)typeof(MainScreen).GetField("_mostRecentValidation", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(screen);
+            Assert.DoesNotContain(problems, p => p.Severity == Severity.CriticalError);
         }
 
         [Fact]

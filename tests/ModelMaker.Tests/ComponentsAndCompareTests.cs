@@ -199,7 +199,7 @@ namespace ModelMaker.Tests
 			sheet.Cells["A2"].Formula = "=OBXVALUES(\"Missing\")";
 			book.SaveAs(template, SpreadsheetGear.FileFormat.OpenXMLWorkbook);
 			// The template's place and the layout are stored settings: they are put back as they were.
-			string shipped = ModelMakerOptions.ExcelTemplateLocation;
+			string stored = Microsoft.VisualBasic.Interaction.GetSetting("ModelMaker", "Options", "ExcelTemplateLocation");
 			var layout = ModelMakerOptions.Instance.ResultSheetLayout;
 			ModelMakerOptions.ExcelTemplateLocation = template;
 			ModelMakerOptions.Instance.ResultSheetLayout = LayoutOption.OneSheet;
@@ -215,7 +215,8 @@ namespace ModelMaker.Tests
 			finally
 			{
 				ModelMakerOptions.Instance.ResultSheetLayout = layout;
-				ModelMakerOptions.ExcelTemplateLocation = shipped;
+				if (stored == "") { Microsoft.VisualBasic.Interaction.DeleteSetting("ModelMaker", "Options", "ExcelTemplateLocation"); }
+				else { ModelMakerOptions.ExcelTemplateLocation = stored; }
 				Directory.Delete(folder, true);
 			}
 		}

@@ -4,6 +4,7 @@
 // workbook's life, and is not written to the file.
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using NetOffice.ExcelApi.Enums;
 using SG = SpreadsheetGear;
 
@@ -173,6 +174,9 @@ namespace NetOffice.ExcelApi
 			// The sheet takes its custom properties with it, as in Excel.
 			foreach (CustomProperty p in CustomProperties.Items)
 				target.Book.SheetOf(copy).CustomProperties.Add(p.Name, p.Value);
+			// So do the workbook's names that stand for its cells, where the other workbook has no such name.
+			foreach (Name n in Book.Names.Where(n => n.RefersToRange?.Ws.Name == Name && !target.Book.Names.Any(d => d.Name == n.Name)).ToList())
+				target.Book.Names.Add(n.Name, target.Book.SheetOf(copy).Range(n.RefersToRange.Address), n.Visible);
 			// A workbook whose last sheet moves out is closed, as in Excel.
 			if (Book.Book.Worksheets.Count == 1) Book.Close(false); else Delete();
 		}
