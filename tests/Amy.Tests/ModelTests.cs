@@ -79,7 +79,7 @@ namespace Amy.Tests
         }
 
         [Fact]
-        public void BuildModelWritesFormulasForTheReportTidiesAndSetsInputsAndTime()
+        public void BuildModelWritesFormulasTidiesSetsInputsAndTimeGroupsSectionsAndSaves()
         {
             // a component library with one component, embedded through the stand-in
             string library = Path.Combine(Path.GetTempPath(), "amy-lib-" + Guid.NewGuid().ToString("N"));
@@ -96,7 +96,8 @@ namespace Amy.Tests
             while (!ComponentEmbeddingManager.ComponentsScanned) Thread.Sleep(20);
             Thread.Sleep(200);
 
-            // the model to build: a report whose line has no formula yet, and an item nothing uses
+            // the model to build: a report whose line has no formula yet, an item nothing uses, and two items that refer
+            // to each other (a circular reference, severe: the validation reports it and the calculation, which needs WPF, is skipped)
             IReport report = project.NodeFactory.Report(project);
             project.Reports.Add(report);
             report.Title = "Income statement";
@@ -106,6 +107,13 @@ namespace Amy.Tests
             IEquationNode old = project.AddNewVariable();
             old.Name = "Old item";
             old.EquationLocal = "[Revenue] * 2";
+            IEquationNode costs = project.AddNewVariable(), overheads = project.AddNewVariable();
+            costs.Name = "Costs";
+            overheads.Name = "Overheads";
+            costs.EquationLocal = "[Overheads] * 2";
+            overheads.EquationLocal = "[Costs] / 10";
+            report.AddLine(project.NodeFactory.ReportLine(costs, report));
+            project.FilePath = Path.Combine(library, "Built.obz"); // as the build button asks where to save
             DiagramValidator.ValidateStandardTimeItems(project, null, true, false); // its standard time items
             project.UpdateNodeColours(); // as opening a model does: Old item and Period number show as unused
 
@@ -128,7 +136,9 @@ namespace Amy.Tests
                 "No issues.",                                               // specific review
                 "**Items to go on a report**\n[Period number]",            // unused items: one reported, the rest deleted
                 "[Price] = 12 {$/unit} constant",                           // sensible values
-                "[Start date] = 2025-01-01\n[Model duration] = 24\n[Time step] = Month"));
+                "[Start date] = 2025-01-01\n[Model duration] = 24\n[Time step] = Month",
+                "[Volume]>**Inputs.Sales**\n[Price]>**Inputs.Sales**",      // sections: inputs, then calculations
+                "[Revenue]>**Sales.Revenue**"));
             int before = server.Requests.Count;
             MainScreen.Instance = screen;
             try
@@ -142,18 +152,20 @@ namespace Amy.Tests
 
             // the formula request carried the loaded component's formulas as an example
             Assert.Contains(server.Requests.Skip(before), r => r.Contains("Here is example number 1") && r.Contains("[Units sold] * [Unit price]"));
-            Assert.Equal("[Volume] * [Price]", item(project, "Revenue").EquationLocal);
-            Assert.Equal("100", item(project, "Volume").EquationLocal);
-            // the sensible value, made an input; of the unused items one deleted, one reported; the time settings of the reply
-            Assert.Equal("12", item(project, "Price").EquationLocal);
-            Assert.True(item(project, "Price").IsInput);
-            Assert.DoesNotContain(project.EquationNodes(), n => n.Name == "Old item");
-            Assert.Contains(project.Reports, r => r.ReportLines.Any(l => l.AssociatedSchematicNode == item(project, "Period number")));
-            Assert.Equal(24, project.TimeNode(TimeAxis.Primary).NumberOfPeriods);
-            Assert.Equal(new DateTime(2025, 1, 1), project.TimeNode(TimeAxis.Primary).StartDate);
-            // then the validation: it passes under Mono; the calculation after it needs WPF, so the sections and the save are not reached here (README)
+            // the validation reported the circular reference (so no calculation); the saved model reloads as the program opens it
             var problems = (IList<IProblem>)typeof(MainScreen).GetField("_mostRecentValidation", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(screen);
-            Assert.DoesNotContain(problems, p => p.Severity == Severity.CriticalError);
+            Assert.Contains(problems, p => p.Severity == Severity.CriticalError && p.Message.Contains("circular reference"));
+            IProject saved = Project.Load(project.FilePath, true, false);
+            // formulas for the line and the items it names, the sensible value made an input
+            Assert.Equal(new[] { "[Volume] * [Price]", "100", "12", "[Overheads] * 2" }, new[] { "Revenue", "Volume", "Price", "Costs" }.Select(n => item(saved, n).EquationLocal));
+            Assert.True(item(saved, "Price").IsInput);
+            // of the unused items one deleted, one reported; the time settings of the reply
+            Assert.DoesNotContain(saved.EquationNodes(), n => n.Name == "Old item");
+            Assert.Contains(saved.Reports, r => r.ReportLines.Any(l => l.AssociatedSchematicNode == item(saved, "Period number")));
+            Assert.Equal(24, saved.TimeNode(TimeAxis.Primary).NumberOfPeriods);
+            Assert.Equal(new DateTime(2025, 1, 1), saved.TimeNode(TimeAxis.Primary).StartDate);
+            // the sections of the structure replies: inputs, then a new sheet with a section for the calculation
+            Assert.Equal(new[] { "Inputs.Sales", "Inputs.Sales", "Sales.Revenue" }, new[] { "Volume", "Price", "Revenue" }.Select(n => item(saved, n).Group.FullyQualifiedName));
         }
 
         [Fact]
