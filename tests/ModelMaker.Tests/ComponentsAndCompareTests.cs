@@ -198,11 +198,9 @@ namespace ModelMaker.Tests
 			sheet.Cells["A1"].Formula = "=OBXVALUES(\"Revenue\")*2";
 			sheet.Cells["A2"].Formula = "=OBXVALUES(\"Missing\")";
 			book.SaveAs(template, SpreadsheetGear.FileFormat.OpenXMLWorkbook);
-			// The template's place and the layout are stored settings: they are put back as they were.
+			// The template's place is a stored setting: it is put back as it was.
 			string stored = Microsoft.VisualBasic.Interaction.GetSetting("ModelMaker", "Options", "ExcelTemplateLocation");
-			var layout = ModelMakerOptions.Instance.ResultSheetLayout;
 			ModelMakerOptions.ExcelTemplateLocation = template;
-			ModelMakerOptions.Instance.ResultSheetLayout = LayoutOption.OneSheet;
 			try
 			{
 				HeadlessBuildResult result = HeadlessWorkbookBuilder.BuildWorkbook(model(), Path.Combine(folder, "Model.xlsx"), false);
@@ -214,7 +212,6 @@ namespace ModelMaker.Tests
 			}
 			finally
 			{
-				ModelMakerOptions.Instance.ResultSheetLayout = layout;
 				if (stored == "") { Microsoft.VisualBasic.Interaction.DeleteSetting("ModelMaker", "Options", "ExcelTemplateLocation"); }
 				else { ModelMakerOptions.ExcelTemplateLocation = stored; }
 				Directory.Delete(folder, true);

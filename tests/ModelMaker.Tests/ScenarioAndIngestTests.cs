@@ -18,8 +18,6 @@ namespace ModelMaker.Tests
 		{
 			var options = ModelMakerOptions.Instance;
 			options.SourceModelFormat = SourceModelFormat.ModelMaker;
-			var layout = options.ResultSheetLayout;
-			options.ResultSheetLayout = LayoutOption.OneSheet;
 			using (FormulaConstancy.Use(FormulaConstancy.InUseOrWorkOut(project)))
 			{
 				var parser = new NativeParser(project);
@@ -38,7 +36,6 @@ namespace ModelMaker.Tests
 				finally
 				{
 					ExcelMaker.RemoveDuplicateReportNodes(project);
-					options.ResultSheetLayout = layout;
 				}
 			}
 		}
