@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
 using Commands;
 using FenbeRo;
@@ -16,8 +15,6 @@ namespace ModelMaker
     /// </summary>
     public sealed class LiveSessionTarget : ILiveSessionTarget
     {
-        private const string MergeTypeName = "BrateLix.Engine.RoundTrip, BrateLix.Engine";
-
         private readonly AppContainer _container;
 
         /// <param name="container">The running program, on whose UI thread each call runs; null runs the calls
@@ -40,9 +37,7 @@ namespace ModelMaker
                 if (screen.Project.Dirty
                     && Messaging.ShowAlertAllowAlwaysNever(UserMessageType.CloseExistingModelBeforePasteScope, "", screen.Project) != MsgBoxResult.Yes)
                     return "Error: the open model has unsaved changes, and the user kept it";
-                var modelFile = Path.Combine(Path.GetTempPath(), "Live session " + Guid.NewGuid().ToString("N").Substring(0, 8) + ".obz");
-                OBZLoadSave.Save(PasteScopeCommand.FromText(obxText), modelFile, null);
-                return screen.LoadFile(modelFile)
+                return PasteScopeCommand.OpenAsModelFile(screen, PasteScopeCommand.FromText(obxText), "Live session ")
                     ? "Model loaded: " + screen.Project.EquationNodes().Count() + " items"
                     : "Error: the model built from the text could not be opened";
             });
@@ -50,9 +45,7 @@ namespace ModelMaker
 
         public string UpdateModel(string obxText)
         {
-            var merge = Type.GetType(MergeTypeName)?.GetMethod("Merge");
-            if (merge == null)
-                throw new InvalidOperationException("merging a model needs BrateLix.Engine.dll beside ModelMaker.dll.");
+            var merge = PasteScopeCommand.EngineMethod("Merge", new[] { typeof(IProject), typeof(string) }, "merging a model");
             return onScreen(screen =>
             {
                 var warnings = (List<string>)merge.Invoke(null, new object[] { screen.Project, obxText });

@@ -47,11 +47,27 @@ namespace Commands
                 Messaging.ShowAlert("The scope could not be read: " + e.Message);
                 return;
             }
-            // The built model is saved as a model file and opened through the usual load, which
-            // restores links, flags and the time settings as for any file.
-            var modelFile = Path.Combine(Path.GetTempPath(), "Pasted scope " + Guid.NewGuid().ToString("N").Substring(0, 8) + ".obz");
-            OBZLoadSave.Save(pasted, modelFile, null);
-            mainScreen?.LoadFile(modelFile);
+            OpenAsModelFile(mainScreen, pasted, "Pasted scope ");
+        }
+
+        /// <summary>
+        /// Saves the built model as a model file and opens it through the usual load, which restores
+        /// links, flags and the time settings as for any file. False where it could not be opened.
+        /// </summary>
+        internal static bool OpenAsModelFile(MainScreen mainScreen, IProject model, string filePrefix)
+        {
+            var modelFile = Path.Combine(Path.GetTempPath(), filePrefix + Guid.NewGuid().ToString("N").Substring(0, 8) + ".obz");
+            OBZLoadSave.Save(model, modelFile, null);
+            return mainScreen?.LoadFile(modelFile) == true;
+        }
+
+        /// <summary>
+        /// A method of BrateLix.Engine's RoundTrip, found by name (016 references this assembly).
+        /// </summary>
+        internal static MethodInfo EngineMethod(string name, Type[] parameters, string job)
+        {
+            return Type.GetType(BuilderTypeName)?.GetMethod(name, parameters)
+                ?? throw new InvalidOperationException(job + " needs BrateLix.Engine.dll beside ModelMaker.dll.");
         }
 
         /// <summary>
@@ -59,9 +75,7 @@ namespace Commands
         /// </summary>
         public static IProject FromText(string scope)
         {
-            var load = Type.GetType(BuilderTypeName)?.GetMethod("LoadProject", new[] { typeof(string) });
-            if (load == null)
-                throw new InvalidOperationException("pasting a scope needs BrateLix.Engine.dll beside ModelMaker.dll.");
+            var load = EngineMethod("LoadProject", new[] { typeof(string) }, "pasting a scope");
             var textFile = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".txt");
             File.WriteAllText(textFile, scope);
             try

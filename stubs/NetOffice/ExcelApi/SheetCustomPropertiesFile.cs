@@ -11,13 +11,10 @@ namespace NetOffice.ExcelApi
 {
 	internal static class SheetCustomPropertiesFile
 	{
-		private static bool isOpenXml(string path) =>
-			new[] { ".xlsx", ".xlsm" }.Contains(Path.GetExtension(path).ToLowerInvariant());
-
 		/// <summary>Writes the custom properties of the workbook's sheets into its file.</summary>
 		internal static void WriteTo(string path, Workbook wb)
 		{
-			if (!isOpenXml(path)) return;
+			if (!OfficeApi.CustomXMLParts.IsOpenXml(path)) return;
 			using (var doc = SpreadsheetDocument.Open(path, true))
 				foreach (X.Sheet entry in doc.WorkbookPart.Workbook.Sheets.Elements<X.Sheet>())
 				{
@@ -44,7 +41,7 @@ namespace NetOffice.ExcelApi
 		/// <summary>Gives the sheets of a workbook just opened the custom properties its file holds.</summary>
 		internal static void ReadFrom(string path, Workbook wb)
 		{
-			if (!isOpenXml(path)) return;
+			if (!OfficeApi.CustomXMLParts.IsOpenXml(path)) return;
 			using (var doc = SpreadsheetDocument.Open(path, false))
 				foreach (X.Sheet entry in doc.WorkbookPart.Workbook.Sheets.Elements<X.Sheet>())
 				{

@@ -75,7 +75,7 @@ namespace NetOffice.OfficeApi
 		public IEnumerator<CustomXMLPart> GetEnumerator() => Parts.ToList().GetEnumerator();
 		IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
 
-		private static bool IsOpenXml(string path) =>
+		internal static bool IsOpenXml(string path) =>
 			new[] { ".xlsx", ".xlsm" }.Contains(Path.GetExtension(path).ToLowerInvariant());
 
 		/// <summary>Takes the custom XML parts of a workbook file (.xlsx, .xlsm).</summary>

@@ -167,9 +167,7 @@ namespace SpreadsheetGear
 				var destBook = sheet.Workbook as WorkbookImpl;
 				if (destBook == null || !(Sheet is XSSFSheet source) || !destBook.IsXssf)
 					throw new NotSupportedException("A worksheet can only be copied between .xlsx workbooks.");
-				String free = Name;
-				for (int k = 2; destBook.SheetList.Any(s => String.Equals(s.Name, free, StringComparison.OrdinalIgnoreCase)); k++)
-					free = (Name.Length > 25 ? Name.Substring(0, 25) : Name) + " (" + k + ")";
+				String free = freeCopyName(destBook, true);
 				source.CopyTo(destBook.Book, free, true, true);
 				var moved = new WorksheetImpl(destBook, destBook.Book.GetSheet(free));
 				destBook.SheetList.Add(moved);
@@ -178,16 +176,29 @@ namespace SpreadsheetGear
 				return moved;
 			}
 			int position = sheet.Index + after;
+			String name = freeCopyName(Book, false);
 			var copy = new WorksheetImpl(Book, Book.Book.CloneSheet(Index));
 			Book.SheetList.Add(copy);
-			String baseName = Name.Length > 25 ? Name.Substring(0, 25) : Name;
-			int n = 2;
-			while (Book.SheetList.Any(s => s != copy && String.Equals(s.Name, baseName + " (" + n + ")", StringComparison.OrdinalIgnoreCase)))
-				n++;
-			Book.Book.SetSheetName(copy.Index, baseName + " (" + n + ")");
+			Book.Book.SetSheetName(copy.Index, name);
 			Book.Book.SetSheetOrder(copy.Name, position);
 			Book.Changed();
 			return copy;
+		}
+
+		/// <summary>
+		/// A name for a copy of this sheet that no sheet of the book has: with ownNameFirst this sheet's own
+		/// name where it is free, else "Name (2)", "Name (3)", ... (the name cut to 25 characters).
+		/// </summary>
+		private String freeCopyName(WorkbookImpl book, bool ownNameFirst)
+		{
+			Func<String, bool> taken = x => book.SheetList.Any(s => String.Equals(s.Name, x, StringComparison.OrdinalIgnoreCase));
+			if (ownNameFirst && !taken(Name))
+				return Name;
+			String baseName = Name.Length > 25 ? Name.Substring(0, 25) : Name;
+			int n = 2;
+			while (taken(baseName + " (" + n + ")"))
+				n++;
+			return baseName + " (" + n + ")";
 		}
 
 		public void Delete()
