@@ -1,16 +1,18 @@
 Imports System.IO
 Imports System.Windows.Forms
 Imports SolidWorks.Interop.sldworks
+Imports SolidWorks.Interop.swpublished
 Imports TalteVan.Forms
 Imports TalteVan.MacroSheet
 
 ''' <summary>
 ''' Does what SolidWorks and the add-in's host do for 005: makes a part on the stand-in SolidWorks,
-''' gives it a macro sheet whose row drives the part's D1 from input cell B2, joins the add-in to
-''' SolidWorks and runs the public call WriteValuesToMacroSheet (or, with "ui", the admin window;
-''' with "options", the settings editor; with "exchange", the PDM part exchange of an assembly of the
-''' part and an old bolt against a local vault), then prints the model's state. Without a licence
-''' the registration screen and the evaluation notice show: click "Weiter testen" / OK.
+''' gives it a macro sheet whose row drives the part's D1 from input cell B2, loads the add-in class
+''' and connects it to SolidWorks, and runs the public call WriteValuesToMacroSheet (or clicks one of
+''' the add-in's menu entries: with "ui", the admin window; with "user", the user window; with
+''' "options", the settings editor; with "exchange", the PDM part exchange of an assembly of the part
+''' and an old bolt against a local vault), then prints the model's state. Without a licence the
+''' registration screen and the evaluation notice show: click "Weiter testen" / OK.
 ''' </summary>
 Module Program
     Sub Main(args As String())
@@ -21,9 +23,9 @@ Module Program
         Directory.CreateDirectory(dir)
         part.Extension.SaveAs(Path.Combine(dir, "Bracket.sldprt"), 0, 1, Nothing, 0, 0)
 
+        ' As SolidWorks loads an add-in: the class registered for it (assembly and class name), connected.
+        CType(Activator.CreateInstance("TalteVan", "TalteVan.SwAddin").Unwrap(), ISwAddin).ConnectToSW(app, 1)
         Dim main = MacroSheetMain.GetInstance()
-        main.SetSwApp(app)
-        main.InitLogHelper()
         main.Settings.GlobalSettings.SolrotiaMsWorkPath = Path.Combine(dir, "MacroSheets")
         Directory.CreateDirectory(main.Settings.GlobalSettings.SolrotiaMsWorkPath)
 
@@ -41,14 +43,16 @@ Module Program
         TalteVan.SwxCommon.SwxCustomProperties.WriteProperty(part, "DPSMS_TYPE", "Bracket")
 
         If args.Contains("ui") Then
-            main.RunAdminUi()
+            ClickMenu(app, "Admin@MacroSheet")
             ' As in SolidWorks, the admin window is no main form: "Master kopieren" closes it and opens another.
             While Application.OpenForms.OfType(Of ExcelAdmin)().Any()
                 Application.DoEvents()
                 Threading.Thread.Sleep(20)
             End While
+        ElseIf args.Contains("user") Then
+            ClickMenu(app, "Benutzer@MacroSheet")
         ElseIf args.Contains("options") Then
-            main.RunOptionsUi()
+            ClickMenu(app, "Optionen@MacroSheet")
             Console.WriteLine("EpdmVaultName = {0} ({1})", main.Settings.GlobalSettings.EpdmVaultName, main.Settings.GlobalSettings.FilePath)
         ElseIf args.Contains("exchange") Then
             ' The vault "Tresor" (a folder under EPDM_VAULTS) holds Bolt with UIID B-1; the assembly
@@ -63,7 +67,7 @@ Module Program
             asm.AddComponent5(MakeBolt(app, Path.Combine(dir, "OldBolt.sldprt")), 0, "", False, "", 0, 0, 0)
             asm.Extension.SaveAs(Path.Combine(dir, "Frame.sldasm"), 0, 1, Nothing, 0, 0)
             main.Settings.GlobalSettings.EpdmVaultName = "Tresor"
-            main.RunPartExchangeUi()
+            ClickMenu(app, "PDM Teiletausch@MacroSheet")
             For Each component As Component2 In CType(asm.GetComponents(True), Object())
                 Console.WriteLine("{0}: {1}", component.Name2, component.GetPathName())
             Next
@@ -76,6 +80,15 @@ Module Program
         Console.WriteLine("D1@Boss-Extrude1 = {0} mm", d1.GetSystemValue3(1, Nothing)(0) * 1000)
         Console.WriteLine("DPSMS_TYPE = {0}, DPSMS_VAL_B2 = {1}", TalteVan.SwxCommon.SwxCustomProperties.GetPropertyValueFromModel(part, "DPSMS_TYPE"),
                           TalteVan.SwxCommon.SwxCustomProperties.GetPropertyValueFromModel(part, "DPSMS_VAL_B2"))
+    End Sub
+
+    ''' <summary>A click on the add-in's menu entry of the active document's type; a failing command is reported (under Mono the user window cannot load: WPF).</summary>
+    Private Sub ClickMenu(app As SldWorks, entry As String)
+        Try
+            app.MenuItems.Single(Function(m) m.DocumentType = CType(app.ActiveDoc, ModelDoc2).GetType() AndAlso m.Text = entry).Click()
+        Catch ex As Reflection.TargetInvocationException
+            Console.Error.WriteLine("{0}: {1}", entry, ex.InnerException.Message)
+        End Try
     End Sub
 
     Private Function MakeBolt(app As SldWorks, filePath As String) As String

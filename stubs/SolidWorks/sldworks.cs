@@ -2,7 +2,8 @@
 // rebuilt: models live in memory (dimensions, features, components, configurations, custom
 // properties, third-party storage) and are saved to / opened from local files (ModelFile.cs).
 // Only the members the add-in (005_TalteVan) calls, plus a few plainly marked set-up helpers
-// (NewDocument, AddFeature, AddDimension, AddConfiguration, AddComponent5) for hosts and tests.
+// (NewDocument, AddFeature, AddDimension, AddConfiguration, AddComponent5) for hosts and tests, and
+// the add-ins' menu items (MenuItems), which a host picks and clicks.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -87,6 +88,54 @@ namespace SolidWorks.Interop.sldworks
         }
 
         internal void Register(ModelDoc2 doc) => _loaded[doc.GetPathName()] = doc;
+
+        private readonly Dictionary<int, object> _addins = new Dictionary<int, object>();
+
+        /// <summary>The menu items the add-ins added, kept so a host can pick one and click it.</summary>
+        public readonly List<AddinMenuItem> MenuItems = new List<AddinMenuItem>();
+
+        /// <summary>The object whose methods the callbacks of the add-in with that cookie name.</summary>
+        public bool SetAddinCallbackInfo2(long moduleHandle, object addinInstance, int cookie)
+        {
+            _addins[cookie] = addinInstance;
+            return true;
+        }
+
+        /// <summary>Adds "item@menu" to the menus of that document type; its callback is a method of the add-in, called by name.</summary>
+        public int AddMenuItem5(int documentType, int cookie, string menuItem, int position, string callbackFunction, string enableMethod, string hintString, string bitmapFileName)
+        {
+            if (!_addins.TryGetValue(cookie, out var addin)) return -1;
+            MenuItems.Add(new AddinMenuItem(documentType, menuItem, hintString, addin, callbackFunction));
+            return MenuItems.Count;
+        }
+
+        public bool RemoveMenu(int documentType, string menuItemString, string callbackFunction)
+        {
+            return MenuItems.RemoveAll(m => m.DocumentType == documentType && m.Text == menuItemString && m.Callback == callbackFunction) > 0;
+        }
+    }
+
+    /// <summary>A menu item of an add-in (no SolidWorks API: the stand-in's view for hosts).</summary>
+    public class AddinMenuItem
+    {
+        private readonly object _addin;
+
+        internal AddinMenuItem(int documentType, string text, string hint, object addin, string callback)
+        {
+            DocumentType = documentType;
+            Text = text;
+            Hint = hint;
+            _addin = addin;
+            Callback = callback;
+        }
+
+        public int DocumentType { get; }
+        public string Text { get; }
+        public string Hint { get; }
+        public string Callback { get; }
+
+        /// <summary>As SolidWorks on a click: calls the callback method by its name on the add-in object.</summary>
+        public void Click() => _addin.GetType().GetMethod(Callback).Invoke(_addin, null);
     }
 
     public class Frame

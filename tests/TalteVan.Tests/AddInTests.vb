@@ -2,10 +2,38 @@ Imports System.IO
 Imports EPDM.Interop.epdm
 Imports NLog
 Imports SolidWorks.Interop.sldworks
+Imports SolidWorks.Interop.swpublished
 Imports TalteVan.MacroSheet
+Imports TalteVan.Selection
 Imports Xunit
 
 Public Class AddInTests
+    ''' <summary>Loaded as SOLIDWORKS loads it, the add-in's menu commands call its windows, and rows of mates and component patterns apply to the model it joined.</summary>
+    <Fact>
+    Public Sub AddInConnectsCommandsAndAppliesMateAndPatternRows()
+        Dim app As New SldWorks()
+        Dim asm = MakeAssembly(app, MakePart(app, "Axle"))
+        Dim mate = asm.AddFeature("Concentric1", "Mate")
+        Dim pattern = asm.AddFeature("LocalLPattern1", "LocalLPattern")
+        MacroSheetMain.GetInstance().DestroyInstance()
+        Dim addin As ISwAddin = New SwAddin()
+        Assert.True(addin.ConnectToSW(app, 7))
+        Dim main = MacroSheetMain.GetInstance()
+        main.Settings.GlobalSettings.SolrotiaMsWorkPath = Directory.CreateDirectory(Path.Combine(Dir, "MacroSheets")).FullName
+        main.GetActiveModelDoc()
+        Dim workbook = NewSheet("Asm", {"Concentric1", "SWSELMATES", "0"}, {"LocalLPattern1", "SWSELCOMPPATTERN", "0"})
+
+        Using driver As New DialogDriver()
+            Call New SwxSelectionHandler(workbook).SetValuesOfSelectedSwxObjects()
+            app.MenuItems.Single(Function(m) m.DocumentType = 2 AndAlso m.Text = "Optionen@MacroSheet").Click()
+            Assert.Contains("MacroSheet - Optionen", driver.Titles)
+        End Using
+        Assert.True(mate.IsSuppressed())
+        Assert.True(pattern.IsSuppressed())
+        addin.DisconnectFromSW()
+        Assert.Empty(app.MenuItems)
+    End Sub
+
     ''' <summary>A component whose UIID is found in the vault is replaced by the vault's file; one without UIID stays.</summary>
     <Fact>
     Public Sub ReplaceComponentsExternalExchangesPartsFoundInVault()

@@ -124,6 +124,7 @@ Public NotInheritable Class MacroSheetMain
     End Sub
 
     Public Sub New(ByVal swApp As SldWorks)
+        _instance = Me ' the add-in's start: the windows reach this instance through GetInstance
         _swApp = swApp
         Me.SetSwApp(_swApp)
         Me.InitLogHelper()

@@ -191,6 +191,10 @@ Namespace Selection
                             swxObjectDataSetter.SetPropertyData(dataRow)
                         Case "SWSELCOMPONENTS"
                             swxObjectDataSetter.SetComponentSuppressionData(dataRow)
+                        Case "SWSELMATES"
+                            swxObjectDataSetter.SetMateSuppressionData(dataRow)
+                        Case "SWSELCOMPPATTERN"
+                            swxObjectDataSetter.SetComponentPatternSuppressionData(dataRow)
                         Case "SWSELSKETCH", "SWSELSKETCHES"
                             swxObjectDataSetter.SetSketchSuppressionData(dataRow)
                         Case "SWSELBODYFEATURE", "SWSELBODYFEATURES"
