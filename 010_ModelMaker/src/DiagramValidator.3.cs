@@ -67,7 +67,7 @@ namespace ModelMaker
                     {
                         foreach (var report in reports)
                         {
-                            var reportLines = report.ReportLinesEquationsOnly().ToList();
+                            var reportLines = report.ReportLinesEquationsOnly().Where(x => !(x is IReportHeader)).ToList();
                             var totalRepeat = reportLines.Count;
                             // Lines without any dimensions count as not varying by tDim.
                             // Dimensions is only read after HasDimensions has been checked.

@@ -630,17 +630,24 @@ namespace ModelMaker
         /// </summary>
         private static bool functionsHaveCorrectNoOfArgs(Parser.ParseNode pNode)
         {
+            return functionsHaveCorrectNoOfArgs(pNode, message => Messaging.ShowAlert(message, MsgBoxStyle.Exclamation));
+        }
+
+        /// <summary>As above, the bad function's message going to <paramref name="report"/> (validation
+        /// lists it as a problem).</summary>
+        private static bool functionsHaveCorrectNoOfArgs(Parser.ParseNode pNode, Action<string> report)
+        {
             if (pNode.Token.Type == Parser.TokenType.FnWithArgs)
             {
                 var ftName = pNode.Nodes[0].Token.Text.ToUpper();
                 if (Functions.FunctionsInfo.FunctionDetails(ftName) == null)
                 {
-                    Messaging.ShowAlert("The function " + ftName + " is not recognised.", MsgBoxStyle.Exclamation);
+                    report("The function " + ftName + " is not recognised.");
                     return false;
                 }
                 if (!Parser.ArgNumberChecker.CheckArgs(pNode))
                 {
-                    Messaging.ShowAlert("The function " + pNode.Nodes[0].Text.ToUpper() + " has the wrong number of arguments.", MsgBoxStyle.Exclamation);
+                    report("The function " + ftName + " has the wrong number of arguments.");
                     return false;
                 }
             }
@@ -648,7 +655,7 @@ namespace ModelMaker
             {
                 foreach (var item in pNode.Nodes)
                 {
-                    if (!functionsHaveCorrectNoOfArgs(item))
+                    if (!functionsHaveCorrectNoOfArgs(item, report))
                     {
                         return false;
                     }

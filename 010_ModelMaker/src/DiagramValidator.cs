@@ -316,6 +316,12 @@ namespace ModelMaker
                     {
                         res.Add(new Problem(Severity.CriticalError, (Node)EqN, "The formula for " + EqN.Name + " is not valid: " + EqN.EquationLocal, "syntax"));
                     }
+                    // A formula that did not come through the formula bar (Paste Scope, bratelix) gets the
+                    // function checks made there.
+                    else if (!string.IsNullOrEmpty(EqN.EquationOBXInternal))
+                    {
+                        functionsHaveCorrectNoOfArgs(Parser.ParserCached.ParserTreeFor(EqN.EquationToParse), message => res.Add(new Problem(Severity.CriticalError, (Node)EqN, message, "syntax")));
+                    }
                 }
                 if (!EquationConsistentWithDiagram(EqN))
                 {

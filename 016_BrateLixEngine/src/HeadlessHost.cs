@@ -19,12 +19,12 @@ namespace BrateLix.Engine
 
         public static void EnsureInitialized()
         {
-            if (_initialized) return;
-
             // Suppressed before any engine work so nothing raises dialogs or changes the model
-            // while no user is present.
+            // while no user is present; on every call, as RoundTrip gives the desktop program
+            // its own settings back after each build.
             UIGlobals.SuppressAlerts = true;
             UIGlobals.SuppressAutoFix = true;
+            if (_initialized) return;
 
             // Kept if already set so an existing undo history is left in place; 50 is the depth
             // used otherwise.

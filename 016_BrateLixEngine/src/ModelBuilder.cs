@@ -554,7 +554,7 @@ namespace BrateLix.Engine
             IEquationNode startDate = EnsureStandardTimeItem(project, inputs, StandardNameEnum.StartDate, true, ((int)timeline.StartDate.ToOADate()).ToString(CultureInfo.InvariantCulture), refresh);
             // The counter takes no refresh argument, so a timeline change never rewrites an
             // equation it already holds.
-            IEquationNode weekly = EnsureStandardTimeItem(project, factors, StandardNameEnum.PeriodNumber, false, "PREVIOUSVALUE() + 1");
+            IEquationNode weekly = EnsureStandardTimeItem(project, factors, StandardNameEnum.PeriodNumber, false, "PREVIOUSVALUE() + 1", units: "Counter");
 
             string periodsPerYear;
             string primaryPeriodStart;
@@ -597,7 +597,7 @@ namespace BrateLix.Engine
                     periodsPerYear = "NA()"; primaryPeriodStart = null;
                     break;
             }
-            IEquationNode primaryCount = EnsureStandardTimeItem(project, inputs, StandardNameEnum.MonthsPerPeriod, true, periodsPerYear, refresh);
+            IEquationNode primaryCount = EnsureStandardTimeItem(project, inputs, StandardNameEnum.MonthsPerPeriod, true, periodsPerYear, refresh, "Months");
 
             // Month-based start formulas depend on the item names just seeded, which is why the
             // counter, start date and count items are created first.
@@ -637,10 +637,11 @@ namespace BrateLix.Engine
         /// Adds the standard item when absent, settles its constancy while it holds
         /// no equation, and sets the equation only when it sets a definite one and
         /// the item is not already defined, unless <paramref name="refresh"/> asks
-        /// for it to be rewritten.
+        /// for it to be rewritten. Units given are set where the item has none, as the desktop
+        /// program sets them on its time items.
         /// </summary>
         private static IEquationNode EnsureStandardTimeItem(IProject project, IGroupNode destination,
-                                                            StandardNameEnum standardName, bool isConstant, string standardEquation, bool refresh = false)
+                                                            StandardNameEnum standardName, bool isConstant, string standardEquation, bool refresh = false, string units = null)
         {
             // An existing standard item is reused wherever it sits; only a missing one is created
             // in the group given.
@@ -676,6 +677,10 @@ namespace BrateLix.Engine
             // a definite equation replace one already present.
             if (standardEquation != null && (refresh || string.IsNullOrWhiteSpace(node.EquationOBXInternal)))
                 node.EquationOBXInternal = standardEquation;
+            // A placeholder made by a formula naming the item is reused here, so the test is for
+            // missing units, not for a new item.
+            if (units != null && node.Units == null)
+                node.Units = new Unit(units);
 
             return node;
         }

@@ -2,6 +2,7 @@ using System.Collections.Generic;
 using System.Linq;
 using BrateLix.Core.Tools;
 using FenbeRo;
+using ModelMaker;
 
 namespace BrateLix.Engine
 {
@@ -18,12 +19,23 @@ namespace BrateLix.Engine
             ProjectLoader.EnsureFileExists(markupPath);
             lock (HeadlessHost.EngineLock)
             {
-                HeadlessHost.EnsureInitialized();
-                warnings = new List<string>();
-                string format;
-                var project = ProjectLoader.LoadCore(markupPath, warnings, out format);
-                HeadlessValidator.Validate(project, warnings);
-                return project;
+                // The desktop program (Paste Scope, the live session's new_model) builds through
+                // here: its alert settings are as they were once the build is done.
+                bool suppressAlerts = UIGlobals.SuppressAlerts, suppressAutoFix = UIGlobals.SuppressAutoFix;
+                try
+                {
+                    HeadlessHost.EnsureInitialized();
+                    warnings = new List<string>();
+                    string format;
+                    var project = ProjectLoader.LoadCore(markupPath, warnings, out format);
+                    HeadlessValidator.Validate(project, warnings);
+                    return project;
+                }
+                finally
+                {
+                    UIGlobals.SuppressAlerts = suppressAlerts;
+                    UIGlobals.SuppressAutoFix = suppressAutoFix;
+                }
             }
         }
 

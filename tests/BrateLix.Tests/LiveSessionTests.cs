@@ -2,6 +2,7 @@ using System;
 using System.Linq;
 using System.Runtime.Serialization;
 using BrateLix.Engine;
+using Commands;
 using Newtonsoft.Json.Linq;
 using ModelMaker;
 using Xunit;
@@ -46,6 +47,25 @@ namespace BrateLix.Tests
             finally
             {
                 MainScreen.Instance = null;
+            }
+        }
+
+        [Fact]
+        public void PasteScopeLeavesTheAlertSettingsAsTheyWere()
+        {
+            bool alerts = UIGlobals.SuppressAlerts, autoFix = UIGlobals.SuppressAutoFix;
+            UIGlobals.SuppressAlerts = false;
+            UIGlobals.SuppressAutoFix = false;
+            try
+            {
+                Assert.NotNull(PasteScopeCommand.FromText(ToolsTests.Solar));
+                Assert.False(UIGlobals.SuppressAlerts);
+                Assert.False(UIGlobals.SuppressAutoFix);
+            }
+            finally
+            {
+                UIGlobals.SuppressAlerts = alerts;
+                UIGlobals.SuppressAutoFix = autoFix;
             }
         }
 

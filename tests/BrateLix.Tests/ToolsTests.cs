@@ -41,6 +41,37 @@ namespace BrateLix.Tests
         }
 
         [Fact]
+        public void TimeItemsGetTheDesktopsUnits()
+        {
+            // [Period number] named in a formula is made a placeholder first, then seeded.
+            string model = TestEnv.Model("time.obx", Solar + "<f> [Ramp] = [Capacity]*[Period number] {MW}</f>\n");
+            JObject items = TestEnv.Call("get_items", new JObject { ["model_path"] = model, ["names"] = new JArray("Period number", "Months per period") });
+            Assert.Equal(new[] { "Counter", "month" }, items["items"].Select(i => (string)i["units"]));
+            Assert.True((bool)TestEnv.Call("validate", new JObject { ["model_path"] = model })["valid"]);
+        }
+
+        [Fact]
+        public void ValidateRunsInFullOnAnArrayWithAReport()
+        {
+            string model = TestEnv.Model("array.obx", "<d>Region<e>North, South</e></d>\n" + Solar.Substring(0, Solar.IndexOf("<s>Inputs")) + "<s>Inputs</s>\n"
+                + "<i> [Price]<a>Region</a> = 7 {USD/unit} constant</i>\n<i> [Volume] = 3 {unit} constant</i>\n<s>Ops</s>\n"
+                + "<f> [Sales]<a>Region</a> = [Price]*[Volume]*[Period number] {USD} </f>\n<f> [Total sales] = SUMOVER([Sales]) {USD} </f>\n"
+                + "<s>Income statement</s>\n<r>\n<h>Revenue</h>\nTotal sales\n</r>\n");
+            JObject result = TestEnv.Call("validate", new JObject { ["model_path"] = model });
+            Assert.Empty((JArray)result["warnings"]);
+        }
+
+        [Fact]
+        public void ValidateReportsAWrongArgumentCount()
+        {
+            string model = TestEnv.Model("args.obx", Solar + "<f> [Bad] = IF([Capacity]>1, 1, 2, 3) {USD}</f>\n<f> [Rounded] = ROUND([Capacity]) {MW}</f>\n");
+            JObject result = TestEnv.Call("validate", new JObject { ["model_path"] = model, ["checks"] = new JArray("syntax") });
+            Assert.False((bool)result["valid"]);
+            Assert.Equal(new[] { "The function IF has the wrong number of arguments.", "The function ROUND has the wrong number of arguments." },
+                result["problems"].Select(p => (string)p["message"]));
+        }
+
+        [Fact]
         public void OutlineAndGetItemsShowTheModelsItems()
         {
             JObject outline = TestEnv.Call("outline", new JObject { ["model_path"] = ModelA });
