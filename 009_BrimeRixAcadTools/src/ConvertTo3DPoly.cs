@@ -70,7 +70,7 @@ namespace BrimeRix.Acad.Tools
             PromptResult pr = ed.GetKeywords(pko);
             // Options can be changed repeatedly; pressing Enter (AllowNone) leaves the loop and
             // goes on to the conversion.
-            while (pr.Status == PromptStatus.Keyword)
+            while (pr.Status == PromptStatus.OK || pr.Status == PromptStatus.Keyword)
             {
                 if (pr.StringResult == "Mid-ordinate")
                 {

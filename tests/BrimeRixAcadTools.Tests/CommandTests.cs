@@ -1,5 +1,6 @@
 using System;
 using System.Linq;
+using System.Runtime.InteropServices;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
 using BrimeRix.Acad.Tools;
@@ -10,6 +11,26 @@ namespace BrimeRixAcadTools.Tests
 {
     public class CommandTests
     {
+        [DllImport("MiteroGradingAcad.arx")]
+        private static extern void standin_last_grading(out int mode, out double midOrdinateDistance);
+
+        [Fact]
+        public void ConvertTo3DPoly_TakesTheMidOrdinateAndEraseOptions_BeforeConverting()
+        {
+            using (var d = new Drawing())
+            {
+                var line = d.Add(new Line(Point3d.Origin, new Point3d(10, 0, 0)));
+                // the line, Mid-ordinate 0.25, Erase the source: Yes, Enter to convert
+                d.Answer(new[] { line }, "Mid-ordinate", 0.25, "Erase", "Yes", null);
+
+                new ConvertTo3DPoly().ConvertTo3DPline();
+
+                standin_last_grading(out var mode, out var distance);
+                Assert.Equal((0, 0.25), (mode, distance));
+                Assert.True(line.IsErased);
+            }
+        }
+
         [Fact]
         public void TextSum_AddsTextMTextAndAttributeNumbers_AndPrintsTheSum()
         {
