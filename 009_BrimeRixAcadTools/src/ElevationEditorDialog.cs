@@ -113,7 +113,10 @@ namespace BrimeRix.Acad.Tools
         {
             if (!_engine.CheckCurrentDocument()) return;
             action();
-            dgvPoints.Refresh();
+            // GetGridPoints gives the engine a new list each time: the grid takes the one it holds, keeping its selection.
+            var selected = SelectedIndexes();
+            dgvPoints.DataSource = _engine._gridPoints;
+            SelectRows(selected);
         }
 
         private void ElevationEditorDialog_FormClosed(object sender, FormClosedEventArgs e)

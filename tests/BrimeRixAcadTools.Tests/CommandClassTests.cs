@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
@@ -213,17 +214,34 @@ namespace BrimeRixAcadTools.Tests
             }
         }
 
+        [DllImport("MiteroCLibAcad.arx")]
+        private static extern void standin_featureline(double[] points, int length);
+
         [Fact]
-        public void ElevationEditor_OpensOneWindow_ThatFreesTheCommandWhenClosed()
+        public void ElevationEditor_SelectShowsTheFeatureLinesPoints_InOneWindowThatFreesTheCommandWhenClosed()
         {
             using (var d = new Drawing())
             {
-                new ElevationEditorEngine().Start();
+                var pl = d.Poly3d(new Point3d(0, 0, 10), new Point3d(20, 0, 11), new Point3d(30, 0, 11));
+                // the native module's answer: X, Y, Z and station of each vertex
+                standin_featureline(new[] { 0, 0, 10, 0, 20, 0, 11, 20, 30, 0, 11, 30.0 }, 12);
+                d.Answer(new[] { pl });
+                try
+                {
+                    new ElevationEditorEngine().Start();
 
-                var window = System.Windows.Forms.Application.OpenForms.OfType<ElevationEditorDialog>().Single();
-                Assert.True(ElevationEditorDialog._isDialogueOpened);
-                window.Close();
-                Assert.False(ElevationEditorDialog._isDialogueOpened);
+                    var window = System.Windows.Forms.Application.OpenForms.OfType<ElevationEditorDialog>().Single();
+                    Assert.True(ElevationEditorDialog._isDialogueOpened);
+                    Dialogs.Control<ToolStrip>(window, "toolStrip").Items["btnSelect"].PerformClick();
+                    var rows = Dialogs.Control<DataGridView>(window, "dgvPoints").Rows.Cast<DataGridViewRow>().Select(r => (GridPointModel)r.DataBoundItem);
+                    Assert.Equal(new[] { 10.0, 11.0, 11.0 }, rows.Select(p => p.Elevation));
+                    window.Close();
+                    Assert.False(ElevationEditorDialog._isDialogueOpened);
+                }
+                finally
+                {
+                    standin_featureline(null, 0);
+                }
             }
         }
 

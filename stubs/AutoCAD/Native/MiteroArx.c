@@ -4,7 +4,7 @@
  * and does nothing. The grading gives no new object (a null id); the feature-line calls answer eErrorOccured (nothing
  * selected or found where they select), so the plug-in reports that it could not do the work.
  * A run may give the module a feature line (standin_featureline: X, Y, Z and station of each vertex), as Editor.Answers
- * gives the prompts their answers: the conversion then answers eOk and the elevation points are that line's. The last
+ * gives the prompts their answers: the conversion then answers eOk and the elevation points are that line's (vertices). The last
  * grading call's mode and mid-ordinate distance are kept (standin_last_grading) and said on stderr.
  * Built by stubs/AutoCAD/AutoCAD.csproj with gcc (as both file names) where gcc is there.
  */
@@ -49,8 +49,10 @@ int mitero_featureline_remove_overrule(void) { return eErrorOccured; }
 int mitero_featureline_get_featurelineid(intptr_t *objectId) { return eErrorOccured; }
 void mitero_featureline_get_elevpts(intptr_t objectId, double **points, int *arrayLength, int **pointType, int *typeLength)
 {
-    *points = 0; *arrayLength = fl_length; *pointType = 0; *typeLength = 0;
-    if (fl_length) *points = memcpy(malloc(fl_length * sizeof(double)), fl_points, fl_length * sizeof(double));
+    *points = 0; *arrayLength = fl_length; *pointType = 0; *typeLength = fl_length / 4;
+    if (!fl_length) return;
+    *points = memcpy(malloc(fl_length * sizeof(double)), fl_points, fl_length * sizeof(double));
+    *pointType = calloc(fl_length / 4, sizeof(int)); /* every point a vertex */
 }
 int mitero_featureline_set_elevpt(intptr_t objectId, int *elevPtIndexes, double *elevations, int length) { return eErrorOccured; }
 int mitero_featureline_insert_elevpt(intptr_t objectId, double station, double elevation) { return eErrorOccured; }
