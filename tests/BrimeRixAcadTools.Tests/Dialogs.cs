@@ -12,8 +12,9 @@ namespace BrimeRixAcadTools.Tests
             var timer = new Timer { Interval = 50 };
             timer.Tick += (s, e) =>
             {
+                // only once the dialog's loop runs: a tick while it is still being shown would close it before its loop
                 var form = Application.OpenForms.OfType<TForm>().FirstOrDefault(f => f.Visible);
-                if (form == null) return;
+                if (form == null || !Application.MessageLoop) return;
                 timer.Stop();
                 timer.Dispose();
                 answer(form);
