@@ -4,8 +4,8 @@
  * and does nothing. The grading gives no new object (a null id); the feature-line calls answer eErrorOccured (nothing
  * selected or found where they select), so the plug-in reports that it could not do the work.
  * A run may give the module a feature line (standin_featureline: X, Y, Z and station of each vertex), as Editor.Answers
- * gives the prompts their answers: the conversion then answers eOk and the elevation points are that line's (vertices). The last
- * grading call's mode and mid-ordinate distance are kept (standin_last_grading) and said on stderr.
+ * gives the prompts their answers: the conversion then answers eOk and the elevation points are that line's vertices.
+ * The last grading call's mode and mid-ordinate distance are kept (standin_last_grading) and said on stderr.
  * Built by stubs/AutoCAD/AutoCAD.csproj with gcc (as both file names) where gcc is there.
  */
 #include <stdint.h>
