@@ -187,6 +187,15 @@ namespace ModelMaker
             UIDispatcher = _mainWindowServiceProvider.UIDispatcher;
             
             WaitForm.SetProgressValueAndMessage(2, "Reviewing the component library for changes since last run...");
+            try
+            {
+                // The index behind the component suggestions and the new-model window's component list.
+                ComponentMenuHandler.CreateComponentIndex(new System.IO.DirectoryInfo(ModelMakerOptions.LibraryLocation));
+            }
+            catch (ArgumentException)
+            {
+                // No library folder: the program starts without component suggestions.
+            }
             // WinForms-specific initialization code
             _startupAction(); // This creates or opens the project (active model); all necessary services must be set up before this.
             // MainScreen.Instance is assigned by the startup action just above, so this line has

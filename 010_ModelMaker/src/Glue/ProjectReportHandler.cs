@@ -70,6 +70,20 @@ namespace UINext.Compatibility
 			_amyEnabled = amyEnabled;
 			_selectedEquationNode = null;
 			CentredNode = null;
+			var mainWindow = MainWindowServiceProvider;
+			if (mainWindow != null && project != null) { showInMainWindow(mainWindow, project); }
+		}
+
+		/// <summary>
+		/// The main window shows the project through its view model (the reports, board and problems
+		/// list bind to it), made anew for each project with the AI flag the program was started with.
+		/// Its own method: Mono cannot compile a body that makes the WPF window's view model.
+		/// </summary>
+		[System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+		private void showInMainWindow(IMainWindowServiceProvider mainWindow, IProject project)
+		{
+			(mainWindow.DataContext as MainWindowViewModel)?.Dispose();
+			mainWindow.DataContext = new MainWindowViewModel(project, _amyEnabled, MainScreen);
 		}
 
 		#region Selection and state
