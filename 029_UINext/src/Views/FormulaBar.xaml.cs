@@ -760,9 +760,6 @@ public partial class FormulaBar : IDisposable
 
     void FormulaBar_OnUnloaded(object sender, RoutedEventArgs e) => UnregisterEvents();
 
-    void AcceptButton_Click(object sender, RoutedEventArgs e)
-    {
-    }
     #endregion
 
     #region Implements IDisposable

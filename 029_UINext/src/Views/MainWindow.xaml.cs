@@ -249,6 +249,23 @@ namespace UINext.Views
         }
 
 
+        /// <summary>
+        /// Auto units take the model's time unit, read when clicked (the time settings may have changed
+        /// since the model was opened).
+        /// </summary>
+        private void AutoUnits_Click(object sender, RoutedEventArgs e)
+        {
+            if (DataContext is not UINext.ViewModels.MainWindowViewModel vm)
+            {
+                return;
+            }
+            IUnit timeUnits = Unit.TimeUnits(vm.Project.TimeNode(TimeAxis.Primary));
+            if (vm.AutoUnitsCommand.CanExecute(timeUnits))
+            {
+                vm.AutoUnitsCommand.Execute(timeUnits);
+            }
+        }
+
         private void MainBackstage_OnIsVisibleChanged(object sender, DependencyPropertyChangedEventArgs e)
         {
             if (sender is not UIElement ue)

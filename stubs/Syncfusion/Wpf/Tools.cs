@@ -48,14 +48,18 @@ namespace Syncfusion.Windows.Tools.Controls
 
     public class RibbonTab : ItemsControl
     {
+        public string Caption { get; set; }
     }
 
     public class RibbonBar : ItemsControl
     {
+        public string Header { get; set; }
     }
 
     public class DropDownButtonAdv : ContentControl
     {
+        public string Label { get; set; }
+
         public event CancelEventHandler DropDownOpening;
 
         public bool IsDropDownOpen { get; private set; }
