@@ -167,14 +167,12 @@ namespace Dashboards
         }
 
         /// <summary>
-        /// The parser's span of a call stops before its closing bracket, which goes too.
+        /// The parser's span of a call takes in its closing bracket.
         /// </summary>
         private static string replaceCall(string formula, ParseTreeNode call, string replacement)
         {
             var start = call.Span.Location.Position;
             var end = call.Span.EndPosition;
-            while (end < formula.Length && char.IsWhiteSpace(formula[end])) end++;
-            if (end < formula.Length && formula[end] == ')') end++;
             return formula.Substring(0, start) + replacement + formula.Substring(end);
         }
 

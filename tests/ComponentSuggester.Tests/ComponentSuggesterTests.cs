@@ -12,8 +12,8 @@ using Moq;
 using Suggester;
 using Xunit;
 
-// The project that loads components is a test double: 010's Models.Project, the program's own,
-// does not build yet ([modelmaker-jobs] runs these jobs with the real project).
+// The project that loads components is a test double (ModelMaker.Tests and Amy.Tests run these jobs
+// with 010's Models.Project).
 // The embedding manager and the index's IndexUnderEveryWord are static: the tests of this class
 // run one after another.
 public class ComponentSuggesterTests : IDisposable
@@ -134,7 +134,7 @@ public class ComponentSuggesterTests : IDisposable
     }
 
     [Fact]
-    public void WithoutTheServiceNewComponentsGetThePlaceholderAndNothingIsFound()
+    public void WithoutTheServiceNewComponentsGetThePlaceholderAndALaterScanEmbedsThem()
     {
         using (new EmbeddingsService(null))
         {
@@ -143,6 +143,13 @@ public class ComponentSuggesterTests : IDisposable
         }
         var saved = File.ReadAllText(Path.Combine(_library.FullName, "embeddings.json"));
         Assert.Contains("\"" + json(_costs) + "\":[0.0]", saved);
+
+        // as the program's next start scans with the service at hand
+        using (new EmbeddingsService("[1,0,0]"))
+        {
+            initialize();
+            Assert.Equal(2, ComponentEmbeddingManager.FindNearestComponents("cost of sales").Count);
+        }
     }
 
     private void initialize()

@@ -5,8 +5,8 @@ using Moq;
 using SpreadsheetGear;
 using Xunit;
 
-// The project and the model variable are test doubles: 010's Models.Project and NativeVariable,
-// the program's own, do not build yet ([modelmaker-jobs] runs these jobs with the real project).
+// The project and the model variable are test doubles (ModelMaker.Tests runs the job with 010's
+// Models.Project and the workbook build).
 // The option read by ProcessDBCells is one shared setting: the tests of this class run one after another.
 public class DashboardHandlerTests
 {
@@ -31,6 +31,7 @@ public class DashboardHandlerTests
         _dashboard.Cells["A2"].Formula = "=SUM(1,OBXVALUES(\"Missing\"))";
         _dashboard.Cells["A3"].Formula = "=SUM(Calcs!B2:C2)";
         _dashboard.Cells["A4"].Formula = "=OBXVALUES(\"Revenue\",\"US East\")";
+        _dashboard.Cells["A5"].Formula = "=SUM(OBXVALUES(\"Revenue\"))";
 
         var region = new MMDimension("Region", new MMElements(new[] { new MMElement("US East"), new MMElement("Europe") }));
         var node = new Mock<IEquationNode>();
@@ -70,6 +71,8 @@ public class DashboardHandlerTests
         Assert.Equal("=SUM(Calcs!B2:C2)", _dashboard.Cells["A3"].Formula);
         Assert.Equal(expectedElement, _dashboard.Cells["A4"].Formula.Replace("'", ""));
         Assert.Equal(4d, _dashboard.Cells["A4"].Value);
+        // a call inside another function's brackets leaves that function's bracket
+        Assert.Equal(10d, _dashboard.Cells["A5"].Value);
     }
 
     [Fact]

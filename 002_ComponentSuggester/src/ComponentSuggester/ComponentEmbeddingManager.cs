@@ -54,8 +54,8 @@ namespace ComponentSuggester
         public static bool ComponentsScanned => (processComponents != null && processComponents.IsCompleted);
 
         /// <summary>
-        /// Only files not yet keyed in the map are sent for embedding; keys are full paths, so a
-        /// moved or renamed file counts as new and the old entry stays.
+        /// Only files not yet keyed in the map, or keyed with the one-element placeholder, are sent for
+        /// embedding; keys are full paths, so a moved or renamed file counts as new and the old entry stays.
         /// </summary>
         private static void ScanAndProcessNewComponentsAsync(
             Dictionary<string, float[]> pEmbeddings,
@@ -67,7 +67,7 @@ namespace ComponentSuggester
             bool newComponentFound = false;
             foreach (var file in Directory.EnumerateFiles(componentsDirectory, componentsExtension, SearchOption.AllDirectories))
             {
-                if (pEmbeddings.ContainsKey(file)) continue;
+                if (pEmbeddings.ContainsKey(file) && pEmbeddings[file].Length > 1) continue;
                 newComponentFound = true;
                 var embedding = GetEmbedding(descriptionOfComponent(file, loadComponentAsProject), openAIKey);
                 pEmbeddings[file] = embedding;
