@@ -1522,18 +1522,11 @@ namespace Amy
                     }
                 }
 
-                var thread = new Task(() =>
+                // Blocks until the UI dispatcher has added the reports (at once when called on its thread).
+                uIDispatcher.InvokeAndWait(() =>
                 {
-                    uIDispatcher.InvokeAndWait(() =>
-                    {
-                        AddReportToOpenbox(project, mainScreen, reports, isValidOBXFormula);
-                    });
+                    AddReportToOpenbox(project, mainScreen, reports, isValidOBXFormula);
                 });
-
-                thread.Start();
-                // Starts the task and blocks until the UI dispatcher has added the reports.
-                // Calling this on the UI thread itself would deadlock.
-                thread.Wait();
             }
             return;
         }

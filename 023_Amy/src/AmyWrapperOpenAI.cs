@@ -277,8 +277,9 @@ namespace Amy
         {
             AppendUserInput(input, IsDocument);
             // The reply is added to the conversation by the library before the finish reason is
-            // checked below.
-            await _conversationSoFar.GetResponseFromChatbotAsync();
+            // checked below. The library's awaits go on on the caller's context: off the UI thread,
+            // which may be waiting for this task.
+            await Task.Run(() => _conversationSoFar.GetResponseFromChatbotAsync()).ConfigureAwait(false);
             ChatChoice response = _conversationSoFar.MostRecentApiResult.Choices[0];
             switch (response.FinishReason)
             {

@@ -1,4 +1,5 @@
 using System;
+using System.IO;
 using System.Linq;
 using System.Windows.Forms;
 using System.Windows.Threading;
@@ -7,8 +8,13 @@ using Xunit;
 
 namespace Amy.Tests
 {
+    [Collection("server")]
     public class DialogTests
     {
+        readonly LanguageModelServer.Server server;
+
+        public DialogTests(ServerFixture fixture) { server = fixture.Server; }
+
         [Fact]
         public void AITestAndAITranscriptOpenWithAProject()
         {
@@ -35,6 +41,43 @@ namespace Amy.Tests
                 Application.DoEvents();
                 Assert.True(transcript.Controls.Find("txtMessage", true).Single().Enabled);
             }
+        }
+
+        [Fact]
+        public void UploadedDocumentIsAnsweredWithTheOpenAIWrapper()
+        {
+            string document = Path.Combine(Path.GetTempPath(), "amy-doc-" + Guid.NewGuid().ToString("N") + ".txt");
+            File.WriteAllText(document, "Widgets cost 5 dollars each.");
+            IProject project = new ModelMaker.Models.Project();
+            AIWrapperFactory.SetAPIKey(LLMToUse.GPT4Turbo, "test-key"); // the default setting
+            server.AddReplies("[Widget cost] = 5 {USD} constant");
+            string answer = null;
+
+            // AITranscript on the UI thread: the question typed, Upload pressed, the document picked in the file dialog
+            ModelTests.onUiThread(() =>
+            {
+                using (var transcript = new AITranscript(Dispatcher.CurrentDispatcher, () => project, null, s => true, project.LoadComponentInternal))
+                using (var timer = new Timer { Interval = 50 })
+                {
+                    timer.Tick += (s, e) =>
+                    {
+                        Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal && f.Visible);
+                        if (dialog == null) return;
+                        timer.Stop();
+                        dialog.Controls.OfType<ComboBox>().First(c => c.GetType() == typeof(ComboBox) && c.DropDownStyle == ComboBoxStyle.DropDown).Text = document;
+                        dialog.Controls.OfType<Button>().Single(b => b.Text == "Open").PerformClick();
+                    };
+                    timer.Start();
+                    transcript.Show();
+                    transcript.Controls.Find("txtMessage", true).Single().Text = "What do widgets cost?";
+                    ((Button)transcript.Controls.Find("btnUpload", true).Single()).PerformClick();
+                    var grid = (DataGridView)transcript.Controls.Find("grdConversation", true).Single();
+                    answer = (string)grid.Rows[grid.Rows.Count - 1].Cells[0].Value;
+                }
+            }, 150);
+
+            Assert.Equal("[Widget cost] = 5 {USD} constant", answer.Trim());
+            Assert.Contains("Widgets cost 5 dollars each.", server.Requests.Last());
         }
     }
 }

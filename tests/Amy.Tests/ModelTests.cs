@@ -36,7 +36,7 @@ namespace Amy.Tests
         static IEquationNode item(IProject project, string name) => project.EquationNodes().Single(n => n.Name == name);
 
         /// <summary>A UI thread of its own, pumping its dispatcher, for the edits the dialogs hand to it.</summary>
-        static readonly Lazy<Dispatcher> ui = new Lazy<Dispatcher>(() =>
+        internal static readonly Lazy<Dispatcher> ui = new Lazy<Dispatcher>(() =>
         {
             Dispatcher dispatcher = null;
             using (var ready = new ManualResetEventSlim())
@@ -47,8 +47,20 @@ namespace Amy.Tests
             return dispatcher;
         });
 
+        /// <summary>Runs the action on the UI thread, as a click runs there, and waits for it at most the given seconds.</summary>
+        internal static void onUiThread(Action action, int seconds)
+        {
+            Exception error = null;
+            using (var done = new ManualResetEventSlim())
+            {
+                ui.Value.BeginInvoke(DispatcherPriority.Normal, new Action(() => { try { action(); } catch (Exception e) { error = e; } finally { done.Set(); } }));
+                Assert.True(done.Wait(seconds * 1000), "the UI thread does not go on");
+            }
+            if (error != null) throw new TargetInvocationException(error);
+        }
+
         [Fact]
-        public void FormulasAndReportsOfARepliedTextGoIntoTheProject()
+        public void SendFormulasToModelPutsTheRepliedFormulasAndReportIntoTheProject()
         {
             IProject project = newProject();
             IEquationNode price = project.AddNewVariable();
@@ -59,9 +71,21 @@ namespace Amy.Tests
                 "<s>Income statement</s>\n<r>\n<h>Sales</h>\nRevenue\nCosts\n<t>Profit</t>\n</r>");
             string reply = AIWrapperFactory.AI(AmyType.EditModel, null).GetResponse("How is revenue worked out?", false).Result;
 
-            // as AITest's "send formulas to the model": the edits go to the UI dispatcher from another thread
-            TextConverter.AddFormulasToModel(reply, null, project, ui.Value, NativeParser.IsValidOBXFormula, true, false);
-            TextConverter.AddReportsToModel(reply, ui.Value, project, null, NativeParser.IsValidOBXFormula);
+            // the chat on the UI thread, as the ribbon opens it: the reply's cell clicked, "Send formulas to model" chosen
+            onUiThread(() =>
+            {
+                using (var chat = new AITest(Dispatcher.CurrentDispatcher, () => project, null, NativeParser.IsValidOBXFormula, AmyType.EditModel, project.LoadComponentInternal))
+                {
+                    var grid = (System.Windows.Forms.DataGridView)chat.Controls.Find("grdConversation", true).Single();
+                    grid.Rows.Add(new object[] { null, reply });
+                    typeof(System.Windows.Forms.DataGridView).GetMethod("OnCellMouseUp", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(grid,
+                        new object[] { new System.Windows.Forms.DataGridViewCellMouseEventArgs(1, 0, 5, 5, new System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.Right, 1, 5, 5, 0)) });
+                    grid.Columns[1].ContextMenuStrip.Items.Cast<System.Windows.Forms.ToolStripItem>().Single(i => i.Text == "Send formulas to model").PerformClick();
+                }
+            }, 30);
+            // the formulas follow on the UI thread
+            bool added = false;
+            for (int i = 0; i < 100 && !added; i++) { Thread.Sleep(100); onUiThread(() => added = project.EquationNodes().Any(n => n.Name == "Volume"), 30); }
 
             Assert.Equal("[Volume] * [Price]", item(project, "Revenue").EquationLocal);
             Assert.Equal("$", item(project, "Revenue").Units.ToString());
@@ -69,9 +93,9 @@ namespace Amy.Tests
             Assert.True(item(project, "Volume").IsConstant);
             Assert.Equal("Drivers", item(project, "Revenue").Group.Name);
             Assert.Equal("Revenue model", item(project, "Revenue").Group.Group.Name);
-            // Price had a formula already and keeps it
-            Assert.Equal("[Unit cost] * 1.2", item(project, "Price").EquationLocal);
-            // the report: a heading, the existing item, a new item for an unknown name, a total
+            // the chat sends its formulas over the ones the model has
+            Assert.Equal("12", item(project, "Price").EquationLocal);
+            // the report: a heading, the item the formulas write, a new item for an unknown name, a total
             IReport report = project.Reports.Single(r => r.Title == "Income statement");
             Assert.Equal(new[] { "Sales", "Revenue", "Costs", "Profit" }, report.ReportLines.Select(l => l.Name));
             Assert.Same(item(project, "Revenue"), report.ReportLines[1].AssociatedSchematicNode);
