@@ -189,4 +189,107 @@ public class WorkbookTests
         Assert.Equal("InputStyle", cell.Style.Name);
         Assert.Equal(Color.FromArgb(255, 255, 153), cell.Interior.Color);
     }
+
+    [Fact]
+    public void ValueWrittenOverAFormulaReplacesIt()
+    {
+        IRange cells = Factory.GetWorkbook().Worksheets[0].Cells;
+        cells["A1"].Value = 3;
+        cells["A2:A4"].Formula = "=A1*2";
+        cells["A2"].Value = 5;
+        cells["A3"].Formula = "9";
+        cells["B1"].Value = 1;
+        cells["B1"].Copy(cells["A4"], PasteType.Values, PasteOperation.None);
+        cells["A1"].Value = 4;
+        Assert.Equal(new[] { "5", "9", "1" }, new[] { cells["A2"].Formula, cells["A3"].Formula, cells["A4"].Formula });
+        Assert.Equal(new object[] { 5.0, 9.0, 1.0 }, new[] { cells["A2"].Value, cells["A3"].Value, cells["A4"].Value });
+    }
+
+    [Fact]
+    public void FormulaEnteredUnderAutomaticCalculationIsCalculatedAtEntry()
+    {
+        IWorkbook book = Factory.GetWorkbook();
+        IRange cells = book.Worksheets[0].Cells;
+        cells["A1"].Value = 3;
+        cells["A2"].Formula = "=A1*2";
+        book.WorkbookSet.Calculation = Calculation.Manual;
+        Assert.Equal(6.0, cells["A2"].Value);
+    }
+
+    [Fact]
+    public void DeletedSheetLeavesRefErrorsInNamesAndFormulas()
+    {
+        IWorkbook book = Factory.GetWorkbook();
+        IWorksheet gone = book.Worksheets.Add();
+        gone.Name = "Gone";
+        gone.Cells["A1"].Value = 5;
+        book.Names.Add("Five", "=Gone!$A$1");
+        IRange cells = book.Worksheets[0].Cells;
+        cells["A1"].Formula = "=Gone!A1*3";
+        cells["A2"].Formula = "=Five+A1";
+        Assert.Equal(20.0, cells["A2"].Value);
+
+        gone.Delete();
+        Assert.Equal("=#REF!", book.Names["Five"].RefersTo);
+        Assert.Equal("=#REF!*3", cells["A1"].Formula);
+        Assert.Equal(ValueError.Ref, cells["A2"].Value);
+    }
+
+    [Fact]
+    public void QuotedCsvFieldsReadBackAsOneCell()
+    {
+        IWorkbook book = Factory.GetWorkbook(CultureInfo.InvariantCulture);
+        IRange cells = book.Worksheets[0].Cells;
+        cells["A1"].Value = "x, y";
+        cells["B1"].Value = 2.5;
+        cells["C1"].Value = "say \"hi\"";
+        byte[] csv = book.SaveToMemory(FileFormat.CSV);
+        Assert.Equal("\"x, y\",2.5,\"say \"\"hi\"\"\"", Encoding.UTF8.GetString(csv).TrimEnd());
+
+        IRange used = Factory.GetWorkbookSet(CultureInfo.InvariantCulture).Workbooks.OpenFromMemory(csv).ActiveWorksheet.UsedRange;
+        Assert.Equal("$A$1:$C$1", used.Address);
+        Assert.Equal(new object[] { "x, y", 2.5, "say \"hi\"" }, new[] { used[0, 0].Value, used[0, 1].Value, used[0, 2].Value });
+    }
+
+    class Link : Function
+    {
+        public Link() : base("EXCELLINK", Volatility.Volatile, SpreadsheetGear.CustomFunctions.ValueType.Variant) { }
+
+        public override void Evaluate(IArguments arguments, IValue result)
+        {
+            result.Number = 0;
+        }
+    }
+
+    [Fact]
+    public void FormulaReferringToAnotherWorkbookIsKept()
+    {
+        // As 020's FormulaPopulator writes an ExcelLink item.
+        IWorkbookSet set = Factory.GetWorkbookSet();
+        set.Add(new Link());
+        IWorkbook book = set.Workbooks.Add();
+        IRange cell = book.Worksheets[0].Cells["B3"];
+        cell.Value = ValueError.Div0;
+        cell.Formula = "= ExcelLink([SOURCE.XLSX]INPUTS!B2)\r\n";
+        Assert.Equal("=ExcelLink([SOURCE.XLSX]INPUTS!B2)", cell.Formula);
+        Assert.Equal(0.0, cell.Value);
+
+        IRange reopened = set.Workbooks.OpenFromMemory(book.SaveToMemory(FileFormat.OpenXMLWorkbook)).Worksheets[0].Cells["B3"];
+        Assert.Equal("=ExcelLink([SOURCE.XLSX]INPUTS!B2)", reopened.Formula);
+        Assert.Equal(0.0, reopened.Value);
+    }
+
+    [Fact]
+    public void ColumnsHiddenToTheLastColumnReadBackHidden()
+    {
+        // As 020 hides the columns past a model's end, and the workbook is read again.
+        IWorkbook book = Factory.GetWorkbook();
+        IWorksheet sheet = book.Worksheets[0];
+        sheet.Cells["A1:N1"].Value = 1;
+        sheet.Cells[0, 15, 1048575, 16383].EntireColumn.Hidden = true;
+
+        IRange cells = book.WorkbookSet.Workbooks.OpenFromMemory(book.SaveToMemory(FileFormat.OpenXMLWorkbook)).Worksheets[0].Cells;
+        Assert.False(cells["O1"].EntireColumn.Hidden);
+        Assert.True(cells["P1:XFD1"].EntireColumn.Hidden);
+    }
 }

@@ -1,4 +1,6 @@
+using System;
 using System.Drawing;
+using System.Linq;
 using System.Windows.Forms;
 using SpreadsheetGear;
 using SpreadsheetGear.Windows.Forms;
@@ -88,6 +90,45 @@ namespace SpreadsheetGear.Windows.Forms.Tests
 					view.ReleaseLock();
 				}
 				Assert.Equal("$A$1", changed.Address);
+			}
+		}
+
+		/// <summary>Sends keys as the system does: each to the control that has the focus.</summary>
+		private static void Type(Control root, params Keys[] keys)
+		{
+			foreach (Keys key in keys)
+			{
+				Control target = root.Focused ? root : root.Controls.Cast<Control>().First(c => c.Focused);
+				var down = Message.Create(target.Handle, 0x100, (IntPtr)key, IntPtr.Zero);
+				if (target.PreProcessControlMessage(ref down) != PreProcessControlState.MessageProcessed)
+					target.WindowTarget.OnMessage(ref down);
+				if (key >= Keys.D0 && key <= Keys.D9)
+				{
+					var ch = Message.Create(target.Handle, 0x102, (IntPtr)(int)(key - Keys.D0 + '0'), IntPtr.Zero);
+					target.WindowTarget.OnMessage(ref ch);
+				}
+				Application.DoEvents();
+			}
+		}
+
+		[Fact]
+		public void KeysTypedAfterAnEditGoToTheGrid()
+		{
+			IWorkbook workbook = Factory.GetWorkbook();
+			IRange cells = workbook.Worksheets[0].Cells;
+			using (var form = new Form())
+			{
+				var view = new WorkbookView(workbook) { Dock = DockStyle.Fill };
+				form.Controls.Add(view);
+				form.Show();
+				view.Focus();
+				Application.DoEvents();
+
+				Type(view, Keys.D5, Keys.Enter, Keys.D7, Keys.Enter, Keys.D8, Keys.Escape, Keys.Down);
+				Assert.Equal(5.0, cells["A1"].Value);
+				Assert.Equal(7.0, cells["A2"].Value);
+				Assert.Null(cells["A3"].Value);
+				Assert.Equal("$A$4", view.ActiveCell.Address);
 			}
 		}
 

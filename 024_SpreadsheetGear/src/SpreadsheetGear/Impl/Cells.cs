@@ -46,6 +46,8 @@ namespace SpreadsheetGear
 
 		internal static void Write(ICell cell, object value, WorkbookImpl workbook)
 		{
+			if (cell.CellType == CellType.Formula)
+				cell.SetCellType(CellType.Blank);
 			if (value == null || value is DBNull || (value is String && ((String)value).Length == 0))
 				cell.SetBlank();
 			else if (value is String)

@@ -463,6 +463,12 @@ namespace SpreadsheetGear
 				String a1 = References.R1C1ToA1(relative, cell.RowIndex, cell.ColumnIndex);
 				try
 				{
+					// NPOI cannot parse a reference to another workbook: such a formula is kept as text (.xlsx), with no result yet.
+					if (Book.IsXssf && References.OtherWorkbook(a1))
+					{
+						cell.SetBlank();
+						((XSSFWorkbook)Book.Book).CellFormulaValidation = false;
+					}
 					cell.SetCellFormula(a1);
 					Book.Entered.Add(cell);
 				}
@@ -470,9 +476,14 @@ namespace SpreadsheetGear
 				{
 					throw new ArgumentException("Invalid formula: " + text, e);
 				}
+				finally
+				{
+					if (Book.IsXssf)
+						((XSSFWorkbook)Book.Book).CellFormulaValidation = true;
+				}
 			}
 			Book.Changed();
-			if (isFormula && Book.Set.Calculation != Calculation.Automatic)
+			if (isFormula)
 				foreach (ICell cell in CellsForWrite())
 					Book.EvaluateCell(cell);
 		}
@@ -482,6 +493,8 @@ namespace SpreadsheetGear
 			CultureInfo culture = Book.Set.Culture;
 			double number;
 			String t = text ?? "";
+			if (cell.CellType == CellType.Formula)
+				cell.SetCellType(CellType.Blank);
 			if (t.Length == 0)
 				cell.SetBlank();
 			else if (t.StartsWith("'"))

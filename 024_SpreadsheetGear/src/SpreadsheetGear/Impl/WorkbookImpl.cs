@@ -190,6 +190,7 @@ namespace SpreadsheetGear
 			{
 				var book = new XSSFWorkbook(new MemoryStream(bytes));
 				format = String.Equals(extension, ".xlsm", StringComparison.OrdinalIgnoreCase) || book.IsMacroEnabled() ? FileFormat.OpenXMLWorkbookMacroEnabled : FileFormat.OpenXMLWorkbook;
+				HideColumnsToTheEnd(book);
 				return book;
 			}
 			if (bytes.Length >= 8 && bytes[0] == 0xD0 && bytes[1] == 0xCF && bytes[2] == 0x11 && bytes[3] == 0xE0)
@@ -199,6 +200,24 @@ namespace SpreadsheetGear
 			}
 			format = FileFormat.CSV;
 			return ReadText(bytes, culture);
+		}
+
+		/// <summary>
+		/// NPOI reads a run of columns that reaches the sheet's last column only as far as the last column
+		/// with cells; such a run that is hidden is hidden again to its end.
+		/// </summary>
+		private static void HideColumnsToTheEnd(XSSFWorkbook book)
+		{
+			foreach (XSSFSheet sheet in book)
+				using (var reader = System.Xml.XmlReader.Create(sheet.GetPackagePart().GetInputStream()))
+					while (reader.Read() && reader.LocalName != "sheetData")
+					{
+						if (reader.NodeType != System.Xml.XmlNodeType.Element || reader.LocalName != "col" || reader.GetAttribute("hidden") == null
+							|| !System.Xml.XmlConvert.ToBoolean(reader.GetAttribute("hidden")) || int.Parse(reader.GetAttribute("max")) < NPOI.SS.SpreadsheetVersion.EXCEL2007.LastColumnIndex - 1)
+							continue;
+						for (int c = int.Parse(reader.GetAttribute("min")) - 1; c < int.Parse(reader.GetAttribute("max")); c++)
+							sheet.SetColumnHidden(c, true);
+					}
 		}
 
 		/// <summary>Text (as the clipboard or a .csv holds it): one row a line, cells split by tabs, else by the list separator.</summary>
@@ -216,13 +235,11 @@ namespace SpreadsheetGear
 			char separator = text.IndexOf('\t') >= 0 ? '\t' : (culture.TextInfo.ListSeparator.Length == 1 ? culture.TextInfo.ListSeparator[0] : ',');
 			for (int r = 0; r < count; r++)
 			{
-				String[] fields = lines[r].Split(separator);
+				List<String> fields = Fields(lines[r], separator);
 				IRow row = sheet.CreateRow(r);
-				for (int c = 0; c < fields.Length; c++)
+				for (int c = 0; c < fields.Count; c++)
 				{
 					String field = fields[c];
-					if (field.Length >= 2 && field.StartsWith("\"") && field.EndsWith("\""))
-						field = field.Substring(1, field.Length - 2).Replace("\"\"", "\"");
 					if (field.Length == 0)
 						continue;
 					double number;
@@ -236,6 +253,31 @@ namespace SpreadsheetGear
 				}
 			}
 			return book;
+		}
+
+		/// <summary>The fields of a line; a field in double quotes may hold the separator, and "" in it stands for one quote.</summary>
+		private static List<String> Fields(String line, char separator)
+		{
+			var fields = new List<String>();
+			var field = new StringBuilder();
+			bool quoted = false;
+			for (int i = 0; i < line.Length; i++)
+			{
+				char ch = line[i];
+				if (quoted && ch == '"' && i + 1 < line.Length && line[i + 1] == '"')
+					field.Append(line[++i]);
+				else if (ch == '"' && (quoted || field.Length == 0))
+					quoted = !quoted;
+				else if (ch == separator && !quoted)
+				{
+					fields.Add(field.ToString());
+					field.Clear();
+				}
+				else
+					field.Append(ch);
+			}
+			fields.Add(field.ToString());
+			return fields;
 		}
 
 		private void Write(Stream stream, FileFormat fileFormat, String password)
@@ -342,7 +384,8 @@ namespace SpreadsheetGear
 
 		/// <summary>
 		/// Evaluates one formula cell. A function NPOI does not implement leaves the result stored
-		/// in the file, or gives #NAME? in a formula just entered; any other failure gives #VALUE!.
+		/// in the file, or gives #NAME? in a formula just entered; a formula that refers to another
+		/// workbook keeps its stored result; any other failure gives #VALUE!.
 		/// </summary>
 		internal void EvaluateCell(ICell cell)
 		{
@@ -358,7 +401,8 @@ namespace SpreadsheetGear
 			}
 			catch (Exception)
 			{
-				cell.SetCellErrorValue(FormulaError.VALUE.Code);
+				if (!References.OtherWorkbook(cell.CellFormula))
+					cell.SetCellErrorValue(FormulaError.VALUE.Code);
 			}
 		}
 

@@ -7,6 +7,9 @@ using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Text;
+using NPOI.HSSF.UserModel;
+using NPOI.SS.Formula;
+using NPOI.SS.Formula.PTG;
 using NPOI.SS.UserModel;
 using NPOI.SS.Util;
 using NPOI.XSSF.UserModel;
@@ -206,12 +209,49 @@ namespace SpreadsheetGear
 			if (Book.SheetList.Count(s => s.Visible == SheetVisibility.Visible && s != this) == 0)
 				throw new InvalidOperationException("A workbook must contain at least one visible sheet.");
 			int active = Book.Book.ActiveSheetIndex, index = Index;
+			foreach (var sheet in Book.SheetList.Where(s => s != this))
+				foreach (IRow row in sheet.Sheet)
+					foreach (ICell cell in row)
+						if (cell.CellType == CellType.Formula && RefErrors(cell.CellFormula, FormulaType.Cell, sheet.Index) != null)
+							cell.SetCellFormula(RefErrors(cell.CellFormula, FormulaType.Cell, sheet.Index));
+			foreach (SS.IName name in Book.Book.GetAllNames().Where(n => n.SheetIndex != index && !n.IsFunctionName))
+				if (RefErrors(name.RefersToFormula, FormulaType.NamedRange, name.SheetIndex) != null)
+					name.RefersToFormula = RefErrors(name.RefersToFormula, FormulaType.NamedRange, name.SheetIndex);
 			Book.Book.RemoveSheetAt(index);
 			Book.SheetList.Remove(this);
 			if (active >= Book.SheetList.Count || active == index)
 				Book.Book.SetActiveSheet(Book.SheetList.Count > 0 ? Math.Min(index, Book.SheetList.Count - 1) : 0);
 			deleted = true;
 			Book.Changed();
+		}
+
+		/// <summary>The formula with its references to this sheet made #REF!, or null if it has none (or cannot be read).</summary>
+		private String RefErrors(String formula, FormulaType type, int sheetIndex)
+		{
+			var workbook = Book.IsXssf ? (IFormulaParsingWorkbook)XSSFEvaluationWorkbook.Create((XSSFWorkbook)Book.Book) : HSSFEvaluationWorkbook.Create((HSSFWorkbook)Book.Book);
+			var rendering = (IFormulaRenderingWorkbook)workbook;
+			Ptg[] ptgs;
+			try
+			{
+				ptgs = FormulaParser.Parse(formula, workbook, type, sheetIndex);
+			}
+			catch (Exception)
+			{
+				return null;
+			}
+			bool found = false;
+			for (int i = 0; i < ptgs.Length; i++)
+			{
+				Ptg p = ptgs[i];
+				String sheetName = p is Ref3DPxg ? ((Ref3DPxg)p).SheetName : p is Area3DPxg ? ((Area3DPxg)p).SheetName
+					: p is Ref3DPtg ? rendering.GetSheetFirstNameByExternSheet(((Ref3DPtg)p).ExternSheetIndex)
+					: p is Area3DPtg ? rendering.GetSheetFirstNameByExternSheet(((Area3DPtg)p).ExternSheetIndex) : null;
+				if (!String.Equals(sheetName, Name, StringComparison.OrdinalIgnoreCase))
+					continue;
+				ptgs[i] = p is RefPtgBase ? (Ptg)new RefErrorPtg() : new AreaErrPtg();
+				found = true;
+			}
+			return found ? FormulaRenderer.ToFormulaString(rendering, ptgs) : null;
 		}
 
 		public ISheet MoveAfter(ISheet sheet)

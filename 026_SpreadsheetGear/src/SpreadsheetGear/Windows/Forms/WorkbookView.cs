@@ -327,6 +327,10 @@ namespace SpreadsheetGear.Windows.Forms
 			string text = _editor.Text;
 			bool hadFocus = _editor.Focused;
 			_editor.Visible = false;
+			// Taken out and put back, the editor is no longer the view's active control, which
+			// the view (a UserControl) would hand the focus back to.
+			Controls.Remove(_editor);
+			Controls.Add(_editor);
 			if (hadFocus)
 				Focus();
 			if (enter)
