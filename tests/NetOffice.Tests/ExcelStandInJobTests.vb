@@ -34,4 +34,24 @@ Public Class ExcelStandInJobTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Range.Value = Range.Value, as 008 and 010 turn formulas into values in Excel.
+    ''' </summary>
+    <Fact>
+    Public Sub ValuesWrittenOverFormulasReplaceThem()
+        Dim xl As New Application()
+        Try
+            Dim sheet = DirectCast(xl.Workbooks.Add().Worksheets(1), Worksheet)
+            sheet.Range("A1").Value = 3
+            sheet.Range("A2:A3").Formula = "=A1*2"
+            Dim formulas = sheet.Range("A2:A3")
+            formulas.Value = formulas.Value
+            sheet.Range("A1").Value = 4
+            Assert.False(CBool(formulas.HasFormula))
+            Assert.Equal(12.0, sheet.Range("A3").Value)
+        Finally
+            xl.Quit()
+        End Try
+    End Sub
+
 End Class

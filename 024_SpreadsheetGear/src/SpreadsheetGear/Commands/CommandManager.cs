@@ -21,6 +21,9 @@ namespace SpreadsheetGear.Commands
 
 		public IWorkbookSet WorkbookSet { get; }
 
+		internal const String ClipboardIdKey = "SpreadsheetGearClipboardID";
+		private static readonly String ClipboardId = Guid.NewGuid().ToString();
+
 		/// <summary>The range most recently copied by a copy command, pasted by the paste commands.</summary>
 		internal IRange CopiedRange { get; set; }
 
@@ -83,9 +86,22 @@ namespace SpreadsheetGear.Commands
 
 			public override CommandUndoSupport UndoSupport { get { return CommandUndoSupport.Ignore; } }
 
+			/// <summary>The copy goes on the clipboard as text, marked with this process's SpreadsheetGearClipboardID.</summary>
 			protected override bool Execute()
 			{
 				manager.CopiedRange = range;
+				var rows = new List<String>();
+				for (int r = 0; r < range.RowCount; r++)
+				{
+					var cells = new List<String>();
+					for (int c = 0; c < range.ColumnCount; c++)
+						cells.Add(range[r, c].Text);
+					rows.Add(String.Join("\t", cells));
+				}
+				var data = new System.Windows.Forms.DataObject();
+				data.SetText(String.Join("\r\n", rows) + "\r\n");
+				data.SetData(ClipboardIdKey, ClipboardId);
+				System.Windows.Forms.Clipboard.SetDataObject(data, true);
 				return true;
 			}
 		}

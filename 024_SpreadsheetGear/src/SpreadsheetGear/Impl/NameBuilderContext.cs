@@ -6,6 +6,9 @@ using System.Globalization;
 using System.Threading;
 using SpreadsheetGear.Commands;
 
+// The WPF view takes the set's own command manager.
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("SpreadsheetGear2023.Windows.WPF")]
+
 namespace SpreadsheetGear
 {
 	internal sealed class NameBuilderContext : IWorkbookSet

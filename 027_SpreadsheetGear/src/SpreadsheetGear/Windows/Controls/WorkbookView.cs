@@ -193,11 +193,12 @@ namespace SpreadsheetGear.Windows.Controls
 		public IWorksheetWindowInfo ActiveWorksheetWindowInfo => ActiveWorksheet?.WindowInfo;
 
 		/// <summary>
-		/// The command manager of the view's workbook set; the first one made for the set is kept.
+		/// The command manager of the view's workbook set: the set's own (as 020's WorkBookSetFactory
+		/// makes it), else a new one.
 		/// </summary>
 		public Commands.CommandManager ActiveCommandManager
 		{
-			get { return _commandManager ?? (_workbookSet == null ? null : _commandManager = new Commands.CommandManager(_workbookSet)); }
+			get { return _commandManager ?? (_workbookSet == null ? null : _commandManager = (_workbookSet as NameBuilderContext)?.CommandManager ?? new Commands.CommandManager(_workbookSet)); }
 			set { _commandManager = value; }
 		}
 
@@ -899,6 +900,81 @@ namespace SpreadsheetGear.Windows.Controls
 		}
 		#endregion
 
+		#region Design time
+		/// <summary>
+		/// Commands of the Visual Studio designer add-in (028): "SG Designer Show" opens the workbook
+		/// designer on the view's workbook set, "SG WorkbookSetState" asks whether the workbook was
+		/// changed there, "SG Designer Close" closes it. Read back, it gives the reply to the last one.
+		/// </summary>
+		public string WorkbookDesign
+		{
+			get { return _designReply; }
+			set
+			{
+				bool open = _designer != null && !_designer.IsDisposed;
+				switch (value)
+				{
+					case "SG Designer Show":
+						if (open)
+						{
+							_designer.Activate();
+							_designReply = "SG DESIGNER ACTIVATED";
+							break;
+						}
+						try
+						{
+							_designer = new SpreadsheetGear.Windows.Forms.WorkbookDesigner(_workbookSet);
+							_designer.Show();
+							_designReply = "SG DESIGNER LOADED";
+						}
+						catch (Exception)
+						{
+							_designReply = "SG DESIGNER FAIL";
+						}
+						break;
+					case "SG WorkbookSetState":
+						if (!open)
+							_designReply = "SG STATE STOP";
+						else if (ActiveWorkbook == null || !ActiveWorkbook.IsModified)
+							_designReply = "SG STATE UNMODIFIED";
+						else
+						{
+							_workbookSetState = Convert.ToBase64String(ActiveWorkbook.SaveToMemory(FileFormat.OpenXMLWorkbook));
+							ActiveWorkbook.IsModified = false;
+							_designReply = "SG STATE MODIFIED";
+							Refresh();
+						}
+						break;
+					case "SG Designer Close":
+						if (open)
+							_designer.Close();
+						_designReply = "SG DESIGNER CLOSED";
+						break;
+					default:
+						_designReply = null;
+						break;
+				}
+			}
+		}
+
+		/// <summary>
+		/// The workbook as the designer left it (an .xlsx in base64), which 028 keeps in the XAML;
+		/// set to another, that workbook is opened into the view.
+		/// </summary>
+		public string WorkbookSetState
+		{
+			get { return _workbookSetState; }
+			set
+			{
+				if (value == _workbookSetState)
+					return;
+				_workbookSetState = value;
+				if (!string.IsNullOrEmpty(value))
+					ActiveWorkbook = _workbookSet.Workbooks.OpenFromMemory(Convert.FromBase64String(value));
+			}
+		}
+		#endregion
+
 		#region Dispose
 		/// <summary>
 		/// Lets go of the workbook set; the view shows nothing afterwards.
@@ -932,6 +1008,8 @@ namespace SpreadsheetGear.Windows.Controls
 		private ISheet _shownSheet;
 		private string _shownActiveCell;
 		private int _scrollRow, _scrollColumn;
+		private SpreadsheetGear.Windows.Forms.WorkbookDesigner _designer;
+		private string _designReply, _workbookSetState;
 		#endregion
 	}
 }
