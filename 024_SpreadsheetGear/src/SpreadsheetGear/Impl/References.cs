@@ -168,7 +168,6 @@ namespace SpreadsheetGear
 			return list;
 		}
 
-		// An R1C1 reference: a cell (RnCn), a row (Rn) or a column (Cn), each part absolute (n) or relative ([n]).
 		static readonly Regex otherWorkbook = new Regex(@"\[[^\[\]]+\]'?[^\[\]!'()*+,\-/:;<=>&^]*'?!");
 
 		/// <summary>True when the formula refers to a sheet of another workbook ([Book.xlsx]Sheet!A1).</summary>
@@ -177,6 +176,7 @@ namespace SpreadsheetGear
 			return otherWorkbook.IsMatch(formula ?? "");
 		}
 
+		// An R1C1 reference: a cell (RnCn), a row (Rn) or a column (Cn), each part absolute (n) or relative ([n]).
 		static readonly Regex r1c1Token = new Regex(@"(?<![A-Za-z0-9_.\]])(?:R(\[-?\d+\]|\d+)?C(\[-?\d+\]|\d+)?|R(\[-?\d+\]|\d+)?|C(\[-?\d+\]|\d+)?)(?![A-Za-z0-9_(\[.!])");
 		static readonly Regex a1Token = new Regex(@"(?<![A-Za-z0-9_.$\]])(\$?)([A-Za-z]{1,3})(\$?)([0-9]{1,7})(?![A-Za-z0-9_(!])|(?<![A-Za-z0-9_.$\]])(\$?)([A-Za-z]{1,3}|[0-9]{1,7})(?=\s*:\s*\$?([A-Za-z]{1,3}|[0-9]{1,7})(?![A-Za-z0-9_(]))|(?<=:\s*)(\$?)([A-Za-z]{1,3}|[0-9]{1,7})(?![A-Za-z0-9_(!])");
 
