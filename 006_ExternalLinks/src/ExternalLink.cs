@@ -45,7 +45,7 @@ namespace ExternalLinks
 
         private void UndoRedoLinkSource(Uri state) { _linkSource = state;  }
 
-        public ExternalLinkType linkType => _linkType;
+        public ExternalLinkType linkType { get => _linkType; set => _linkType = value; }
 
         public ExternalLink() {  }
 

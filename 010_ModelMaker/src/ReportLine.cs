@@ -1131,16 +1131,20 @@ namespace ModelMaker
 			get { return AssociatedSchematicNode == null ? false : AssociatedSchematicNode.IsRowTotal; }
 		}
 
+		[JsonIgnore]
 		public List<string> ValidValues
 		{
 			get{ return _associatedSchematicNode.ValidValues; }
 			set { _associatedSchematicNode.ValidValues = value; }
 		}
 
+		[JsonIgnore]
 		public IEquationNode ScenarioSelectorDependent => AssociatedSchematicNode.ScenarioSelectorDependent; 
 
+		[JsonIgnore]
 		public bool IsActualInput => AssociatedSchematicNode.IsActualInput; 
 
+		[JsonIgnore]
 		public bool Is2DArray => AssociatedSchematicNode.Is2DArray; 
 
 		#region  IEquationNode Members

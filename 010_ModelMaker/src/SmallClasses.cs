@@ -47,7 +47,7 @@ namespace ModelMaker
 	/// "Item[]"), so a view bound to the list sees edits to its items.
 	/// </summary>
 	[Serializable]
-	public class DeepObservableCollection<T> : ObservableCollection<T>
+	public class DeepObservableCollection<T> : UndoableCollection<T>
 	{
 		public event PropertyChangedEventHandler ItemPropertyChanged;
 

@@ -155,10 +155,10 @@ Friend Class Scanner
         t.Text = Input.Substring(start, matchLen)
         t.Type = tokFound
       ElseIf start < Input.Length Then
-        ' Nothing expected fits: the token stays _UNDETERMINED_ and holds the next character, so
-        ' an error can name and place it.
+        ' Nothing expected fits: the token stays _UNDETERMINED_ with no text (input that does not
+        ' parse, such as a series {1,2,3}, gives an empty result) and spans the next character, so
+        ' an error can place it.
         t.EndPos = start + 1
-        t.Text = Input.Substring(start, 1)
       End If
 
       ' Skipped tokens pile up and attach to the next real token, then the list starts over.

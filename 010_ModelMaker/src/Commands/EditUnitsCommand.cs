@@ -176,6 +176,16 @@ public class EditUnitsCommand : CommandWPF
         {
             _previouslySetUnits = new Dictionary<IEquationNode, IUnit>();
             FeatureAndEventReporter.FeatureUsed("Edit units");
+            // The units window's OK and "Use expected" (SaveUnitsCommand) hand over the chosen unit.
+            if(parameter is UnitNode chosen)
+            {
+                var nodes = getSelectedEquationNodes((object)chosen.SelectedNodes ?? chosen.CurrentNode).ToList();
+                var vm = new UnitsDropdownVM(Project, nodes) { UnitText = chosen.SelectedUnit, IgnoreUnitWarning = chosen.IgnoreIssues == true, UseExpectedUnits = chosen.UseExpected };
+                if(chosen.UseExpected)
+                    setUnitsToExpected(vm, nodes, _previouslySetUnits);
+                else
+                    setUnitsToChosen(vm, nodes, _previouslySetUnits);
+            }
         }
         catch(Exception ex)
         {

@@ -119,9 +119,7 @@ public class ImportComponentCommand : CommandWPF
                 }
                 finally
                 {
-                    // The report path closes its composite with PopActiveState, unlike the
-                    // component path, which uses PopComposite.
-                    UndoManager.Instance.PopActiveState();
+                    UndoManager.Instance.PopComposite(false);
                 }
 
                 return;

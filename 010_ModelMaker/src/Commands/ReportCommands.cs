@@ -21,7 +21,9 @@ public class ReportExporter : CommandWPF
     {
         MaxDepth = null,
         TypeNameHandling = TypeNameHandling.Auto,
-        NullValueHandling = NullValueHandling.Ignore
+        NullValueHandling = NullValueHandling.Ignore,
+        // Each line names its report (ParentReport): written as a reference, read back by Report.FromJson.
+        PreserveReferencesHandling = PreserveReferencesHandling.Objects
     };
 
     public override bool CanExecute(object parameter) => parameter is IReport;

@@ -193,6 +193,7 @@ namespace ModelMaker
 			{ "NewProjectCommand", (m, p, a) => m.newPressed() },
 			{ "OpenProjectCommand", (m, p, a) => m.loadPressed() },
 			{ "SaveProjectCommand", (m, p, a) => m.Save(false) },
+			{ "SaveUnitsCommand", (m, p, a) => new Commands.EditUnitsCommand().Execute(p) },
 			{ "OpenAboutDialogCommand", (m, p, a) => m.OpenAboutDialog() },
 			{ "OpenOptionsCommand", (m, p, a) => m.ShowOptionsDialog() },
 			{ "OpenTimeSettingsCommand", (m, p, a) => m.cmdShowTimeSettingsForm() },
@@ -210,7 +211,7 @@ namespace ModelMaker
 					if (p is IEquationNode node) { m.SchematicReportHandler.SplitNodes(node); } else { m.SchematicReportHandler.SplitNodes(); }
 				} },
 			{ "TotalCommand", (m, p, a) => m.CmdTotal(selection(p).OfType<IEquationNode>()) },
-			{ "ValidateCommand", (m, p, a) => m.cmdDiagramValidation() },
+			{ "ValidateCommand", (m, p, a) => m.Project.ProblemsFound = m.cmdDiagramValidation() },
 		};
 
 		/// <summary>

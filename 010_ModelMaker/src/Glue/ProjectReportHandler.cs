@@ -455,7 +455,7 @@ namespace UINext.Compatibility
 				foreach (var other in nodesToMerge.Where(n => !ReferenceEquals(n, target)).ToList())
 				{
 					string why = "";
-					var merged = helper.DoMerge(target, other, ref why);
+					var merged = helper.DoMerge(other, target, ref why);
 					if (merged == null)
 					{
 						alert("Could not merge " + other.Name + " into " + target.Name + ": " + why, MessageBoxIcon.Warning);
@@ -485,11 +485,12 @@ namespace UINext.Compatibility
 			return result;
 		}
 
-		/// <summary>Imports the component file of that name (in the component library).</summary>
+		/// <summary>Imports the component file of that name (in the component library); null when there is no such file.</summary>
 		public IGroupNode DoImport(string Name)
 		{
-			var module = ProjectService.LoadProject(Name, false);
-			return module == null ? null : DoImport(module, System.IO.Path.GetFileNameWithoutExtension(Name));
+			var group = Project.NodeFactory.Importer().MergeDiagrams(Project, Name);
+			if (group != null) { AddImportedModule(group); }
+			return group;
 		}
 
 		/// <summary>

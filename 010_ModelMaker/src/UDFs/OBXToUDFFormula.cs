@@ -26,6 +26,11 @@ namespace ModelMaker.UDFs
 			{//leaf node
 				return textOfLeafVariableNode(parsedFormula, indexVariable, constants);
 			}
+			// A number with a percent sign (a Literal of the number and %) is a hundredth of it in VBA.
+			if (parsedFormula.Nodes.Count == 2 && parsedFormula.Nodes[1].Token.Type == TokenType.PERCENT)
+			{
+				return "(" + addFormulaForItemArithmeticExpression(parsedFormula.Nodes[0], indexVariable, constants) + "/100)";
+			}
 			for (int i = 0; i < parsedFormula.Nodes.Count; i++)
 			{ 
 				sb.Append(addFormulaForItemArithmeticExpression(parsedFormula.Nodes[i], indexVariable, constants));
