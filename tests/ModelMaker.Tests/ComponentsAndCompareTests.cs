@@ -14,7 +14,7 @@ namespace ModelMaker.Tests
 	/// <summary>Jobs 9 and 10: components, compare and merge, blueprint, issues log, Scrubber, dashboards.</summary>
 	public class ComponentsAndCompareTests
 	{
-		/// <summary>The small model, with its report once (SmallModel adds it again after NodeFactory.Report has added it).</summary>
+		/// <summary>The small model, with its report once (NodeFactory.Report adds no report: SmallModel adds it).</summary>
 		private static Project model()
 		{
 			Project project = SmallModel.Build();
