@@ -121,6 +121,8 @@ namespace ModelMaker.Tests
 			revenue.Name = "Sales";
 			UndoManager.Instance.Undo();
 			Assert.Equal("Revenue", revenue.Name);
+			// A component file that is not there is not imported (no exception, so no "damaged installation").
+			Assert.Null(handler.DoImport(Path.Combine(ModelMakerOptions.LibraryLocation, "No such component.obc")));
 		}
 
 		[Fact]
