@@ -183,9 +183,6 @@ namespace LambdaProcessor.Converters
         {
             var newFn = NodeMaker.VariableNode(ParentDiagram);
             newFn.Name = nameForNewFnInstance();
-            // The new instance holds the original body with every variable suffixed by the current
-            // index, for example [x] becoming [x_1].
-            newFn.EquationOBXInternal = originalEquationWithCurrentIndex(OriginalFunctionDefinition);
             newFn.MoveToGroup(DestinationGroup);
             AddToQueue(newFn);
 
@@ -200,6 +197,9 @@ namespace LambdaProcessor.Converters
                 paramNode.MoveToGroup(DestinationGroup);
                 AddToQueue(paramNode);
             }
+            // The new instance holds the original body with every variable suffixed by the current
+            // index, for example [x] becoming [x_1]; it is set once the parameter items are named.
+            newFn.EquationOBXInternal = originalEquationWithCurrentIndex(OriginalFunctionDefinition);
 
 
             var parent = pNode.Parent;
