@@ -15,9 +15,7 @@ namespace LambdaProcessor
             if (lambdaNode == null)
                 return new List<string>();
 
-            var arguments = ReadLambdasFromExcel.paramNames(lambdaNode);
-            arguments.RemoveAt(arguments.Count - 1);
-            return arguments;
+            return ReadLambdasFromExcel.paramNames(lambdaNode);
         }
     }
 }

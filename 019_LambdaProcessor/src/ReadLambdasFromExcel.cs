@@ -166,12 +166,12 @@ namespace LambdaProcessor
 
         internal static List<string> paramNames(ParseTreeNode parsed)
         {
-            // Child 1 of the LAMBDA call is its argument list; the body is taken as a parameter
-            // too, since it is the final argument.
+            // Child 1 of the LAMBDA call is its argument list; its final argument is the body,
+            // not a parameter.
             var paramNodes = parsed.ChildNodes[1];
 
             var paramsFound = new List<string>();
-            for (int i = 0; i < paramNodes.ChildNodes.Count; i++)
+            for (int i = 0; i < paramNodes.ChildNodes.Count - 1; i++)
             {
                 var paramStr = getTextFromSubTree(paramNodes.ChildNodes[i]);
                 paramsFound.Add(paramStr);

@@ -21,8 +21,9 @@ namespace LambdaProcessor.Tests
 
             var twice = Assert.Single(found);
             Assert.Equal("Twice", twice.Name);
+            Assert.Equal(new[] { "x" }, twice.ParameterNames);
             Assert.Equal("LAMBDA([x],[x]*2)", Converters.ConverterXLToEquationNode.Convert(twice).OBXEquation);
-            // Read straight from the name, the LAMBDA's parameters leave out its body.
+            // Read straight from the name too, the LAMBDA's parameters leave out its body.
             Assert.Equal(new[] { "x" }, new FunctionXL(book.Names["Twice"]).ParameterNames);
             Assert.True(ReadLambdasFromExcel.HasLambdaFunctions(book));
             Assert.Null(ReadLambdasFromExcel.ReadLambdaFunctionFromName(book.Names["Input"]));
