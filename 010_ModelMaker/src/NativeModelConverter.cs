@@ -390,9 +390,11 @@ namespace ModelMaker
                 Phase1BuildResult phase1 = buildWorkbookPhase1(options, diag, headerNames, primaryInputEquivs, allDimensions, timeCompressionVars, localDateFormat(hostExcelApp), true);
                 if (phase1.FailureReason != null)
                     return null;
-                // Closes the SpreadsheetGear book and sets _ssBook to null, so nothing after this
-                // point may use _ssBook.
+                // Saves and closes the SpreadsheetGear book for the InsightMaker format; other formats
+                // leave it open, so it is saved here, as the headless build saves it.
                 writeXMLSource(_ssBook, diag, FunctionTree);
+                if (_ssBook is object)
+                    _ssBook.Save();
                 try
                 {
                     xlFormatter = new ExcelManager.ExcelFormatter(hostExcelApp);

@@ -213,7 +213,7 @@ namespace ModelMaker
 			}
 
 			var sheet = (WorksheetExtended)book.WorksheetsExtended.Add();
-			sheet.Name = "PowerBI";
+			sheet.FullName = "PowerBI";
 			sheet.Type = MMSheetType.PowerBISheet;
 			var cells = sheet.Cells;
 			string[] headers = { "Report", "Item", "Elements", "Period", "Period end", "Value" };
