@@ -202,6 +202,7 @@ namespace ModelMaker
                     optionsToUse.InputUnitsColumn, optionsToUse.FirstInputFunctionRow, names);
 
             blockDigester.PossibleArrayEvent += __blockDigester_PossibleArrayEvent;
+            joinUserInput(blockDigester, project);
             
 
             // The existing node names are passed to the parser so that it can resolve references
@@ -601,6 +602,7 @@ namespace ModelMaker
                     optionsToUse.InputUnitsColumn, optionsToUse.FirstInputFunctionRow, null);
 
                 blockDigestor.PossibleArrayEvent += __blockDigester_PossibleArrayEvent;
+                joinUserInput(blockDigestor, project);
                 
                 blockDigestor.Parse(project.GetEquationNodeNames);
                 blockDigestor.CheckForOpeningBalanceRefs();
@@ -1836,10 +1838,20 @@ namespace ModelMaker
         /// An empty answer is treated as a cancel by the parser.
         /// </summary>
         private void _blockDigester_UserInputNeeded(string UserMessage, string WorksheetWithIssue, RowAndColFromCellRef CellWithIssue, ref string UserResponse, ref bool UserCancel)
+            => askUser(UserMessage, _mainUI.Project, ref UserResponse, ref UserCancel);
+
+        /// <summary>
+        /// Joins the question of the digesters made here (a used row without a label) to the user.
+        /// </summary>
+        static void joinUserInput(BlockIngester digester, IProject project)
         {
+            digester.UserInputNeeded += (string message, string sheet, RowAndColFromCellRef cell, ref string response, ref bool cancel) =>
+                askUser(message, project, ref response, ref cancel);
+        }
 
-
-            var testString = Messaging.ShowInput(UserMessage, "", ContainerNameValidator, _mainUI.Project, "");
+        private static void askUser(string UserMessage, IProject project, ref string UserResponse, ref bool UserCancel)
+        {
+            var testString = Messaging.ShowInput(UserMessage, "", ContainerNameValidator, project, "");
 
             if (string.IsNullOrEmpty(testString))
             {
