@@ -268,7 +268,7 @@ namespace DataImportExport
             {
                 headerRowRange = sourceBITable.HeaderRowRange;
                 range = sourceBITable.Range;
-                int headerCount = headerRowRange.Count;
+                int headerCount = headerRowRange.Rows.Count;
                 rangeRows = range.Rows;
                 int count = rangeRows.Count;
 
@@ -359,11 +359,11 @@ namespace DataImportExport
             {
                 // now get the range of the newly packed table
                 tableRange = tableOfAllScenarios.Range;
-                // first find the first blank row below the header
-                lastCell = tableRange.Cells[1, 1].End(NetOffice.ExcelApi.Enums.XlDirection.xlDown);
-                if (lastCell.Value == null)
+                // first find the last filled row below the header; with no results in our table yet, that is the header
+                lastCell = tableRange.Cells[1, 1];
+                if (lastCell.Offset(1, 0).Value != null)
                 {
-                    lastCell = lastCell.Offset(-1, 0);  // if that cell is blank we must have not results in our table, go back up one row
+                    lastCell = lastCell.End(NetOffice.ExcelApi.Enums.XlDirection.xlDown);
                 }
                 if (lastColumn)
                 {
@@ -508,12 +508,8 @@ namespace DataImportExport
                 htCell.Value = scenarioHeaderName;
                 newSheetTablelObjects = sheet.ListObjects;
                 
-                // The result of Resize is discarded, so the table's range comes from
-                // auto-detecting around B1 rather than from this call.
-                htCell.Resize(1, totalColumns);
-
-                // initiales tables with 1 column and a header
-                ListObject newTable = newSheetTablelObjects.Add(NetOffice.ExcelApi.Enums.XlListObjectSourceType.xlSrcRange, firstCell, null, NetOffice.ExcelApi.Enums.XlYesNoGuess.xlYes);
+                // initiales tables with the header row
+                ListObject newTable = newSheetTablelObjects.Add(NetOffice.ExcelApi.Enums.XlListObjectSourceType.xlSrcRange, htCell.Resize(1, totalColumns), null, NetOffice.ExcelApi.Enums.XlYesNoGuess.xlYes);
                 newTable.Name = tableName;
                 
                 return newTable;
