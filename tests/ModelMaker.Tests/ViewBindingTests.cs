@@ -29,7 +29,7 @@ namespace ModelMaker.Tests
 			Assert.True(commands.Count > 100);
 			Assert.Empty(commands.Except(reachedOtherwise).Where(c => !Regex.IsMatch(views, @"\{Binding (MainWindowViewModel\.)?" + c + @"\b")));
 			foreach (var menu in new[] { "Flags", "Indices", "Discounts" }) { Assert.Contains("{Binding " + menu + ".CompositeChildren}", window); }
-			Assert.Contains("AutoUnitsCommand.Execute", File.ReadAllText(Path.Combine(src, "Views", "MainWindow.xaml.cs")));
+			Assert.Contains("cmdAutoUnits()", File.ReadAllText(Path.Combine(src, "Views", "MainWindow.xaml.cs")));
 
 			// Outside its menus' item templates, each path of the window starts with a member of the view model.
 			string outsideTemplates = Regex.Replace(window, "<DataTemplate>.*?</DataTemplate>", "", RegexOptions.Singleline);

@@ -250,20 +250,11 @@ namespace UINext.Views
 
 
         /// <summary>
-        /// Auto units take the model's time unit, read when clicked (the time settings may have changed
-        /// since the model was opened).
+        /// Auto units take the model's time unit, which MainScreen reads when clicked.
         /// </summary>
         private void AutoUnits_Click(object sender, RoutedEventArgs e)
         {
-            if (DataContext is not UINext.ViewModels.MainWindowViewModel vm)
-            {
-                return;
-            }
-            IUnit timeUnits = Unit.TimeUnits(vm.Project.TimeNode(TimeAxis.Primary));
-            if (vm.AutoUnitsCommand.CanExecute(timeUnits))
-            {
-                vm.AutoUnitsCommand.Execute(timeUnits);
-            }
+            MainScreen.Instance?.cmdAutoUnits();
         }
 
         private void MainBackstage_OnIsVisibleChanged(object sender, DependencyPropertyChangedEventArgs e)
