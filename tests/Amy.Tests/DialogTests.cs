@@ -52,6 +52,8 @@ namespace Amy.Tests
             AIWrapperFactory.SetAPIKey(LLMToUse.GPT4Turbo, "test-key"); // the default setting
             server.AddReplies("[Widget cost] = 5 {USD} constant");
             string answer = null;
+            // Mono's file dialog opens on the desktop when the folder it remembers is gone, and hangs on Open without one
+            Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.Desktop));
 
             // AITranscript on the UI thread: the question typed, Upload pressed, the document picked in the file dialog
             ModelTests.onUiThread(() =>
