@@ -209,14 +209,16 @@ namespace SpreadsheetGear
 			if (Book.SheetList.Count(s => s.Visible == SheetVisibility.Visible && s != this) == 0)
 				throw new InvalidOperationException("A workbook must contain at least one visible sheet.");
 			int active = Book.Book.ActiveSheetIndex, index = Index;
+			var workbook = Book.IsXssf ? (IFormulaParsingWorkbook)XSSFEvaluationWorkbook.Create((XSSFWorkbook)Book.Book) : HSSFEvaluationWorkbook.Create((HSSFWorkbook)Book.Book);
+			String changed;
 			foreach (var sheet in Book.SheetList.Where(s => s != this))
 				foreach (IRow row in sheet.Sheet)
 					foreach (ICell cell in row)
-						if (cell.CellType == CellType.Formula && RefErrors(cell.CellFormula, FormulaType.Cell, sheet.Index) != null)
-							cell.SetCellFormula(RefErrors(cell.CellFormula, FormulaType.Cell, sheet.Index));
+						if (cell.CellType == CellType.Formula && (changed = RefErrors(workbook, cell.CellFormula, FormulaType.Cell, sheet.Index)) != null)
+							cell.SetCellFormula(changed);
 			foreach (SS.IName name in Book.Book.GetAllNames().Where(n => n.SheetIndex != index && !n.IsFunctionName))
-				if (RefErrors(name.RefersToFormula, FormulaType.NamedRange, name.SheetIndex) != null)
-					name.RefersToFormula = RefErrors(name.RefersToFormula, FormulaType.NamedRange, name.SheetIndex);
+				if ((changed = RefErrors(workbook, name.RefersToFormula, FormulaType.NamedRange, name.SheetIndex)) != null)
+					name.RefersToFormula = changed;
 			Book.Book.RemoveSheetAt(index);
 			Book.SheetList.Remove(this);
 			if (active >= Book.SheetList.Count || active == index)
@@ -226,9 +228,8 @@ namespace SpreadsheetGear
 		}
 
 		/// <summary>The formula with its references to this sheet made #REF!, or null if it has none (or cannot be read).</summary>
-		private String RefErrors(String formula, FormulaType type, int sheetIndex)
+		private String RefErrors(IFormulaParsingWorkbook workbook, String formula, FormulaType type, int sheetIndex)
 		{
-			var workbook = Book.IsXssf ? (IFormulaParsingWorkbook)XSSFEvaluationWorkbook.Create((XSSFWorkbook)Book.Book) : HSSFEvaluationWorkbook.Create((HSSFWorkbook)Book.Book);
 			var rendering = (IFormulaRenderingWorkbook)workbook;
 			Ptg[] ptgs;
 			try
