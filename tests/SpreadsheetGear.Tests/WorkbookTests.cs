@@ -87,6 +87,9 @@ public class WorkbookTests
     {
         IRange cell = Factory.GetWorkbook().Worksheets[0].Cells["A1"];
         Assert.ThrowsAny<ArgumentException>(() => cell.Formula = "=SUM(1,");
+        // Refused on every entry, after a valid formula too.
+        cell.Formula = "=1+1";
+        Assert.ThrowsAny<ArgumentException>(() => cell.Formula = "=SUM(A1");
         Assert.ThrowsAny<IOException>(() => Factory.GetWorkbook(Temp("missing.xlsx")));
     }
 
@@ -273,6 +276,8 @@ public class WorkbookTests
         cell.Formula = "= ExcelLink([SOURCE.XLSX]INPUTS!B2)\r\n";
         Assert.Equal("=ExcelLink([SOURCE.XLSX]INPUTS!B2)", cell.Formula);
         Assert.Equal(0.0, cell.Value);
+        // A formula that cannot be parsed is still refused in this workbook.
+        Assert.ThrowsAny<ArgumentException>(() => book.Worksheets[0].Cells["C3"].Formula = "=SUM(A1");
 
         IRange reopened = set.Workbooks.OpenFromMemory(book.SaveToMemory(FileFormat.OpenXMLWorkbook)).Worksheets[0].Cells["B3"];
         Assert.Equal("=ExcelLink([SOURCE.XLSX]INPUTS!B2)", reopened.Formula);

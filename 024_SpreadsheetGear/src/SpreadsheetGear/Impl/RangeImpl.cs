@@ -469,17 +469,15 @@ namespace SpreadsheetGear
 						cell.SetBlank();
 						((XSSFWorkbook)Book.Book).CellFormulaValidation = false;
 					}
+					// Once turned off, NPOI's own check stays off (its setter does not store true): the formula is parsed here as NPOI would.
+					else if (Book.IsXssf && !((XSSFWorkbook)Book.Book).CellFormulaValidation)
+						FormulaParser.Parse(a1, XSSFEvaluationWorkbook.Create((XSSFWorkbook)Book.Book), FormulaType.Cell, Sheet.Index, cell.RowIndex);
 					cell.SetCellFormula(a1);
 					Book.Entered.Add(cell);
 				}
 				catch (Exception e)
 				{
 					throw new ArgumentException("Invalid formula: " + text, e);
-				}
-				finally
-				{
-					if (Book.IsXssf)
-						((XSSFWorkbook)Book.Book).CellFormulaValidation = true;
 				}
 			}
 			Book.Changed();
