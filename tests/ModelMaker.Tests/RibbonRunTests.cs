@@ -99,6 +99,39 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void CancellingThePercentQuestionClosesTheUnitsUndoStep()
+		{
+			var price = SmallModel.Item(project, "Price");
+			var revenue = SmallModel.Item(project, "Revenue");
+			var growth = SmallModel.Variable(project, "Growth", "20", "widget/quarter");
+			// The user answers Cancel to each "convert it to 20%?" question (under Xvfb).
+			var timer = new Timer { Interval = 50 };
+			timer.Tick += (s, e) => Application.OpenForms.OfType<Form>().Where(f => f.Visible).SelectMany(f => f.Controls.OfType<Button>())
+				.FirstOrDefault(b => b.Text == "Cancel")?.PerformClick();
+			UIGlobals.SuppressAlerts = false;
+			try
+			{
+				timer.Start();
+				run("SaveUnitsCommand", new UINext.ViewModels.UnitNode(new List<IEquationNode> { revenue, growth }, "%", false));
+				new ModelMaker.Commands.EditUnitsCommand().SetToChosenUnits("%", growth, new Dictionary<IEquationNode, IUnit>());
+			}
+			finally
+			{
+				timer.Dispose();
+				UIGlobals.SuppressAlerts = true;
+			}
+
+			Assert.Equal("widget/quarter|%", growth.Units + "|" + revenue.Units);
+			Assert.False(UndoManager.Instance.IsComposite);
+			price.EquationLocal = "11";
+			UndoManager.Instance.Undo();
+			Assert.Equal("10", price.EquationLocal);
+			// What the several-items form changed before the Cancel is one step.
+			UndoManager.Instance.Undo();
+			Assert.True(new Unit("$/year").Equivalent(revenue.Units));
+		}
+
+		[Fact]
 		public void ExportedReportImportsAndUndoGoesOnWorking()
 		{
 			var report = project.Reports.First(r => r.Title == "Revenue report");

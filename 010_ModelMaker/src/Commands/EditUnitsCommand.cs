@@ -89,7 +89,10 @@ public class EditUnitsCommand : CommandWPF
                 if(node.IsInput || node.IsPlaceholder)
                 {
                     if(!askAboutConvertingToPercent(node))
+                    {
+                        UndoManager.Instance.PopComposite(false);
                         return;
+                    }
                 }
             }
             node.Units = newUnit;
@@ -111,7 +114,10 @@ public class EditUnitsCommand : CommandWPF
             if(node.IsInput || node.IsPlaceholder)
             {
                 if(!askAboutConvertingToPercent(node))
+                {
+                    UndoManager.Instance.PopComposite(false);
                     return;
+                }
             }
         }
         node.Units = newUnit;
