@@ -279,7 +279,7 @@ namespace Amy
 					txtMessage.Enabled = true;
 					btnUpload1.Enabled = true;
 					btnUpload.Enabled = true;
-					btnMic.Enabled = true;
+					btnMic.Enabled = _speechConfig != null;
 					this.Text = "Amy: Cost so far is $" + _amyWrapper.CostSoFar.ToString("F2");
 					// The input box is cleared here, after the reply, so the message stays visible
 					// while processing.
@@ -589,7 +589,10 @@ namespace Amy
 			catch (Exception)
 			{
 				// Clipboard failures break into an attached debugger; otherwise they are ignored.
-				Debugger.Break();
+				if (Debugger.IsAttached)
+				{
+					Debugger.Break();
+				}
 			}
 		}
 	}
