@@ -144,7 +144,8 @@ namespace Amy
             { 
                 // Only the first submission is treated as the scope. The stage moves to General
                 // straight away, while that task is still running.
-                Task a = new Task(() => { processInitialScope(txtMessage.Text); }); a.Start();
+                string scopeText = txtMessage.Text;
+                Task a = new Task(() => { processInitialScope(scopeText); }); a.Start();
                 _stage = AmyStage.General;
             }
             else
@@ -212,9 +213,10 @@ namespace Amy
             }
             catch (Exception) // last chance saloon is just a catchall
             {
-                // Any failure breaks into the debugger and then returns, still running the finally
-                // block.
-                Debugger.Break();
+                // Any failure is reported in the grid, breaks into an attached debugger and then
+                // returns, still running the finally block.
+                appendTextToGrid("Sorry there was a problem getting a response to that. Please try again.");
+                if (Debugger.IsAttached) { Debugger.Break(); }
                 return;
             }
             finally
@@ -714,8 +716,8 @@ namespace Amy
                 // chance of time it takes Amy to get a response they enter a new question is so small
                 // that we don't have to worry about it
                 string whatToExtractFromDoc = "Please summarize that document for me.";
-                if (txtMessage.InvokeRequired) { txtMessage.Invoke(new MethodInvoker(delegate { whatToExtractFromDoc = txtMessage.Text; })); }
-                else { whatToExtractFromDoc = txtMessage.Text; }
+                if (txtMessage.InvokeRequired) { txtMessage.Invoke(new MethodInvoker(delegate { if (!String.IsNullOrWhiteSpace(txtMessage.Text)) { whatToExtractFromDoc = txtMessage.Text; } })); }
+                else { if (!String.IsNullOrWhiteSpace(txtMessage.Text)) { whatToExtractFromDoc = txtMessage.Text; } }
                 
                 // The count is taken around the appended document and its canned reply. After the
                 // question is answered, that range is passed to RemoveMessagesBetween.
