@@ -307,8 +307,8 @@ namespace Amy
         /// The order of steps matters. Each review reads a fresh text of the project from
         /// TextConverter.amyVersion, so the specific review sees the changes made by the general
         /// one. Unused items are handled before inputs are populated, and structuring comes last,
-        /// just before the save. An exception from any step after formula writing goes to Telemetry
-        /// and skips the save.
+        /// just before the save. An exception from any step, formula writing included, goes to
+        /// Telemetry and skips the save.
         /// </summary>
         private void buildModel(IProject proj)
         {
@@ -322,10 +322,10 @@ namespace Amy
                 "And make sure that the calculation makes sense. For example, if you are suggesting a calculation for [Variable cost], don't include anything that is a fixed cost. OK?", false);
             _amyWrapper.AppendResponse("OK. I'll be careful to be consistent, not to redefine things that already have formulas, and to make calculations make sense in the context of what they are for.");
 
-            AmyFormulaWriter.addFormulasForReportLines(_amyWrapper, proj, x => updateText(this,x), (x,y) => addFormulasModel(x,y));
-
             try
             {
+                AmyFormulaWriter.addFormulasForReportLines(_amyWrapper, proj, x => updateText(this,x), (x,y) => addFormulasModel(x,y));
+
                 //review the model
                 updateText(this, "Reviewing model - general review");
                 // The general review uses two AIs. The building conversation first summarises the

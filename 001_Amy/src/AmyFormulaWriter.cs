@@ -40,6 +40,7 @@ namespace Amy
             }
             catch (Exception)
             {
+                throw;
             }
         }
 
