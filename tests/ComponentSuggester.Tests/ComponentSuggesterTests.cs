@@ -120,6 +120,33 @@ public class ComponentSuggesterTests : IDisposable
     }
 
     [Fact]
+    public void MalformedIndexFileGivesANewEmptyIndex()
+    {
+        var indexFile = new FileInfo(Path.Combine(_library.FullName, "index.json"));
+        File.WriteAllText(indexFile.FullName, "{\"GROSS MARGIN\":[");
+
+        Assert.Empty(ComponentIndex.CreateFromFile(indexFile));
+    }
+
+    [Fact]
+    public void IndexLoadedFromItsFileSkipsTheFlagsFolder()
+    {
+        var indexFile = new FileInfo(Path.Combine(_library.FullName, "index.json"));
+        File.WriteAllText(indexFile.FullName, "{}");
+        File.SetLastWriteTimeUtc(indexFile.FullName, DateTime.UtcNow.AddDays(-1));
+        Directory.CreateDirectory(Path.Combine(_library.FullName, "Flags"));
+        var flag = write(Path.Combine("Flags", "Flag.obc"));
+        var flagged = new Mock<IProject>();
+        flagged.Setup(p => p.EquationNodes()).Returns(new[] { node("Flagged item", "[A]+[B]", 2) });
+        var loader = new Mock<IProject>();
+        loader.Setup(p => p.LoadComponentInternal(flag)).Returns(flagged.Object);
+
+        var index = ComponentIndex.CreateFromFile(indexFile);
+        Assert.True(index.UpdateWithCurrentLibrary(new ComponentLibrary(_library.FullName, ".obc"), loader.Object));
+        Assert.Empty(index.Suggest("Flagged item"));
+    }
+
+    [Fact]
     public void NearestComponentsAreRankedByCosineSimilarity()
     {
         var unrelated = write("Unrelated.obc");

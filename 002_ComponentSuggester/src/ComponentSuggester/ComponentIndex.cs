@@ -18,7 +18,7 @@ namespace ComponentSuggester
     {
         /// <summary>
         /// Used to skip components not modified since the last save; it is set from the file's
-        /// write time on load and is never serialized.
+        /// write time on load and after each save, and is never serialized.
         /// </summary>
         [JsonIgnore] private DateTime LastSaved { get; set; }
 
@@ -42,8 +42,8 @@ namespace ComponentSuggester
             FullPath = index.FullName;
             var directory = index.DirectoryName;
             if (string.IsNullOrEmpty(directory)) throw new CalmetoReportException("Cannot find the directory for the index");
-            // The flags folder is static, so the most recently constructed index sets it for every
-            // index.
+            // The flags folder is static, so the most recently constructed or loaded index sets it
+            // for every index.
             _flagDirectory = Path.Combine(directory, "Flags");
 
             try
@@ -85,9 +85,12 @@ namespace ComponentSuggester
 
         public List<IComponentLibraryItem> Suggest(IList<string> phrases, bool matchAll)
         {
-            if (matchAll) return suggestMatchAll(this, phrases);
+            lock (_syncRoot)
+            {
+                if (matchAll) return suggestMatchAll(this, phrases);
 
-            return suggestMatchAny(this, phrases);
+                return suggestMatchAny(this, phrases);
+            }
         }
 
         /// <summary>
@@ -159,7 +162,10 @@ namespace ComponentSuggester
 
         public List<IComponentLibraryItem> Suggest(string phrase)
         {
-            return privSuggest(this, phrase);
+            lock (_syncRoot)
+            {
+                return privSuggest(this, phrase);
+            }
         }
 
         public void UpdateWithCurrentLibraryAsync(IComponentLibrary component, IProject project)
@@ -170,7 +176,10 @@ namespace ComponentSuggester
 
         public bool UpdateWithCurrentLibrary(IComponentLibrary componentLibrary, IProject project)
         {
-            return updateWithNewLibrary(this, componentLibrary, project);
+            lock (_syncRoot)
+            {
+                return updateWithNewLibrary(this, componentLibrary, project);
+            }
         }
 
         /// <summary>
@@ -234,6 +243,7 @@ namespace ComponentSuggester
                 {
                     File.WriteAllText(saveLocation,
                         JsonConvert.SerializeObject(currentIndex, new JsonSerializerSettings { TypeNameHandling = TypeNameHandling.Objects }));
+                    currentIndex.LastSaved = File.GetLastWriteTimeUtc(saveLocation);
                     return true;
                 }
                 catch (IOException)
@@ -361,7 +371,7 @@ namespace ComponentSuggester
                     loadedIndex = JsonConvert.DeserializeObject<ComponentIndex>(json, new JsonSerializerSettings { TypeNameHandling = TypeNameHandling.Objects });
                 }
             }
-            catch (JsonSerializationException)
+            catch (JsonException)
             {
             }
             catch (IOException)
@@ -376,6 +386,7 @@ namespace ComponentSuggester
 
             newIndex.LastSaved = locationCurrentIndex.LastWriteTimeUtc;
             newIndex.FullPath = locationCurrentIndex.FullName;
+            _flagDirectory = Path.Combine(locationCurrentIndex.DirectoryName, "Flags");
             return newIndex;
         }
 
@@ -402,5 +413,7 @@ namespace ComponentSuggester
         }
 
         private static string _flagDirectory;
+
+        private readonly object _syncRoot = new object();
     }
 }
