@@ -66,7 +66,7 @@ namespace Dashboards
                 throw new InvalidOperationException(ExcelFormulaParser.Type(arguments).ToString());
             }
 
-            LineItemName = evaluateOBXValuesArg(arguments, cell);
+            LineItemName = evaluateOBXValuesArg(arguments.ChildNodes[0], cell);
 
             var toColEquation = proj.FindEqnNodeByName(LineItemName, false);
             if (toColEquation == null)
@@ -92,8 +92,7 @@ namespace Dashboards
         }
         private static string evaluateOBXValuesArg(ParseTreeNode args, Range cell)
         {
-            // The whole Arguments node is printed and evaluated here, whereas the IRange overload
-            // is given only the first argument node.
+            // Only the given argument node is printed and evaluated here, as in the IRange overload.
             string name = ExcelFormulaParser.Print(args);
             var sheet = cell.Worksheet;
             var book = sheet.Parent as Workbook;
