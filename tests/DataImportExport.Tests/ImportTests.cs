@@ -74,6 +74,32 @@ public class ImportTests
 	}
 
 	[Fact]
+	public void DataTableImportKeepsTheColumnsPastTheEndOfTheLastRow()
+	{
+		string path = Path.Combine(Path.GetTempPath(), "dti-" + Guid.NewGuid().ToString("N") + ".xlsx");
+		var book = SpreadsheetGear.Factory.GetWorkbook();
+		var cells = book.Worksheets[0].Cells;
+		cells["A1"].Value = "Item"; cells["B1"].Value = "2024"; cells["C1"].Value = "2025";
+		cells["A2"].Value = "Sales"; cells["B2"].Value = 5; cells["C2"].Value = 6;
+		cells["A3"].Value = "Notes";
+		book.SaveAs(path, SpreadsheetGear.FileFormat.OpenXMLWorkbook);
+
+		DataTable dt = withDialogs(() => DataTableImport.ImportRangeAsDataTable(new Excel.Application()), form =>
+		{
+			if (form is DTColumnsMapping mapping)
+				((Button)mapping.Controls["cmdOK"]).PerformClick();
+			else
+			{
+				allControls(form).OfType<ComboBox>().First(c => c.DropDownStyle == ComboBoxStyle.DropDown).Text = path;
+				allControls(form).OfType<Button>().First(b => b.Text.Replace("&", "") == "Open").PerformClick();
+			}
+		});
+
+		Assert.Equal(new object[] { "Sales", "5", "6" }, dt.Rows[1].ItemArray);
+		Assert.Equal(new object[] { "Notes", "", "" }, dt.Rows[2].ItemArray);
+	}
+
+	[Fact]
 	public void ShowDatesFormIsTrueOnlyForImportAsIs()
 	{
 		var model = new List<string> { "2024", "2025" };

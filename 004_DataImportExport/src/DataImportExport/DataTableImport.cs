@@ -44,10 +44,12 @@ namespace DataImportExport
                 // Searching forward from the last cell of the sheet wraps to the first non-empty
                 // cell, so leading blank rows and columns are skipped.
                 firstCell = ws.Cells.Find("*", ws.Cells[ws.Rows.Count, ws.Columns.Count], XlFindLookIn.xlFormulas, XlLookAt.xlPart, XlSearchOrder.xlByRows, XlSearchDirection.xlNext, false);
-                // Searching backward from A1 wraps to the last non-empty cell by rows, which
-                // bounds the used area without relying on UsedRange.
+                // Searching backward from A1 wraps to the last non-empty row, and by columns to the
+                // last non-empty column, which together bound the used area without relying on UsedRange.
                 lastCell = ws.Cells.Find("*", ws.Cells[1, 1], XlFindLookIn.xlFormulas, XlLookAt.xlPart, XlSearchOrder.xlByRows, XlSearchDirection.xlPrevious, false);
-                rng = ws.Range(firstCell, lastCell);
+                Range lastColCell = ws.Cells.Find("*", ws.Cells[1, 1], XlFindLookIn.xlFormulas, XlLookAt.xlPart, XlSearchOrder.xlByColumns, XlSearchDirection.xlPrevious, false);
+                rng = ws.Range(firstCell, ws.Cells[lastCell.Row, lastColCell.Column]);
+                DummyMarshal.ReleaseCOMObject(lastColCell);
                 // Check for duplicate Column names
                 System.Collections.Generic.List<string> fieldNames = new System.Collections.Generic.List<string>();
                 var result = DialogResult.OK;
@@ -128,7 +130,15 @@ namespace DataImportExport
                 // Screen updating is turned back on even when the import fails, because the
                 // caller's Excel would otherwise stay frozen.
                 if (xlApp != null)
+                {
                     xlApp.ScreenUpdating = true;
+                    if (usingNewExcel)
+                    {
+                        xlApp.Quit();
+                        DummyMarshal.ReleaseCOMObject(xlApp);
+                        xlApp = null;
+                    }
+                }
             }
         }
 
