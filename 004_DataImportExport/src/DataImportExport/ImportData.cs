@@ -16,6 +16,15 @@ namespace DataImportExport
         /// <returns>The chosen Workbook or Range, or null if the user cancelled</returns>
         public static object ImportRangeOrWorkbook(Application xlApp = null)
         {
+            if (xlApp == null)
+            {
+                // An Excel started here is quit again when nothing is imported.
+                xlApp = new Application();
+                object imported = ImportRangeOrWorkbook(xlApp);
+                if (imported == null)
+                    xlApp.Quit();
+                return imported;
+            }
             try
             {
                 var result = DialogResult.OK;
