@@ -85,11 +85,11 @@ public class FunctionsInfo
             populateFunctionList();
         }
         // Keys are stored upper-cased, so lookup is case-insensitive: "sum", "Sum" and "SUM" all
-        // find the SUM entry. ToUpper uses the current culture on both sides, so keys and lookups
-        // agree on one machine. A null fnName throws rather than returning null.
-        if (_functions.ContainsKey(fnName.ToUpper()))
+        // find the SUM entry. ToUpperInvariant is used on both sides, so keys and lookups agree
+        // whatever the current culture. A null fnName throws rather than returning null.
+        if (_functions.ContainsKey(fnName.ToUpperInvariant()))
         {
-            return _functions[fnName.ToUpper()];
+            return _functions[fnName.ToUpperInvariant()];
         }
         // An unknown name yields null, not an exception, so callers must check before reading
         // MinArgs or MaxArgs.
@@ -301,7 +301,7 @@ public class FunctionsInfo
     /// </summary>
     private static void addFunction(string name, int minArgs, string syntaxDetail, FunctionParseType parseType, string helpURL)
     {
-        _functions.Add(name.ToUpper(), new FunctionInfo(name, minArgs, syntaxDetail, parseType, helpURL));
+        _functions.Add(name.ToUpperInvariant(), new FunctionInfo(name, minArgs, syntaxDetail, parseType, helpURL));
     }
     private static void addFunction(string name, int minArgs, string syntaxDetail, FunctionParseType parseType)
     {
@@ -319,7 +319,7 @@ public class FunctionsInfo
     /// </summary>
     private static void addFunction(string name, int minArgs, int maxArgs, string syntaxDetail, FunctionParseType parseType, string helpURL)
     {
-        _functions.Add(name.ToUpper(), new FunctionInfo(name, minArgs, maxArgs, syntaxDetail, parseType, helpURL));
+        _functions.Add(name.ToUpperInvariant(), new FunctionInfo(name, minArgs, maxArgs, syntaxDetail, parseType, helpURL));
     }
 }
 }

@@ -639,7 +639,7 @@ namespace ModelMaker
         {
             if (pNode.Token.Type == Parser.TokenType.FnWithArgs)
             {
-                var ftName = pNode.Nodes[0].Token.Text.ToUpper();
+                var ftName = pNode.Nodes[0].Token.Text.ToUpperInvariant();
                 if (Functions.FunctionsInfo.FunctionDetails(ftName) == null)
                 {
                     report("The function " + ftName + " is not recognised.");

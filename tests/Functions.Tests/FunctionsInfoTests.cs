@@ -16,6 +16,21 @@ public class FunctionsInfoTests
     }
 
     [Fact]
+    public void FunctionDetails_FindsALowerCaseNameWithAnIInTurkish()
+    {
+        var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+        System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("tr-TR");
+        try
+        {
+            Assert.Equal("MIN", FunctionsInfo.FunctionDetails("min").Name);
+        }
+        finally
+        {
+            System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+        }
+    }
+
+    [Fact]
     public void FunctionDetails_UnknownNameGivesNull()
     {
         Assert.Null(FunctionsInfo.FunctionDetails("NOSUCHFUNCTION"));
