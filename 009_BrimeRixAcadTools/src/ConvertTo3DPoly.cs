@@ -58,9 +58,9 @@ namespace BrimeRix.Acad.Tools
             pso.Keywords.Default = "Exit";
 
             PromptSelectionResult psr = ed.GetSelection(pso, selFilter);
-            // Other statuses, including a keyword typed at the selection prompt, carry on to the
-            // option prompt.
-            if (psr.Status == PromptStatus.Cancel || psr.Status == PromptStatus.Error) return;
+            // Any status other than OK, including a keyword typed at the selection prompt, ends
+            // the command.
+            if (psr.Status != PromptStatus.OK) return;
 
             PromptKeywordOptions pko = new PromptKeywordOptions("\nEnter an option ");
             pko.Keywords.Add("Mid-ordinate", "Mid-ordinate".Translate());
@@ -129,9 +129,10 @@ namespace BrimeRix.Acad.Tools
                     pko.Keywords.Add("No", "No".Translate());
                     pko.Keywords.Default = "No";
 
-                     // Cancel or Enter gives a result matching no branch, so the prompt comes back
-                     // while the value stays at or above 10000.
+                     // Any result other than OK ends the command.
                      pr = ed.GetKeywords(pko);
+                    if (pr.Status != PromptStatus.OK)
+                        return;
                     if (pr.StringResult == "Mid-ordinate")
                     {
 
@@ -139,6 +140,8 @@ namespace BrimeRix.Acad.Tools
 
                         pCount0.DefaultValue = _settings.Settings.MidOrdinateDist;
                         PromptDoubleResult pDouble = ed.GetDistance(pCount0);
+                        if (pDouble.Status != PromptStatus.OK)
+                            return;
                         _settings.Settings.MidOrdinateDist = pDouble.Value;
 
                         // The distance is saved here straight away, even if no conversion follows.
