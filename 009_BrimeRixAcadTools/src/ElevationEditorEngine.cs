@@ -827,7 +827,7 @@ namespace BrimeRix.Acad.Tools
                 // change redraw, and the transaction commits only on eOk.
                 if (mitero_featureline_set_elevpt(id, indexes, elevations, indexes.Length) == mitero_featureline_result_enum.eOk)
                 {
-                    Polyline3d poly3d = trans.GetObject(id, OpenMode.ForRead) as Polyline3d;
+                    Polyline3d poly3d = trans.GetObject(id, OpenMode.ForWrite) as Polyline3d;
                     if (poly3d != null)
                         poly3d.RecordGraphicsModified(true);
                     trans.Commit();
