@@ -274,7 +274,7 @@ namespace BrimeRix.Acad.Tools
 			bool flag = false;
 			foreach (Point3d tocka in seznamTock)
 			{
-				if ((Pt3d.GetAsVector() - tocka.GetAsVector()).Length < _toleranca)
+				if (new Vector2d(Pt3d.X - tocka.X, Pt3d.Y - tocka.Y).Length < _toleranca)
 				{
 					flag = true;
 					break;

@@ -64,6 +64,22 @@ namespace BrimeRixAcadTools.Tests
         }
 
         [Fact]
+        public void Interpolate3dPl_RefusesAVertexPickedTwice_AfterItsElevationWasEntered()
+        {
+            using (var d = new Drawing())
+            {
+                var pl = d.Poly3d(new Point3d(0, 0, 0), new Point3d(10, 0, 0), new Point3d(30, 0, 0), new Point3d(40, 0, 0));
+                // the first vertex at 10, the second at 20, the second again (refused), the last at 50, Enter to finish
+                d.Answer(pl, "First", 10.0, new Point3d(10, 0, 0), 20.0, new Point3d(10, 0, 0), new Point3d(40, 0, 0), 50.0, null);
+
+                new Interpolate3dPl().RunBusiness();
+
+                Assert.Contains("Cannot select the same point twice.", d.Messages);
+                Assert.Equal(new[] { 10.0, 20.0, 40.0, 50.0 }, Drawing.Vertices(pl).Select(p => Math.Round(p.Z, 9)));
+            }
+        }
+
+        [Fact]
         public void Interpolate3dPl_Extrapolate_CarriesTheEndGradesToTheEnds()
         {
             using (var d = new Drawing())
