@@ -87,7 +87,16 @@ namespace BrimeRix.Acad.Tools
             }
 
             // remove toolkit UI
-            if (!GeneralSettings.ShowContextualMenus)
+            bool showContextualMenus = true;
+            try
+            {
+                showContextualMenus = GeneralSettings.ShowContextualMenus;
+            }
+            catch (System.Exception err)
+            {
+                MiteroLogFile.WriteToLog("Error reading contextual menu setting. " + err.Message);
+            }
+            if (!showContextualMenus)
             {
                 // Runs only when contextual menus are turned off in the general settings; a ribbon
                 // failure here does not stop the later steps.
