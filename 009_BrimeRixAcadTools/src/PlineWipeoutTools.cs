@@ -77,7 +77,10 @@ namespace BrimeRix.Acad.Tools
                         {
                             // Committing here keeps nothing new, because no entity has been added
                             // to model space yet.
-                            tr.Commit();
+                            if (!tr.IsDisposed)
+                            {
+                                tr.Commit();
+                            }
                             return false;
                         }
 
@@ -160,6 +163,7 @@ namespace BrimeRix.Acad.Tools
                     // After the frame command runs, the method still returns true with the last
                     // offset, so the command carries on.
                     acDocEd.Command("WIPEOUTFRAME");
+                    offset = _mySettings.Settings.Offset;
                 }
                 else if (pdr.StringResult == "Mid-ordinate")
                 {

@@ -268,6 +268,29 @@ namespace BrimeRixAcadTools.Tests
         }
 
         [Fact]
+        public void PolylineWipeout_Frame_GoesOnWithTheStoredOffset()
+        {
+            using (var d = new Drawing())
+            {
+                var config = Path.Combine(Mitero.GeneralTools.dataPath(), "BrimeRixPolylineWipeoutSettings.exe.config");
+                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Resources", "BrimeRixPolylineWipeoutSettings.exe.config"), config, true);
+                var stored = new MySettingsWipeout("BrimeRixPolylineWipeoutSettings");
+                stored.Settings.Offset = 2.0;
+                stored.SaveSettings();
+                var pl = new Polyline();
+                pl.AddVertexAt(0, new Point2d(0, 0), 0, 0, 0);
+                pl.AddVertexAt(1, new Point2d(10, 0), 0, 0, 0);
+                var id = d.Add(pl);
+                d.Answer("Frame", new[] { id }, "Entire");
+
+                Assert.True(new PlineWipeoutTools().run());
+
+                var corners = d.ModelSpace<Wipeout>().Single().GetClipBoundary().Cast<Point2d>().Select(p => (Math.Round(p.X, 9), Math.Round(p.Y, 9)));
+                Assert.Equal(new[] { (0.0, -2.0), (0.0, 2.0), (10.0, -2.0), (10.0, 2.0) }, corners.Distinct().OrderBy(p => p));
+            }
+        }
+
+        [Fact]
         public void SelectOnLayer_SelectsEverythingOnThePickedObjectsLayer()
         {
             using (var d = new Drawing())
