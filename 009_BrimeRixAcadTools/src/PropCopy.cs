@@ -95,7 +95,9 @@ namespace BrimeRix.Acad.Tools
 
             var _ed = Application.DocumentManager.MdiActiveDocument.Editor;
             PromptPointOptions prPtOpts = new("") { Message = ("\nEnter the point to print sum of selected values:".Translate() + " ") };
-            Point3d ptSum = _ed.GetPoint(prPtOpts).Value;
+            PromptPointResult prPtRes = _ed.GetPoint(prPtOpts);
+            if (prPtRes.Status != PromptStatus.OK) return;
+            Point3d ptSum = prPtRes.Value;
 
             // This transaction is committed inside PrintSumToPointInternal, not here.
             using (Transaction tr = CurDb.TransactionManager.StartTransaction())

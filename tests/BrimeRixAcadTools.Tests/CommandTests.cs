@@ -49,6 +49,20 @@ namespace BrimeRixAcadTools.Tests
         }
 
         [Fact]
+        public void TextSum_CancelAtThePointPrompt_PrintsNoSum()
+        {
+            using (var d = new Drawing())
+            {
+                var text = d.Add(new DBText { TextString = "12" });
+                d.Answer(new[] { text }, Autodesk.AutoCAD.EditorInput.PromptStatus.Cancel);
+
+                new SumTool().SumFromSelText();
+
+                Assert.Single(d.ModelSpace<DBText>());
+            }
+        }
+
+        [Fact]
         public void Interpolate3dPl_GradesTheVerticesBetweenThePickedEnds()
         {
             using (var d = new Drawing())
