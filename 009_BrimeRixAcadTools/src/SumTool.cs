@@ -93,9 +93,9 @@ namespace BrimeRix.Acad.Tools
                     foreach (ObjectId attId in blk.AttributeCollection)
                     {
                         var att = tr.GetObject(attId, OpenMode.ForRead) as AttributeReference;
-                        // The loop stops at the first invisible attribute, so attributes after it
-                        // are not summed.
-                        if (att.Invisible) break;
+                        // Invisible attributes are skipped; the attributes after them are still
+                        // summed.
+                        if (att.Invisible) continue;
                         acDocEd.WriteMessage("\n" + att.Tag.ToString());
                         acDocEd.WriteMessage("\n" + att.TextString.ToString());
                         totalsum += toolset.SumOfText(att.TextString);

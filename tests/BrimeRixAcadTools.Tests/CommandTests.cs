@@ -63,6 +63,26 @@ namespace BrimeRixAcadTools.Tests
         }
 
         [Fact]
+        public void TextSum_SkipsAnInvisibleAttribute_AndSumsTheVisibleOnesAfterIt()
+        {
+            using (var d = new Drawing())
+            {
+                var block = d.Block("PT", Point3d.Origin, ("ID", "100"), ("L", "3"), ("W", "4.5"));
+                using (var tr = d.Db.TransactionManager.StartTransaction())
+                {
+                    var id = ((BlockReference)tr.GetObject(block, OpenMode.ForRead)).AttributeCollection.Cast<ObjectId>().First();
+                    ((AttributeReference)tr.GetObject(id, OpenMode.ForWrite)).Invisible = true;
+                    tr.Commit();
+                }
+                d.Answer(new[] { block }, new Point3d(5, 5, 0));
+
+                new SumTool().SumFromSelText();
+
+                Assert.Equal(7.5, double.Parse(d.ModelSpace<DBText>().Single().TextString));
+            }
+        }
+
+        [Fact]
         public void Interpolate3dPl_GradesTheVerticesBetweenThePickedEnds()
         {
             using (var d = new Drawing())
