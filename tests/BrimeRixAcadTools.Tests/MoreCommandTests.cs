@@ -90,6 +90,32 @@ namespace BrimeRixAcadTools.Tests
         }
 
         [Fact]
+        public void LayoutFromPolyline_UpdateVP_TurnsTheViewportOfAFrameMadeWithoutNorthArrow()
+        {
+            using (var d = new Drawing())
+            {
+                var vp = new Viewport { Width = 200, Height = 100, CustomScale = 0.5 };
+                d.Add(vp, BlockTableRecord.PaperSpace);
+                var frameId = d.Block("FRAME", new Point3d(100, 50, 0));
+                using (var tr = d.Db.TransactionManager.StartTransaction())
+                {
+                    var frame = (BlockReference)tr.GetObject(frameId, OpenMode.ForWrite);
+                    frame.DynamicBlockReferencePropertyCollection.Add(new DynamicBlockReferenceProperty("Angle", System.Math.PI / 2 + 0.5));
+                    Eed.EedSet(tr, frameId, "Mitero_Frame_Layout", vp.Handle.ToString());
+                    Eed.EedSet(tr, frameId, "Mitero_Frame_H", 100.0);
+                    Eed.EedSet(tr, frameId, "Mitero_Frame_W", 200.0);
+                    Eed.EedSet(tr, frameId, "Mitero_Frame_Scale", 0.5);
+                    // as Start stores it when the north arrow is turned off
+                    Eed.EedSet(tr, frameId, "Mitero_North_Arrow", ObjectId.Null.Handle.ToString());
+                    LayoutFromPolyline.UpdateVP(tr, frame);
+                    tr.Commit();
+                }
+
+                Assert.Equal(-0.5, vp.TwistAngle, 9);
+            }
+        }
+
+        [Fact]
         public void WriteXYZ_ReadsNameAndElevationAttributesOfTheSelectedBlocks()
         {
             using (var d = new Drawing())

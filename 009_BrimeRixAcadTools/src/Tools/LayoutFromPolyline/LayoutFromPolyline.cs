@@ -453,11 +453,11 @@ namespace BrimeRix.Acad.Tools.Tools.LayoutFromPolyline
                     var handle = new Handle(num);
                     ObjectId vpId = _db.GetObjectId(false, handle, 0);
 
-                    // A missing or bad north-arrow handle throws here. The catch then also skips
-                    // the viewport update.
+                    // A frame made without a north arrow stores the null handle; it leaves
+                    // northId null, so only the north-arrow update is skipped.
                     long northNum = Convert.ToInt64(northHandle, 16);
                     var northHandleObj = new Handle(northNum);
-                    ObjectId northId = _db.GetObjectId(false, northHandleObj, 0);
+                    _db.TryGetObjectId(northHandleObj, out ObjectId northId);
 
                     if (!vpId.IsNull)
                     {
