@@ -112,8 +112,8 @@ namespace BrimeRix.Acad.Tools.Tools.RenameSheetSet
         }
 
         /// <summary>
-        /// With lockFlag true, returns true whether the database was just locked or was in any
-        /// other non-unlocked state. With false, it releases only a local lock and then returns
+        /// With lockFlag true, returns true when the database was just locked or is already locked
+        /// locally, and false otherwise. With false, it releases only a local lock and then returns
         /// false; any other status returns true.
         /// </summary>
         private bool LockDatabase(ref ACSMCOMPONENTS26Lib.AcSmDatabase database, bool lockFlag)
@@ -128,7 +128,7 @@ namespace BrimeRix.Acad.Tools.Tools.RenameSheetSet
                 }
                 else
                 {
-                    retVal = true;
+                    retVal = database.GetLockStatus() == ACSMCOMPONENTS26Lib.AcSmLockStatus.AcSmLockStatus_Locked_Local;
                 }
             }
             else
