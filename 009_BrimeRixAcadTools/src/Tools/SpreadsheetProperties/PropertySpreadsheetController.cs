@@ -312,7 +312,7 @@ namespace BrimeRix.Acad.Tools.Tools.SpreadsheetProperties
 
                                             Point3d newPosition = (Point3d)prop.Value.obValue;
                                             // For example, a block moved from (0,0,0) to (10,5,0)
-                                            // shifts each attribute's alignment point by (10,5,0).
+                                            // shifts each attribute's position and alignment point by (10,5,0).
                                             if (!oldPosition.IsEqualTo(newPosition))
                                             {
                                                 Vector3d positionDelta = oldPosition.GetVectorTo(newPosition);
@@ -322,6 +322,7 @@ namespace BrimeRix.Acad.Tools.Tools.SpreadsheetProperties
                                                     try
                                                     {
                                                         AttributeReference att = (AttributeReference)tr.GetObject(attId, OpenMode.ForWrite);
+                                                        att.Position = att.Position.Add(positionDelta);
                                                         Point3d oldAlignment = att.AlignmentPoint;
                                                         Point3d newAlignment = oldAlignment.Add(positionDelta);
                                                         att.AlignmentPoint = newAlignment;
