@@ -135,6 +135,48 @@ namespace BrimeRixAcadTools.Tests
                 }
             }
         }
+
+        [Fact]
+        public void WriteXYZ_EditingACoordinateCellWithACommaDecimalCulture_KeepsItsValue()
+        {
+            var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+            using (var d = new Drawing())
+            {
+                var block = d.Block("PT", new Point3d(10, 20, 0), ("OZNAKA", "P1"), ("VISINA", "12.5"));
+                d.Answer(new[] { block });
+                var eoc = new ExtractBlockValues();
+                eoc.TryReadJson();
+                eoc.Tool();
+                try
+                {
+                    System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+                    using (var form = new ExportTemplateForm(eoc))
+                    {
+                        var grid = Dialogs.Control<System.Windows.Forms.DataGridView>(form, "TableAttData");
+                        object elevation = null;
+                        Dialogs.WhenShown<ExportTemplateForm>(f =>
+                        {
+                            // the elevation cell, "12.500", opened for editing and left as it is
+                            grid.CurrentCell = grid.Rows[0].Cells[3];
+                            grid.BeginEdit(true);
+                            grid.EndEdit();
+                            elevation = grid.Rows[0].Cells[3].Value;
+                            // the easting typed in the culture's own way
+                            grid.CurrentCell = grid.Rows[0].Cells[1];
+                            grid.BeginEdit(true);
+                            grid.EditingControl.Text = "10,5";
+                            grid.EndEdit();
+                        });
+                        form.ShowDialog();
+                        Assert.Equal(("12.500", "10.500"), (elevation, grid.Rows[0].Cells[1].Value));
+                    }
+                }
+                finally
+                {
+                    System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+                }
+            }
+        }
     }
 }
 

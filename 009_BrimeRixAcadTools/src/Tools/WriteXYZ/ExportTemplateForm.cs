@@ -639,7 +639,11 @@ namespace BrimeRix.Acad.Tools.Tools.WriteXYZ
                 {
                     string format = "F" + controller.propNames.Precision.ToString();
 
-                    double cell = Convert.ToDouble(TableAttData.Rows[e.RowIndex].Cells[e.ColumnIndex].Value.ToString());
+                    string text = TableAttData.Rows[e.RowIndex].Cells[e.ColumnIndex].Value.ToString();
+                    // The table's own numbers have a decimal point and are read invariantly; other
+                    // text, e.g. "12,5" typed with a comma-decimal culture, with the current culture.
+                    if (!double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, out double cell))
+                        cell = Convert.ToDouble(text);
                     TableAttData.Rows[e.RowIndex].Cells[e.ColumnIndex].Value = cell.ToString(format, CultureInfo.InvariantCulture);
                     WarningEmpty.Hide();
                 }
