@@ -15,19 +15,17 @@ namespace BrimeRix.Acad.Tools
             Matrix = matrix;
             var docUcs = matrix.CoordinateSystem3d;
             CoordinateSystem = docUcs;
-            var plane = new Plane(Point3d.Origin, docUcs.Zaxis);
             var pln = new Plane(Point3d.Origin, Vector3d.ZAxis);
 
             ////Easier if all are converted in plane in UCS we are considering.
-            Xaxis = Vector3d.XAxis.TransformBy(Matrix3d.PlaneToWorld(plane));
-            Yaxis = Vector3d.YAxis.TransformBy(Matrix3d.PlaneToWorld(plane));
-            Zaxis = Vector3d.ZAxis.TransformBy(Matrix3d.PlaneToWorld(plane));
+            Xaxis = Vector3d.XAxis.TransformBy(matrix);
+            Yaxis = Vector3d.YAxis.TransformBy(matrix);
+            Zaxis = Vector3d.ZAxis.TransformBy(matrix);
             // Angle of the UCS X axis within the WCS XY plane.
             Angle = docUcs.Xaxis.AngleOnPlane(pln);
 
             ////release the unmanaged objects
             pln.Dispose();
-            plane.Dispose();
         }
 
         #region Public Properties
