@@ -323,13 +323,13 @@ namespace ModelMaker
             }
             FenbeRo.IEquationNode tActualEquiv = addActualsEquivalent(nodeToAddFor, false);
             tActualEquiv.Units = nodeToAddFor.Units?.Clone();
+            setEquationToActualsOrForecasts(nodeToAddFor, tActualEquiv, ActualsFlagNode);
             // Hides the links from the actuals node so the diagram is not cluttered by the added
             // switch equation.
             foreach (FenbeRo.IMMLink l in tActualEquiv.GetAllOutgoingLinks())
             {
                 l.Visible = false;
             }
-            setEquationToActualsOrForecasts(nodeToAddFor, tActualEquiv, ActualsFlagNode);
 
             return tActualEquiv;
         }
