@@ -230,8 +230,10 @@ namespace ModelMaker
                 {
                     //just eat the exception-we don't want this message creating more errors
                 }
-                // Returning here skips setting the wait handle. Later Invoke or BeginInvoke calls
-                // would then block in WaitOne for as long as the thread is alive.
+                // The dispatcher is shut down and the wait handle set before returning, so callers
+                // waiting in Invoke or BeginInvoke are released rather than blocked.
+                disp.InvokeShutdown();
+                _initializationWaitHandle.Set();
                 return;
             }
 
