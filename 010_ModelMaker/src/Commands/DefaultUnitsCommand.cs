@@ -38,12 +38,12 @@ public class DefaultUnitsCommand : CommandWPF
             if(unitsToReplace.Any())
             {
                 FeatureAndEventReporter.FeatureUsed("Apply default units");
-                UndoManager.Instance.PushComposite("DefaultUnits");
-
-                // The default unit is taken from the first node's parent and applied to every
-                // node, including nodes under other parents.
-                var defaultUnit = unitsToReplace.First().Parent.DefaultUnit;
+                // The default unit is taken from the parent of the first node that has one and
+                // applied to every node, including nodes under other parents.
+                var defaultUnit = unitsToReplace.First(x => x.Parent != null).Parent.DefaultUnit;
                 var defaultUnitExtRep = defaultUnit.ExternalRepresentation;
+
+                UndoManager.Instance.PushComposite("DefaultUnits");
 
                 foreach(var node in unitsToReplace)
                 {
