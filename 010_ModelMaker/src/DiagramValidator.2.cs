@@ -370,8 +370,8 @@ namespace ModelMaker
                 }
                 else
                 {
-                    // Yes adds the items, No reports them and stops, and Cancel stops without
-                    // adding a problem. Any other answer falls through, and validation continues
+                    // Yes adds the items, No reports them and stops, and Cancel stops with an
+                    // Error. Any other answer falls through, and validation continues
                     // without adding the items.
                     var ans = Messaging.ShowAlertAllowAlwaysNever(UserMessageType.StandardTimeItemsMissing, timeItemsProblem, Diagram);
                     switch (ans)
@@ -386,6 +386,7 @@ namespace ModelMaker
                             WaitForm.CloseWaitForm();
                             return result;
                         case MsgBoxResult.Cancel:
+                            result.Add(new Problem(Severity.RegularError, "General", "You pressed cancel", null));
                             WaitForm.CloseWaitForm();
                             return result;
                     }
@@ -828,13 +829,13 @@ namespace ModelMaker
             WaitForm.SetProgressValueAndMessage(progress, "Checking for multiple timelines...");
 
             // The periodicity comparison runs only when the model has two timelines and alerts are
-            // not suppressed. Every other case takes the branch below, which clears the
+            // not suppressed. A model with one timeline takes the branch below, which clears the
             // non-primary input flag on all equation nodes.
-            if (Diagram.HasMultipleTimelines && !UIGlobals.SuppressAlerts)
+            if (Diagram.HasMultipleTimelines)
             {
                 // Two timelines with the same time step trigger only a warning, and validation
                 // continues.
-                if (Diagram.TimeNode(TimeAxis.Primary).TimeStep == Diagram.TimeNode(TimeAxis.Secondary).TimeStep)
+                if (!UIGlobals.SuppressAlerts && Diagram.TimeNode(TimeAxis.Primary).TimeStep == Diagram.TimeNode(TimeAxis.Secondary).TimeStep)
                 {
                     result.Add(new Problem(Severity.Warning, "Time", "The model has two timelines, but they both have the same periodicity. Either remove one timeline, or change one timeline to a different periodicity."));
                 }

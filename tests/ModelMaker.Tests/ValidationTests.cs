@@ -35,6 +35,19 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void ValidatorKeepsTheSecondTimelinesInputsWithAlertsSuppressed()
+		{
+			var project = SmallModel.Build();
+			project.Nodes.Add(new TimeNode { Axis = TimeAxis.Secondary, TimeStep = timeStep.Month, StartDate = new System.DateTime(2024, 1, 1), NumberOfPeriods = 12 });
+			var monthly = SmallModel.Variable(project, "Monthly cost", "3", "$/month");
+			monthly.NonPrimaryInput = true;
+
+			new DiagramValidator().ValidateDiagram(project, null, ModelMakerOptions.Instance, false, false, false, true, false, false, false);
+
+			Assert.True(monthly.NonPrimaryInput);
+		}
+
+		[Fact]
 		public void ValidatorListsAnUnusedItemWithoutAsking()
 		{
 			var project = SmallModel.Build();
