@@ -422,7 +422,7 @@ namespace ModelMaker
             // confirms a real call, so a name that only appears inside another identifier or text
             // is not reported.
             foreach (var node in diag.EquationNodes().Where(x =>
-                         x.EquationOBXInternal.Contains(fn))
+                         !string.IsNullOrEmpty(x.EquationOBXInternal) && x.EquationOBXInternal.Contains(fn))
                      )
             {
                 var parser = ParserCached.ParserTreeFor(node.EquationOBXInternal, CultureInfo.InvariantCulture);
