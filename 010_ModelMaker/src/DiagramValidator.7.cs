@@ -24,7 +24,7 @@ namespace ModelMaker
             public EquationCaseCorrector(Parser.ParseTree pTree, IProject pDiag)
             {
                 _myTree = pTree;
-                _diagEqnNodes = pDiag.EquationNodes().ToList();
+                _diagEqnNodes = pDiag?.EquationNodes().ToList() ?? new List<IEquationNode>();
             }
 
             public string CorrectedCapitalisation(bool addSpaces)
@@ -321,8 +321,8 @@ namespace ModelMaker
 
         /// <summary>
         /// Nodes with no parent diagram are skipped. The parent group is read before removal, and
-        /// the child is taken out of it explicitly if RemoveNode left it there. parentGroup is used
-        /// without a null check, so the node is expected to belong to a group.
+        /// the child is taken out of it explicitly if RemoveNode left it there. A node with no
+        /// parent group, such as a top-level group, has nothing to be taken out of.
         /// </summary>
         private static void removeUnusedNode(INode asNode)
         {
@@ -332,7 +332,7 @@ namespace ModelMaker
             {
                 var parentGroup = asNode.Group;
                 curDiag.RemoveNode(asNode, true, true);
-                if (parentGroup.Children.Contains(asNode))
+                if (parentGroup != null && parentGroup.Children.Contains(asNode))
                 {
                     parentGroup.Children.Remove(asNode);
                 }
