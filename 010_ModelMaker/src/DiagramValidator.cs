@@ -110,7 +110,7 @@ namespace ModelMaker
                 problems.Add(new Problem(Severity.CriticalError, goodNode, "There is more than one item called " + goodNode.Name + ". Two formulas can't have the same name.", "references"));
                 return res;
             }
-            res.AddRange(getPlaceHolderDuplicatesThatUserHappyToDelete(eqnNodes, goodNode.Name));
+            res.AddRange(getPlaceHolderDuplicatesThatUserHappyToDelete(eqnNodes, goodNode.Name).Where(x => x != goodNode));
             var items = item.ToList();
             // Copies are merged only when every copy has an identical formula. Otherwise none are
             // deleted and the clash is reported as fatal. Placeholder duplicates the user agreed
@@ -120,7 +120,7 @@ namespace ModelMaker
                 for (var idx = 1; idx < item.Count(); idx++)
                 {
                     var nd = items[idx];
-                    res.Add(nd);
+                    if (!res.Contains(nd)) res.Add(nd);
                     if (nd.IsReportLineItem)
                     {
                         // ToArray takes a copy because the report lines are cleared right after

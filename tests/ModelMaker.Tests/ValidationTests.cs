@@ -48,6 +48,21 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void ValidatorKeepsOneOfTwoIdenticalPlaceholders()
+		{
+			// A stored model holding two placeholders of one name (a name can't be given twice in the program).
+			var project = SmallModel.Build();
+			SmallModel.Variable(project, "Fee", "5", "$");
+			SmallModel.Variable(project, "Fee2", "5", "$");
+			var loaded = OBZLoadSave.FromJsonString(OBZLoadSave.ToJson(project).Replace("\"Fee2\"", "\"Fee\""), true);
+			Assert.Equal(2, loaded.EquationNodes().Count(n => n.Name == "Fee"));
+
+			new DiagramValidator().ValidateDiagram(loaded, null, ModelMakerOptions.Instance, false, false, false, true, false, false, false);
+
+			Assert.Single(loaded.EquationNodes(), n => n.Name == "Fee");
+		}
+
+		[Fact]
 		public void ValidatorListsAnUnusedItemWithoutAsking()
 		{
 			var project = SmallModel.Build();
