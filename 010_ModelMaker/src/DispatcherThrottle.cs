@@ -99,7 +99,13 @@ namespace ModelMaker
         /// <param name="args">  Event information.</param>
         private void OnCurrentOperationCompleted(object sender, EventArgs args)
         {
-            ReleaseCurrentOperation();
+            lock (pumpLocker)
+            {
+                if (sender == CurrentOperation)
+                {
+                    ReleaseCurrentOperation();
+                }
+            }
             // The running operation is cleared first, so Pump's busy test passes and the next
             // queued item can start.
             Pump();
@@ -113,7 +119,13 @@ namespace ModelMaker
         /// <param name="args">  Event information.</param>
         private void OnCurrentOperationAborted(object sender, EventArgs args)
         {
-            ReleaseCurrentOperation();
+            lock (pumpLocker)
+            {
+                if (sender == CurrentOperation)
+                {
+                    ReleaseCurrentOperation();
+                }
+            }
             // An aborted operation releases the queue in the same way as a completed one,
             // otherwise the queue would stall for good.
             Pump();
@@ -149,15 +161,20 @@ namespace ModelMaker
                 }
 
                 WorkItem item;
-                if (PendingWorkItems.TryDequeue(out item))
+                while (CurrentOperation == null && PendingWorkItems.TryDequeue(out item))
                 {
                     CurrentOperation = Dispatcher.BeginInvoke(item.Delegate, item.Args);
-                    // A null result leaves CurrentOperation null, so the next Pump call goes on to
-                    // the following item.
+                    // A null result leaves CurrentOperation null, so the loop goes on to the
+                    // following item.
                     if (CurrentOperation != null)
                     {
                         CurrentOperation.Completed += OnCurrentOperationCompleted;
                         CurrentOperation.Aborted += OnCurrentOperationAborted;
+                        if (CurrentOperation.Status == DispatcherOperationStatus.Completed ||
+                            CurrentOperation.Status == DispatcherOperationStatus.Aborted)
+                        {
+                            ReleaseCurrentOperation();
+                        }
                     }
                 }
             }
