@@ -187,8 +187,8 @@ namespace ModelMaker
                     Messaging.ShowAlert("There was a problem connecting to Excel to mark changes in this workbook. Openbox may not mark all changes. We suggest closing and reopening the workbook.");
                     return;
                 }
-                // The index starts at 0 and is passed to wSheets[i] as it stands.
-                for (int i = 0; i < iSheets; ++i)
+                // The index starts at 1, as the sheet collection is indexed from one.
+                for (int i = 1; i <= iSheets; ++i)
                 {
                     // Sheets that cannot be read or are not worksheets, such as chart sheets, are
                     // skipped without wiring.
