@@ -338,6 +338,7 @@ namespace ModelMaker
             }
             string tempFileName = "";
             bool logAllMessages = WaitForm.LogAllMessages;
+            XlCalculation? oldCalculation = ExcelTrier.tryGetCalculation(excelApp, false);
             string newModelFullName =
                 ExcelTrier.tryExcelFunction(
                     delegate { return newXLModel.FullName; }, false, true) as string;
@@ -426,6 +427,9 @@ namespace ModelMaker
                 if (excelApp != null) {
                     ExcelTrier.TrySetUpdating(excelApp, true);
                     ExcelTrier.TrySetInteractive(excelApp, true);
+                    if (oldCalculation != null) {
+                        ExcelTrier.trySetCalculation(excelApp, oldCalculation.Value);
+                    }
                 }
                 ExcelEditor.tryToDeleteTempFile(tempFileName);
                 if (newXLModel != null) {
@@ -440,7 +444,7 @@ namespace ModelMaker
         {
             // The original is deleted first so that SaveAs can take over its path. If either step
             // fails, the copy stays under its temp name, which is reported.
-            if (!ExcelEditor.tryDelete(sourceWorkbookName) || !ExcelTrier.TrySaveAs(sourceWbCopy, sourceWbFullName)) {
+            if (!ExcelEditor.tryDelete(GetFileLocalPath(sourceWbFullName)) || !ExcelTrier.TrySaveAs(sourceWbCopy, sourceWbFullName)) {
                 Telemetry.SubmitIssue("There was a problem saving the modified workbook under its original name. This may be because OneDrive or Dropbox was trying to synchronize it. The file has been saved with a new temporary name: " + sourceWbCopy.FullName);
             }
         }

@@ -185,5 +185,22 @@ namespace ModelMaker.Tests
 			xl.Quit();
 			Directory.Delete(folder, true);
 		}
+
+		[Fact]
+		public void UpdatingTheWorkbookPutsBackExcelsCalculationMode()
+		{
+			string folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+			Directory.CreateDirectory(folder);
+			var xl = new NetOffice.ExcelApi.Application();
+			modelBook(xl, Path.Combine(folder, "Model.xlsx"), "old");
+			var rebuilt = modelBook(xl, Path.Combine(folder, "Rebuilt.xlsx"), "new");
+			xl.Calculation = NetOffice.ExcelApi.Enums.XlCalculation.xlCalculationAutomatic;
+
+			Assert.NotNull(ExcelEditor.UpdateWorkbook(xl, rebuilt, "Model.xlsx", ModelMakerOptions.Instance, "{}"));
+
+			Assert.Equal(NetOffice.ExcelApi.Enums.XlCalculation.xlCalculationAutomatic, xl.Calculation);
+			xl.Quit();
+			Directory.Delete(folder, true);
+		}
 	}
 }
