@@ -204,7 +204,7 @@ namespace ModelMaker
         }
 
         /// <summary>
-        /// Used by Json.NET. EveryX is accepted but not stored, and the project is passed only to
+        /// Used by Json.NET. EveryX is stored as the period count, and the project is passed only to
         /// the base class.
         /// </summary>
         [JsonConstructor]
@@ -213,6 +213,7 @@ namespace ModelMaker
         {
             _myType = Type; _date1 = FirstDate; _date2 = SecondDate;
             _inputNode1 = FirstInputDate; _inputNode2 = SecondInputDate;
+            _noOfPeriods = EveryX;
         }
         public FlagType Type
         {
