@@ -558,9 +558,9 @@ namespace ModelMaker
 
             // Dates are written as whole serial day numbers, as produced by excelDateNumber.
             if (baseDateInput != null) { baseDateInput.EquationOBXInternal = excelDateNumber(type.BaseDate); }
-            // The "0%" format multiplies by 100 and rounds to a whole percent. For example, 0.07
-            // gives "7%", and 0.075 gives "8%".
-            if (discountRateInput != null) { discountRateInput.EquationOBXInternal = (type.DiscountRate.ToString("0%")); }
+            // The percent format multiplies by 100 and keeps any fractional percent. For example, 0.07
+            // gives "7%", and 0.075 gives "7.5%".
+            if (discountRateInput != null) { discountRateInput.EquationOBXInternal = (type.DiscountRate.ToString("0.##########%", System.Globalization.CultureInfo.InvariantCulture)); }
             if (basisInput != null)
             {
                 // Basis codes: Start and End give 0, Mid gives -1, EndExtra gives 1. Any other
@@ -773,7 +773,7 @@ namespace ModelMaker
             // either of these could be null as the flags vary with what kind of escalation is requested
             if (baseDateInput != null) { baseDateInput.EquationOBXInternal = excelDateNumber(type.BaseDate); }
             if (escalationStartDateInput != null) { escalationStartDateInput.EquationOBXInternal = excelDateNumber(type.FirstEscalationDate); }
-            if (escalationRateInput != null) { escalationRateInput.EquationOBXInternal = (type.EscalationRate.ToString("0%")); }
+            if (escalationRateInput != null) { escalationRateInput.EquationOBXInternal = (type.EscalationRate.ToString("0.##########%", System.Globalization.CultureInfo.InvariantCulture)); }
             if (escalationFreqInput != null)
             {
                 if (type.EscalationFrequency == null)

@@ -52,5 +52,25 @@ namespace ModelMaker.Tests
 			Assert.Equal(4, discountGroup.Children.Count);
 			Assert.Single(project.EquationNodes(), n => n.Name == "Model period end");
 		}
+
+		[Fact]
+		public void AFractionalRateKeepsItsFractionInAnyCulture()
+		{
+			var project = SmallModel.Build();
+			var factory = new FactorFactory(ModelMakerOptions.LibraryLocation);
+			var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+			System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+			try
+			{
+				factory.LoadEscalationOfType(new EscalationDescription("Costs", project) { BaseDate = new DateTime(2024, 1, 1), FirstEscalationDate = new DateTime(2025, 1, 1), EscalationRate = 0.025 }, project);
+				factory.LoadDiscountOfType(new DiscountDescription("Project", new DateTime(2024, 1, 1), 0.075, PeriodBasis.BasisMid, project), project);
+			}
+			finally
+			{
+				System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+			}
+			Assert.Equal("2.5%", SmallModel.Item(project, "Annual Costs Escalation Rate").EquationOBXInternal);
+			Assert.Equal("7.5%", SmallModel.Item(project, "Project Discount rate per year").EquationOBXInternal);
+		}
 	}
 }
