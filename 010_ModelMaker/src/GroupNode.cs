@@ -110,7 +110,7 @@ namespace ModelMaker
         /// Characters refused in sheet names; the whole name is also refused if it is empty or
         /// equals HISTORY or STYLES in any case.
         /// </summary>
-        private static string[] invalidChars = new[] { "/", "\\", "*", "?", ";", "[", "]" };
+        private static string[] invalidChars = new[] { "/", "\\", "*", "?", ":", "[", "]" };
 
         public static bool IsValidName(string testName)
         {
