@@ -667,7 +667,6 @@ namespace ModelMaker
 			{
 				throw new ArgumentNullException(nameof(importedDiagram));
 			}
-			_nodesMerged = new List<INodesMergedPair>();
 			List<INode> topLevelGroups = new List<INode>();
 			importedDiagram.Selection.DeselectAllItems(false);
 			// Reports and the time node are left out of the copy; all other nodes are selected for
