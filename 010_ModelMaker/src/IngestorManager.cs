@@ -865,8 +865,8 @@ namespace ModelMaker
 
             if (AppContainer.ActiveContainer != null && AppContainer.ActiveContainer.InvokeRequired)
             {
-                // BeginInvoke only queues the work and returns without waiting for it.
-                AppContainer.ActiveContainer.BeginInvoke(new System.Action(() => openMainScreen(blockDigestor, RowNameReader.UnitsByLine,
+                // Invoke waits for the work to finish before alerts are restored.
+                AppContainer.ActiveContainer.Invoke(new System.Action(() => openMainScreen(blockDigestor, RowNameReader.UnitsByLine,
                     RowNameReader.Constants, optionsToUse, project, handler, containerName)));
             }
             else
@@ -1284,7 +1284,7 @@ namespace ModelMaker
                 if (elemsStuff == null)
                 {
                     if (isSimpleValue)
-                        itemExists.EquationLocal = value.ToString();
+                        itemExists.EquationLocal = Convert.ToString(value);
                     else
                         addSeriesValues(itemExists, null, value as List<object>, itemExists.TimeAxis);
                 }
@@ -1294,7 +1294,7 @@ namespace ModelMaker
                     if (isSimpleValue)
                         itemExists.AddMultipleInputValue(elemsStuff, (object)value);
                     else
-                        addSeriesValues(itemExists, null, value as List<object>, itemExists.TimeAxis);
+                        addSeriesValues(itemExists, elemsStuff, value as List<object>, itemExists.TimeAxis);
                 }
             }
         }
