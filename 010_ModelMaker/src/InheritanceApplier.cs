@@ -53,7 +53,7 @@ namespace ModelMaker
         /// </summary>
         public MMDimensions InheritedDimensions(ISourceModelVariable pVar, bool clearCache)
         {
-            if (clearCache)
+            if (clearCache || _dimensionCache == null)
                 _dimensionCache = new Dictionary<ISourceModelVariable, MMDimensions>();
 
             _pathBeingSearched = new Stack<ISourceModelVariable>();
