@@ -67,7 +67,7 @@ namespace ModelMaker
         /// </summary>
         public Link()
         {
-            // Visible starts false, and this is the only constructor here that sets it to true.
+            // Visible starts false; the other constructors call this one to set it to true.
             Visible = true;
         }
 
@@ -76,7 +76,7 @@ namespace ModelMaker
         /// </summary>
         /// <param name="origin">Origin of the link</param>
         /// <param name="destination">Destination of the link</param>
-        public Link(TItem origin, TItem destination)
+        public Link(TItem origin, TItem destination) : this()
         {
             Origin = origin;
             Destination = destination;
@@ -87,7 +87,7 @@ namespace ModelMaker
         /// two items on the same diagram, since an item cannot link to itself.
         /// </summary>
         /// <param name="prototype">A link to copy</param>
-        public Link(Link<TItem> prototype)
+        public Link(Link<TItem> prototype) : this()
         {
             // Copies both ends only; Visible is not copied. A null prototype throws.
             Origin = prototype.Origin;
