@@ -448,6 +448,10 @@ namespace ModelMaker
                             flagNode.MoveToGroup(grp);
                         }
                     }
+                    else
+                    {
+                        tnode.Name = vname;
+                    }
                 }
             }
             catch (Exception exc)
