@@ -58,7 +58,7 @@ namespace ModelMaker
             var oldRecoveryBackupPath = Project.FilePathForRecoveryBackup;
             if (Project.Dirty && !ConfirmClose(true))
             {
-                return true;
+                return false;
             }
 
             var fileName = getOpenFileName();
