@@ -102,7 +102,7 @@ namespace ModelMaker
             else
             {
                 doSave();
-                return true;
+                return !Project.Dirty;
             }
         }
 
@@ -185,7 +185,7 @@ namespace ModelMaker
                 doSave();
                 Title = Project.FilePath;
                 ModelMakerOptions.LastModelSaveLocation = Path.GetDirectoryName(sfd.FileName);
-                return true;
+                return !Project.Dirty;
             }
             return false;
         }
@@ -225,7 +225,7 @@ namespace ModelMaker
                 return true;
             }
 
-            if (ClipboardLinker.ClipboardLinker.ClipBoardContainsText())
+            if (ClipboardLinker.ClipboardLinker.ClipBoardContainsText() && Debugger.IsAttached)
             {
                 Debugger.Break();
             }
