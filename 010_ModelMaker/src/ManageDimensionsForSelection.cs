@@ -274,8 +274,10 @@ namespace ModelMaker
         /// </summary>
         private void CheckedListBox1_ItemCheck(object sender, ItemCheckEventArgs e)
         {
-            enableDisableButtons();
-            UpdateButtonStates();
+            // Deferred until the new check state has been stored; the constructor sets the
+            // initial states itself before the handle exists.
+            if (IsHandleCreated)
+                BeginInvoke((MethodInvoker)(() => { enableDisableButtons(); UpdateButtonStates(); }));
         }
         /// <summary>
         /// Set while an item is being moved, so the events raised by the remove, insert and
@@ -686,10 +688,11 @@ namespace ModelMaker
                     {
                         foreach (var dimension in arraysToRemove)
                         {
-                            if (node.Dimensions.Contains(dimension))
+                            if (node.Dimensions != null && node.Dimensions.Contains(dimension))
                             {
                                 node.Dimensions.Remove(dimension);
-                                node.Dimensions.Add(newArray);
+                                if (!node.Dimensions.Contains(newArray))
+                                    node.Dimensions.Add(newArray);
                             }
                         }
                     }
