@@ -402,9 +402,10 @@ namespace ModelMaker
                     // name, so both are read first. The sign is restored, and the kept node's name
                     // is written only where the line had no preferred name of its own.
                     bool lineHasPrefferedName = line.HasPreferredName;
+                    string preferredName = line.PreferredName;
                     bool doesItNeedFlipping = line.SwitchSignForReport;
                     line.AssociatedSchematicNode = varToKeep;
-                    line.PreferredName = "";
+                    line.PreferredName = lineHasPrefferedName ? preferredName : "";
                     line.SwitchSignForReport = doesItNeedFlipping;
 
                     if (!lineHasPrefferedName)
@@ -439,8 +440,13 @@ namespace ModelMaker
             if (varToBeMerged.Parent != null)
             {
                 // A stock's opening-balance variable is removed along with the stock so it is not
-                // left behind as an orphan.
-                removeOpeningBalanceIfExists(varToBeMerged);
+                // left behind as an orphan, unless it has been handed to the kept stock.
+                IStockNode keptStock = varToKeep as IStockNode;
+                IStockNode mergedStock = varToBeMerged as IStockNode;
+                if (keptStock == null || mergedStock == null || keptStock.InitialOpeningVariable != mergedStock.InitialOpeningVariable)
+                {
+                    removeOpeningBalanceIfExists(varToBeMerged);
+                }
                 varToBeMerged.Parent.RemoveNode(varToBeMerged, true);
             }
             if (varToBeMerged.Group != null)

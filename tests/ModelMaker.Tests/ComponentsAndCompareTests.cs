@@ -119,6 +119,26 @@ namespace ModelMaker.Tests
 			Assert.Equal("Cash is a balance but Revenue is not, and so they cannot be merged", why);
 		}
 
+		[Fact]
+		public void MergedBalancesKeepTheOpeningItemHandedToTheKeptBalance()
+		{
+			Project project = SmallModel.Build();
+			IStockNode cash = (IStockNode)SmallModel.Item(project, "Cash");
+			IStockNode bank = project.AddNewBalance();
+			bank.Name = "Bank";
+			bank.InitialOpeningVariable = SmallModel.Variable(project, "Bank start", "50", "$");
+			bank.EquationLocal = "IF([Period number] = 1, [Bank start], BEG()) + [Revenue]";
+			var helper = new MergeHelper();
+			helper.FormulaChoiceRequired += (IEquationNode a, IEquationNode b, ref MergeEventArgs choices) =>
+				choices = new MergeEventArgs(false, "Cash", cash);
+			string why = "";
+
+			Assert.Same(cash, helper.DoMerge(cash, bank, ref why));
+
+			Assert.Equal("Bank start", cash.InitialOpeningVariable.Name);
+			Assert.Contains(cash.InitialOpeningVariable, project.EquationNodes());
+		}
+
 		private static LineItem lineItem(string label) => new LineItem("", new List<string>(), label, label, new Dictionary<string, string>(), "$", false);
 
 		[Fact]
