@@ -90,9 +90,9 @@ namespace ModelMaker
 
       private static MsgBoxResult defaultButton(MsgBoxStyle buttons)
       {
-         // Matches the whole style value, so combined flags such as YesNo with Question fall to
-         // the default branch and throw while alerts are suppressed.
-         switch (buttons)
+         // Matches only the button part of the style value, so icon and other flags combined
+         // with it, such as YesNo with Question, are ignored.
+         switch (buttons & (MsgBoxStyle)0x7)
          {
             case MsgBoxStyle.OkOnly:
                return MsgBoxResult.Ok;
