@@ -112,7 +112,7 @@ namespace ModelMaker.Models
             var caseListFirst = caselist.Offset(1, 0);
             var orangeColor = caseListFirst.Interior.Color;
             var res = new List<string>();
-            for (var ptr = caseListFirst; ptr.Interior.Color == orangeColor; ptr = ptr.Offset(0, 1))
+            for (var ptr = caseListFirst; ptr != null && ptr.Interior.Color == orangeColor; ptr = ptr.Column + 1 < ptr.Worksheet.Cells.ColumnCount ? ptr.Offset(0, 1) : null)
             {
                 if (!string.IsNullOrEmpty(ptr.Text))
                 {
@@ -237,9 +237,8 @@ namespace ModelMaker.Models
         /// <returns>true if a valid name</returns>
         public bool IsValidDimensionName(string name)
         {
-            // Reads the field and not the property, so it throws if Dimensions has never been read
-            // or refreshed.
-            return _dimensions.Contains(name);
+            // Reads the property, so the list is built from the model if it has not been read yet.
+            return Dimensions.Contains(name);
         }
 
         public void RefreshDimensionsList(bool emptyList)
