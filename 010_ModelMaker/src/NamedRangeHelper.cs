@@ -28,7 +28,7 @@ internal static class NamedRangeHelper
 
         Worksheet ws = rng.Worksheet;
         Names ns = ws.Names;
-        string refersToFormula = string.Format("'{0}'!{1}", ws.Name, rng.get_Address(1));
+        string refersToFormula = string.Format("='{0}'!{1}", ws.Name, rng.get_Address(1));
         return ns.Add(namedRangeName, refersToFormula);
     }
 
