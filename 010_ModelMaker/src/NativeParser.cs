@@ -251,8 +251,8 @@ namespace ModelMaker
             var optimisationsGroup = _groupList.Where(x => x.IsOptimisationGroup == true).FirstOrDefault();
 
             // hasFormulaChildren dereferences its argument, so a model without a checks-and-alerts
-            // group throws here.
-            if (hasFormulaChildren(checkAndAlertsGroup))
+            // group skips this step.
+            if (checkAndAlertsGroup is object && hasFormulaChildren(checkAndAlertsGroup))
             {
                 var chav = new ChecksAndAlerts(_mmFunctionTree);
                 OverallCheckVar = chav.AddOverallCheckFunctions(checkGroup, optimisationsGroup);
