@@ -119,7 +119,17 @@ internal class NativeTranslator : SourceTranslator
         }
 
         var parentNode = naNode.Parent;
-        return true;
+        while (parentNode != null)
+        {
+            if (parentNode.Token.Type == TokenType.FnWithArgs
+                && string.Equals(parentNode.Nodes[0].Token.Text, "IFERROR", StringComparison.OrdinalIgnoreCase))
+            {
+                return true;
+            }
+            parentNode = parentNode.Parent;
+        }
+
+        return false;
     }
 
     public override List<string> SourceIssues

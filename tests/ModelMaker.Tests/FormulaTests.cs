@@ -20,6 +20,15 @@ namespace ModelMaker.Tests
 			Assert.Empty(parser.ParseErrors.Where(p => p.Severity == Severity.CriticalError || p.Severity == Severity.RegularError));
 		}
 
+		[Theory]
+		[InlineData("N([Price]) * 2", false)]
+		[InlineData("IFERROR(NA(), N([Price]))", true)]
+		public void NFunctionCountsAsAPivotDataLookupOnlyInsideIFERROR(string formula, bool pivot)
+		{
+			var translator = new NativeTranslator("Revenue", formula, Parser.ParserCached.ParserTreeFor(formula), false, null, "Period number", new MMDimensions());
+			Assert.Equal(pivot, translator.HasPivotDataFunction);
+		}
+
 		[Fact]
 		public void FunctionWithTooFewArgumentsIsReportedAgainstItsItem()
 		{
