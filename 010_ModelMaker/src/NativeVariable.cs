@@ -483,7 +483,7 @@ namespace ModelMaker
             _sourceFunctionTranslator = new NativeTranslator(name, formula, formulaParsed, isFormulaData(formulaParsed), initialValueFormula, periodNumberName, projectDimensions);
 
             SwitchSignForReport = switchSignForReport;
-            _mainAxis = group.TimeAxis;
+            _mainAxis = group != null ? group.TimeAxis : _mainAxis;
             HasDependents = hasDependents;
             _periodNumberName = periodNumberName;
             _isBalance = isBalance;
