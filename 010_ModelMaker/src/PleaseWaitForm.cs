@@ -191,9 +191,12 @@ namespace ModelMaker
 
         public void InitProgress(string msg, int min, int max)
         {
-            // This is always posted to the UI thread, even when called from it, so the range is
-            // applied only after the caller returns.
-            customProgressBar1.BeginInvoke(new Action(() => InitProgressBar(msg, min, max)));
+            // Once a handle exists this is posted to the UI thread, even when called from it, so
+            // the range is applied only after the caller returns.
+            if (handleAvailable(customProgressBar1))
+            {
+                customProgressBar1.BeginInvoke(new Action(() => InitProgressBar(msg, min, max)));
+            }
         }
 
         public void InitProgressBar(string msg, int min, int max)
