@@ -30,7 +30,7 @@ namespace ModelMaker
 			{
                 IEnumerable<IEquationNode> eqns = ReportLinesEquationsOnly();
 				bool allConstants = allItemsOnTableAreConstant(eqns);
-				if (allConstants)
+				if (allConstants && eqns.Any())
 				{
 					return commonDimensions(eqns);
 				}
@@ -299,6 +299,11 @@ namespace ModelMaker
 			{
 				TimeStep = prototype.TimeStep;
 				YearEndBasis = prototype.YearEndBasis;
+			}
+			else
+			{
+				_timeStep = prototype.TimeStep;
+				_yearEndBasis = prototype.YearEndBasis;
 			}
 			_yearEndMonth = prototype.YearEndMonth;
 			Name = prototype.Title;
