@@ -448,7 +448,7 @@ namespace ModelMaker
 
 		public virtual bool ApplyFlag(IEquationNode FlagToApply, IEquationNode PeriodNumber = null)
 		{
-			return AssociatedSchematicNode.ApplyFlag(FlagToApply);
+			return AssociatedSchematicNode.ApplyFlag(FlagToApply, PeriodNumber);
 		}
 
 		[JsonIgnore]
