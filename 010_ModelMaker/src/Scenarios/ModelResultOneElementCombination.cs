@@ -28,7 +28,8 @@ namespace ModelMaker.Scenarios {
 			else {
 				// Reads one row of numberOfPeriods cells starting at the mapped address;
 				// numberOfPeriods must be at least 1.
-				var recalculatedValue = getEquivRangeInNewBook(newBook, item)[0, 0, 0, numberOfPeriods-1].Value as object[,];
+				var rangeValue = getEquivRangeInNewBook(newBook, item)[0, 0, 0, numberOfPeriods-1].Value;
+				var recalculatedValue = rangeValue as object[,] ?? new object[,] { { rangeValue } };
 				var tempList = new List<double>();
 				// Length covers every cell, so this reads correctly only while the range is a
 				// single row.
