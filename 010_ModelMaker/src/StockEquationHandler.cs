@@ -291,13 +291,13 @@ namespace ModelMaker
             foreach (var n in pNode.Nodes)
             {
                 var res = variableNameFromLeaf(n);
-                if (res != null)
+                if (!string.IsNullOrEmpty(res))
                 {
                     return res;
                 }
             }
-            // Returns an empty string rather than null, so the null check in the caller never
-            // triggers and the first branch decides.
+            // Returns an empty string rather than null when no variable is found, so the caller
+            // moves on to the next sibling.
             return "";
         }
 
