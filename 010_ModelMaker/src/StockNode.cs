@@ -277,11 +277,11 @@ namespace ModelMaker
             }
 
             // No IF tests the period number, so the whole existing formula becomes the branch used
-            // when the flag is off. With no actuals variable, the formula contributes only while
-            // the flag equals 1, and zero otherwise.
+            // when the flag is off. With no actuals variable, zero is used while the flag equals 1,
+            // and the formula otherwise.
             if (this.Actuals == null)
             {
-                return "IF(" + flagVarName + "=1, " + equationOBXInternal + ", 0)";
+                return "IF(" + flagVarName + "=1, 0, " + equationOBXInternal + ")";
             }
 
             // we don't know if an IF() covers all the possibilities, and anyway we don't know what number exists for PeriodNumber - so use a formula like
@@ -897,7 +897,8 @@ namespace ModelMaker
 
             if (InitialOpeningVariable == null) { return; }
             // Inserting at the balance's own index puts the opening directly above it. The opening
-            // is not removed from any earlier position first, so it may be listed twice.
+            // is removed from any earlier position first, so it is listed once.
+            Group.Children.Remove(InitialOpeningVariable);
             int closingIndex = Group.Children.IndexOf(this);
             Group.Children.Insert(closingIndex, InitialOpeningVariable);
         }

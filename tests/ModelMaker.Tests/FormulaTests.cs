@@ -45,6 +45,19 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void FlagOnABalanceWithoutAPeriodNumberTestZeroesItWhileTheFlagIsOn()
+		{
+			var project = SmallModel.Build();
+			var cash = (IStockNode)SmallModel.Item(project, "Cash");
+			cash.EquationLocal = "BEG() + [Revenue]";
+			var flag = SmallModel.Variable(project, "Closed", "0", "flag");
+
+			Assert.True(cash.ApplyFlag(flag));
+
+			Assert.Equal("IF([Closed]=1, 0, BEG() + [Revenue])", cash.EquationOBXInternal);
+		}
+
+		[Fact]
 		public void FormulaNamingAnUnknownItemAddsItAsAPlaceholder()
 		{
 			var project = SmallModel.Build();
