@@ -102,7 +102,7 @@ namespace ModelMaker.UDFs
 				case "BEG":
 					// Offsets the index so references point to the previous period, e.g. "i -1";
 					// in period 1 that is index 0.
-					return concatenateAllChildren(parsedFormula, indexVariableName + " -1", constant);
+					return concatenateChildren(parsedFormula, 1, indexVariableName + " -1", constant);
 				default:
 					// Non-special functions are assumed to have worksheet equivalents with the
 					// same name.
