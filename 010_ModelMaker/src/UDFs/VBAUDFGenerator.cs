@@ -79,8 +79,8 @@ namespace ModelMaker.UDFs
 		/// </summary>
 		private string fnName => _nameValidator.GetValidNameFor(formulaToCalc.Name);
 		/// <summary>
-		/// These flags are only set to true, never reset, so a caller reusing one generator sees
-		/// values left over from earlier calls.
+		/// These flags are reset at the start of every CodeEquivalent call, so they describe only
+		/// the most recent call.
 		/// </summary>
 		public bool TargetWasConstant { get; private set; }
 		public bool LoopHasNoDependents { get; private set; }
@@ -104,6 +104,9 @@ namespace ModelMaker.UDFs
 			if (!brokenLoop.Any()) throw new ArgumentException();
 
 			this.brokenLoop = brokenLoop;
+			TargetWasConstant = false;
+			LoopHasNoDependents = false;
+			UserWantsToBreakLoopWithNoDependents = false;
 
 			// The validator must be recreated before the translator, because the translator shares
 			// this instance and both must map names identically.
@@ -204,7 +207,7 @@ namespace ModelMaker.UDFs
 			// Starting the difference well above any normal tolerance ensures the Do While body
 			// runs at least once.
 			sb.AppendLine(diffVariableName + " = 1000");
-			sb.AppendLine("Dim " + oldName(fnName) + " As Double");
+			sb.AppendLine("Dim " + oldName(fnName) + " As Variant");
 			sb.AppendLine(oldName(fnName) + " = 0");
 			sb.AppendLine();
 			return sb.ToString();
@@ -268,6 +271,7 @@ namespace ModelMaker.UDFs
 			// The shared loop index is declared once here and reused by every For loop generated
 			// for balances and series.
 			sb.AppendLine("Dim i As Integer");
+			sb.AppendLine("Dim j As Integer");
 			sb.AppendLine();
 			return sb.ToString();
 		}
