@@ -342,7 +342,7 @@ namespace ModelMaker
 
             // Text that is neither a named nor a valid format leaves the unit's format as the Unit
             // constructor set it.
-            if (Enum.TryParse(numberFormatString, out NamedNumberFormat numberFormatName))
+            if (Enum.TryParse(numberFormatString, out NamedNumberFormat numberFormatName) && Enum.IsDefined(typeof(NamedNumberFormat), numberFormatString))
             {
                 unit.DefaultNumberFormat = numberFormatName;
             }
