@@ -185,7 +185,7 @@ namespace ModelMaker
 			// instead of the next one, which stops the copies from recursing.
 			if (optPair != null)
 			{
-				prototype.OptimisationNodePair = optPair;
+				this.OptimisationNodePair = optPair;
 			}
 			else if (prototype.OptimisationNodePair!=null)
 			{
@@ -305,7 +305,7 @@ namespace ModelMaker
 				// The parse is cached and only redone when the parse text or the time axis
 				// changes, because the same formula can resolve differently on another axis.
 				var eqnToParse = this.EquationToParse;
-				if ((eqnToParse  ?? "") != (_eqnLastTime ?? "") || this.TimeAxis != this._axisLastTime)
+				if ((eqnToParse  ?? "") != (_eqnLastTime ?? "") || this.TimeAxis != this._axisLastTime || this._variablesUsedInEquation == null)
 				{
 					this._eqnLastTime = eqnToParse;
 					this._axisLastTime = this.TimeAxis;
@@ -1058,8 +1058,8 @@ namespace ModelMaker
 			{
 				// The internal formula is derived from the typed text. The typed text itself is
 				// then kept as the local form, so the user sees exactly what they entered.
-				EquationOBXInternal = ChangeEquationsCulture(value, new LocalizationSettings(), 
-					new LocalizationSettings(AppContainer.LanguageSetting, System.Globalization.CultureInfo.CurrentCulture));
+				EquationOBXInternal = ChangeEquationsCulture(value, 
+					new LocalizationSettings(AppContainer.LanguageSetting, System.Globalization.CultureInfo.CurrentCulture), new LocalizationSettings());
 				_equationLocal = value;
 			}
 		}
@@ -2897,10 +2897,15 @@ namespace ModelMaker
 		public virtual void SetAsPlaceholder()
 		{
 			EquationOBXInternal = "";
-			// Removes incoming links from this item's side only, after clearing the formula.
+			// Removes incoming links from both ends, after clearing the formula.
 			foreach (IMMLink link in base.GetAllIncomingLinks().ToList())
 			{
 				IncomingLinks.Remove((MMLink)link);
+				var linkOrigin = ((MMLink)link).Origin;
+				if (linkOrigin != null)
+				{
+					linkOrigin.OutgoingLinks.Remove((MMLink)link);
+				}
 			}
 		}
 

@@ -68,6 +68,23 @@ namespace ModelMaker.Tests
 			Assert.True(nowhere.IsPlaceholder);
 			Assert.Contains(nowhere, revenue.Precedents);
 		}
+
+		[Fact]
+		public void FormulaTypedInACommaDecimalCultureIsStoredInTheInternalForm()
+		{
+			var revenue = SmallModel.Item(SmallModel.Build(), "Revenue");
+			var culture = System.Globalization.CultureInfo.CurrentCulture;
+			System.Globalization.CultureInfo.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+			try
+			{
+				revenue.EquationLocal = "ROUND([Price];1)*0,5";
+			}
+			finally
+			{
+				System.Globalization.CultureInfo.CurrentCulture = culture;
+			}
+			Assert.Equal("ROUND([Price],1)*0.5", revenue.EquationOBXInternal);
+		}
 	}
 
 	public class UnitTests
