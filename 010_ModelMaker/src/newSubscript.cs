@@ -134,6 +134,8 @@ namespace ModelMaker
             {
                 //create a new array
                 createNewSubscript();
+                if (_addedDimension == null)
+                    return;
             }
             DialogResult = System.Windows.Forms.DialogResult.OK;
             Hide();
@@ -248,7 +250,17 @@ namespace ModelMaker
             UndoManager.Instance.PushComposite("UpdateSubscript");
             // Elements are validated before anything is cleared, so an invalid list leaves the
             // array's name and elements untouched.
-            var newElements = MMElements.GetInstanceIfElementsValid(newSubscriptText, subToEdit);
+            MMElements newElements;
+            try
+            {
+                newElements = MMElements.GetInstanceIfElementsValid(newSubscriptText, subToEdit);
+            }
+            catch (CalmetoElementInvalidException ex)
+            {
+                UndoManager.Instance.PopComposite(true);
+                Messaging.ShowAlert(ex.Message, MsgBoxStyle.Exclamation);
+                return false;
+            }
             if (newElements != null)
             {
                 // The clash check runs only when the name changes, so keeping the same name never
