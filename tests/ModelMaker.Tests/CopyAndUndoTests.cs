@@ -22,6 +22,19 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void ASeriesInputPutOnAnArrayIsCopiedWithItsValues()
+		{
+			var project = SmallModel.Build();
+			var price = SmallModel.Item(project, "Price");
+			price.AddMultipleInputValues(null, new object[] { 10d, 11d, 12d, 13d });
+			var region = new MMDimension("Region", new MMElements(new[] { new MMElement("North"), new MMElement("South") }));
+			project.Dimensions.Add(region);
+			price.Dimensions.Add(region);
+
+			Assert.StartsWith("<i> [Price]<a>Region</a> = 10,11,12,13", new CopyFormulasCommand(project).ItemText(price));
+		}
+
+		[Fact]
 		public void AnEditIsUndoneAndRedone()
 		{
 			var revenue = SmallModel.Item(SmallModel.Build(), "Revenue");

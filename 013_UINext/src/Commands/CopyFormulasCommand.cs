@@ -305,7 +305,7 @@ namespace Commands
                     //Fall back to the bare equation if the input values cannot produce any rows.
                     return dimensionedText.Length > 0
                         ? dimensionedText
-                        : "<i> [" + equationNode.Name + "]" + applicableDimsTag(equationNode) + " = " + unitsOfNode(equationNode) + flagIfConstant(equationNode) + "</i>";
+                        : "<i> [" + equationNode.Name + "]" + applicableDimsTag(equationNode) + " = " + trimCurlyBracketsForMultiValue(equationNode) + unitsOfNode(equationNode) + flagIfConstant(equationNode) + "</i>";
                 }
                 // Scalar percent values are scaled to percent form here, while multi-value inputs
                 // go out with their braces removed.
