@@ -145,13 +145,15 @@ namespace Commands
                     if (!errorCellsToTry.Any()) return errorVar;
 
                     // Precedents are tried left to right, and the first one that leads to a root
-                    // wins. A cycle of erroring cells has no guard here apart from the call stack.
+                    // wins. A cell already on the current path is skipped, so cycles end.
                     foreach (var cell in errorCellsToTry.OrderBy(x => x.Column)) //left to right as user expects
                     {
+                        if (pathSoFar.Any(p => p.Worksheet.Name == cell.Worksheet.Name && p.Address == cell.Address))
+                            continue;
                         pathSoFar.Push(cell);
                         var deeper = internalRootErrorVariable(cell, pathSoFar);
                         // pathSoFar gets a push and a pop around each step, so it always mirrors
-                        // the current recursion depth; the search itself never reads it.
+                        // the current recursion depth; the search reads it to skip cycles.
                         pathSoFar.Pop();
                         if (deeper != null) return deeper;
                     }
@@ -249,6 +251,8 @@ namespace Commands
 
             private static bool cellIsError(IRange? range)
             {
+                if (range?.Value == null)
+                    return false;
                 try
                 {
                     // A cell counts as an error only when its value casts to ValueError; any other
