@@ -113,16 +113,7 @@ namespace BrateLix.Engine
         public static void Merge(IProject project, ObxDocument doc, List<string> warnings,
                                  List<string> deleteReports = null, ICollection<string> deletedLater = null)
         {
-            // Dimensions merge first because sections that follow may name new elements or
-            // dimensions in their <a>/<e> lines.
-            List<DimensionChange> dimensionChanges = new List<DimensionChange>();
-            MergeDimensionDeclarations(project, doc.Dimensions, warnings, dimensionChanges);
-
             ObxSection timeline = doc.Sections.FirstOrDefault(x => string.Equals(x.Name, "Time.Parameters", StringComparison.Ordinal));
-            // The timeline is changed before the sections, so section items see the new period
-            // count, while the standard time items are rewritten only after the sections in
-            // FinishTimelineChange.
-            TimelineChange timelineChange = timeline == null ? null : MergeTimeParameters(project, timeline.RawLines, warnings);
 
             // Only the top-level sheet part of each section name is kept, so "Inputs.Costs" counts
             // as the sheet "Inputs" when a new report title is checked against sheet names.
@@ -133,6 +124,18 @@ namespace BrateLix.Engine
             // Nothing structural has changed yet: the items below are where the
             // edit lands in the model, so a report error found only then would
             // leave an edit that failed half applied.
+            if (warnings.Any(LoadWarnings.IsError)) return;
+
+            // Dimensions merge before the sections because sections that follow may name new
+            // elements or dimensions in their <a>/<e> lines.
+            List<DimensionChange> dimensionChanges = new List<DimensionChange>();
+            MergeDimensionDeclarations(project, doc.Dimensions, warnings, dimensionChanges);
+            if (warnings.Any(LoadWarnings.IsError)) return;
+
+            // The timeline is changed before the sections, so section items see the new period
+            // count, while the standard time items are rewritten only after the sections in
+            // FinishTimelineChange.
+            TimelineChange timelineChange = timeline == null ? null : MergeTimeParameters(project, timeline.RawLines, warnings);
             if (warnings.Any(LoadWarnings.IsError)) return;
 
             // In an edit, new top-level groups go in right after the project's built-in groups.
@@ -1687,9 +1690,9 @@ namespace BrateLix.Engine
                 if (nodeToUpdate.HasUnits && nodeToUpdate.Units.IsPercent && (nodeToUpdate.IsInput || nodeToUpdate.IsPlaceholder))
                 {
                     double d;
-                    // The number is read and written with the current culture, so the decimal
-                    // separator follows the machine's settings.
-                    if (double.TryParse(expression, out d)) { nodeToUpdate.EquationLocal = (d / 100.0).ToString(); return; }
+                    // The number is read and written with the invariant culture, so the decimal
+                    // separator is always a dot, whatever the machine's settings.
+                    if (double.TryParse(expression, NumberStyles.Float, CultureInfo.InvariantCulture, out d)) { nodeToUpdate.EquationLocal = (d / 100.0).ToString(CultureInfo.InvariantCulture); return; }
                     nodeToUpdate.EquationLocal = expression;
                     return;
                 }
