@@ -1066,7 +1066,7 @@ namespace BrateLix.Engine
         };
 
         /// <summary>The characters Calmeto rejects in a sheet name.</summary>
-        private static readonly char[] CharactersNotInASheetName = { '/', '\\', '*', '?', ':', ';', '[', ']' };
+        private static readonly char[] CharactersNotInASheetName = { '/', '\\', '*', '?', ':', '[', ']' };
 
         /// <summary>The timeline as it was before an edit changed it.</summary>
         private sealed class TimelineChange
@@ -1999,7 +1999,7 @@ namespace BrateLix.Engine
             // A report becomes a worksheet, so the title must fit within 31 characters; a
             // 32-character title is refused.
             if (title.Length > 31) return "a report becomes a sheet, and a sheet name can be at most 31 characters";
-            if (title.IndexOfAny(CharactersNotInASheetName) >= 0) return "a report becomes a sheet, and a sheet name cannot contain / \\ * ? ; [ or ]";
+            if (title.IndexOfAny(CharactersNotInASheetName) >= 0) return "a report becomes a sheet, and a sheet name cannot contain / \\ * ? : [ or ]";
             if (new[] { "Results", "History", "Styles" }.Any(n => string.Equals(n, title, StringComparison.OrdinalIgnoreCase))) return "Calmeto or Excel reserves that sheet name";
             // Titles collide both with existing top-level groups and with sheets this same edit
             // creates, without regard to case.

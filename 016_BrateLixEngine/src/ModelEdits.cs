@@ -24,7 +24,7 @@ internal static class ModelEdits
         "Headers", "Model Constants", "Optimisation", "Historics"
     };
 
-    private static readonly char[] CharactersNotInASheetName = { '/', '\\', '*', '?', ';', '[', ']' };
+    private static readonly char[] CharactersNotInASheetName = { '/', '\\', '*', '?', ':', '[', ']' };
 
     // MARK: - Sections
 
@@ -87,10 +87,10 @@ internal static class ModelEdits
         if (group.Group == null)
         {
             // a section in the top level becomes a sheet, by the Excel sheet-name rules:
-            // at most 31 characters, and none of / \ * ? ; [ ]
+            // at most 31 characters, and none of / \ * ? : [ ]
             if (newName.Length > 31) return "a sheet name can be at most 31 characters";
             if (newName.IndexOfAny(CharactersNotInASheetName) >= 0)
-                return "a sheet name cannot contain / \\ * ? ; [ or ]";
+                return "a sheet name cannot contain / \\ * ? : [ or ]";
             if (string.Equals(newName, "History", StringComparison.OrdinalIgnoreCase) ||
                 string.Equals(newName, "Styles", StringComparison.OrdinalIgnoreCase))
                 return "Excel reserves that sheet name";
