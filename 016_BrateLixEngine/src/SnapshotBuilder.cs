@@ -185,7 +185,7 @@ namespace BrateLix.Engine
             // A row summed by totals gets those totals added as dependents, without duplicates and
             // never itself.
             List<string> feedsTotals;
-            if (sumLinks.DependentsByName.TryGetValue(node.Name, out feedsTotals))
+            if (node.Name != null && sumLinks.DependentsByName.TryGetValue(node.Name, out feedsTotals))
             {
                 AppendDistinct(dto.Dependents, feedsTotals, node.Name);
             }
