@@ -20,7 +20,7 @@ public class BalanceFormulaParser
         string[] items = pFormula.Substring(openBracket + 1, (closeBracket - openBracket - 1)).Split(Convert.ToChar(","));
         var ret = new List<string>();
         for (int i = 0, loopTo = items.Length - 1; i <= loopTo; i++)
-            ret.Add(items[i].Trim(Convert.ToChar("["), Convert.ToChar("]")));
+            ret.Add(items[i].Trim().Trim(Convert.ToChar("["), Convert.ToChar("]")));
         return ret;
     }
 
