@@ -106,6 +106,13 @@ public class BlockIngester
 
     private static object[] grabConstantValuesOrFormulas(RangeEither pChangedRow, int firstColumn, bool inTableFormat, int noOfColumns)
     {
+        if (inTableFormat && noOfColumns >= 1 && noOfColumns <= 16350)
+        {
+            var tableValues = new object[noOfColumns];
+            for (int i = 0; i < noOfColumns; i++)
+                tableValues[i] = getValueOrFormulaLink(pChangedRow.Cells(1, firstColumn + 1 + i));
+            return tableValues;
+        }
         return grabConstantValuesOrFormulasTimeBased(pChangedRow, firstColumn, 1, noOfColumns);
     }
 
@@ -222,7 +229,7 @@ public class BlockIngester
             // there's a convention in some financial models for '<name> POS' to mean
             // 'the same as <name>, redefined to be constrained to be positive'.
             // we should do something better in the long term
-            if (currName == prevName + " POS")
+            if (currName == prevName + " POS" && _parsedFormulas.Count > 0 && _parsedFormulas.Last().Name == prevName)
             {
                 _parsedFormulas.Last().FlipFormulaSign();
                 continue;

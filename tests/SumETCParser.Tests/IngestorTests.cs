@@ -51,6 +51,31 @@ public class IngestorTests
 	}
 
 	[Fact]
+	public void ATableInputKeepsEachValueUnderItsHeadingPastANarrowColumn()
+	{
+		IWorksheet s = Factory.GetWorkbook().Worksheets[0];
+		s.Name = "Calcs";
+		s.Cells["D3"].Value = "North"; s.Cells["E3"].Value = "South"; s.Cells["F3"].Value = "West";
+		s.Cells["A4"].Value = "Share"; s.Cells["D4"].Value = 1; s.Cells["E4"].Value = 2; s.Cells["F4"].Value = 3;
+		s.Cells["E:E"].ColumnWidth = 0.5;
+		RowNameReader.ProcessNamesAndUnitsForBlock(new WorksheetEither(s).TopLeftToLastCell(true), 1, 2, 4);
+		var ingester = new BlockIngester(new RangeEither(s.Cells["A4:F4"]), 1, 3, 4, 6, -1, 2, 4, new Dictionary<string, NameEither>());
+		ingester.Parse(new List<string>());
+		Assert.Equal(new[] { "Share(North)=1", "Share(South)=2", "Share(West)=3" }, ingester.ConstantInputValues.Select(c => c.Key + "=" + c.Value.Value));
+	}
+
+	[Fact]
+	public void APOSRowUnderAnInputIsReadBeforeAnyFormula()
+	{
+		IWorksheet s = modelSheet();
+		s.Cells["A3"].Value = "Price POS"; s.Cells["D3:F3"].Formula = "=MAX(D2,0)";
+		RowNameReader.ProcessNamesAndUnitsForBlock(new WorksheetEither(s).TopLeftToLastCell(true), 1, 2, 4);
+		var ingester = new BlockIngester(new RangeEither(s.Cells["A2:F3"]), 1, 3, 4, 6, -1, 2, 2, new Dictionary<string, NameEither>());
+		ingester.Parse(new List<string>());
+		Assert.Equal(new[] { "Price" }, ingester.SeriesInputValues.Keys);
+	}
+
+	[Fact]
 	public void BlockIngesterReadsAWorkbookOpenInExcel()
 	{
 		IWorksheet s = modelSheet();
