@@ -15,11 +15,9 @@ namespace Ingestor
         {
             IRange used = worksheet.UsedRange;
             List<IRange> uniqueCells = new List<IRange>();
-            int rowEnd = used.Row + used.RowCount;
-            int columnEnd = used.Column + used.ColumnCount;
-            for (int row = used.Row; row < rowEnd; row++)
+            for (int row = 0; row < used.RowCount; row++)
             {
-                for (int column = used.Column; column < columnEnd; column++)
+                for (int column = 0; column < used.ColumnCount; column++)
                 {
                     IRange cell = used[row, column];
                     if (!cell.HasFormula)
@@ -62,7 +60,7 @@ namespace Ingestor
                             }
                         }
                     }
-                    if (isUnique)
+                    if (!isUnique)
                     {
                         uniqueCells.Add(cell);
                     }
