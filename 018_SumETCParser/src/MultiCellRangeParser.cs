@@ -62,6 +62,10 @@ internal class MultiCellRangeParser
          // Reset per call so PrecedentNames lists only the lines referenced by the most recent
          // parse.
          _precedentNames = new List<string>(); 
+         _errorFound = null;
+         _isVerticalRange = false;
+         _is2DRange = false;
+         _isMultiSheetRange = false;
 
         try
         {
@@ -157,7 +161,7 @@ internal class MultiCellRangeParser
             {
                 // If the cell right of the end has no formula the range is taken to span the whole
                 // timeline, giving ALLVALUES.
-                bool? HasFormula = baseSheet.Cells(_secondCell.Row, _secondCell.Column + 1).HasFormula;
+                bool? HasFormula = sheetNamed(baseSheet, refSheetName).Cells(_secondCell.Row, _secondCell.Column + 1).HasFormula;
                 if (HasFormula == false)
                 {
                     b.Append("ALLVALUES([");
@@ -198,7 +202,7 @@ internal class MultiCellRangeParser
             b.Append(",1");
             // A count is appended only when the range does not run to the end; e.g. F5:H5 gives a
             // count of 3.
-            if (!probableLastColumn(_secondCell, baseSheet))
+            if (!probableLastColumn(_secondCell, sheetNamed(baseSheet, refSheetName)))
             {
                 b.Append(",");
                 b.Append(Convert.ToString(_secondCell.Column - _firstCell.Column + 1));
@@ -325,7 +329,7 @@ internal class MultiCellRangeParser
         // Offset 0 here against 1 for a start at the first time column, matching the one-column
         // shift.
         b.Append(",0");
-        if (!probableLastColumn(pSecondCell, baseSheet))
+        if (!probableLastColumn(pSecondCell, sheetNamed(baseSheet, refSheetName)))
         {
             b.Append(",");
             b.Append(Convert.ToString(pSecondCell.Column - pFirstCell.Column + 1));
@@ -373,9 +377,11 @@ internal class MultiCellRangeParser
                     string userInput = "";
                     bool cancel = false;
 
-                    // The prompt names the range's first cell even when a later row is the
-                    // unlabelled one, and an empty answer with no cancel is used as the name.
-                    UserInputNeeded?.Invoke("The cell " + refSheetName + "!" + firstCellRef + " is used, but has no label. What should it be called?", refSheetName, _firstCell, ref userInput, ref cancel);
+                    // The prompt names the cell in the unlabelled row, and an empty answer with
+                    // no cancel is used as the name.
+                    string issueCellRef = firstCellRef.TrimEnd("0123456789".ToCharArray()) + Convert.ToString(i);
+                    RowAndColFromCellRef issueCell = new RowAndColFromCellRef(issueCellRef);
+                    UserInputNeeded?.Invoke("The cell " + refSheetName + "!" + issueCellRef + " is used, but has no label. What should it be called?", refSheetName, issueCell, ref userInput, ref cancel);
                     // Cancelling drops every name collected so far, not just this row.
                     if (cancel)
                     {
@@ -446,6 +452,15 @@ internal class MultiCellRangeParser
                 return false;
             }
         }
+    }
+
+    private static WorksheetEither sheetNamed(WorksheetEither baseSheet, string refSheetName)
+    {
+        if (refSheetName == baseSheet.Name)
+        {
+            return baseSheet;
+        }
+        return baseSheet.Cells(1, 1).Worksheet.Workbook.Worksheets[refSheetName];
     }
 
     private string getSheetName(ParseTreeNode parentNode)

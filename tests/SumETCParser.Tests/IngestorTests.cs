@@ -76,6 +76,20 @@ public class IngestorTests
 	}
 
 	[Fact]
+	public void AColumnRangeAsksForTheNameOfItsUnlabelledRow()
+	{
+		IWorksheet s = modelSheet();
+		s.Cells["A3"].Value = null; s.Cells["D7:F7"].Formula = "=SUM(D2:D4)"; s.Cells["A7"].Value = "Sum";
+		RowNameReader.ProcessNamesAndUnitsForBlock(new WorksheetEither(s).TopLeftToLastCell(true), 1, 2, 4);
+		var ingester = new BlockIngester(new RangeEither(s.Cells["A7:F7"]), 1, 3, 4, 6, -1, 2, 2, new Dictionary<string, NameEither>());
+		string asked = null;
+		ingester.UserInputNeeded += (string message, string sheet, FenbeRo.RowAndColFromCellRef cell, ref string answer, ref bool cancel) => { asked = message; answer = "Wage"; };
+		ingester.Parse(new List<string>());
+		Assert.Contains("Calcs!D3 ", asked);
+		Assert.Equal("SUM([Price],[Wage],[Revenue])", ingester.ParsedFormulas.Single().Formula);
+	}
+
+	[Fact]
 	public void BlockIngesterReadsAWorkbookOpenInExcel()
 	{
 		IWorksheet s = modelSheet();
