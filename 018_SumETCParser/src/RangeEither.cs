@@ -724,7 +724,7 @@ using NetOffice.ExcelApi.Enums;
 					col = 0;
 				}
 			}
-			while (row > 0 && row < 1000000 && col > 0 && col < 16350 && cells[row, col].Formula != "");
+			while (row > 0 && row < 1000000 && col >= 0 && col < 16350 && cells[row, col].Formula != "");
 			// Clamp before stepping back so that the returned index stays inside the bounds
 			// checked by the loop.
 			if (row < 0)

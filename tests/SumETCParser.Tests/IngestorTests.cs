@@ -105,6 +105,13 @@ public class IngestorTests
 	}
 
 	[Fact]
+	public void EndDownInTheNameColumnStopsAtTheLastFilledCell()
+	{
+		IWorksheet s = modelSheet();
+		Assert.Equal(6, new RangeEither(s.Cells["A2"]).End(NetOffice.ExcelApi.Enums.XlDirection.xlDown).Row);
+	}
+
+	[Fact]
 	public void PreChecksListDuplicateLabelsAndUnpairedPOSLines()
 	{
 		IWorksheet s = modelSheet();
