@@ -93,10 +93,6 @@ internal class RowFormulaAndValueWrapper
             }
         }
         RangeEither myNameCell = pRange.Cells(1, nameColumn);
-        if (offset <= 1)
-        {
-            return "";
-        }
         return namesAreSameOrCouldBeFromSameArray(myNameCell.Text, myNameCell.Offset(offset, 0).Text);
     }
 
@@ -124,7 +120,7 @@ internal class RowFormulaAndValueWrapper
         int firstLeftBracket1 = text1.IndexOf("(");
         int lastRightBracket1 = text1.LastIndexOf(")");
         int lastRightBracket2 = text2.LastIndexOf(")");
-        if ((firstLeftBracket1 == -1) || (lastRightBracket1 == -1) || (lastRightBracket2 == -1))
+        if ((firstLeftBracket1 < 1) || (lastRightBracket1 == -1) || (lastRightBracket2 == -1))
         {
             return "";
         }

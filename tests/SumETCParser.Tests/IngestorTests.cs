@@ -112,6 +112,15 @@ public class IngestorTests
 	}
 
 	[Fact]
+	public void RowsNamedAlikeButForBracketsReadAsOneArray()
+	{
+		IWorksheet s = modelSheet();
+		s.Cells["A13"].Value = "Sales (North)"; s.Cells["A14"].Value = "Sales (South)";
+		Assert.Equal("Sales", RowFormulaAndValueWrapper.mightBeCopyOfAboveOrBelow(new RangeEither(s.Cells["A14:F14"]), 1, true));
+		Assert.Equal("Sales", RowFormulaAndValueWrapper.mightBeCopyOfAboveOrBelow(new RangeEither(s.Cells["A13:F13"]), 1, false));
+	}
+
+	[Fact]
 	public void PreChecksListDuplicateLabelsAndUnpairedPOSLines()
 	{
 		IWorksheet s = modelSheet();
