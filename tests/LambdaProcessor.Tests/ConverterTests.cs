@@ -42,6 +42,14 @@ namespace LambdaProcessor.Tests
         }
 
         [Fact]
+        public void CallOfAnotherFunctionStartingWithTheNameIsNoSelfCall()
+        {
+            var xlFn = new FunctionXL("Fact", new List<string> { "n" }, "=n*Factorial(n)");
+
+            Assert.Equal("[n]*Factorial([n])", ConverterXLToEquationNode.Convert(xlFn).OBXEquation);
+        }
+
+        [Fact]
         public void ParsedLambdaGivesVBAFunction()
         {
             var parsed = ParserCached.ParserTreeFor("LAMBDA([Width],[Unit Height],IF([Width]>0,[Width]*[Unit Height]*10%,MAX([Width],0)))");

@@ -54,9 +54,9 @@ namespace LambdaProcessor.Converters
                 case "ExcelRefFunctionToken":
                 case "UDFToken":
                 case "ExcelFunction":
-                    // Any function token whose text begins with the function's own name counts as
-                    // a self-call, so a name that merely shares that prefix matches as well.
-                    if (parsedText.Token != null && parsedText.Token.Text.StartsWith(name))
+                    // A function token whose text is exactly the function's own name followed by "("
+                    // counts as a self-call.
+                    if (parsedText.Token != null && parsedText.Token.Text == name + "(")
                         return "RECURSE(";
                     break;
                 case "NameToken":
