@@ -606,7 +606,7 @@ namespace BrateLix.Engine
                 if (string.Equals(item.Name, "TIME PERIOD", StringComparison.Ordinal))
                 {
                     timeStep step;
-                    if (Enum.TryParse<timeStep>(item.Expression, out step))
+                    if (Enum.TryParse<timeStep>(item.Expression, true, out step))
                     {
                         // only the plain cadences up to Year are accepted
                         if (step > timeStep.year)
@@ -697,8 +697,8 @@ namespace BrateLix.Engine
         /// <summary>
         /// Finds or creates the group for a dotted section name: the first
         /// segment names a top-level group (created at tlgIndex if missing);
-        /// existing child groups are followed for the following segments and a
-        /// new group is created under the deepest match.
+        /// existing child groups are followed for the following segments and any
+        /// missing segments are created under the deepest match.
         /// </summary>
         private static IGroupNode GetOrMakeGroupOfFullyQualifiedName(
             string groupFullyQualifiedName, IProject project, int tlgIndex, Dictionary<string, IGroupNode> groupCache)
@@ -722,6 +722,7 @@ namespace BrateLix.Engine
                 project.TopLevelNodes.Insert(tlgIndex, fullyQualifiedGroup);
                 topLevelGroup = fullyQualifiedGroup;
             }
+            fullyQualifiedGroup = topLevelGroup;
 
             if (groupPath.Length > 1)
             {
@@ -745,18 +746,19 @@ namespace BrateLix.Engine
                 }
                 while (level < groupPath.Length && matchingChild != null);
 
-                fullyQualifiedGroup = project.NodeFactory.GroupNode(project);
-                // When every segment already exists, the group created here gets no name.
-                if (level < groupPath.Length)
+                fullyQualifiedGroup = parent;
+                // Each missing segment is created under the one before it.
+                while (level < groupPath.Length)
                 {
-                    fullyQualifiedGroup.Name = groupPath[level];
+                    var newGroup = project.NodeFactory.GroupNode(project);
+                    newGroup.Name = groupPath[level];
+                    newGroup.MoveToGroup(fullyQualifiedGroup);
+                    fullyQualifiedGroup = newGroup;
+                    level++;
                 }
-
-                fullyQualifiedGroup.MoveToGroup(parent);
             }
 
-            // For a single-segment name whose top-level group already exists, nothing is created
-            // and null is returned. The caller then falls back to UnallocatedGroup.
+            // The resolved group is cached under its full name.
             if (fullyQualifiedGroup != null)
             {
                 groupCache[groupFullyQualifiedName] = fullyQualifiedGroup;
