@@ -169,10 +169,10 @@ namespace Amy
                 _messages.RemoveAt(i);
 
                 // After the first removal the reply that followed the upload now sits at index i;
-                // this removes index i + 1 instead, and only when at least two messages follow.
-                if (i < _messages.Count - 1)
+                // it is removed only when it is an assistant message.
+                if (i < _messages.Count && _messages[i].Role == "assistant")
                 {
-                    _messages.RemoveAt(i + 1);
+                    _messages.RemoveAt(i);
                 }
 
                 // Cleared so a second call cannot remove another message with the same text.

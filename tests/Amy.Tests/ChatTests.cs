@@ -121,6 +121,22 @@ namespace Amy.Tests
         }
 
         [Fact]
+        public void SecondUploadRemovesTheFirstAndItsReplyWithClaude()
+        {
+            // AITest's upload: the document, Amy's canned reply, then the summary question and its answer
+            AmyWrapperBase wrapper = amy(LLMToUse.Claude);
+            wrapper.AppendUserInput("Widgets cost 5.", true);
+            wrapper.AppendResponse("Thanks. I'm reviewing that now.");
+            wrapper.AppendUserInput("Please summarize the document for me.", false);
+            wrapper.AppendResponse("Widgets cost 5 dollars.");
+
+            Assert.True(wrapper.RemoveLastUpload());
+
+            Assert.DoesNotContain("reviewing that now", wrapper.ConversationSoFar());
+            Assert.Contains("Please summarize the document for me.", wrapper.ConversationSoFar());
+        }
+
+        [Fact]
         public void RefusedRequestRaisesAmyException()
         {
             AmyWrapperBase wrapper = amy(LLMToUse.Claude, key: "");
