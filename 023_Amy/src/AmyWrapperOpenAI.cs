@@ -125,8 +125,8 @@ namespace Amy
             // conversation.
             string prompt = "Thank you. Now I want you to get ready to write the model formulas.\nFirst, please summarize the conversation so far, focusing particularly on anything relevant to " + item + ".\n";
             Task<string> summaryTask = GetResponse(prompt, false);
-            // Wait with a timeout blocks the caller; if it times out the request keeps running and
-            // can still append its reply to the conversation later.
+            // Wait with a timeout blocks the caller; if it times out the request is still awaited
+            // so its reply lands before the caller changes the conversation again.
             summaryTask.Wait(maxAITimeout);
             if (summaryTask.IsCompleted)
             {
@@ -136,6 +136,13 @@ namespace Amy
             }
             else
             {
+                try
+                {
+                    summaryTask.Wait();
+                }
+                catch (AggregateException)
+                {
+                }
                 return "I can't summarize that.";
             }
         }
