@@ -535,15 +535,13 @@ internal sealed class UpdateScope : 虷
         return 蝾.iry;
     }
 
-    internal Task ExecuteAsync(Func<Task> action)
+    internal async Task ExecuteAsync(Func<Task> action)
     {
         this.Enter(ActionKind.谵);
         try
         {
-            // The returned task is handed off rather than awaited, so the scope is left as soon as
-            // the delegate returns, not when its task finishes.
-            袅.訧(action());
-            return 蝾.iry;
+            // The returned task is awaited, so the scope is left only when its task finishes.
+            await action();
         }
         finally
         {
