@@ -679,6 +679,7 @@ class CommandState {
 	/// </summary>
 	internal bool CanPrint(PrintWhat A_0)
 	{
+		EnsureUpdated();
 		if (IsEditing())
 			return false;
 		switch (A_0)
