@@ -1203,7 +1203,7 @@ internal abstract class Grid : GridBase, ReferenceSelector.IOwner, IShapeLayoutH
     {
       PaneView view = panes[i].View();
       CellCache cache = view.Cache();
-      if (!cache.IsValid())
+      if (cache.IsValid())
       {
         PaneLayout layout = view.Layout();
         CellIndex area = new CellIndex(firstRow, firstColumn, lastRow, lastColumn);
