@@ -104,7 +104,7 @@ internal abstract class LayoutViewBase : 泬
 
             // Allows scrolling past the last row or column by one extent. For example, last 20 and
             // extent 10 give a maximum of 30, and a position of 35 is clamped to 30.
-            int minimum = 0, maximum = last + extent, smallStep = 1, largeStep = last, value = position;
+            int minimum = 0, maximum = last + extent, smallStep = 1, largeStep = extent, value = position;
 
             if (largeStep < 1)
                 largeStep = 1;
