@@ -126,7 +126,7 @@ internal abstract class Pane : GenericWorkbookFirstWorksheetRequiredPane
             return "Macro Sheet Not Supported";
           case SpreadsheetGear.SheetType.VisualBasicModule:
             return "Visual Basic Module Sheet Not Supported";
-          case SpreadsheetGear.SheetType.Worksheet:
+          case SpreadsheetGear.SheetType.Dialog:
             return "Dialog Sheet Not Supported";
         }
       }
