@@ -60,16 +60,16 @@ internal abstract class PostValidationInvalidHandler : InvalidHandler
         return (!this.RangePresenter().IsInteracting() || this.Flags().IsValidationDV()) && this.Flags().IsFormula();
     }
 
-	internal override Task<ValueBitmaps> ExtractValues(IDrawContext drawContext, IGetState getState)
+	internal override async Task<ValueBitmaps> ExtractValues(IDrawContext drawContext, IGetState getState)
 	{
             Task<ValueBitmaps> valueBitmaps = TPL.Observe(base.ExtractValues(drawContext, getState));
             getState.SlowPath = true;
 
-            // Holds the negation of IsInvalid(), so the ref count below is dropped only when
-            // IsInvalid() is false.
-            bool invalid = !this.IsInvalid();
+            // Holds IsInvalid(), so the ref count below is dropped only when
+            // IsInvalid() is true.
+            bool invalid = this.IsInvalid();
 
-            TPL.Observe(this.DecompressValues(drawContext));
+            await TPL.Await(drawContext, this.DecompressValues(drawContext));
 
             if (this.Values != null)
             {
@@ -85,7 +85,7 @@ internal abstract class PostValidationInvalidHandler : InvalidHandler
                 base.SetValueBitmaps(null);
             }
 
-            return valueBitmaps;
+            return await valueBitmaps;
         }
 
 	internal override bool IsVolatile(IGetState getState)
