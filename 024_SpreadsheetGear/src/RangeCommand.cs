@@ -1998,10 +1998,10 @@ internal abstract class RangeCommand
             }
             if (this.IsNumStdDevChanged())
             {
-                // The test reads the command's aboveBelow field, not the rule's current mode. For
-                // example, AboveStdDev with a count of 2 writes 2, while AboveAverage with a count
-                // of 2 writes nothing.
-                AboveBelow currentAboveBelow = aboveBelow;
+                // The test reads the rule's current mode, which already holds any AboveBelow
+                // written above. For example, AboveStdDev with a count of 2 writes 2, while
+                // AboveAverage with a count of 2 writes nothing.
+                AboveBelow currentAboveBelow = iaboveAverage.AboveBelow;
                 if (currentAboveBelow == AboveBelow.AboveStdDev || currentAboveBelow == AboveBelow.BelowStdDev)
                 {
                     iaboveAverage.NumStdDev = this.numStdDev;
