@@ -7,8 +7,8 @@ abstract class RefreshableOperation : OperationBase {
     }
     [System.Runtime.CompilerServices.SpecialName]
     internal bool IsCurrent() {
-        // Current only after MarkRefreshed and while both spans are below 3; a span of 3 or more
-        // is never current.
+        // Current only after MarkRefreshed or RefreshAsync and while both spans are below 3; a
+        // span of 3 or more is never current.
         return refreshed&&this.GetRowSpan()<RefreshableOperation.MaxCurrentSpan&&this.GetColumnSpan()<RefreshableOperation.MaxCurrentSpan;
     }
     [System.Runtime.CompilerServices.SpecialName]
@@ -32,9 +32,8 @@ abstract class RefreshableOperation : OperationBase {
     internal async System.Threading.Tasks.Task RefreshAsync(RequestContext A_0) {
         await TaskHelper.WithContext(A_0,this.GetRefreshSource().RefreshAsync(A_0));
         this.GetHandler().Commit();
-        // Even after a successful refresh and commit the flag is cleared, so IsCurrent is false
-        // until MarkRefreshed runs again.
-        refreshed=false;
+        // A successful refresh and commit sets the flag, as MarkRefreshed does.
+        refreshed=true;
     }
     internal void MarkRefreshed() {
         this.GetRefreshSource().Refresh();
