@@ -238,11 +238,11 @@ internal abstract class ShapeSelectionController : IDocumentOperations
         }
     }
 
-    internal Task<Tuple<ShapeModel, HitDetail>> FindShapeAsync(ActionContext context, IShape shape, bool deep)
+    internal async Task<Tuple<ShapeModel, HitDetail>> FindShapeAsync(ActionContext context, IShape shape, bool deep)
     {
         using (HitTestScope scope = GetView().BeginHitTest())
         {
-            return GetShapeLayer().FindShapeAsync(context, scope, shape, deep);
+            return await GetShapeLayer().FindShapeAsync(context, scope, shape, deep);
         }
     }
 
