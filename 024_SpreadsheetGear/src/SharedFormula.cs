@@ -1323,6 +1323,10 @@ internal partial class SharedFormula : 릍<SharedFormula, SharedFormula.CellForm
 				{
 					ReadBorderColor(reader, ref newBorder, SpreadsheetGear.BordersIndex.DiagonalUp);
 				}
+				else
+				{
+					ReadExtendedColor(reader);
+				}
 				break;
 			case ExtensionKind.Indent:
 				indent = (byte)((璸)reader).遑();
