@@ -171,12 +171,12 @@ internal abstract class SheetRenderer : IRenderer
 
 	internal int MapRow(int index)
 	{
-		return UiConstants.MapIndex(FirstRow(), index, ColumnOffset());
+		return UiConstants.MapIndex(FirstRow(), index, RowOffset());
 	}
 
 	internal int MapColumn(int index)
 	{
-		return UiConstants.MapIndex(FirstColumn(), index, RowOffset());
+		return UiConstants.MapIndex(FirstColumn(), index, ColumnOffset());
 	}
 
 	internal virtual void OnActivated()
