@@ -41,10 +41,10 @@ abstract class SortOptions : SheetObject
           secondColumnEnd = this.ColumnEnd - 2;
           frameColumnEnd = this.ColumnEnd - 1;
         }
-        int frameRow = Grid.GetRow(this.FirstRow, this.FirstColumn, firstColumnEnd, secondColumnEnd);
+        int frameRow = Grid.GetRow(this.FirstRow, this.FirstColumn, firstColumnEnd, secondColumnEnd) + 1;
         // The frame starts below the row that the grid returns and runs to the region's last row.
         // The grid therefore sits above the frame.
-        int frameRowCount = this.LastRow - frameRow;
+        int frameRowCount = this.LastRow - frameRow + 1;
         Frame.Bounds = new SysRectangle(frameRow, this.FirstColumn, frameRowCount, frameColumnEnd);
       }
     }
