@@ -177,6 +177,8 @@ internal abstract class WorkbookViewController
             // CreateRenderers then replaces all three fields.
             ResetRenderers();
             CreateRenderers();
+            // The active renderer still refers to an old instance, so it is chosen again below.
+            PendingFlags.Set(InvalidateFlags.SheetChanged);
             resetPending = false;
         }
         // Runs whether or not a reset happened, so a pending sheet change is always applied here.
