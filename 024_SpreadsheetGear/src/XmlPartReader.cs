@@ -328,7 +328,7 @@ internal class XmlPartReader : IDisposable
 									switch (Name)
 									{
 										case "Choice": SkipElement(); break;
-										case "Fallback": TraverseElement(prefixes, action); break;
+										case "Fallback": TraverseElements(prefixes, action); break;
 										default: SkipElement(); break;
 									}
 								});
