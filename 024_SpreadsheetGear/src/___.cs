@@ -151,7 +151,7 @@ internal abstract partial class 滺 : 泬
                                     if (cv.轊())
                                         cxtB.镴().訧(cv);
                                 }
-                                訧(curr, outerBounds, vSibRngs);
+                                訧(curr, vSibRngs, outerBounds);
                             }
                         }
                     }
