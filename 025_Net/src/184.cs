@@ -188,7 +188,7 @@ internal class 誷 : 勵
       int length = text.鲥();
       while (position < length)
       {
-        int count = Math.Max((runIndex < runs.Length ? runs[runIndex].訧() : length) - position, length - position);
+        int count = Math.Min((runIndex < runs.Length ? runs[runIndex].訧() : length) - position, length - position);
         string segment = text.訧(position, count);
         if (orientation == (int) byte.MaxValue)
         {
@@ -209,7 +209,8 @@ internal class 誷 : 勵
             height = segmentHeight;
         }
         position += count;
-        fontInfo = runs[runIndex].謮();
+        if (runIndex < runs.Length)
+          fontInfo = runs[runIndex].謮();
         ++runIndex;
       }
       base.謮((double) orientation, ref width, ref height);
