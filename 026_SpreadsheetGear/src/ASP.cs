@@ -682,11 +682,11 @@ abstract class ShapeEditorBase : UIUpdater
 					cmd.SmallChange = _smallChangeValue.GetValue();
 				else if (controlValueChanged == _largeChange)
 					cmd.LargeChange = _largeChangeValue.GetValue();
-				else if (controlValueChanged == _checkboxes[0])
+				else if (controlValueChanged == _checkboxes[0] && _checkboxes[0].Checked)
 					cmd.Value = 0.0;
-				else if (controlValueChanged == _checkboxes[1])
+				else if (controlValueChanged == _checkboxes[1] && _checkboxes[1].Checked)
 					cmd.Value = 1.0;
-				else if (controlValueChanged == _checkboxes[2])
+				else if (controlValueChanged == _checkboxes[2] && _checkboxes[2].Checked)
 					cmd.Value = 2.0;
 
 				TryApply(cmd);
@@ -1270,7 +1270,6 @@ internal class FormulaNameComboBox : ComboBox
 			{
 				List<string> names = _UIManager.GetDefinedNames(false);
 
-				Items.AddRange(names.ToArray());
 				ControlHelpers.Add(this, names);
 			}
 		}
