@@ -795,7 +795,7 @@ internal abstract partial class BaseGroup
 				strikethroughDefined = true;
 			}
 
-			if(name != this.name || nameDefined != this.nameDefined ||
+			if(this.CommandFailed || name != this.name || nameDefined != this.nameDefined ||
 				size != this.size || sizeDefined != this.sizeDefined ||
 				doBold != this.bold || boldDefined != this.boldDefined ||
 				italic != this.italic || italicDefined != this.italicDefined ||
@@ -1146,7 +1146,7 @@ internal abstract partial class BaseGroup
 				formatCodeDefined = true;
 			}
 
-			if(formatCode != this.formatCode || formatSystem != this.formatSystem || formatCodeDefined != this.formatCodeDefined)
+			if(this.CommandFailed || formatCode != this.formatCode || formatSystem != this.formatSystem || formatCodeDefined != this.formatCodeDefined)
 			{
 				this.formatCode = formatCode;
 				this.formatSystem = formatSystem;
