@@ -89,11 +89,14 @@ internal class ChartSheetPanel : OptionsPanel {
     }
 
     internal override void ApplyChange(object sender) {
-        // Unchecking zoom-to-fit does nothing here. The zoom changes only when numericUpDownZoom
-        // reports a value.
+        // Unchecking zoom-to-fit turns it off and writes the zoom currently in numericUpDownZoom.
+        // Later zoom changes are written when numericUpDownZoom reports a value.
         if (sender == radioButtonZoomToFit) {
             if (radioButtonZoomToFit.Checked) {
                 WindowInfo.ZoomToFit = true;
+            } else {
+                WindowInfo.ZoomToFit = false;
+                WindowInfo.Zoom = zoomInput.GetValue();
             }
             return;
         }
