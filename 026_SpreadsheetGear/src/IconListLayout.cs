@@ -53,12 +53,16 @@ internal class IconListLayout : ItemLayout<FilterTreeArgs> {
 
 	/// <summary>
 	/// Rounds up, so a partial last row still counts. For example, 8 items in 6 columns give 2
-	/// rows. An empty icon list makes ColumnCount 0, and this division then throws.
+	/// rows. An empty icon list makes ColumnCount 0 and gives 0 rows.
 	/// </summary>
 	internal int RowCount()
 	{
 		int num = ItemCount();
 		int num2 = ColumnCount();
+		if (num2 == 0)
+		{
+			return 0;
+		}
 		int num3 = num / num2;
 		if (num % num2 > 0)
 		{
