@@ -28,7 +28,7 @@ internal class ColorScalePanel : PanelBase
 
 	public ColorScalePanel() : this(null) { }
 
-	internal ColorScalePanel(IPanelCF panelCF) : base(panelCF.Parent)
+	internal ColorScalePanel(IPanelCF panelCF) : base(panelCF == null ? null : panelCF.Parent)
 	{
 		this.panelCF = panelCF;
 		InitializeComponent();

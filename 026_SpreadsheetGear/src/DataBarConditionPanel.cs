@@ -43,7 +43,7 @@ BindingHelper bhMaximum;
 public DataBarConditionPanel() : this(null) {
 }
 
-internal DataBarConditionPanel(PanelCFEditor editorPanel) : base(editorPanel.Host) {
+internal DataBarConditionPanel(PanelCFEditor editorPanel) : base(editorPanel == null ? null : editorPanel.Host) {
 	this.editorPanel = editorPanel;
 	InitializeComponent();
 	AfterInitializeComponent();

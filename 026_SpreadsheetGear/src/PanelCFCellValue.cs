@@ -26,7 +26,7 @@ internal class PanelCFCellValue : PanelBase
 
 	public PanelCFCellValue() : this(null) { }
 
-	internal PanelCFCellValue(IPanelCF panelCF) : base(panelCF.Parent)
+	internal PanelCFCellValue(IPanelCF panelCF) : base(panelCF == null ? null : panelCF.Parent)
 	{
 		this.panelCF = panelCF;
 		InitializeComponent();

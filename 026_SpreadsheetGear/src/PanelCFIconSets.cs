@@ -33,11 +33,7 @@ internal class PanelCFIconSets : PanelCF
     {
     }
 
-    /// <summary>
-    /// The dialog is dereferenced before the body runs, so the parameterless constructor, which
-    /// passes null, throws here.
-    /// </summary>
-    internal PanelCFIconSets(AddFormatConditionDialog dialog) : base(dialog.GetOwnerContext())
+    internal PanelCFIconSets(AddFormatConditionDialog dialog) : base(dialog == null ? null : dialog.GetOwnerContext())
     {
         this.dialog = dialog;
         this.InitializeComponent();

@@ -24,11 +24,7 @@ internal class PanelCFTextString : PanelCF
     {
     }
 
-    /// <summary>
-    /// The dialog is dereferenced before the body runs, so the parameterless constructor, which
-    /// passes null, throws here.
-    /// </summary>
-    internal PanelCFTextString(AddFormatConditionDialog dialog) : base(dialog.GetOwnerContext())
+    internal PanelCFTextString(AddFormatConditionDialog dialog) : base(dialog == null ? null : dialog.GetOwnerContext())
     {
         this.dialog = dialog;
         this.InitializeComponent();

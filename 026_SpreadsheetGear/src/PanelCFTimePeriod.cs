@@ -21,11 +21,7 @@ internal class PanelCFTimePeriod : PanelCF
     {
     }
 
-    /// <summary>
-    /// The dialog is dereferenced before the body runs, so the parameterless constructor, which
-    /// passes null, throws here.
-    /// </summary>
-    internal PanelCFTimePeriod(AddFormatConditionDialog dialog) : base(dialog.GetOwnerContext())
+    internal PanelCFTimePeriod(AddFormatConditionDialog dialog) : base(dialog == null ? null : dialog.GetOwnerContext())
     {
         this.dialog = dialog;
         this.InitializeComponent();

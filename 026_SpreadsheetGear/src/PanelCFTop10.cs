@@ -24,11 +24,7 @@ internal class PanelCFTop10 : PanelCF
     {
     }
 
-    /// <summary>
-    /// The dialog is dereferenced before the body runs, so the parameterless constructor, which
-    /// passes null, throws here.
-    /// </summary>
-    internal PanelCFTop10(AddFormatConditionDialog dialog) : base(dialog.GetOwnerContext())
+    internal PanelCFTop10(AddFormatConditionDialog dialog) : base(dialog == null ? null : dialog.GetOwnerContext())
     {
         this.dialog = dialog;
         this.InitializeComponent();
