@@ -390,7 +390,7 @@ internal class PanelChartAxisValue : PanelChartAxis
 		bool hasScaleMinMax = ((fce & FormatChangedInputElements.ScaleMinimumMaximum) != 0);
 		bool hasScaleMajorMinor = ((fce & FormatChangedInputElements.MajorMinorUnit) != 0);
 		bool hasScaleType = ((fce & FormatChangedInputElements.ScaleType) != 0);
-		bool hasCrossesAt = GetIsXValueAxis();
+		bool hasCrossesAt = isEnabled && GetIsXValueAxis();
 		AxisControlHelp.SetEnabled(this.checkBoxReversed, hasReversePlotOrder, isEnabled);
 		AxisControlHelp.SetEnabled(this.labelTickLabelPosition, hasTickLabelPosition, isEnabled);
 		AxisControlHelp.SetEnabled(this.comboBoxTickLabelPosition, hasTickLabelPosition, isEnabled);
