@@ -32,7 +32,7 @@ internal class PanelConditionalFormat : PanelBase
 	}
 	internal override void OnActivate()
 	{
-		Enabled = this.Container.IsAuxiliaryDocument;
+		Enabled = !this.Container.IsAuxiliaryDocument;
 		if (Enabled)
 			UpdatePanel();
 	}
