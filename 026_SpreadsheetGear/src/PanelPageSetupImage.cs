@@ -73,6 +73,8 @@ internal partial class PanelPageSetupImage : PanelPageSetupBase
 		double iY = pi.YUnitsPerPoint();
 		double iXUnits = pi.UnitsFromX(iX);
 		double iYUnits = pi.UnitsFromY(iY);
+		cropBottomScale = iXUnits;
+		cropScale = iYUnits;
 
 		#region Configure numeric up down increments.
 		// Each crop step is a tenth of the picture's units for one point, but never below 0.1. For
@@ -106,7 +108,7 @@ internal partial class PanelPageSetupImage : PanelPageSetupBase
 		else if (control == this.numericUpDownHeight)
 			graphic.Height = GearMath.Convert(heightValue.GetValue());
 		else if (control == this.numericUpDownCropTop)
-			graphic.CropTop = GearMath.Convert(cropTopValue.GetValue() / cropScale);
+			graphic.CropTop = GearMath.Convert(cropTopValue.GetValue() / cropBottomScale);
 		else if (control == this.numericUpDownCropBottom)
 			graphic.CropBottom = GearMath.Convert(cropBottomValue.GetValue() / cropBottomScale);
 		else if (control == this.numericUpDownCropLeft)
