@@ -99,17 +99,17 @@ partial class PanelPageSetupMargins : PanelSmart
 			// Only the property bound to the control that raised the change is written, so one
 			// edit never overwrites the other margins.
 			if (sender == m_numericUpDownTopMargin)
-				GetPageSetup().TopMargin = SizeConverter.ToPoints(m_namedTopMargin.GetValue());
+				GetPageSetup().TopMargin = SizeConverter.ToPoints(GetSavedScale(), m_namedTopMargin.GetValue());
 			else if (sender == m_numericUpDownLeftMargin)
-				GetPageSetup().LeftMargin = SizeConverter.ToPoints(m_namedLeftMargin.GetValue());
+				GetPageSetup().LeftMargin = SizeConverter.ToPoints(GetSavedScale(), m_namedLeftMargin.GetValue());
 			else if (sender == m_numericUpDownHeaderMargin)
-				GetPageSetup().HeaderMargin = SizeConverter.ToPoints(m_namedHeaderMargin.GetValue());
+				GetPageSetup().HeaderMargin = SizeConverter.ToPoints(GetSavedScale(), m_namedHeaderMargin.GetValue());
 			else if (sender == m_numericUpDownBottomMargin)
-				GetPageSetup().BottomMargin = SizeConverter.ToPoints(m_namedBottomMargin.GetValue());
+				GetPageSetup().BottomMargin = SizeConverter.ToPoints(GetSavedScale(), m_namedBottomMargin.GetValue());
 			else if (sender == m_numericUpDownRightMargin)
-				GetPageSetup().RightMargin = SizeConverter.ToPoints(m_namedRightMargin.GetValue());
+				GetPageSetup().RightMargin = SizeConverter.ToPoints(GetSavedScale(), m_namedRightMargin.GetValue());
 			else if (sender == m_numericUpDownFooterMargin)
-				GetPageSetup().FooterMargin = SizeConverter.ToPoints(m_namedFooterMargin.GetValue());
+				GetPageSetup().FooterMargin = SizeConverter.ToPoints(GetSavedScale(), m_namedFooterMargin.GetValue());
 			else if (sender == m_checkBoxCenterHorizontal)
 				GetPageSetup().CenterHorizontally = m_checkBoxCenterHorizontal.Checked;
 			else if (sender == m_checkBoxCenterVertical)
