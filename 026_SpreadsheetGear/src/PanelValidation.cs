@@ -59,7 +59,7 @@ internal override void WorkbookSetChanged(){Enabled=worksheet.ShouldAllowRangeEd
 /// The tab visibility is synced before loading. The controls are refreshed from the selection only
 /// when Load returns true.
 /// </summary>
-internal override void DoApply(){UpdateTabIndex();if(validationSettings.Load(WorkbookSetSource))DoUpdateControls(validationSettings);}
+internal override void DoApply(){UpdateTabIndex();if(validationSettings.Load(WorkbookSetSource)){BeginUpdate();try{DoUpdateControls(validationSettings);}finally{EndUpdate();}DoUpdateControls(false,false);}}
 private void DoApply(ValidationSettings A_0){panelValidationCriteria.DoApply(A_0);panelValidationInputMessage.DoApply(A_0);panelValidationErrorAlert.DoApply(A_0);}
 /// <summary>
 /// Clear returns early and never reads the sub-panels; Apply first copies every tab's values into
