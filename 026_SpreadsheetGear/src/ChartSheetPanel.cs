@@ -122,15 +122,13 @@ internal class ChartSheetPanel : OptionsPanel {
             if (IsProtected != checkBoxProtectContents.Checked) {
                 ChartSheetCommands.ProtectCommand protectCommand = null;
                 if (checkBoxProtectContents.Checked) {
-                    // Protecting asks for a password and options first. If the dialog returns
-                    // false, no command runs and the box is reset below.
+                    // Protecting asks for a password and options first. If the dialog gives no
+                    // result or returns false, no command runs and the box is reset below.
                     ActivationState state = ActivationState.Create(chartSheet, (string)null, false, false, false, true);
                     string password;
                     SheetProtectionOptions options;
-                    if (
-                        (base.GetDialogService().CreateDialog(this, typeof(RENNOTIA.Windows.Forms.SheetProtectionDialog), state) as RENNOTIA.Windows.Forms.SheetProtectionDialog)
-                        .GetChartSheetInfo(out password, out options)
-                    ) {
+                    RENNOTIA.Windows.Forms.SheetProtectionDialog dialog = base.GetDialogService().CreateDialog(this, typeof(RENNOTIA.Windows.Forms.SheetProtectionDialog), state) as RENNOTIA.Windows.Forms.SheetProtectionDialog;
+                    if (dialog != null && dialog.GetChartSheetInfo(out password, out options)) {
                         protectCommand = new ChartSheetCommands.ProtectCommand(chartSheet);
                         protectCommand.SetProtection(password, options, this);
                     }

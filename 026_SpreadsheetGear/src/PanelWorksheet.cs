@@ -168,7 +168,8 @@ internal class PanelWorksheet : 䨢 {
 				EnableSelection enableSelection;
 				// If the dialog reports no result, no command is created and the sheet stays
 				// unprotected.
-				if ((base.贼().訧((object) this, typeof (SG.Windows.Forms.SheetProtectionDialog), protectionState) as SG.Windows.Forms.SheetProtectionDialog).GetWorksheetInfo(out password, out allowEdit, out enableSelection)) {
+				SG.Windows.Forms.SheetProtectionDialog dialog = base.贼().訧((object) this, typeof (SG.Windows.Forms.SheetProtectionDialog), protectionState) as SG.Windows.Forms.SheetProtectionDialog;
+				if (dialog != null && dialog.GetWorksheetInfo(out password, out allowEdit, out enableSelection)) {
 					command = new 鰊.蹃(this.worksheet);
 					command.訧(password, allowEdit, enableSelection, (object) this);
 				}
