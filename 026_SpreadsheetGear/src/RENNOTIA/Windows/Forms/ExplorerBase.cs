@@ -600,7 +600,10 @@ namespace RENNOTIA.Windows.Forms
 			}
 			// ActivateInfo may still be null here when no tree state was parsed and nothing is
 			// pending.
-			this.ActivateInfo.SetTreeViewState(this.treeViewState);
+			if (this.ActivateInfo != null)
+			{
+				this.ActivateInfo.SetTreeViewState(this.treeViewState);
+			}
 		}
 		private void ApplySplitterDistance(DpiScaler scaler)
 		{
