@@ -681,12 +681,12 @@ namespace RENNOTIA.Windows.Forms
               switch (this.SelectedSearchOrder)
               {
                 case SpreadsheetGear.SearchOrder.ByRows:
-                  if (range.Row < afterRange.Row)
+                  if (range.Row < afterRange.Row || (range.Row == afterRange.Row && range.Column < afterRange.Column))
                     break;
                   breakAtEnd = false;
                   break;
                 case SpreadsheetGear.SearchOrder.ByColumns:
-                  if (range.Column < afterRange.Column)
+                  if (range.Column < afterRange.Column || (range.Column == afterRange.Column && range.Row < afterRange.Row))
                     break;
                   breakAtEnd = false;
                   break;
