@@ -132,7 +132,7 @@ internal class TreeViewState
 			XmlDocument xmlDocument = new XmlDocument();
 			xmlDocument.XmlResolver = null;
 			xmlDocument.PreserveWhitespace = false;
-			this.WriteNodes(xmlDocument, xmlDocument, this.nodeStates);
+			this.WriteNodes(xmlDocument, xmlDocument, this.nodeStates.GetRange(0, Math.Min(1, this.nodeStates.Count)));
 			// Only the first top-level element is written. The state holds several roots only when
 			// multiple root nodes were expanded or selected, so the extras are dropped.
 			return result = xmlDocument.DocumentElement.OuterXml;

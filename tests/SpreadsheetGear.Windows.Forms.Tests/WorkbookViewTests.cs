@@ -209,5 +209,28 @@ namespace SpreadsheetGear.Windows.Forms.Tests
 				Assert.Equal(1, workbook.Worksheets.Count);
 			}
 		}
+
+		[Fact]
+		public void TreeStateWithTwoExpandedBooksIsKept()
+		{
+			var tree = new TreeView();
+			for (int i = 1; i <= 2; i++)
+			{
+				var book = new TreeNode("Book" + i) { Name = "Workbook" };
+				book.Nodes.Add(new TreeNode("Sheet1") { Name = "Worksheet" });
+				tree.Nodes.Add(book);
+				book.Expand();
+			}
+			tree.SelectedNode = tree.Nodes[0].Nodes[0];
+			var state = new TreeViewState();
+			state.Capture(tree);
+
+			TreeViewState saved = TreeViewState.FromXml(state.ToXml());
+			Assert.NotNull(saved);
+			tree.CollapseAll();
+			saved.Restore(tree);
+			Assert.True(tree.Nodes[0].IsExpanded);
+			Assert.Same(tree.Nodes[0].Nodes[0], saved.GetSelectedNode());
+		}
 	}
 }
