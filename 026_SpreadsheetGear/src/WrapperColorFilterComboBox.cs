@@ -291,6 +291,8 @@ class ColorFilterFactory : ItemLayout<ColorFilterItem>
 		{
 			int count = ColorCount;
 			int columns = Columns;
+			if (columns == 0)
+				return 0;
 			// This rounds up. For example, 10 colors in 4 columns give 2 full rows plus a
 			// remainder of 2, so 3 rows.
 			int rows = count / columns;
