@@ -31,10 +31,21 @@ namespace UINext.Behaviors
             AssociatedObject.Loaded += AssociatedObjectOnLoaded;
         }
 
+        private MenuItem _menuItem;
+
         protected override void OnDetaching()
         {
             base.OnDetaching();
             AssociatedObject.Loaded -= AssociatedObjectOnLoaded;
+            if (_menuItem != null)
+                _menuItem.PreviewMouseLeftButtonDown -= MenuItemOnPreviewMouseLeftButtonDown;
+            _menuItem = null;
+        }
+
+        private void MenuItemOnPreviewMouseLeftButtonDown(object o, MouseButtonEventArgs args)
+        {
+            if (AssociatedObject != null)
+                GetToAttachCommand(AssociatedObject)?.Execute(null);
         }
 
         private void AssociatedObjectOnLoaded(object sender, RoutedEventArgs e)
@@ -43,10 +54,13 @@ namespace UINext.Behaviors
             // when the behaviour attaches.
             var tb = sender as TextBlock;
             var menuItem = tb?.TryFindVisualParent<MenuItem>();
-            // The handler is added again on every Loaded and never removed, and the command always
+            // The handler is replaced on every Loaded, and the command always
             // receives a null parameter.
+            if (_menuItem != null)
+                _menuItem.PreviewMouseLeftButtonDown -= MenuItemOnPreviewMouseLeftButtonDown;
+            _menuItem = menuItem;
             if (menuItem != null)
-                menuItem.PreviewMouseLeftButtonDown += (o, args) => GetToAttachCommand(tb)?.Execute(null);
+                menuItem.PreviewMouseLeftButtonDown += MenuItemOnPreviewMouseLeftButtonDown;
         }
     }
 }
