@@ -43,6 +43,7 @@ namespace UINext.Behaviors
                 // SubTree capture keeps mouse input routed here, so a click outside the box still
                 // reaches the preview handler that ends editing.
                 Mouse.Capture(AssociatedObject, CaptureMode.SubTree);
+                AssociatedObject.LostMouseCapture += AssociatedObjectOnLostMouseCapture;
                 AssociatedObject.PreviewMouseLeftButtonDown += AssociatedObjectOnPreviewMouseDown;
                 NotifyInEditMode(true);
                 // Marking the event handled stops the double-click from also reaching parent
