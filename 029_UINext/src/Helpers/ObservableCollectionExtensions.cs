@@ -15,7 +15,12 @@ namespace UINext.Helpers
             {
                 // Reorders in place with Move, so bound views receive move notifications instead
                 // of a replaced collection.
-                collection.Move(collection.IndexOf(sorted[i]), i);
+                int index = i;
+                while (!EqualityComparer<T>.Default.Equals(collection[index], sorted[i]))
+                {
+                    index++;
+                }
+                collection.Move(index, i);
             }
         }
     }
