@@ -392,6 +392,11 @@ namespace UINext.ViewModels
                         equationNode,
                         kanBanViewModel);
 
+                    if (nodeViewModel == null)
+                    {
+                        continue;
+                    }
+
                     AddNearbyEquationNodes(
                         nodes,
                         nodeViewModel,
@@ -494,6 +499,11 @@ namespace UINext.ViewModels
                                             dataModelToEquationNodeViewModelMap,
                                             equationNode,
                                             kanBanViewModel);
+            }
+
+            if (equationNodeViewModel == null)
+            {
+                return null;
             }
 
             DiagramEquationNodeViewModel
@@ -743,6 +753,11 @@ namespace UINext.ViewModels
                             dataModelToEquationNodeViewModelMap,
                             equationNode,
                             kanBanViewModel);
+
+                        if (newNodeViewModel == null)
+                        {
+                            continue;
+                        }
 
                         // AntecedentNode is set once, when the node first enters the set, and
                         // always to a node already in it. The antecedent links therefore form a
@@ -1029,6 +1044,11 @@ namespace UINext.ViewModels
                                             kanBanViewModel);
             }
 
+            if (equationNodeViewModel == null)
+            {
+                return;
+            }
+
             DiagramEquationNodeViewModel
                     diagramEquationNodeViewModel;
 
@@ -1235,6 +1255,11 @@ namespace UINext.ViewModels
                                         initialNode,
                                         kanBanViewModel);
 
+                    if (rootEquationNode == null)
+                    {
+                        continue;
+                    }
+
                     // With a limit of 0 and the root overload starting at 1, only the given nodes
                     // are added; their neighbours are only recorded for later expansion. The given
                     // nodes themselves are not passed through the built-in time filter.
@@ -1265,6 +1290,11 @@ namespace UINext.ViewModels
                             dataModelToEquationNodeViewModelMap,
                             equationNode,
                             kanBanViewModel);
+
+                    if (rootEquationNode == null)
+                    {
+                        return;
+                    }
 
                     // A limit of 1 adds one step of precedents and one step of dependents around
                     // the selected node.

@@ -170,6 +170,10 @@ public sealed class DiagramViewModel : GalaSoft.MvvmLight.ViewModelBase, IDispos
                     dataModelToEquationNodeViewModelMap,
                     equationNode,
                     kanBanViewModel);
+                if (potentialAntecedentNode == null)
+                {
+                    continue;
+                }
 
                 // The result is not needed, because RefreshNodes copies the whole set into the
                 // consumer collection afterwards.
@@ -230,6 +234,11 @@ public sealed class DiagramViewModel : GalaSoft.MvvmLight.ViewModelBase, IDispos
         if (!dataModelToEquationNodeViewModelMap.TryGetValue(equationNode, out EquationNodeViewModel underlyingEquationNodeViewModel))
         {
             underlyingEquationNodeViewModel = UpdateMap(dataModelToEquationNodeViewModelMap, equationNode, kanBanViewModel);
+        }
+
+        if (underlyingEquationNodeViewModel == null)
+        {
+            return null;
         }
 
         if (!dataModelToDiagramEquationNodeViewModelMap.TryGetValue(equationNode, out DiagramEquationNodeViewModel diagramEquationNodeViewModel))
@@ -362,6 +371,11 @@ public sealed class DiagramViewModel : GalaSoft.MvvmLight.ViewModelBase, IDispos
                         dataModelToEquationNodeViewModelMap,
                         equationNode,
                         kanBanViewModel);
+                    if (newViewModel == null)
+                    {
+                        continue;
+                    }
+
                     // AntecedentNode is set only here, when a node first enters the set, to the
                     // node that pulled it in. These links form a tree that folding follows:
                     // collapsing a node hides only the nodes it pulled in, and the recursive
@@ -530,6 +544,11 @@ public sealed class DiagramViewModel : GalaSoft.MvvmLight.ViewModelBase, IDispos
             underlyingEquationNodeViewModel = UpdateMap(dataModelToEquationNodeViewModelMap, equationNode, kanBanViewModel);
         }
 
+        if (underlyingEquationNodeViewModel == null)
+        {
+            return;
+        }
+
         if (!dataModelToDiagramEquationNodeViewModelMap.TryGetValue(equationNode, out DiagramEquationNodeViewModel diagramEquationNodeViewModel))
         {
             diagramEquationNodeViewModel = UpdateMap(dataModelToDiagramEquationNodeViewModelMap, equationNode, underlyingEquationNodeViewModel);
@@ -607,6 +626,11 @@ public sealed class DiagramViewModel : GalaSoft.MvvmLight.ViewModelBase, IDispos
                     dataModelToEquationNodeViewModelMap,
                     equationNode,
                     kanBanViewModel);
+                if (diagramEquationNodeViewModel == null)
+                {
+                    continue;
+                }
+
                 // A custom list shows just the given nodes. Each has its references recorded so it
                 // can be expanded.
                 int jumpsInRefreshOperation = JumpsOnFullRefreshOfCustomModel;
@@ -631,6 +655,11 @@ public sealed class DiagramViewModel : GalaSoft.MvvmLight.ViewModelBase, IDispos
                 dataModelToEquationNodeViewModelMap,
                 equationNode,
                 kanBanViewModel);
+            if (potentialAntecedentNode == null)
+            {
+                return;
+            }
+
             // The selected node is shown with its direct precedents and dependents.
             int jumpsInRefreshOperation = JumpsOnFullRefreshOfPartialModel;
             AddNearbyEquationNodes(
