@@ -59,9 +59,9 @@ namespace UINext.ViewModels.FileSystem
       get { return isExpanded; }
       set
       {
-        // Only a change to collapsed triggers Refresh. Expanding shows whatever SubDirectories
+        // Only a change to expanded triggers Refresh. Collapsing keeps whatever SubDirectories
         // already hold.
-        if (Set<bool>("IsExpanded", ref isExpanded, value) && !isExpanded)
+        if (Set<bool>("IsExpanded", ref isExpanded, value) && isExpanded)
         {
           Refresh();
         }
