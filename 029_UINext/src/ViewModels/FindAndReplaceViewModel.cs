@@ -441,10 +441,9 @@ namespace UINext.ViewModels
 
         private void SelectFoundNodes(string searcedText)
         {
-            // The node is looked up by a substring of its name, not by exact match. If one match's
-            // name contains another's, the first node in order may be focused instead of the
-            // intended one. Nodes that are a sum of the rows above are never brought into view.
-            IEquationNode nodeToFocus = _foundNodes.FirstOrDefault(x => x.Name.Contains(searcedText));
+            // The node is looked up by an exact match on its name. Nodes that are a sum of the
+            // rows above are never brought into view.
+            IEquationNode nodeToFocus = _foundNodes.FirstOrDefault(x => x.Name == searcedText);
             if (nodeToFocus != null && !nodeToFocus.IsSumOfAbove)
             {
                 _handler.OnSelectedEquationNodeUpdated(nodeToFocus);
@@ -603,11 +602,11 @@ namespace UINext.ViewModels
             {
                 newName = ReplaceCaseInsensitiveText(nodeName, FindNodeName, ReplaceNodeName);
             }
-            // A missing parent is reported to telemetry, but execution still goes on to use the
-            // project on the next line.
+            // A missing parent is reported to telemetry, and the rename is refused.
             if (project == null)
             {
                 Telemetry.SubmitIssue(nodeToReplace.Name + " has no parent diagram", nodeToReplace);
+                return nodeToReplace.Name + " has no parent diagram";
             }
             // The rename is refused if another calculation in the model already has the new name.
             // The node being renamed is passed in, so keeping its own name does not count as a
