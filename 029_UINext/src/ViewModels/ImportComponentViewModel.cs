@@ -120,6 +120,7 @@ namespace UINext.ViewModels
         if (Set<bool>("ShowAllLocations", ref showAllLocations, value))
         {
           RootDirectories = findRootDirectories(showAllLocations, VirtualRootDirectory);
+          RaisePropertyChanged("RootDirectories");
         }
       }
     }
@@ -139,6 +140,7 @@ namespace UINext.ViewModels
           if (!showAllLocations)
           {
             RootDirectories = findRootDirectories(showAllLocations, VirtualRootDirectory);
+            RaisePropertyChanged("RootDirectories");
             ComponentLibrary = new ComponentLibrary(value, ".obc");
             // This navigates the tree to the new root directly. CurrentDirectory itself is not
             // changed here.
@@ -231,6 +233,8 @@ namespace UINext.ViewModels
     string suggestionPhrase = "";
     bool exactPhraseOnly;
     string description = "";
+    int pendingPreviewLoads;
+    UndoManager previewRestoreUndoManager;
     /// <summary>
     /// The same placeholder is shown for .obr files and after a failed load.
     /// </summary>
@@ -513,6 +517,8 @@ namespace UINext.ViewModels
         {
           // We go along updating the directory model so that knows which node is selected as we go
           dirVM = getAndExpandDirectoryViewModel(RootDirectories, dirVM, seg);
+          if (dirVM == null)
+            break;
         }
         catch (NullReferenceException nre)
         {
@@ -536,9 +542,8 @@ namespace UINext.ViewModels
 
 
     /// <summary>
-    /// Finds a root whose FullName starts with "\\" followed by the segment. A null result makes
-    /// the Refresh in getAndExpandDirectoryViewModel throw NullReferenceException, which
-    /// ExpandPathItems reports and rethrows.
+    /// Finds a root whose FullName starts with "\\" followed by the segment. A null result is
+    /// passed back by getAndExpandDirectoryViewModel, and ExpandPathItems then stops the walk.
     /// </summary>
     private static IDirectoryViewModel HACK_findDirVMByStart(ObservableCollection<IDirectoryViewModel> rootDirs, string seg)
     {
@@ -614,7 +619,7 @@ namespace UINext.ViewModels
 
       // Fill in the sub directories of the selected directory
       // with all its sub-directories
-      if (dirVM.Refresh())
+      if (dirVM != null && dirVM.Refresh())
       {
         dirVM.IsExpanded = true;
       }
@@ -669,7 +674,7 @@ namespace UINext.ViewModels
         {
           var withoutRoot = directoryPath.Substring(root.FullName.Length);
           var items = new List<string>() {root.FullName};
-          items.AddRange(getSegmentQueue(withoutRoot, showAll, virtualRootDir, rootDirs));
+          items.AddRange(SplitPath(withoutRoot));
           return items;
         }
       }
@@ -738,7 +743,8 @@ namespace UINext.ViewModels
     {
       Description = "";
       // Captured first so the finally block can restore it even when the load throws.
-      UndoManager mainThreadUndoManager = UndoManager.Instance;
+      UndoManager mainThreadUndoManager = pendingPreviewLoads > 0 ? previewRestoreUndoManager : UndoManager.Instance;
+      bool loading = false;
       // .obr files are never loaded and only get the placeholder.
       if (Path.GetExtension(selectedFilePath) == ".obr")
       {
@@ -753,9 +759,14 @@ namespace UINext.ViewModels
           if (File.Exists(selectedFilePath))
             {
           // We don't want to put anything read from the project into the undo stack, as this would be incredibly unintuitive for the user.
+          previewRestoreUndoManager = mainThreadUndoManager;
+          pendingPreviewLoads++;
+          loading = true;
           UndoManager.Instance = new UndoManager(0) { IsActive = false };
           // We only want to preview the component, but not include anything in the Undo
           var project = await ProjectReportHandler.Instance.ProjectService.LoadProjectAsync(selectedFilePath, false);
+          if (selectedFilePath != SelectedFilePath)
+            return;
           if (String.IsNullOrWhiteSpace(project.Description))
           {
             Description = "No description available.";
@@ -778,7 +789,10 @@ namespace UINext.ViewModels
       }
       finally
       {
-        UndoManager.Instance = mainThreadUndoManager;
+        if (loading)
+          pendingPreviewLoads--;
+        if (pendingPreviewLoads == 0)
+          UndoManager.Instance = mainThreadUndoManager;
       }
     }
     #endregion
