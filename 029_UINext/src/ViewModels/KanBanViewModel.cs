@@ -214,7 +214,7 @@ namespace UINext.ViewModels
                         }
                         else
                         {
-                            TopLevelNodes.Move(sourceIndex, correctInsertIndex);
+                            TopLevelNodes.Move(sourceIndex, sourceIndex < correctInsertIndex ? correctInsertIndex - 1 : correctInsertIndex);
                         }
                     }
 
