@@ -1439,11 +1439,13 @@ namespace UINext.ViewModels
                 case 0:
                     // all top level
                     pasteCutCacheAsTLG();
+                    ClearCutCache();
                     break;
 
                 case 1:
                     // into group
                     pasteCutCacheIntoGroup(selectedGroups.First());
+                    ClearCutCache();
                     break;
 
                 default:
@@ -2043,8 +2045,8 @@ namespace UINext.ViewModels
                     if (!string.IsNullOrEmpty(formula))
                     {
                         FormulaBarEnabled = true;
-                        FormulaDocument = new ICSharpCode.AvalonEdit.Document.TextDocument(formula);
                         FormulaBarEnabled = false;
+                        FormulaDocument = new ICSharpCode.AvalonEdit.Document.TextDocument(formula);
                         return;
                     }
                 }
@@ -2381,7 +2383,7 @@ namespace UINext.ViewModels
                         candidate = new ICSharpCode.AvalonEdit.Document.TextDocument(eqn);
                         Telemetry.SubmitIssue("There was a problem with the formula " + eqn + " which claimed to be a date");
                     }
-                    catch (ArgumentOutOfRangeException)
+                    catch (Exception e) when (e is OverflowException || e is ArgumentException)
                     {
                         candidate = new ICSharpCode.AvalonEdit.Document.TextDocument(eqn);
                         Telemetry.SubmitIssue("There was a problem with the formula " + eqn + " which claimed to be a date");
