@@ -129,7 +129,7 @@ namespace UINext.ViewModels
             get { return _pushDirection; }
             set
             {
-                OldPushDirection = value;
+                OldPushDirection = _pushDirection;
                 Set(ref _pushDirection, value);
             }
         }
