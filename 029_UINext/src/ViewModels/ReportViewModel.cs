@@ -500,9 +500,11 @@ namespace UINext.ViewModels
 			var reportLines = Model.ReportLines;
 
 			ModelMaker.UndoManager.Instance.PushComposite("DragReportLine");
-			// After the removal, the insert index can exceed the count when the line came from
-			// above the drop point, so the code appends instead.
+			// After the removal, the insert index is reduced when the line came from above the
+			// drop point; an index past the count appends instead.
+			int oldIndex = reportLines.IndexOf(droppedReportLineVM.Model);
 			reportLines.Remove(droppedReportLineVM.Model);
+			if (oldIndex >= 0 && oldIndex < dropIndex) dropIndex--;
 			if (dropIndex > reportLines.Count)
 			{
 				reportLines.Add(droppedReportLineVM.Model);
