@@ -60,10 +60,10 @@ namespace UINext.ViewModels
                     string name = activeSheet.Name;
                     if (!sheetScales.ContainsKey(name))
                         sheetScales.Add(name, 1.0);
-                    // Raises the Scale change through the shared backing field, since the real
-                    // value lives in the dictionary keyed by sheet name.
-                    Set(ref _discard, value);
+                    // The real value lives in the dictionary keyed by sheet name, so it is stored
+                    // there before the Scale change is raised.
                     sheetScales[name] = value;
+                    RaisePropertyChanged(nameof(Scale));
                 }
             }
         }
@@ -100,7 +100,6 @@ namespace UINext.ViewModels
         }
 
 
-        private double _discard;
         private bool editingEmptyCell = false;
         private List<string> _unitNames; // this is basically the same as Project.UnitNamesInModel, but needs to be retained if the validation in the spreadsheet changes.
 
@@ -325,10 +324,12 @@ namespace UINext.ViewModels
             var item = Project.FindEqnNodeByName(oldItemName, false);
             if (item == null)
                 return false; // the thing to edit does not exist!
-            // An empty new name deletes the item only if the user agrees; if they decline, it
-            // falls through and is treated as a rename to the empty name.
-            if (string.IsNullOrEmpty(newItemName) && userHappyToDeleteItem(oldItemName))
+            // An empty new name deletes the item only if the user agrees; if they decline, the
+            // edit is refused.
+            if (string.IsNullOrEmpty(newItemName))
             {
+                if (!userHappyToDeleteItem(oldItemName))
+                    return false;
                 Project.RemoveNode(item, true, true);
                 return true;
             }
@@ -398,10 +399,11 @@ namespace UINext.ViewModels
 
         private void addNewBlock(string entry, string worksheetName)
         {
-            // If no variable is created, the section move below still dereferences item.
+            // If no variable is created, nothing is named or moved.
             var item = Project.AddNewVariable();
-            if (item != null)
-                item.Name = entry;
+            if (item == null)
+                return;
+            item.Name = entry;
             var worksheetGroup = Project.TopLevelGroups.Where(x => x.Name == worksheetName).FirstOrDefault();
             if (worksheetGroup != null)
                 item.MoveToGroup(worksheetGroup);
