@@ -9,10 +9,13 @@ namespace UINext.Views;
 /// </summary>
 public partial class CommentForm
 {
+  private readonly bool replaceOnType;
+
   public CommentForm(List<INode> nodes)
   {
     InitializeComponent();
     CommentTextBox.Text = commentToDisplay(nodes);
+    replaceOnType = nodes != null && nodes.Count > 1;
   }
 
   /// <summary>
@@ -66,7 +69,11 @@ public partial class CommentForm
   private void CommentTextBox_Loaded(object sender, RoutedEventArgs e)
   {
     CommentTextBox.Focus();
-    // The caret goes to the end so typing adds to an existing comment instead of replacing it.
-    CommentTextBox.SelectionStart = CommentTextBox.Text.Length;
+    // For a single node the caret goes to the end so typing adds to an existing comment instead of replacing it.
+    // For several nodes any shown warning is selected so typing replaces it.
+    if (replaceOnType)
+      CommentTextBox.SelectAll();
+    else
+      CommentTextBox.SelectionStart = CommentTextBox.Text.Length;
   }
 }
