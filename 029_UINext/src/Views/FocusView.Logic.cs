@@ -15,6 +15,9 @@ namespace UINext.Views
         {
             InitializeComponent();
 
+            Loaded += FocusView_Loaded;
+            Unloaded += FocusView_Unloaded;
+
             // Register Context_SwitchedTo event if possible
             _serviceProvider = DataContext as FocusViewViewModel;
             if (_serviceProvider != null)
@@ -51,6 +54,10 @@ namespace UINext.Views
 
         private void FocusView_DataContextChanged(object sender, DependencyPropertyChangedEventArgs e)
         {
+            // Unregister from the previous provider first
+            if (_serviceProvider != null)
+                RegisterServiceTo_Context_SwitchedTo(EventAction.Unsubscribe);
+
             // Register Context_SwitchedTo event if possible
             _serviceProvider = DataContext as IFocusVmServiceProvider;
             if (_serviceProvider != null)
@@ -64,6 +71,20 @@ namespace UINext.Views
         ~FocusView()
         {
             // Unregister Context_SwitchedTo event if possible
+            if (_serviceProvider != null)
+                RegisterServiceTo_Context_SwitchedTo(EventAction.Unsubscribe);
+        }
+
+        private void FocusView_Loaded(object sender, RoutedEventArgs e)
+        {
+            if (_serviceProvider == null)
+                return;
+            RegisterServiceTo_Context_SwitchedTo(EventAction.Unsubscribe);
+            RegisterServiceTo_Context_SwitchedTo(EventAction.Subscribe);
+        }
+
+        private void FocusView_Unloaded(object sender, RoutedEventArgs e)
+        {
             if (_serviceProvider != null)
                 RegisterServiceTo_Context_SwitchedTo(EventAction.Unsubscribe);
         }
