@@ -289,15 +289,15 @@ public partial class FormulaBar : IDisposable
     }
 
     /// <summary>
-    /// A non-empty document puts the caret at TextLength - 1; for example, with 5 characters it
-    /// goes to offset 4. An empty document gives offset 0.
+    /// A non-empty document puts the caret at TextLength; for example, with 5 characters it
+    /// goes to offset 5. An empty document gives offset 0.
     /// </summary>
     static void moveCaretToEnd(TextArea textArea)
     {
         var docLength = textArea.Document.TextLength;
         if (docLength > 0)
         {
-            textArea.Caret.Offset = docLength - 1;
+            textArea.Caret.Offset = docLength;
         }
         else
         {
@@ -647,6 +647,13 @@ public partial class FormulaBar : IDisposable
     {
         // A new window is created on each call. Items are added to whatever list it already holds,
         // and a null item list leaves the window empty.
+        if (_completionWindow != null)
+        {
+            if (_completionWindow.CompletionList != null)
+                _completionWindow.CompletionList.InsertionRequested -= CompletionList_InsertionRequested;
+            _completionWindow.Closed -= CompletionWindow_Closed;
+            _completionWindow.Close();
+        }
         _completionWindow = new CompletionWindowUpgraded(MainTextEditor.TextArea)
         {
             Visibility = Visibility.Visible,
