@@ -86,10 +86,12 @@ public partial class IngestionOptions : Window
     }
 
     /// <summary>
-    /// The totals column is not read back here, so TotalsColumn keeps its initial value.
+    /// The totals column is read back here as well, so TotalsColumn reflects the user's choice; an
+    /// empty totals box gives 0, as the constructor shows 0 as an empty box.
     /// </summary>
     private void setResultProperties()
     {
+      _totalsCol = string.IsNullOrEmpty(totalsColumn.Text) ? 0 : columnNumber(totalsColumn.Text);
       _constCol = columnNumber(constantsColumn.Text);
       _firstTimeCol = columnNumber(firstTimeColumn.Text);
       _unitsCol = columnNumber(unitsColumn.Text);
@@ -277,7 +279,7 @@ public partial class IngestionOptions : Window
       if (Strings.Len(columnAlphaRef) == 3)
         secLetter = Strings.Asc(Strings.Left(correctedString, 1)) - ascCapitalA + 1;
 
-      if (lastLetter < 0 || firstLetter < 0 || secLetter < 0 || lastLetter > 25 || firstLetter > 25 || secLetter > 25)
+      if (lastLetter < 0 || firstLetter < 0 || secLetter < 0 || lastLetter > 25 || firstLetter > 26 || secLetter > 26)
       {
                 return int.MinValue;
       }
