@@ -42,6 +42,7 @@ namespace UINext.Views
         }
         public void ForceClose()
         {
+            physicallyClose = true;
             base.Close();
         }
 
