@@ -316,13 +316,14 @@ namespace UINext.Views.Windows
             if (!inputsValid()) return;
 
             timeStep periodChosen = getPeriod(false);
+            primaryTimeNode.TimeStep = periodChosen;
 
             DateTime modelStartDate, modelEndDate;
             
             if (primaryTimeNode.IsMoreGranularThanMonthly)
             {
                 modelStartDate = _dteStartPrimary.DateTime.GetValueOrDefault();
-                modelEndDate = _dteStartPrimary.DateTime.GetValueOrDefault();
+                modelEndDate = _dteEndPrimary.DateTime.GetValueOrDefault();
             }
             else
             {
@@ -338,7 +339,6 @@ namespace UINext.Views.Windows
             // carry over.
             _timeNodes = new Dictionary<TimeAxis,ITimeNode>();
 
-            primaryTimeNode.TimeStep = periodChosen;
             // The setter rejects an out-of-range count with ArgumentOutOfRangeException. That
             // becomes the message below and the dialog stays open.
             try
@@ -458,7 +458,7 @@ namespace UINext.Views.Windows
         }
 
         /// <summary>
-        /// Day and Week primaries allow neither a secondary axis nor a hybrid timeline.
+        /// Day, Week and Custom primaries allow neither a secondary axis nor a hybrid timeline.
         /// </summary>
         private void disableSecondaryAxis()
         {
@@ -539,12 +539,12 @@ namespace UINext.Views.Windows
         }
 
         /// <summary>
-        /// Custom only disables the secondary checkbox and leaves the labels and date format as
-        /// they were.
+        /// Custom disables the secondary axis and hybrid timeline and leaves the labels and date
+        /// format as they were.
         /// </summary>
         private void rdoCustomPrimary_Checked(object sender, RoutedEventArgs e)
         {
-            _chkEnableSecondary.IsEnabled = false;
+            disableSecondaryAxis();
         }
     }
 }
