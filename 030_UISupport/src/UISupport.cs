@@ -202,7 +202,7 @@ namespace UISupport
         {
             get
             {
-                return Color.Red;
+                return this.DarkerGrey;
             }
         }
         /// <summary>
@@ -212,7 +212,7 @@ namespace UISupport
         {
             get
             {
-                return Color.Green;
+                return this.DarkerGrey;
             }
         }
     }

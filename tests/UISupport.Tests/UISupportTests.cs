@@ -20,6 +20,23 @@ public class UISupportTests
     }
 
     [Fact]
+    public void DarkMenuStripIsPaintedDarkGrey()
+    {
+        using (var form = new Form { ShowInTaskbar = false, Width = 300 })
+        {
+            var menu = new MenuStrip { Renderer = new DarkMenuRenderer(new DarkMenuColorTable()) };
+            form.Controls.Add(menu);
+            form.Show();
+            Application.DoEvents();
+            using (var bmp = new Bitmap(menu.Width, menu.Height))
+            {
+                menu.DrawToBitmap(bmp, new Rectangle(Point.Empty, menu.Size));
+                Assert.Equal(Color.FromArgb(64, 64, 64).ToArgb(), bmp.GetPixel(menu.Width - 5, menu.Height / 2).ToArgb());
+            }
+        }
+    }
+
+    [Fact]
     public void DarkMenuAndCustomComboBoxPaintOnAForm()
     {
         using (var form = new Form { ShowInTaskbar = false })
