@@ -106,14 +106,7 @@ public class BlockIngester
 
     private static object[] grabConstantValuesOrFormulas(RangeEither pChangedRow, int firstColumn, bool inTableFormat, int noOfColumns)
     {
-        if (inTableFormat && noOfColumns >= 1 && noOfColumns <= 16350)
-        {
-            var tableValues = new object[noOfColumns];
-            for (int i = 0; i < noOfColumns; i++)
-                tableValues[i] = getValueOrFormulaLink(pChangedRow.Cells(1, firstColumn + 1 + i));
-            return tableValues;
-        }
-        return grabConstantValuesOrFormulasTimeBased(pChangedRow, firstColumn, 1, noOfColumns);
+        return grabConstantValuesOrFormulasTimeBased(pChangedRow, firstColumn, 1, noOfColumns, !inTableFormat);
     }
 
     private static object[] grabConstantValuesOrFormulas(RangeEither pChangedRow, int firstColumn, bool inTableFormat)
@@ -125,7 +118,7 @@ public class BlockIngester
         return grabConstantValuesOrFormulasTimeBased(pChangedRow, firstColumn, 1, noOfColumns);
     }
 
-    private static object[] grabConstantValuesOrFormulasTimeBased(RangeEither pChangedRow, int firstScenarioColumn0Based, int extraColsAtRight, int noOfColumns)
+    private static object[] grabConstantValuesOrFormulasTimeBased(RangeEither pChangedRow, int firstScenarioColumn0Based, int extraColsAtRight, int noOfColumns, bool skipNarrowColumns = true)
     {
         int firstTimeColumn = firstScenarioColumn0Based + 1;
         if (noOfColumns < 1)
@@ -143,9 +136,9 @@ public class BlockIngester
         for (int i = 0; i <= loopTo; i++)
         {
             var cell = pChangedRow.Cells(1, firstTimeColumn + i);
-            // Columns narrower than one width unit are skipped, so the trailing slots of the array
-            // stay null and later items shift left.
-            if (getAsDouble(cell.ColumnWidth) >= 1.0d)
+            // Outside a table, columns narrower than one width unit are skipped, so the trailing
+            // slots of the array stay null and later items shift left.
+            if (!skipNarrowColumns || getAsDouble(cell.ColumnWidth) >= 1.0d)
             {
                 ret[itemIndex] = getValueOrFormulaLink(cell);
                 itemIndex += 1;
