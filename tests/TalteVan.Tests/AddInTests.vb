@@ -58,6 +58,31 @@ Public Class AddInTests
         Assert.Equal(vaultBolt, components(0).GetPathName())
     End Sub
 
+    ''' <summary>Searching all versions, a UIID held only by an older version of the vault's file still finds it.</summary>
+    <Fact>
+    Public Sub ReplaceComponentsExternalFindsUiidOfOlderVaultVersion()
+        Dim vaults = Path.Combine(Dir, "vaults")
+        Environment.SetEnvironmentVariable("EPDM_VAULTS", vaults)
+        Dim app As New SldWorks()
+        Dim folder = Path.Combine(vaults, "Archiv", "Parts")
+        Dim vaultPin = MakePart(app, "Pin", New Dictionary(Of String, String) From {{"UIID", "P-1"}}, folder)
+        Dim vault As New EdmVault5()
+        vault.LoginAuto("Archiv", 0)
+        vault.GetFolderFromPath(folder).AddFile(0, vaultPin, "", 0)
+        MakePart(app, "Pin", New Dictionary(Of String, String) From {{"UIID", "P-2"}}, folder)
+        vault.GetFolderFromPath(folder).AddFile(0, vaultPin, "", 0)
+        Dim asm = MakeAssembly(app, MakePart(app, "OldPin", New Dictionary(Of String, String) From {{"UIID", "P-1"}}))
+        Dim main = Join(app)
+        main.Settings.GlobalSettings.EpdmVaultName = "Archiv"
+        main.Settings.GlobalSettings.OnlyInLastVersion = False
+
+        Using New DialogDriver()
+            main.ReplaceComponentsExternal()
+        End Using
+
+        Assert.Equal(vaultPin, Assert.Single(CType(asm.GetComponents(True), Object()).Cast(Of Component2)()).GetPathName())
+    End Sub
+
     <Fact>
     Public Sub LogMessagesReachViewerTargetWithRowNumber()
         MacroSheetLog.InitializeViewerCtrlLogger("TestTarget")

@@ -107,7 +107,7 @@ Friend NotInheritable Class EpdmPartExchanger
     Friend Shared Function SearchInVault(searchItem As String, searchVariable As String, onlyInLastVersion As Boolean) As SearchResult
         Dim sSearch = CType(EpdmVault.CreateSearch(), IEdmSearch6)
 
-        sSearch.SetToken(EdmSearchToken.Edmstk_FindFolders, Not onlyInLastVersion)
+        sSearch.SetToken(EdmSearchToken.Edmstk_AllVersions, Not onlyInLastVersion)
         sSearch.FindFiles = True
         sSearch.FindFolders = False
         sSearch.AddVariable(searchVariable, searchItem)
@@ -117,8 +117,9 @@ Friend NotInheritable Class EpdmPartExchanger
             Dim file = CType(sr, IEdmFile5)
             Dim result As New SearchResult(sr)
 
-            ' Each search hit is checked again against the exact value in its latest version.
-            If CheckFileVariable(file, result.FolderId, result.Version, searchVariable, searchItem) Then
+            ' Each search hit is checked again against the exact value in its latest version, or,
+            ' when all versions are searched, in any of its versions.
+            If CheckFileVariable(file, result.FolderId, result.Version, searchVariable, searchItem) OrElse (Not onlyInLastVersion AndAlso FindVersion(file, searchVariable, searchItem) > -1) Then
                 Try
                     Dim versionNo = file.GetLocalVersionNo(sr.ParentFolderID)
                     ' Fetching is skipped only when there is no local copy and the file is locked
