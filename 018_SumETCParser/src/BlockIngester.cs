@@ -482,17 +482,11 @@ public class BlockIngester
         // post loop batched items
         if (batchedOpeningFormula is object && !string.IsNullOrEmpty(currName))
         {
-            int? brows = _blockToIngest.RowCount;
-            if (brows is null)
-                throw new CalmetoReportException("Excel not responding");
-            int rowNo = (int)brows;
-            int? aRows = _blockToIngest.Cells(rowNo, 1).Row;
-            if (aRows is null)
-                throw new CalmetoReportException("Excel not responding");
-            string unitsOfRow = unitsTextOfRow(_blockToIngest, rowNo);
-            var item = new ParsedFormulaProperties(currName, formula, unitsOfRow, (int)aRows, _fIngester);
-            _parsedFormulas.Add(item);
-            item.PossibleGroupName = _blockToIngest.WorkSheetName();
+            foreach (var item in batchedFlows.Where((x) => !x.IsFASTIngredient).Prepend(batchedOpeningFormula))
+            {
+                _parsedFormulas.Add(item);
+                item.PossibleGroupName = _blockToIngest.WorkSheetName();
+            }
         }
 
         // Ingredients whose names were not parsed by any other route read their own values here.

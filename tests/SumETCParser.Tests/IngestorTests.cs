@@ -143,4 +143,14 @@ public class IngestorTests
 		Assert.Equal("", pos.Cells(3, 1).Formula);
 		Assert.Throws<System.ArgumentOutOfRangeException>(() => new WorkbookPreChecks(book, 0));
 	}
+
+	[Fact]
+	public void ABlockEndingInAnOpeningRowAndItsFlowsKeepsThemAll()
+	{
+		IWorksheet s = modelSheet();
+		RowNameReader.ProcessNamesAndUnitsForBlock(new WorksheetEither(s).TopLeftToLastCell(true), 1, 2, 4);
+		var ingester = new BlockIngester(new RangeEither(s.Cells["A8:F9"]), 1, 3, 4, 6, -1, 2, 2, new Dictionary<string, NameEither>());
+		ingester.Parse(new List<string>());
+		Assert.Equal(new[] { "Cash open: [Cash close]", "Cash in: [Revenue]" }, ingester.ParsedFormulas.Select(p => p.Name + ": " + p.Formula));
+	}
 }
