@@ -47,6 +47,8 @@ Imports System.Text
     End Function
 
     Public Shared Function ParsedFormulaContainsBEGFunctionNoArgs(parsedSource As ParseTree) As Boolean
+        ' A formula that did not parse gives Nothing here, and so holds no BEG call.
+        If parsedSource Is Nothing Then Return False
         Dim begNode As ParseNode = findChildNodeWithFunctionOfName(parsedSource, "BEG")
         If begNode Is Nothing Then Return False
         ' The BEG call counts as argument-less only when its parent node has exactly three

@@ -119,4 +119,9 @@ Public Class ParserTests
 		Assert.Throws(Of InvalidOperationException)(Function() ArgNumberChecker.CheckArgs(fnOf("NOSUCH(1)")))
 	End Sub
 
+	<Fact>
+	Public Sub FormulaWithSyntaxErrorHasNoArgumentlessBEG()
+		Assert.False(ParseTree.ParsedFormulaContainsBEGFunctionNoArgs("BEG()+"))
+	End Sub
+
 End Class
