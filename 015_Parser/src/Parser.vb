@@ -104,7 +104,8 @@ Class Parser
 
     ' INPUTWITHSEPARATORS is in this lookahead but not in the expression test below. Such input is
     ' therefore passed whole to parseInputWithSeparators and never parsed.
-    Dim lookAheadToken As Token = m_scanner.LookAhead(TokenType.FN, _
+    Dim lookAheadToken As Token = m_scanner.LookAhead(TokenType.MINUS, _
+                                                      TokenType.FN, _
                                                       TokenType.INPUTWITHSEPARATORS, _
                                                       TokenType.VARIABLE, _
                                                       TokenType.DECIMALINTEGERLITERAL, _
@@ -121,7 +122,8 @@ Class Parser
         lookAheadToken.Type = TokenType.REALLITERAL = True Or _
         lookAheadToken.Type = TokenType.STRINGLITERAL Or _
         lookAheadToken.Type = TokenType.BOOLEANLITERAL Or _
-        lookAheadToken.Type = TokenType.BRACKETOPEN Then
+        lookAheadToken.Type = TokenType.BRACKETOPEN Or _
+        lookAheadToken.Type = TokenType.MINUS = True Then
       ParseExpression(node)
     End If
 
@@ -199,7 +201,8 @@ Class Parser
 
     ' Params is parsed only when the next token can start an expression; otherwise ")" is expected
     ' straight away.
-    Dim lookAheadToken As Token = m_scanner.LookAhead(TokenType.FN, _
+    Dim lookAheadToken As Token = m_scanner.LookAhead(TokenType.MINUS, _
+                                                      TokenType.FN, _
                                                       TokenType.VARIABLE, _
                                                       TokenType.DECIMALINTEGERLITERAL, _
                                                       TokenType.REALLITERAL, _
@@ -213,7 +216,8 @@ Class Parser
         lookAheadToken.Type = TokenType.REALLITERAL = True Or _
         lookAheadToken.Type = TokenType.STRINGLITERAL Or _
         lookAheadToken.Type = TokenType.BOOLEANLITERAL Or _
-        lookAheadToken.Type = TokenType.BRACKETOPEN Then
+        lookAheadToken.Type = TokenType.BRACKETOPEN Or _
+        lookAheadToken.Type = TokenType.MINUS = True Then
       ParseParams(node)
     End If
 

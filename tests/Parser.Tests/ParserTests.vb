@@ -124,4 +124,10 @@ Public Class ParserTests
 		Assert.False(ParseTree.ParsedFormulaContainsBEGFunctionNoArgs("BEG()+"))
 	End Sub
 
+	<Fact>
+	Public Sub ExpressionMayStartWithUnaryMinus()
+		Assert.Empty(ParserCached.ParserTreeFor("-[x]*2", New ParseTree()).Errors)
+		Assert.Empty(Parse("MAX(-[x],0)").Errors)
+	End Sub
+
 End Class
