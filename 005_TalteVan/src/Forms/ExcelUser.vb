@@ -62,8 +62,8 @@ Public Class ExcelUser
 
 
     ''' <summary>
-    ''' Requires a successful LoadSheet for a part or assembly, since only that path assigns
-    ''' _selectionStringRefresher.
+    ''' Does nothing to the model unless LoadSheet succeeded for a part or assembly, since only
+    ''' that path assigns _selectionStringRefresher.
     ''' </summary>
     Public Sub PerformRefresh()
         NlogViewerWpf1.Clear()
@@ -72,7 +72,7 @@ Public Class ExcelUser
 
         ' Model values and custom properties are written back only when the selection strings
         ' refresh successfully, and only in this order.
-        If _selectionStringRefresher.Refresh(userWorkbook.ActiveWorkbook) Then
+        If _selectionStringRefresher?.Refresh(userWorkbook.ActiveWorkbook) Then
             Dim swxSelectionHandler As New Selection.SwxSelectionHandler(userWorkbook.ActiveWorkbook)
             swxSelectionHandler.SetValuesOfSelectedSwxObjects()
             SwxCustomProperties.WriteInputCellPropertiesToSwx(userWorkbook.ActiveWorkbook)
