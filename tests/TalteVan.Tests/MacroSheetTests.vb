@@ -61,6 +61,13 @@ Public Class MacroSheetTests
     End Sub
 
     <Fact>
+    Public Sub LoadLocalMacroSheetIsFalseForModelWithoutStoredSheet()
+        OpenPart("Washer")
+        Join(_app)
+        Assert.False(New ThirdPartyStorageHandler().LoadLocalMacroSheet(""))
+    End Sub
+
+    <Fact>
     Public Sub CapturesSelectedDimensionAndFeatureFolderIntoRows()
         Dim part = OpenPart("Lever")
         Join(_app)

@@ -23,6 +23,10 @@ Public Class ThirdPartyStorageHandler
         ' False opens the existing storage for reading. SaveLocalMacroSheet opens it with True to
         ' write.
         _comStream = CType(_swModel.IGet3rdPartyStorage(StorageName, False), IStream)
+        ' A model without a stored macro sheet gives no stream.
+        If _comStream Is Nothing Then
+            Return False
+        End If
         Dim streamStats As STATSTG
         streamStats = New STATSTG()
         ' Flag 1 asks Stat to skip returning the stream name; only the size is needed.
