@@ -67,6 +67,18 @@ Public Class FormTests
         Assert.Equal({"Bolt-1", "WornNut-1"}, components.Select(Function(c) c.Name2).ToArray())
     End Sub
 
+    ''' <summary>With a drawing active after an assembly, the part exchange answers that it works only in assemblies.</summary>
+    <Fact>
+    Public Sub PartExchangeRefusesDrawingActivatedAfterAssembly()
+        MakeAssembly(_app, MakePart(_app, "Rod"))
+        Dim main = Join(_app)
+        _app.NewDocument("drawing.drwdot", 0, 0, 0)
+        Using driver As New DialogDriver()
+            main.RunPartExchangeUi()
+            Assert.Contains("Nur in Baugruppen", driver.Titles)
+        End Using
+    End Sub
+
     ''' <summary>OK in the settings editor saves the edited global settings into their config file.</summary>
     <Fact>
     Public Sub SettingsEditorSavesEditedSettings()

@@ -139,13 +139,15 @@ Public NotInheritable Class MacroSheetMain
     Public Function GetActiveModelDoc() As ModelDoc2
         Dim doc As ModelDoc2 = SwApp.ActiveDoc
         If doc IsNot Nothing Then
-            ' Only assemblies and parts update ActiveDocumentType. Any other document type leaves
-            ' the value from the previous call.
+            ' ActiveDocumentType follows the active document, so a drawing is never taken for the
+            ' assembly or part that was active before it.
             Select Case doc.GetType
                 Case swDocumentTypes_e.swDocASSEMBLY
                     ActiveDocumentType = swDocumentTypes_e.swDocASSEMBLY
                 Case swDocumentTypes_e.swDocPART
                     ActiveDocumentType = swDocumentTypes_e.swDocPART
+                Case Else
+                    ActiveDocumentType = CType(doc.GetType, swDocumentTypes_e)
             End Select
         Else
             ' 0 marks "no document open". The exchange methods test against swDocASSEMBLY, so they
