@@ -2,6 +2,7 @@ using NetOffice.ExcelApi;
 using NetOffice.ExcelApi.Enums;
 using SpreadsheetGear;
 using System;
+using System.Linq;
 using ExcelManager;
 
 /// <summary>
@@ -66,10 +67,10 @@ public class NameEither
             {
                 try
                 {
-                    // Excel returns the name qualified by its sheet, e.g. "Sheet1!Rate". This
-                    // keeps only the part after '!', "Rate". A name with no '!' throws here, so it
-                    // yields null.
-                    ret = ExcelTrier.tryExcelFunction(() => _xlName.Name.Split('!')[1], false, true);
+                    // Excel returns a sheet's name qualified by its sheet, e.g. "Sheet1!Rate". This
+                    // keeps only the part after the last '!', "Rate"; a workbook's name, with no
+                    // '!', is kept whole.
+                    ret = ExcelTrier.tryExcelFunction(() => _xlName.Name.Split('!').Last(), false, true);
                 }
                 catch (Exception)
                 {

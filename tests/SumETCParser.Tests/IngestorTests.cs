@@ -105,6 +105,14 @@ public class IngestorTests
 	}
 
 	[Fact]
+	public void ANameReadThroughExcelLosesOnlyItsSheet()
+	{
+		var book = new NetOffice.ExcelApi.Application().Workbooks.Add();
+		var sheet = (NetOffice.ExcelApi.Worksheet)book.Worksheets[1];
+		Assert.Equal(new[] { "Rate", "Tax" }, new[] { book.Names.Add("Rate", "=Sheet1!$A$1"), sheet.Names.Add("Tax", "=Sheet1!$A$2") }.Select(n => new NameEither(n).Name));
+	}
+
+	[Fact]
 	public void EndDownInTheNameColumnStopsAtTheLastFilledCell()
 	{
 		IWorksheet s = modelSheet();
