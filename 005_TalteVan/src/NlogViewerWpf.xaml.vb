@@ -158,7 +158,7 @@ Partial Public Class NlogViewerWpf
                     value = value.Substring(0, value.Length - vbNewLine.Length)
                 End While
                 If value IsNot Nothing AndAlso value.Contains(vbNewLine) Then
-                    Dim lines() As String = value.Split(vbNewLine.ToCharArray)
+                    Dim lines() As String = value.Split({vbNewLine}, StringSplitOptions.None)
                     ' A first line of "- ", then the Text_Row resource with its "{0}" removed,
                     ' then digits only, marks a row header. The number after the last space
                     ' becomes Row, and the header plus any blank lines after it are dropped from
