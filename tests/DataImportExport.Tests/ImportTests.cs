@@ -129,5 +129,10 @@ public class ImportTests
 
 		PivotTableImport.ProcessSelectedPivotCell(source, model.Range("B2"));
 		Assert.Equal("=GETPIVOTDATA(\"Sum of Sales\",'Pivot'!$C$4, \"Region\",\"North\",\"Year\",\"2024\")", model.Range("B2").Formula);
+		// A cell outside the pivot table gives a message and leaves the destination's formula.
+		string shown = null;
+		withDialogs(() => { PivotTableImport.ProcessSelectedPivotCell(pivotSheet.Range("A1"), model.Range("B2")); return 0; }, form => { shown = form.Text; form.Close(); });
+		Assert.Equal("Openbox - error in getting pivot data", shown);
+		Assert.Equal("=GETPIVOTDATA(\"Sum of Sales\",'Pivot'!$C$4, \"Region\",\"North\",\"Year\",\"2024\")", model.Range("B2").Formula);
 	}
 }

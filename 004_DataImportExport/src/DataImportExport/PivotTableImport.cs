@@ -20,9 +20,10 @@ namespace DataImportExport
         {
             //create a GETPIVOTDATAformula that we can move about
             string pivotFormula = GeneratePivotDataFormula(sourceCell, destCell);
-            // On any failure the generator returns an empty string after showing a message, so
-            // this assignment then writes an empty formula into the destination cell.
-            destCell.Formula = pivotFormula;
+            // On any failure the generator returns an empty string after showing a message, and
+            // the destination cell is then left as it was.
+            if (!string.IsNullOrEmpty(pivotFormula))
+                destCell.Formula = pivotFormula;
         }
 
         /// <summary>
