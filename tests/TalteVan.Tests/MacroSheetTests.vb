@@ -155,6 +155,19 @@ Public Class MacroSheetTests
         Assert.Equal(0.03, DimensionValue(components(0).GetModelDoc2(), "D1@Boss-Extrude1"), 6)
     End Sub
 
+    ''' <summary>An assembly dimension row named as "D1@Feature@Component", without the ".Part" ending, reaches the component's dimension.</summary>
+    <Fact>
+    Public Sub AppliesAssemblyDimensionRowWithoutFileEnding()
+        Dim asm = MakeAssembly(_app, MakePart(_app, "Peg"))
+        Join(_app)
+        Dim workbook = NewSheet("Asm", {"D1@Boss-Extrude1@Peg", "SWSELDIMENSIONS", "30", "MM"})
+        Using New DialogDriver()
+            Call New SwxSelectionHandler(workbook).SetValuesOfSelectedSwxObjects()
+        End Using
+        Dim peg = CType(CType(asm.GetComponents(True), Object())(0), Component2)
+        Assert.Equal(0.03, DimensionValue(peg.GetModelDoc2(), "D1@Boss-Extrude1"), 6)
+    End Sub
+
     ''' <summary>The steps of RefreshModel's PerformRefresh: refresh the rows, apply them, keep the input values in the model.</summary>
     <Fact>
     Public Sub RefreshAppliesSheetAndStoresInputValues()

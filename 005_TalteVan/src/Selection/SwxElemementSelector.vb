@@ -109,10 +109,11 @@ Namespace Selection
                 featureName = parts(parts.Length - 2)
                 componentName = parts(parts.Length - 1)
             ElseIf selectionString.Contains("@") = True Then
-                ' Without a dot, the feature name is left as the caller passed it. A string with
-                ' neither "." nor "@" leaves all three outputs unchanged.
+                ' Without a dot, the segments are read the same way. A string with neither "."
+                ' nor "@" leaves all three outputs unchanged.
                 Dim parts As String() = selectionString.Split("@"c)
                 elementName = parts(0)
+                featureName = parts(parts.Length - 2)
                 componentName = parts(parts.Length - 1)
             End If
         End Sub
