@@ -47,7 +47,7 @@ Public Class CustomXMLStorerAndRetriever
     End Sub
 
     ''' <summary>
-    ''' Returns the first part whose document element text starts with ModelMakerCustomXMLPartID.
+    ''' Returns the first part whose root element is ModelMaker, as the other readers match it.
     ''' Returns Nothing when there is no workbook, no parts or no match.
     ''' </summary>
     Public Shared Function GetModelMakerCustomXML(xlBook As Workbook) As NetOffice.OfficeApi.CustomXMLPart
@@ -60,7 +60,7 @@ Public Class CustomXMLStorerAndRetriever
         Else
 
             For Each MMXMLPart As NetOffice.OfficeApi.CustomXMLPart In xlBook.CustomXMLParts
-                If MMXMLPart.DocumentElement.Text.StartsWith(ModelMakerCustomXMLPartID) Then
+                If XDocument.Parse(MMXMLPart.XML).Root.Name = _mmRootElementName Then
                     System.Diagnostics.Trace.WriteLine("Found applicable custom XML part")
                     Return MMXMLPart
                 End If

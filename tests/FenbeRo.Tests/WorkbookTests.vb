@@ -37,6 +37,23 @@ Public Class WorkbookTests
     End Sub
 
     <Fact>
+    Public Sub OpenWorkbookGivesTheModelMakerPartWritten()
+        Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".xlsx")
+        IO.File.Copy(shippedTemplate(), file)
+        Dim xl As New NetOffice.ExcelApi.Application()
+        Try
+            Dim writer As New CustomXMLStorerAndRetriever(file) With {.RawNativeSourceModelDefn = "{""a"":1}"}
+            writer.WriteToCustomXML(New FilePointer(file))
+            Dim part = CustomXMLStorerAndRetriever.GetModelMakerCustomXML(xl.Workbooks.Open(file))
+            Assert.NotNull(part)
+            Assert.Contains("{""a"":1}", part.XML)
+        Finally
+            xl.Quit()
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ShippedTemplatePassesTheTemplateChecks()
         Assert.True(ModelMakerOptions.IsTemplateOK(shippedTemplate()), ModelMakerOptions.MostRecentTemplateIssue)
         Assert.False(ModelMakerOptions.IsTemplateOK(Path.Combine(Path.GetTempPath(), "no such template.xlsx")))
