@@ -16,12 +16,12 @@ public class BalanceFormulaTests
 	public void SumGrammarReportsWhereAFormulaBreaks()
 	{
 		var parser = new SumETCParser.Parser(new SumETCParser.Scanner());
-		Assert.Empty(parser.Parse("SUM([a] + [b])").Errors);
+		Assert.Empty(parser.Parse("SUM([a], [b],[c])").Errors);
 		Assert.Empty(parser.Parse("12 + [a] - [b]").Errors);
-		// The grammar's SUM holds one add expression, so a list stops at the comma.
-		SumETCParser.ParseError error = parser.Parse("SUM([a],[b])").Errors.First();
-		Assert.Equal(7, error.Position);
-		Assert.Contains("Expected BRCLOSE", error.Message);
+		// The grammar's SUM holds a list of names, so a number in it stops the list.
+		SumETCParser.ParseError error = parser.Parse("SUM([a],2)").Errors.First();
+		Assert.Equal(8, error.Position);
+		Assert.Contains("Expected VarName", error.Message);
 	}
 
 	[Fact]

@@ -209,8 +209,7 @@ namespace SumETCParser
         }
 
 		/// <summary>
-		/// Not reached from ParseExpression, which parses SUM with an AddExpr inside the brackets
-		/// instead.
+		/// Not reached from ParseExpression, which parses SUM and its list of names itself.
 		/// </summary>
 		private void ParseSumExpression(ParseNode parent) 
 		{
@@ -280,9 +279,9 @@ namespace SumETCParser
 						this.tree.Errors.Add(new ParseError("Unexpected token '" + token.Text.Replace("\n","") + "' found. Expected "+TokenType.BROPEN.ToString(), 0x1001, 0,token.StartPos, token.StartPos,token.Length ));
 						return;
 					}
-					// The SUM body is an add expression, so "SUM([a]+2)" is accepted while
-					// "SUM([a],[b])" fails at the comma.
-					this.ParseAddExpr(current);
+					// The SUM body is a comma-separated list of names, so "SUM([a],[b])" is accepted while
+					// "SUM([a],2)" fails at the number.
+					this.ParseCSVarList(current);
 					token = scanner.Scan(TokenType.BRCLOSE);
 					node = current.CreateNode(token, token.ToString());
 					current.Token.UpdateRange(token);
