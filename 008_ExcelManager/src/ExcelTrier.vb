@@ -760,10 +760,12 @@ Public Class ExcelTrier
                 ' The Finally block still runs and restores both settings.
                 Return
             Else
+                Dim replaceSelection = True
                 For Each s In sheetsToDelete
-                    ' Select(False) extends the current selection rather than replacing it, so
-                    ' the listed sheets end up grouped for a single Delete.
-                    tryExcelAction(Sub() s.Select(False), False, False)
+                    ' The first sheet selected replaces the current selection, which holds the active
+                    ' sheet; Select(False) then extends it, so only the listed sheets end up grouped
+                    ' for a single Delete.
+                    If tryExcelAction(Sub() s.Select(replaceSelection), False, False) Then replaceSelection = False
                 Next
             End If
 

@@ -139,6 +139,22 @@ Public Class ExcelSideTests
     End Sub
 
     <Fact>
+    Public Sub OnlyTheListedSheetsAreDeleted()
+        Dim book As Workbook = Nothing
+        NewSheet(book)
+        Dim listed = DirectCast(book.Worksheets.Add(), Worksheet)
+        Dim active = DirectCast(book.Worksheets.Add(), Worksheet)
+        active.Select()
+
+        ExcelTrier.tryDeleteSelectedSheets(book, New List(Of Worksheet) From {listed})
+
+        Dim names = (From s As Worksheet In book.Worksheets Select s.Name).ToList()
+        Assert.Equal(2, names.Count)
+        Assert.Contains(active.Name, names)
+        Assert.DoesNotContain(listed.Name, names)
+    End Sub
+
+    <Fact>
     Public Sub ExcelCallsAreRetriedWhileExcelIsBusy()
         Dim calls = 0
         Assert.True(ExcelTrier.tryExcelAction(Sub()
