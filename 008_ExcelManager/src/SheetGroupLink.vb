@@ -95,10 +95,17 @@ Public Class SheetGroupLink
 
     Private Shared Sub SetXLProperty(value As Dictionary(Of String, MMSheetType), tSheet As Worksheet, tSheetName As String)
         Dim tXLProperty = tSheet.CustomProperties
-        ' The property collection is released whether or not Add succeeds.
+        ' The property collection is released whether or not the write succeeds.
         Try
 
-            tXLProperty.Add(TypeCustomPropertyTag, value(tSheetName))
+            ' A sheet already tagged gets its tag's value replaced, kept as a number as Add keeps
+            ' it, since lookups read the first tag only.
+            Dim tTypeProperty = propertyWithGivenName(tXLProperty, TypeCustomPropertyTag)
+            If tTypeProperty IsNot Nothing Then
+                tTypeProperty.Value = CInt(value(tSheetName))
+            Else
+                tXLProperty.Add(TypeCustomPropertyTag, value(tSheetName))
+            End If
         Finally
             If tXLProperty IsNot Nothing Then
                 DummyMarshal.ReleaseCOMObject(tXLProperty)

@@ -55,6 +55,19 @@ Public Class ExcelSideTests
     End Sub
 
     <Fact>
+    Public Sub ASheetTypeSetAgainIsReadBack()
+        Dim book As Workbook = Nothing
+        Dim sheet = NewSheet(book)
+        Dim link As New SheetGroupLink(book)
+
+        link.SheetTypes = New Dictionary(Of String, MMSheetType) From {{sheet.Name, MMSheetType.InputSheet}}
+        link.SheetTypes = New Dictionary(Of String, MMSheetType) From {{sheet.Name, MMSheetType.Cashflow}}
+
+        Assert.Equal(MMSheetType.Cashflow, link.SheetTypes(sheet.Name))
+        Assert.Equal(MMSheetType.Cashflow, SheetGroupLink.ModelMakerSheetType(sheet))
+    End Sub
+
+    <Fact>
     Public Sub RefErrorsAreScrubbedOnVisibleSheetsOnly()
         Dim book As Workbook = Nothing
         Dim sheet = NewSheet(book)
