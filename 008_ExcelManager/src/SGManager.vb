@@ -1,6 +1,7 @@
 Option Explicit On
 Imports SpreadsheetGear
 Imports FenbeRo
+Imports System.Text.RegularExpressions
 
 Public Class SGManager
 
@@ -122,11 +123,16 @@ Public Class SGManager
         If String.IsNullOrEmpty(sheetName) Then Return
 
         ' Both forms are removed, so 'My Sheet'!A1 and Sheet1!A1 each become a plain A1 reference.
+        ' The plain form is removed only where it is not the tail of a longer sheet name, so
+        ' CashSheet1!A1 stays as it is.
         Dim sheetRefConEscaped As String = "'" & sheetName & "'!"
-        Dim sheetRefSimple As String = sheetName & "!"
+        Dim sheetRefSimple As String = "(?<![\w.])" & Regex.Escape(sheetName) & "!"
         Try
             tSheetToStripFrom.Cells.Replace(sheetRefConEscaped, "", LookAt.Part, SearchOrder.ByRows, False)
-            tSheetToStripFrom.Cells.Replace(sheetRefSimple, "", LookAt.Part, SearchOrder.ByRows, False)
+            For Each tCell As IRange In tSheetToStripFrom.UsedRange
+                Dim strippedFormula As String = Regex.Replace(tCell.Formula, sheetRefSimple, "", RegexOptions.IgnoreCase)
+                If strippedFormula <> tCell.Formula Then tCell.Formula = strippedFormula
+            Next
         Catch ex As System.Exception
 
             ' The message carries the failing cell's address. It is used only to log that formula,

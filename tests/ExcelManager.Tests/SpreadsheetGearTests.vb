@@ -51,4 +51,16 @@ Public Class SpreadsheetGearTests
         Assert.Equal("=A1*2+Results!A1", sheet.Range("B1").Formula)
     End Sub
 
+    <Fact>
+    Public Sub ReferencesToALongerSheetNameEndingInTheSheetsNameAreKept()
+        Dim book = NewModelBook()
+        Dim sheet = book.Worksheet("Calculations")
+        book.Worksheet("Results").Name = "MyCalculations"
+        sheet.Range("B1").Formula = "=Calculations!A1+MyCalculations!A1"
+
+        SGManager.StripUnnecessarySheetRefs(book)
+
+        Assert.Equal("=A1+MyCalculations!A1", sheet.Range("B1").Formula)
+    End Sub
+
 End Class
