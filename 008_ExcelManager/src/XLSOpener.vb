@@ -25,7 +25,7 @@ Public NotInheritable Class XLSOpener
             xlProcess.StartInfo.FileName = xlFileName
             xlProcess.Start()
             xlExcel = GetObject(, "Excel.Application")
-            xlWorkBook = xlExcel.Workbooks(0)
+            xlWorkBook = xlExcel.Workbooks(1)
             Return xlWorkBook
         Catch ex As Exception
 
