@@ -59,6 +59,17 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void AModelFileNamingATypeNotTheProgramsIsNotRead()
+		{
+			var project = SmallModel.Build();
+			SmallModel.Item(project, "Price").AddMultipleInputValues(null, new object[] { 12345.5 });
+			string json = OBZLoadSave.ToJson(project);
+
+			Assert.Equal(12345.5, ((VariableNode)SmallModel.Item(OBZLoadSave.FromJsonString(json, true), "Price")).MultipleInputValues.Single().Values.Single());
+			Assert.Null(OBZLoadSave.FromJsonString(json.Replace(" 12345.5", " { \"$type\": \"System.Version, mscorlib\" }"), true));
+		}
+
+		[Fact]
 		public void ShippedModelFilesLoad()
 		{
 			var dir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Models");
