@@ -396,7 +396,8 @@ namespace ModelMaker
             {
                 MaxDepth = null,
                 TypeNameHandling = TypeNameHandling.Auto,
-                NullValueHandling = NullValueHandling.Ignore
+                NullValueHandling = NullValueHandling.Ignore,
+                SerializationBinder = UINext.UnDo.OwnTypesBinder.Instance
             };
             UIGlobals.PauseUpdates = true;
             Report result;

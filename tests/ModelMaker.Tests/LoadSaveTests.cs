@@ -70,6 +70,21 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void AReportFileNamingATypeNotTheProgramsIsNotRead()
+		{
+			var project = SmallModel.Build();
+			SmallModel.Item(project, "Revenue").AddMultipleInputValues(null, new object[] { 12345.5 });
+			// The report as the program writes it with its lines' items (an exported report leaves them out).
+			string json = Newtonsoft.Json.JsonConvert.SerializeObject(project.Reports.Single(), ModelMaker.Commands.ReportExporter.Settings);
+			var path = TempFile(ModelMaker.Commands.ReportExporter.Extension);
+			File.WriteAllText(path, json);
+			Assert.Equal(12345.5, ((VariableNode)Report.FromJson(path).ReportLines.Single().AssociatedSchematicNode).MultipleInputValues.Single().Values.Single());
+
+			File.WriteAllText(path, json.Replace("[12345.5]", "[{ \"$type\": \"System.Version, mscorlib\" }]"));
+			Assert.Throws<Newtonsoft.Json.JsonSerializationException>(() => Report.FromJson(path));
+		}
+
+		[Fact]
 		public void ShippedModelFilesLoad()
 		{
 			var dir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Models");
