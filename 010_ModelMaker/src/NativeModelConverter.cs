@@ -134,8 +134,13 @@ namespace ModelMaker
             }
 
             var timeVarNames = FunctionTree.StandardTimeVariableNames();
-            // The indexer throws if the Time1 axis has no period-number variable. That happens
-            // before the ContainsKey check further down.
+            // The Time1 axis's period-number variable is looked up below; without one the build stops here.
+            if (!FunctionTree.StandardTimeVariables(TimeAxis.Primary).ContainsKey(StandardNameEnum.PeriodNumber))
+            {
+                Messaging.ShowAlert("The model does not have a period number variable. Please add one and try again.");
+                Telemetry.SubmitIssue("Could not find the period number", null);
+                return null;
+            }
             _ssBook = new SpreadsheetStructureAdder(FunctionTree, _myOptions, noOfPeriods,
                                                             timeVarNames, TimePeriods,
                                                             FunctionTree.StandardTimeVariables(TimeAxis.Primary)[StandardNameEnum.PeriodNumber], false, project.CasesInModel.Count, project.ScenariosInModel.Count);
@@ -163,18 +168,10 @@ namespace ModelMaker
                 return null;
             }
             var formulaInserter = new FormulaInserter(_myGroups, _myOptions, TimePeriods);
-            // These lookups index timeVarNames before the ContainsKey check below, so a missing
-            // period number throws here instead of reaching that alert.
             ISourceModelVariable dummyHistoric = _ssBook.OptimisationBlockHandler(_myGroups).HasHistorics
                 ? (ISourceModelVariable)dummyCopyPasteVar(timeVarNames[StandardNameEnum.PeriodNumber], "Historic") : null;
             ISourceModelVariable dummyMain = _ssBook.OptimisationBlockHandler(_myGroups).HasNonHistorics
                 ? (ISourceModelVariable)dummyCopyPasteVar(timeVarNames[StandardNameEnum.PeriodNumber], "Main") : null;
-            if (!timeVarNames.ContainsKey(StandardNameEnum.PeriodNumber))
-            {
-                Messaging.ShowAlert("The model does not have a period number variable. Please add one and try again.");
-                Telemetry.SubmitIssue("Could not find the period number", null);
-                return null;
-            }
             // Formula insertion needs the header variables, report sheets and dummy copy-paste
             // variables above to be ready.
             formulaInserter.InsertFormulas(FunctionTree, _ssBook, LatestReportSheets, contentsPageHandler, TimePeriods[TimeAxis.Primary], dummyMain, dummyHistoric, (scenarioSelectorName) => AddNewConstantInput(timeVarNames[StandardNameEnum.PeriodNumber], scenarioSelectorName), _myOptions, timeCompressionVars, _myGroups, noOfPeriods, new TitleAdder(ModelMakerOptions.Instance), hasTimeline);
@@ -626,7 +623,12 @@ namespace ModelMaker
             if (WaitForm.CancellationRequested)
                 return failPhase1("cancelled");
             WaitForm.SetProgressValueAndMessage(1, "Creating the workbook...");
-            var periodNumberVar = FunctionTree.StandardTimeVariables(TimeAxis.Primary)[StandardNameEnum.PeriodNumber];
+            if (!FunctionTree.StandardTimeVariables(TimeAxis.Primary).TryGetValue(StandardNameEnum.PeriodNumber, out var periodNumberVar))
+            {
+                WaitForm.CloseWaitForm();
+                Messaging.ShowAlert("Could not find the period number in the model. It may have been removed accidentally.");
+                return failPhase1("the model has no period number");
+            }
             _ssBook = new SpreadsheetStructureAdder(FunctionTree, _myOptions, noOfPeriods,
                                                             FunctionTree.StandardTimeVariableNames(), TimePeriods,
                                                             periodNumberVar, true, diag.CasesInModel.Count, diag.ScenariosInModel.Count);

@@ -41,6 +41,24 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void AModelWithoutAPeriodNumberGivesNoResultsInsteadOfThrowing()
+		{
+			var project = SmallModel.Build();
+			SmallModel.Item(project, "Volume").EquationLocal = "2";
+			foreach (var name in new[] { "Cash", "Opening Cash", "Period number" }) { project.Delete(SmallModel.Item(project, name)); }
+			var parser = new NativeParser(project);
+			project.Parser = parser;
+			Assert.False(parser.ParseFile(false));
+			var converter = new NativeModelConverter(null);
+			Assert.True(converter.ReadFunctionsDimensionsOK(parser));
+
+			var options = ModelMakerOptions.Instance;
+			Assert.Null(converter.GetResultsOnly(options, project, new ContentsPageHandler(), ExcelMaker.GetHeaderNames(options.TemplateBook, project), parser.TimeCompressionFactorVariables));
+			// The workbook build stops the same way.
+			Assert.Equal("the model has no period number", HeadlessWorkbookBuilder.BuildWorkbook(project, Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".xlsx"), false).FailureReason);
+		}
+
+		[Fact]
 		public void TwoScenariosCalculateInTheBackground()
 		{
 			var project = SmallModel.Build();
