@@ -778,8 +778,9 @@ namespace ModelMaker
             {
                 if (type.EscalationFrequency == null)
                 {
-                    // A missing frequency is written as 1, the same as yearly. The mapping is year
-                    // 1, quarter 3, half-year 6, month 12. Any other value throws.
+                    // A missing frequency is written as 1, the same as yearly. The frequency is the
+                    // number of escalations a year: year 1, half-year 2, quarter 4, month 12. Any
+                    // other value throws.
                     escalationFreqInput.EquationOBXInternal = "1";
                 }
                 else
@@ -790,10 +791,10 @@ namespace ModelMaker
                             escalationFreqInput.EquationOBXInternal = "1";
                             break;
                         case timeStep.Quarter:
-                            escalationFreqInput.EquationOBXInternal = "3";
+                            escalationFreqInput.EquationOBXInternal = "4";
                             break;
                         case timeStep.SemiAnnual:
-                            escalationFreqInput.EquationOBXInternal = "6";
+                            escalationFreqInput.EquationOBXInternal = "2";
                             break;
                         case timeStep.Month:
                             escalationFreqInput.EquationOBXInternal = "12";

@@ -54,6 +54,21 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void AQuarterlyIndexIsGivenFourEscalationsAYear()
+		{
+			// A template whose index group has a frequency input (the shipped ones escalate smoothly).
+			string flags = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"), "Flags");
+			Directory.CreateDirectory(flags);
+			IProject template = ModelMaker.Models.Project.Load(Path.Combine(ModelMakerOptions.LibraryLocation, "Flags", "escalation start period.obc"), false, false);
+			SmallModel.Variable(template, "%1 Escalation Frequency", "1", "").MoveToGroup(template.Nodes.OfType<IGroupNode>().First());
+			OBZLoadSave.Save(template, Path.Combine(flags, "escalation start period.obc"), null);
+
+			var project = SmallModel.Build();
+			new FactorFactory(Path.GetDirectoryName(flags)).LoadEscalationOfType(new EscalationDescription("Costs", project) { BaseDate = new DateTime(2024, 1, 1), FirstEscalationDate = new DateTime(2025, 1, 1), EscalationRate = 0.03, EscalationFrequency = timeStep.Quarter }, project);
+			Assert.Equal("4", SmallModel.Item(project, "Costs Escalation Frequency").EquationOBXInternal);
+		}
+
+		[Fact]
 		public void AFractionalRateKeepsItsFractionInAnyCulture()
 		{
 			var project = SmallModel.Build();
