@@ -134,8 +134,8 @@ namespace ModelMaker
             }
 
             var timeVarNames = FunctionTree.StandardTimeVariableNames();
-            // The Time1 axis's period-number variable is looked up below; without one the build stops here.
-            if (!FunctionTree.StandardTimeVariables(TimeAxis.Primary).ContainsKey(StandardNameEnum.PeriodNumber))
+            // The Time1 axis's period-number variable goes to the structure adder; without one the build stops here.
+            if (!FunctionTree.StandardTimeVariables(TimeAxis.Primary).TryGetValue(StandardNameEnum.PeriodNumber, out var periodNumberVar))
             {
                 Messaging.ShowAlert("The model does not have a period number variable. Please add one and try again.");
                 Telemetry.SubmitIssue("Could not find the period number", null);
@@ -143,7 +143,7 @@ namespace ModelMaker
             }
             _ssBook = new SpreadsheetStructureAdder(FunctionTree, _myOptions, noOfPeriods,
                                                             timeVarNames, TimePeriods,
-                                                            FunctionTree.StandardTimeVariables(TimeAxis.Primary)[StandardNameEnum.PeriodNumber], false, project.CasesInModel.Count, project.ScenariosInModel.Count);
+                                                            periodNumberVar, false, project.CasesInModel.Count, project.ScenariosInModel.Count);
             var mySheetCreator = new SheetCreator(_ssBook, _myOptions, _myGroups, myReports, TimePeriods);
             project.SingleFormulaInserter = _ssBook.SingleFormulaInserter(FunctionTree, project.Parser);
             Dashboards.DashboardHandler DBHandler = doDashboards(project);
