@@ -21,14 +21,13 @@ Public Class EngineError
 
     Public Sub New(msg As String)
         MyBase.New(msg)
-        ' Message returns this field, not the base exception's text, so only this constructor
-        ' gives Message a value.
+        ' Message returns this field, or the base exception's text when it was not set here.
         _message = msg
     End Sub
 
     Public Overrides ReadOnly Property Message As String
         Get
-            Return _message
+            Return If(_message, MyBase.Message)
         End Get
     End Property
 End Class

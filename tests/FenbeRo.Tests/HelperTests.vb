@@ -46,3 +46,12 @@ Public Class AddressAndNameHelperTests
     End Sub
 
 End Class
+
+Public Class EngineErrorTests
+
+    <Fact>
+    Public Sub MessageIsKeptWithAnInnerException()
+        Assert.Equal("engine stopped", New EngineError("engine stopped", New InvalidOperationException()).Message)
+    End Sub
+
+End Class
