@@ -221,7 +221,9 @@ Public Class ModelBluePrint
                     ' months give 2 periods.
                     Return CInt(Duration / 12)
                 Case FenbeRo.timeStep.SemiAnnual
+                    Return CInt(Duration / 6)
                 Case FenbeRo.timeStep.Year
+                    Return CInt(Duration / 12)
                 Case FenbeRo.timeStep.MonthQuarterHybrid
                 Case FenbeRo.timeStep.MonthSemiAnnualHybrid
                 Case FenbeRo.timeStep.MonthYearHybrid
@@ -264,7 +266,9 @@ Public Class ModelBluePrint
                 Case FenbeRo.timeStep.SemiAnnualYearHybrid
                     Return CInt(operationsDuration / 12)
                 Case FenbeRo.timeStep.SemiAnnual
+                    Return CInt(operationsDuration / 6)
                 Case FenbeRo.timeStep.Year
+                    Return CInt(operationsDuration / 12)
                 Case FenbeRo.timeStep.MonthQuarterHybrid
                 Case FenbeRo.timeStep.MonthSemiAnnualHybrid
                 Case FenbeRo.timeStep.MonthYearHybrid

@@ -36,6 +36,13 @@ Public Class AddressAndNameHelperTests
     End Sub
 
     <Fact>
+    Public Sub BlueprintMonthsBecomeYearlyPeriods()
+        Dim bp As New ModelBluePrint With {.timeStep = "Annually", .Duration = 36, .operationsDuration = 24}
+        Assert.Equal(3, bp.NumberOfPrimaryPeriods)
+        Assert.Equal(2, bp.NumberOfOperationsPeriods)
+    End Sub
+
+    <Fact>
     Public Sub AddressIsSheetQualifiedOnlyForAnotherSheet()
         Dim book = WorkbookSetWithCustomFunctions.WorkBookSetFactory(True).Workbooks.Add()
         Dim here = book.Worksheets(0)
