@@ -136,9 +136,9 @@ Public Class TimeIntervalHelper
             Case timeStep.Quarter
                 Return DateDiff(DateInterval.Quarter, FirstDate, SecondDate)
             Case timeStep.SemiAnnual
-                ' The "/" division gives a Double, and converting it to Long rounds halves to
-                ' even. So 3 quarters gives 2 half-years, and 1 quarter gives 0.
-                Return DateDiff(DateInterval.Quarter, FirstDate, SecondDate) / 2
+                ' Integer division counts whole half-years only. So 3 quarters gives 1 half-year,
+                ' and 1 quarter gives 0.
+                Return DateDiff(DateInterval.Quarter, FirstDate, SecondDate) \ 2
             Case timeStep.Week
                 ' This rounds to the nearest whole week, not down. For example, 10 days gives 1
                 ' week and 11 days gives 2.

@@ -43,6 +43,12 @@ Public Class AddressAndNameHelperTests
     End Sub
 
     <Fact>
+    Public Sub HalfYearsAreCountedWhole()
+        Assert.Equal(1, TimeIntervalHelper.NumberOfPeriods(#1/1/2020#, #9/30/2020#, timeStep.SemiAnnual))
+        Assert.Equal(2, TimeIntervalHelper.NumberOfPeriods(#1/1/2020#, #3/31/2021#, timeStep.SemiAnnual))
+    End Sub
+
+    <Fact>
     Public Sub AddressIsSheetQualifiedOnlyForAnotherSheet()
         Dim book = WorkbookSetWithCustomFunctions.WorkBookSetFactory(True).Workbooks.Add()
         Dim here = book.Worksheets(0)
