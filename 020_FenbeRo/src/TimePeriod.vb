@@ -336,7 +336,7 @@ Public Class TimePeriod
 
             Case timeStep.Quarter
                 Select Case otherTimeStep
-                    Case timeStep.Minute, timeStep.Hour, timeStep.Day, timeStep.Month
+                    Case timeStep.Minute, timeStep.Hour, timeStep.Day, timeStep.Week, timeStep.Month
                         Return True
                     Case timeStep.MonthQuarterHybrid
                         Return Not strict

@@ -49,6 +49,11 @@ Public Class AddressAndNameHelperTests
     End Sub
 
     <Fact>
+    Public Sub QuarterIsMoreCompressedThanWeek()
+        Assert.True(New TimePeriod(#1/1/2020#, timeStep.Quarter, #12/31/2020#).IsMoreCompressedThan(New TimePeriod(#1/1/2020#, timeStep.Week, #12/31/2020#)))
+    End Sub
+
+    <Fact>
     Public Sub AddressIsSheetQualifiedOnlyForAnotherSheet()
         Dim book = WorkbookSetWithCustomFunctions.WorkBookSetFactory(True).Workbooks.Add()
         Dim here = book.Worksheets(0)
