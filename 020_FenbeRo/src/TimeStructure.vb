@@ -62,7 +62,7 @@ Friend Class TimeStructure
         End If
 
         ' Workbook events are turned off only while screen updating is on, so the cell writes
-        ' below do not fire event handlers.
+        ' below do not fire event handlers. They are turned back on at the end.
         If Globals.ScreenUpdating Then
             _myBook.EnableEvents = False
         End If
@@ -90,6 +90,10 @@ Friend Class TimeStructure
                     Me.addPointersInHeaderReport(sh, reportHeaderVars, _timeDetails(TimeAxis.Primary))
             End Select
         Next
+
+        If Globals.ScreenUpdating Then
+            _myBook.EnableEvents = True
+        End If
 
     End Sub
 
