@@ -105,14 +105,15 @@ Public Class TimeIntervalHelper
         End Select
     End Function
     ''' <summary>
-    ''' For every step except Day, the end date is moved one day later so that an inclusive end date
+    ''' For every step, the end date is moved one day later so that an inclusive end date
     ''' completes its last period. For example, 1 Jan to 31 Dec with Year becomes 1 Jan to 1 Jan of
-    ''' the next year, which gives 1 rather than 0. Day is not adjusted, and Hour and Minute throw.
+    ''' the next year, which gives 1 rather than 0, and 1 Jan to 10 Jan with Day gives 10. Hour and
+    ''' Minute throw.
     ''' </summary>
     Shared Function NumberOfPeriods(startDate As Date, endDate As Date, timeUnit As timeStep) As Integer
         Select Case timeUnit
             Case timeStep.Day
-                Return Diffs(startDate, endDate, timeStep.Day)
+                Return Diffs(startDate, DateAdd(DateInterval.Day, 1, endDate), timeStep.Day)
             Case timeStep.Week, timeStep.Quarter, timeStep.Month, timeStep.Year, timeStep.SemiAnnual
                 Return Diffs(startDate, DateAdd(DateInterval.Day, 1, endDate), timeUnit)
             Case Else

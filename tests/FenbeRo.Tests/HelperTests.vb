@@ -49,6 +49,12 @@ Public Class AddressAndNameHelperTests
     End Sub
 
     <Fact>
+    Public Sub DaysAreCountedUpToTheEndDate()
+        ' A daily timeline ends one minute before its next period would start.
+        Assert.Equal(10, New TimePeriod(#1/1/2024#, timeStep.Day, #1/10/2024 11:59:00 PM#).NumberOfPeriods)
+    End Sub
+
+    <Fact>
     Public Sub QuarterIsMoreCompressedThanWeek()
         Assert.True(New TimePeriod(#1/1/2020#, timeStep.Quarter, #12/31/2020#).IsMoreCompressedThan(New TimePeriod(#1/1/2020#, timeStep.Week, #12/31/2020#)))
     End Sub
