@@ -52,14 +52,16 @@ Public Class GroupAxis
     End Sub
 
     ''' <summary>
-    ''' Instances match on the group's fully qualified name and axis. Elements is not compared.
+    ''' Instances match on the group's fully qualified name, axis and elements, as the hash does. No
+    ''' elements and an empty set of elements match each other.
     ''' </summary>
     Public Overrides Function Equals(obj As Object) As Boolean
         Dim p As GroupAxis = TryCast(obj, GroupAxis)
         If p Is Nothing Then
             Return False
         End If
-        If p.Group.FullyQualifiedName = Group.FullyQualifiedName AndAlso p.Axis = Axis Then
+        Dim sameElements As Boolean = If(Elements Is Nothing OrElse Elements.IsNull, p.Elements Is Nothing OrElse p.Elements.IsNull, Elements.Equals(p.Elements))
+        If p.Group.FullyQualifiedName = Group.FullyQualifiedName AndAlso p.Axis = Axis AndAlso sameElements Then
             Return True
         Else
             Return False

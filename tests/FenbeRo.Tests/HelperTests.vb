@@ -79,3 +79,17 @@ Public Class EngineErrorTests
     End Sub
 
 End Class
+
+Public Class KeyTests
+
+    <Fact>
+    Public Sub GroupAxisKeysOnItsElementsToo()
+        Dim sales As New MMGroup("Sales", "", False, False, False, Nothing, False)
+        Dim region As New MMDimension("Region")
+        Dim north As New GroupAxis(sales, TimeAxis.Primary, New MMElements From {New MMElement("North", region)})
+        Dim south As New GroupAxis(sales, TimeAxis.Primary, New MMElements From {New MMElement("South", region)})
+        Assert.False(north.Equals(south))
+        Assert.True(New GroupAxis(sales, TimeAxis.Primary, Nothing).Equals(New GroupAxis(sales, TimeAxis.Primary, New MMElements)))
+    End Sub
+
+End Class
