@@ -25,7 +25,8 @@ Public Class MMDimension
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return MyBase.GetHashCode()
+        ' Follows Equals: the name, ignoring case.
+        Return If(Name, "").ToUpperInvariant().GetHashCode()
     End Function
 
     Public Sub New

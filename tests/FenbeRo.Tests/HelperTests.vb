@@ -92,4 +92,10 @@ Public Class KeyTests
         Assert.True(New GroupAxis(sales, TimeAxis.Primary, Nothing).Equals(New GroupAxis(sales, TimeAxis.Primary, New MMElements)))
     End Sub
 
+    <Fact>
+    Public Sub DimensionsOfOneNameAreOneKey()
+        Dim dims As New HashSet(Of MMDimension) From {New MMDimension("Region"), New MMDimension("REGION")}
+        Assert.Equal(1, dims.Count)
+    End Sub
+
 End Class
