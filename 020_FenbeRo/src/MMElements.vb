@@ -298,7 +298,8 @@ Public Class MMElements
                         Dim dimen = dims(n)
                         Dim elemText = elementList(i)
                         If dimen.Elements.Contains(elemText) Then
-                            Me.Add(findElemInDimension(elemText, dimen))
+                            ' Taken as Contains found it: trimmed, ignoring case.
+                            Me.Add(dimen.Elements(elemText.Trim))
                             elemFound = True
                             dimsDone(n) = True
                         End If
@@ -420,7 +421,7 @@ Public Class MMElements
             ' A name found in no dimension is skipped.
             Dim dim1 As MMDimension = (From dimen In dims Where dimen.Elements.Contains(ename)).SingleOrDefault()
             If dim1 IsNot Nothing Then
-                elems.Add((From elem In dim1.Elements Where elem.Name = ename).First())
+                elems.Add(dim1.Elements(ename))
             End If
         Next
 

@@ -98,4 +98,12 @@ Public Class KeyTests
         Assert.Equal(1, dims.Count)
     End Sub
 
+    <Fact>
+    Public Sub OneToOneElementListIgnoresSpacesAndCase()
+        Dim dims As New MMDimensions From {
+            New MMDimension("Region", New MMElements({New MMElement("North"), New MMElement("South")})),
+            New MMDimension("Year", New MMElements({New MMElement("2020"), New MMElement("2021")}))}
+        Assert.Equal("North,2021", New MMElements("north, 2021", dims, True).ToString())
+    End Sub
+
 End Class
