@@ -8,15 +8,15 @@ Imports SpreadsheetGear
 ''' </summary>
 Public Class namedRangeHelper
     ''' <summary>
-    ''' Matches an A1-style address: one to three capital letters, then a row with no leading
-    ''' zero, e.g. "ABC12". The match is case-sensitive, so "abc12" is not matched.
+    ''' Matches an A1-style address: one to three letters, then a row with no leading zero, e.g.
+    ''' "ABC12". Case is ignored, as Excel ignores it, so "abc12" is matched too.
     ''' </summary>
-    Private Shared excelAddressMatcher As New Regex("^[A-Z]{1,3}[1-9][0-9]*$", RegexOptions.Compiled) ' this would be a range name that looks like a cell address.
+    Private Shared excelAddressMatcher As New Regex("^[A-Z]{1,3}[1-9][0-9]*$", RegexOptions.Compiled Or RegexOptions.IgnoreCase) ' this would be a range name that looks like a cell address.
     ''' <summary>
-    ''' Only the start is tested, so anything beginning R or C plus a digit matches: "R1C1", and
-    ''' also "R2D2".
+    ''' Only the start is tested, so anything beginning R or C (either case) plus a digit matches:
+    ''' "R1C1", "r1c1", and also "R2D2".
     ''' </summary>
-    Private Shared looksLikeR1C1Reference As New Regex("^[RC]\d", RegexOptions.Compiled)
+    Private Shared looksLikeR1C1Reference As New Regex("^[RC]\d", RegexOptions.Compiled Or RegexOptions.IgnoreCase)
 
     ''' <summary>
     ''' Method <c>UniqueName</c> returns a new name that is guaranteed to be unique to the <c>Workbook</c>.

@@ -20,6 +20,7 @@ Public Class AddressAndNameHelperTests
     <InlineData("1st item", "_1st_item")>
     <InlineData("R1C1", "_R1C1")>
     <InlineData("AB12", "_AB12")>
+    <InlineData("tax1", "_tax1")>
     Public Sub TextBecomesAValidExcelName(text As String, expected As String)
         Dim name = namedRangeHelper.ConvertStringToNamedRangeEquiv(text, New List(Of String))
         Assert.Equal(expected, name)
