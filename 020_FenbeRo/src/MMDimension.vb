@@ -78,9 +78,8 @@ Public Class MMDimension
             Return _alternativesOrSegments
         End Get
         Set(value As SubscriptTreatmentType)
-            ' Segments is the default and is never assigned by this setter, so once changed the
-            ' value cannot return to Segments.
-            If value <> SubscriptTreatmentType.Segments Then
+            ' Unknown is never assigned, so the value stays Alternatives or Segments (the default).
+            If value <> SubscriptTreatmentType.Unknown Then
                 _alternativesOrSegments = value
             End If
         End Set

@@ -100,6 +100,13 @@ Public Class KeyTests
     End Sub
 
     <Fact>
+    Public Sub DimensionCanReturnToSegments()
+        Dim region As New MMDimension("Region") With {.AlternativesOrSegments = SubscriptTreatmentType.Alternatives}
+        region.AlternativesOrSegments = SubscriptTreatmentType.Segments
+        Assert.Equal(SubscriptTreatmentType.Segments, region.AlternativesOrSegments)
+    End Sub
+
+    <Fact>
     Public Sub OneToOneElementListIgnoresSpacesAndCase()
         Dim dims As New MMDimensions From {
             New MMDimension("Region", New MMElements({New MMElement("North"), New MMElement("South")})),
