@@ -180,8 +180,9 @@ Public Class MMElements
                 Dim numRegEx As New System.Text.RegularExpressions.Regex("[0-9_]+")
                 Return numRegEx.IsMatch(testArray(0))
             Case 2
-                ' Each half is checked as a single number, and And evaluates both sides.
-                Return validElementNumeric(testArray(0)) And validElementNumeric(testArray(1))
+                ' Each half must read as a number, as the range is built from both with CInt. And
+                ' evaluates both sides.
+                Return IsNumeric(testArray(0)) And IsNumeric(testArray(1))
             Case Else
                 Return False
         End Select

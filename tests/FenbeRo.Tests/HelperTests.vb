@@ -81,7 +81,7 @@ Public Class EngineErrorTests
 
 End Class
 
-Public Class KeyTests
+Public Class DimensionsAndElementsTests
 
     <Fact>
     Public Sub GroupAxisKeysOnItsElementsToo()
@@ -104,6 +104,11 @@ Public Class KeyTests
         Dim region As New MMDimension("Region") With {.AlternativesOrSegments = SubscriptTreatmentType.Alternatives}
         region.AlternativesOrSegments = SubscriptTreatmentType.Segments
         Assert.Equal(SubscriptTreatmentType.Segments, region.AlternativesOrSegments)
+    End Sub
+
+    <Fact>
+    Public Sub MistypedNumericRangeIsAnInvalidElement()
+        Assert.Throws(Of CalmetoElementInvalidException)(Function() MMElements.GetInstanceIfElementsValid({"2020:2O25"}, New MMDimensionNumeric("Year")))
     End Sub
 
     <Fact>
