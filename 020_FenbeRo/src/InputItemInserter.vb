@@ -344,8 +344,8 @@ Friend Class InputItemInserter
         With inputSheet
             'For the 2D table, the inputs are always constants
             .Cells(rowInExcel, _inputUnitsColumn - 1).Value = inputDetails.UnitsExcel
-            ' The review column is checked on the row above the one used for the units.
-            Review.insertReviewColumnIfNeeded(.Cells(rowInExcel - 1, 0), inputDetails, subscriptElements)
+            ' The review column is checked on the same row as the units.
+            Review.insertReviewColumnIfNeeded(.Cells(rowInExcel, 0), inputDetails, subscriptElements)
 
             formatter.FormatAsInput(whereInExcel, inputDetails, _inputLabelColumn)
             If _allInputsNA Then

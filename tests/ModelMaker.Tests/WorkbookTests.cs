@@ -36,5 +36,37 @@ namespace ModelMaker.Tests
 			var book = (SpreadsheetStructureAdder)typeof(NativeModelConverter).GetField("_ssBook", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(converter);
 			Assert.True(book.Workbook.EnableEvents);
 		}
+
+		[Fact]
+		public void TableInputGetsItsReviewCellOnItsOwnRow()
+		{
+			// Price by region in a table section of the inputs (Region across), with the review column on.
+			var project = SmallModel.Build();
+			var region = new MMDimension("Region", new MMElements(new[] { new MMElement("North"), new MMElement("South") }));
+			project.Dimensions.Add(region);
+			IGroupNode prices = project.NodeFactory.GroupNode(project);
+			prices.Name = "Prices";
+			prices.MoveToGroup(project.InputsGroup);
+			prices.DimensionsAcross = new MMDimensions { region };
+			IEquationNode price = SmallModel.Item(project, "Price");
+			price.Dimensions.Add(region);
+			price.IsConstant = true;
+			price.MoveToGroup(prices);
+			SmallModel.Item(project, "Revenue").EquationLocal = "SUM([Price]) * [Volume]";
+			var options = ModelMakerOptions.Instance;
+			bool review = options.ReviewColumn;
+			options.ReviewColumn = true;
+			try
+			{
+				var where = ScenarioAndIngestTests.Preview(project).FunctionTree.ItemByName("Price").GetWhereInExcel(new MMElements(new[] { region.Elements[0] }));
+				Assert.Equal("?", where.Worksheet.Cells[where.Row, 0].Value);
+				// The section's title above it stays.
+				Assert.Equal("PRICES", where.Worksheet.Cells[where.Row - 1, 0].Value);
+			}
+			finally
+			{
+				options.ReviewColumn = review;
+			}
+		}
 	}
 }
