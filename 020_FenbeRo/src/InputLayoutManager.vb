@@ -469,7 +469,7 @@ Friend Class InputLayoutManager
 
         If tGroup.IsInputsGroup = False Then
 
-            _ssPopulator.AddLeftHandTitle(GlobalConstants.SingleInputSheetName, tGroupTitle, ModelMakerOptions.Instance.BlankRowsBeforeSection, 0, tGroup.NestingDepth - 1, tGroup)
+            _ssPopulator.AddLeftHandTitle(sheetToPopulate, tGroupTitle, ModelMakerOptions.Instance.BlankRowsBeforeSection, 0, tGroup.NestingDepth - 1, tGroup)
 
             If _groupSections Then SectionGrouper.StartGrouping(sheetToPopulate, sheetToPopulate.CurrentRowZeroBased)
 

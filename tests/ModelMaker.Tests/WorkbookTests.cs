@@ -68,5 +68,26 @@ namespace ModelMaker.Tests
 				options.ReviewColumn = review;
 			}
 		}
+
+		[Fact]
+		public void SecondTimelinesSectionTitleGoesOnItsOwnInputSheet()
+		{
+			// A monthly second timeline with a section of its own holding a monthly input.
+			var project = SmallModel.Build();
+			project.Nodes.Add(new TimeNode { Axis = TimeAxis.Secondary, TimeStep = timeStep.Month, StartDate = new DateTime(2024, 1, 1), NumberOfPeriods = 12 });
+			IGroupNode staffing = project.NodeFactory.GroupNode(project);
+			staffing.Name = "Staffing";
+			project.TopLevelNodes.Add(staffing);
+			staffing.TimeAxis = TimeAxis.Secondary;
+			SmallModel.Variable(project, "Staff", "3", "person").MoveToGroup(staffing);
+
+			var book = ScenarioAndIngestTests.Preview(project).Spreadsheet;
+
+			Assert.Contains("STAFFING", texts(book.Worksheets["InpS - M"]));
+			Assert.DoesNotContain("STAFFING", texts(book.Worksheets["InpS"]));
+		}
+
+		private static string[] texts(SpreadsheetGear.IWorksheet sheet) =>
+			sheet.UsedRange.Cast<SpreadsheetGear.IRange>().Select(c => c.Value as string).Where(v => v != null).ToArray();
 	}
 }
