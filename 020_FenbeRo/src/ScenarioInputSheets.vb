@@ -100,9 +100,9 @@ Partial Friend Class ScenarioInputSheets
                              ByVal ifFunction As Boolean)
 
         For Each baseCellInRange As IRange In inputSheet.UsedRange
-            ' Only non-empty numeric constants are replaced. Formulas, text and blank cells are
-            ' left as they are.
-            If baseCellInRange.HasFormula = False Then
+            ' Only non-empty numeric constants are replaced. Formulas, text, blank cells and the
+            ' scenario selector itself are left as they are.
+            If baseCellInRange.HasFormula = False AndAlso baseCellInRange.Address <> inputSheet.Range(scenarioNumberAddress).Address Then
                 If baseCellInRange.Text <> "" Then
                     If IsNumeric(baseCellInRange.Value) Then
                         'copy values and formulae into this sheet from all other input sheets to give base values for all cells

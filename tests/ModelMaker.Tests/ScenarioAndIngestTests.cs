@@ -79,6 +79,30 @@ namespace ModelMaker.Tests
 			Assert.Equal(new double[] { 40, 60, 80, 100 }, results["High"]["Revenue"][new MMElements()].TimeValue);
 		}
 
+		[Fact]
+		public void ScenarioInputSheetsLeaveTheSelectorCellANumber()
+		{
+			// As NativeModelConverter.applyInitialFormatting adds scenario input sheets, with the selector in $A$1,
+			// here on the one input sheet of the built book.
+			var converter = Preview(SmallModel.Build());
+			var options = ModelMakerOptions.Instance;
+			var layout = options.InputSheetLayout;
+			options.InputSheetLayout = LayoutOption.OneSheet;
+			try
+			{
+				object field(string name) => typeof(NativeModelConverter).GetField(name, System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(converter);
+				((SpreadsheetStructureAdder)field("_ssBook")).AddScenarioInputSheets("$A$1", 2, (MMGroups)field("_myGroups"));
+
+				IRange selector = converter.Spreadsheet.Worksheets["InpS"].Cells["A1"];
+				Assert.False(selector.HasFormula, selector.Formula);
+				Assert.Equal(1d, selector.Value);
+			}
+			finally
+			{
+				options.InputSheetLayout = layout;
+			}
+		}
+
 		// A block in the template's columns: Price (constant), Volume (series) and Revenue (formula).
 		private static IWorksheet changedBlock(out string address)
 		{
