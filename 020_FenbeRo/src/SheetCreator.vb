@@ -114,11 +114,18 @@ Public Class SheetCreator
         End If
 
         If Not String.IsNullOrEmpty(renamedSheetForTimeAxis) Then
-            ' Renaming uses the underlying workbook, looked up by the generated tab name.
+            ' Renaming uses the underlying workbook, looked up by the generated tab name. The
+            ' sheet's key is renamed with it, keeping its axis, elements and group.
             _ssbook.Workbook.UnderlyingBook.Worksheets(renamedSheetForTimeAxis).Name = "Calculations"
+            Dim oldKey = sheetsAndAxes.Keys.First(Function(x) x.NameOnTab = renamedSheetForTimeAxis)
+            sheetsAndAxes.Add(New SheetNameAxisElements("Calculations", oldKey.Axis, oldKey.Elements), sheetsAndAxes(oldKey))
+            sheetsAndAxes.Remove(oldKey)
         End If
         If Not String.IsNullOrEmpty(renamedSheetForTableAxis) Then
             _ssbook.Workbook.UnderlyingBook.Worksheets(renamedSheetForTableAxis).Name = "Calculations Table"
+            Dim oldKey = sheetsAndAxes.Keys.First(Function(x) x.NameOnTab = renamedSheetForTableAxis)
+            sheetsAndAxes.Add(New SheetNameAxisElements("Calculations Table", oldKey.Axis, oldKey.Elements), sheetsAndAxes(oldKey))
+            sheetsAndAxes.Remove(oldKey)
         End If
 
         Return sheetsAndAxes
