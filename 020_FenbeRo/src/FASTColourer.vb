@@ -63,7 +63,7 @@ Public Class FASTColourer
                                 Else
                                     'find what it is a clone of
                                     Dim originals = importVar.UsedFunctions.Values
-                                    If Not originals.Any Then Exit Sub
+                                    If Not originals.Any Then Continue For
                                     Dim theOriginal = originals.First
                                     ' The clone is coloured as an import. Its original is coloured
                                     ' as an export unless it is an input or a report calculation.
