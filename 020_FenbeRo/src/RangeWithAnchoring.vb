@@ -48,6 +48,6 @@ Friend Class RangeWithAnchoring
     ''' Moves only the range. The sheet and the row and column anchoring carry over.
     ''' </summary>
     Friend Function Offset(rowOffset As Integer, columnOffset As Integer) As RangeWithAnchoring
-        Return New RangeWithAnchoring(Me.Range.Offset(rowOffset, columnOffset), Me.DestinationSheet, Me.RowAbsolute, Me.ColumnAbsolute)
+        Return New RangeWithAnchoring(Me.Range.Offset(rowOffset, columnOffset), Me.DestinationSheet, Me.RowAbsolute, If(Me.SameCellWithColon, New Boolean?, Me.ColumnAbsolute))
     End Function
 End Class

@@ -70,6 +70,16 @@ Public Class AddressAndNameHelperTests
         Assert.Equal("'Bob''s data'!B3", ExcelLocationHelper.WorkbookLevelAddress(there.Cells("B3"), here.Cells("A1")))
     End Sub
 
+    <Fact>
+    Public Sub AMovedRangeKeepsItsColumnAnchoring()
+        ' A range made with no column anchoring is written "$C5:C5"; moved one column left it is "$B5:B5".
+        Dim sheet = WorkbookSetWithCustomFunctions.WorkBookSetFactory(True).Workbooks.Add().Worksheets(0)
+        Dim rangeType = GetType(ExcelLocationHelper).Assembly.GetType("FenbeRo.RangeWithAnchoring")
+        Dim range = Activator.CreateInstance(rangeType, sheet.Cells("C5"), sheet.Name, False, Nothing)
+        Dim moved = rangeType.GetMethod("Offset", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(range, {0, -1})
+        Assert.Equal("$B5:B5", moved.Address())
+    End Sub
+
 End Class
 
 Public Class EngineErrorTests
