@@ -306,7 +306,7 @@ Friend Class SpreadsheetLocations
 
             ' The sheet name is quoted so names with spaces stay valid. The address is a
             ' snapshot and does not follow later moves.
-            _excelFullAddress.Add(elements, "'" & _worksheet.Name & "'!" & location.Address)
+            _excelFullAddress.Add(elements, "'" & location.Worksheet.Name & "'!" & location.Address)
         Catch ex As Exception
             Throw
         End Try

@@ -32,5 +32,22 @@ namespace ModelMaker.Tests
 
 			Assert.Same(cell, Assert.Single(colourer.ExportsColoured));
 		}
+
+		[Fact]
+		public void ALocationOnAnotherSheetIsRecordedWithThatSheet()
+		{
+			IWorkbook book = Factory.GetWorkbook();
+			IWorksheet southSheet = book.Worksheets.Add();
+			southSheet.Name = "South sheet";
+			var region = new MMDimension("Region", new MMElements(new[] { new MMElement("North"), new MMElement("South") }));
+			var sales = Mock.Of<ISourceModelVariable>(v => v.Dimensions == new MMDimensions { region });
+			var locations = (ISpreadsheetLocations)Activator.CreateInstance(typeof(ISpreadsheetLocations).Assembly.GetType("FenbeRo.SpreadsheetLocations"), sales);
+			var south = new MMElements { region.Elements["South"] };
+
+			locations.StoreNewLocation(book.Worksheets[0].Cells["C2"], "Sales", new MMElements { region.Elements["North"] }, false, LocationType.StandardOrClosing, TimeAxis.Primary);
+			locations.StoreNewLocation(southSheet.Cells["C2"], "Sales", south, false, LocationType.StandardOrClosing, TimeAxis.Primary);
+
+			Assert.Equal("'South sheet'!$C$2", locations.ExcelFullAddress[south]);
+		}
 	}
 }
