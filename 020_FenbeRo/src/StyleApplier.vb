@@ -299,9 +299,9 @@ Public Class StyleApplier
 				' The destination starts at endCol and ends one column left of the range, in its
 				' first row only. For example, with the range in column F (5) and endCol 2,
 				' Cells(0, -3, 0, -1) covers C:E.
-				range.Copy(range.Cells(0, (endCol - startCol), 0, -1))
+				range.Copy(range.Cells(0, (endCol - startCol), 0, -1), PasteType.Formats, PasteOperation.None, False, False)
 			Else
-				range.Copy(range.Cells(0, (endCol - startCol), 0, -1), CType(4, PasteType), PasteOperation.None, False, False)
+				range.Copy(range.Cells(0, (endCol - startCol), 0, -1))
 			End If
 		End If
 	End Sub

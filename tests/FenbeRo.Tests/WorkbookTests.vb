@@ -14,6 +14,17 @@ Public Class WorkbookTests
     End Sub
 
     <Fact>
+    Public Sub CopyingLeftFormatsOnlyLeavesTheValuesBehind()
+        Dim cell = WorkbookSetWithCustomFunctions.WorkBookSetFactory(True).Workbooks.Add().Worksheets(0).Cells("C1")
+        cell.Value = 7
+        cell.NumberFormat = "0.00"
+        GetType(StyleApplier).GetMethod("copyRangeLeft", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static, Nothing,
+                                        {GetType(SpreadsheetGear.IRange), GetType(Boolean), GetType(Boolean)}, Nothing).Invoke(Nothing, {cell, True, True})
+        Assert.Equal("0.00", cell.Worksheet.Cells("A1").NumberFormat)
+        Assert.Null(cell.Worksheet.Cells("A1").Value)
+    End Sub
+
+    <Fact>
     Public Sub ModelDescriptionIsStoredInTheFileAndReadBack()
         Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".xlsx")
         IO.File.Copy(shippedTemplate(), file)
