@@ -52,6 +52,41 @@ namespace ModelMaker.Tests
 			}
 		}
 
+		[Fact]
+		public void ASectionNamedCalculationsKeepsItsGroupOnTheCalculationsSheet()
+		{
+			// The section's sheet takes over the template's name "Calculations" and is still tagged
+			// with its group by the desktop build.
+			string folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+			Directory.CreateDirectory(folder);
+			var options = ModelMakerOptions.Instance;
+			string output = Microsoft.VisualBasic.Interaction.GetSetting("ModelMaker", "Options", "OutputFileName");
+			var xl = new NetOffice.ExcelApi.Application();
+			var ignore = new List<string>();
+			try
+			{
+				var project = SmallModel.Build();
+				IGroupNode group = project.NodeFactory.GroupNode(project);
+				group.Name = "Calculations";
+				project.TopLevelNodes.Add(group);
+				SmallModel.Item(project, "Revenue").MoveToGroup(group);
+				options.OutputFileName = Path.Combine(folder, "Desktop.xlsx");
+				NetOffice.ExcelApi.Workbook book;
+				using (FormulaConstancy.Use(FormulaConstancy.InUseOrWorkOut(project)))
+					book = new ExcelMaker(xl).MakeOrModifyExcel(project, true, options, null, ref ignore, null, true, false);
+
+				var sheet = (NetOffice.ExcelApi.Worksheet)book.Worksheets["Calculations"];
+				Assert.Equal("!Calculations", Enumerable.Range(1, sheet.CustomProperties.Count).Select(i => sheet.CustomProperties[i]).Single(p => p.Name == "MMGroup").Value);
+			}
+			finally
+			{
+				xl.Quit();
+				if (output == "") { Microsoft.VisualBasic.Interaction.DeleteSetting("ModelMaker", "Options", "OutputFileName"); }
+				else { options.OutputFileName = output; }
+				Directory.Delete(folder, true);
+			}
+		}
+
 		/// <summary>The workbook's sheets with their END markers, and its names.</summary>
 		private static List<string> outline(string path)
 		{

@@ -115,6 +115,11 @@ namespace SpreadsheetGear
 			{
 				name.RefersToFormula = formula;
 			}
+			catch (Exception) when (!(refersTo ?? "").TrimStart().StartsWith("="))
+			{
+				// Text given without "=" that reads as no reference is a constant, as Excel keeps it.
+				name.RefersToFormula = "\"" + formula.Replace("\"", "\"\"") + "\"";
+			}
 			catch (Exception e)
 			{
 				// Excel keeps formulas NPOI cannot parse (a LAMBDA's parameters are no names of
