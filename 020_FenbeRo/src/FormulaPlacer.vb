@@ -117,8 +117,9 @@ Partial Friend MustInherit Class FormulaPlacer
             targetCell = targetCell.Offset(1 + _spacingBetweenFormulae, 0)
         Next
         Dim locs As New Dictionary(Of String, ISpreadsheetLocations)
-        ' Flows are placed only when no movement locations exist yet for this axis.
-        ' SetWhereMovements below runs either way, so a second call records an empty map.
+        ' Flows are placed only when no movement locations exist yet for this axis, while the
+        ' closings below, like the openings above, are placed on every call. SetWhereMovements
+        ' below runs either way, so a second call records an empty map.
         If formulaToAdd.GetWhereMovementsInExcel(mainAxis).Count = 0 Then
             Dim targetRow As Integer = elemCombs.Count
             For Each inflow In formulaToAdd.InFlows
@@ -163,14 +164,14 @@ Partial Friend MustInherit Class FormulaPlacer
             usedVars.AddRange(inflows)
             usedVars.AddRange(outFlows)
             formulaToAdd.SetUsedFunctionsLocal(usedVars, True)
-
-            For Each elemComb In elemCombs
-                actualBalanceClosings.Add(elemComb, targetCell.Offset(0, _defaultFirstTimeColumn))
-                _formatter.FormatAsCalculation(targetCell.Offset(0, _defaultFirstTimeColumn), formulaToAdd)
-                targetCell = targetCell.Offset(1 + _spacingBetweenFormulae, 0)
-            Next
-
         End If
+
+        For Each elemComb In elemCombs
+            actualBalanceClosings.Add(elemComb, targetCell.Offset(0, _defaultFirstTimeColumn))
+            _formatter.FormatAsCalculation(targetCell.Offset(0, _defaultFirstTimeColumn), formulaToAdd)
+            targetCell = targetCell.Offset(1 + _spacingBetweenFormulae, 0)
+        Next
+
         formulaToAdd.SetWhereMovements(locs, mainAxis)
         For Each elemComb In elemCombs
             ' Closings are read per combination, so each combination must have both an opening

@@ -89,5 +89,42 @@ namespace ModelMaker.Tests
 
 		private static string[] texts(SpreadsheetGear.IWorksheet sheet) =>
 			sheet.UsedRange.Cast<SpreadsheetGear.IRange>().Select(c => c.Value as string).Where(v => v != null).ToArray();
+
+		[Fact]
+		public void ACounterIsBuiltOnEachSheetOfAGroupRepeatedByElement()
+		{
+			var project = SmallModel.Build();
+			var region = new MMDimension("Region", new MMElements(new[] { new MMElement("North"), new MMElement("South") }));
+			project.Dimensions.Add(region);
+			IGroupNode ops = project.NodeFactory.GroupNode(project);
+			ops.Name = "Ops";
+			project.TopLevelNodes.Add(ops);
+			ops.OneSheetPerElem = new MMDimensions(new[] { region });
+			IEquationNode start = SmallModel.Variable(project, "Start", "2", "$");
+			start.IsConstant = true;
+			start.Dimensions.Add(region);
+			IEquationNode operating = project.AddNewVariable(ops);
+			operating.Name = "Operating";
+			operating.EquationLocal = "IF([Period number] >= [Start], 1, 0)";
+			operating.Units = new Unit("flag");
+			operating.Dimensions.Add(region);
+			IStockNode years = project.AddNewBalance(ops);
+			years.Name = "Years";
+			years.Units = new Unit("year");
+			years.Dimensions.Add(region);
+			years.EquationLocal = "BEG() + [Operating]";
+			bool together = ModelMakerOptions.Instance.OpeningBalancesTogether;
+			HeadlessBuildResult result;
+			try
+			{
+				ModelMakerOptions.Instance.OpeningBalancesTogether = true;
+				result = HeadlessWorkbookBuilder.BuildWorkbook(project, Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".xlsx"), false);
+			}
+			finally { ModelMakerOptions.Instance.OpeningBalancesTogether = together; }
+
+			Assert.Null(result.FailureReason);
+			Assert.All(result.Series.Where(s => s.Name == "Years"), s => Assert.Equal(new double?[] { 0, 1, 2, 3 }, s.Values));
+			Assert.Equal(2, result.Series.Count(s => s.Name == "Years"));
+		}
 	}
 }
