@@ -758,7 +758,8 @@ Partial Friend Class ResultLine
         ElseIf calculatedVariable.PutCalculationOnReport AndAlso Not IsThisCompressed Then
             ' The first time a report calculation lands on its own report, the full calculation is
             ' written and its cell becomes the variable's location. Every later line links to that
-            ' location.
+            ' location. A non-constant line ends here; a constant one also gets its constants cell
+            ' below.
             If calculatedVariable.ReportCalculatedOn.Equals(ThisReport) AndAlso calculatedVariable.GetWhereInExcel(subscriptElements, True) Is Nothing Then
                 insertReportCalculation(calculatedVariable, functionTree, firstFormulaCell, subscriptElements, Nothing, ThisReport)
 
@@ -770,6 +771,7 @@ Partial Friend Class ResultLine
                     applyExportFormattingForReportlines(firstFormulaCell, calculatedVariable.GetWhereInExcel(subscriptElements, False))
             End If
             tLineItem.ExcelReportLink.Add(subscriptElements, firstFormulaCell)
+            If Not calculatedVariable.IsConstant Then Exit Sub
         End If
 
         If calculatedVariable.IsConstant Then
