@@ -47,13 +47,13 @@ Friend Class SmartFormulaPlacer
                                         axis As TimeAxis,
                                         sheetRepeatElements As List(Of MMElements)) As SpreadsheetGear.IRange
         Dim result = MyBase.PlaceFormula(resultNotCalc, startOfRow, formulaToAdd, anchorRows, spacerRowsAfter, axis, sheetRepeatElements)
-        If _rowTotals Then placeRowTotals(result.Offset(-1, 0), formulaToAdd)
+        If _rowTotals Then placeRowTotals(result.Offset(-1, _defaultFirstTimeColumn), formulaToAdd)
         Return result
     End Function
 
     Friend Overrides Function PlaceFormula(ByVal resultNotCalc As Boolean, ByVal startOfRow As SpreadsheetGear.IRange, ByVal formulaToAdd As ISourceModelVariable, ByVal anchorRows As Boolean, ByVal spacerRowsAfter As Boolean, axis As TimeAxis, sheetRepeatElements As List(Of MMElements), Optional pElemComb As MMElements = Nothing) As SpreadsheetGear.IRange
         Dim result = MyBase.PlaceFormula(resultNotCalc, startOfRow, formulaToAdd, anchorRows, spacerRowsAfter, axis, sheetRepeatElements, pElemComb)
-        ' Unlike PlaceOneFormulaNotBlock, the cell is shifted to the first time column, so the SUM
+        ' As in PlaceOneFormulaNotBlock, the cell is shifted to the first time column, so the SUM
         ' range starts at the first period.
         If _rowTotals Then placeRowTotals(result.Offset(-1, _defaultFirstTimeColumn), formulaToAdd)
         Return result
