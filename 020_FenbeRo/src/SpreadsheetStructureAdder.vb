@@ -113,10 +113,10 @@ Partial Public Class SpreadsheetStructureAdder
         Private Sub insertTableInputWithDimensionsDown(ByVal targetCell As IRange, ByVal inpTSheet As WorksheetExtended, ByVal tVar As ISourceModelVariable, ByVal dimensionsAcross As MMDimensions, ByVal dimsDown As MMDimensions, ByVal dimCombsAcross As List(Of MMElements))
             ' A variable must carry all or none of the across dimensions; a partial overlap
             ' throws. The none test runs first, so an empty dimensionsAcross, which passes
-            ' both tests, takes the first branch.
+            ' both tests, takes the first branch, where each row gets a single cell.
             If hasNoneOfDimensions(tVar, dimensionsAcross) Then
                 For Each elems As MMElements In dimsDown.AllCombinations()
-                    placeOneItem(targetCell, tVar, elems, Nothing)
+                    placeOneItem(targetCell, tVar, elems, New List(Of MMElements) From {New MMElements})
                     targetCell = targetCell.Offset(1, 0)
                     inpTSheet.SkipRows(1)
                 Next

@@ -126,5 +126,30 @@ namespace ModelMaker.Tests
 			Assert.All(result.Series.Where(s => s.Name == "Years"), s => Assert.Equal(new double?[] { 0, 1, 2, 3 }, s.Values));
 			Assert.Equal(2, result.Series.Count(s => s.Name == "Years"));
 		}
+
+		[Fact]
+		public void ATableInputWithNoneOfTheAcrossArraysGetsOneCellPerRow()
+		{
+			var project = SmallModel.Build();
+			var region = new MMDimension("Region", new MMElements(new[] { new MMElement("North"), new MMElement("South") }));
+			var product = new MMDimension("Product", new MMElements(new[] { new MMElement("Apples"), new MMElement("Pears") }));
+			project.Dimensions.Add(region);
+			project.Dimensions.Add(product);
+			IGroupNode table = project.NodeFactory.GroupNode(project);
+			table.Name = "Weights";
+			table.MoveToGroup(project.InputsGroup);
+			table.TimeAxis = TimeAxis.None;
+			table.DimensionsAcross = new MMDimensions(new[] { region });
+			IEquationNode weight = SmallModel.Variable(project, "Weight", "7", "kg");
+			weight.IsConstant = true;
+			weight.Dimensions.Add(product);
+			weight.MoveToGroup(table);
+
+			HeadlessBuildResult result = HeadlessWorkbookBuilder.BuildWorkbook(project, Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".xlsx"), false);
+
+			Assert.Null(result.FailureReason);
+			Assert.Equal(new[] { "Apples", "Pears" }, result.Series.Where(s => s.Name == "Weight").Select(s => s.ElementCombination));
+			Assert.All(result.Series.Where(s => s.Name == "Weight"), s => Assert.Equal(new double?[] { 7 }, s.Values));
+		}
 	}
 }
