@@ -102,12 +102,12 @@ Friend Class TableFormulaPlacer
         End If
 
         Dim dimensionsDown = getDimensionsDown(formulaToAdd.Dimensions, _dimensionsAcross)
-        ' Each combination of the remaining dimensions gets its own row. For example, across
-        ' Region (3) and down Product (2) gives 2 rows of 3 cells.
+        ' Each combination of the remaining dimensions gets its own row, each starting in the
+        ' same column. For example, across Region (3) and down Product (2) gives 2 rows of 3 cells.
         If dimensionsDown.Any Then
             dimensionsDown.AllCombinations()
             For Each combDown In dimensionsDown.AllCombinations
-                startOfRow = placeFormulaOneRow(resultNotCalc, startOfRow.Offset(0, firstTimeColumnLocal - 1), formulaToAdd, anchorRows, spacerRowsAfter, combDown)
+                startOfRow = placeFormulaOneRow(resultNotCalc, startOfRow.Offset(0, firstTimeColumnLocal - 1 - startOfRow.Column), formulaToAdd, anchorRows, spacerRowsAfter, combDown)
             Next
         Else
             startOfRow = placeFormulaOneRow(resultNotCalc, startOfRow.Offset(0, firstTimeColumnLocal - 1), formulaToAdd, anchorRows, spacerRowsAfter, Nothing)

@@ -151,5 +151,36 @@ namespace ModelMaker.Tests
 			Assert.Equal(new[] { "Apples", "Pears" }, result.Series.Where(s => s.Name == "Weight").Select(s => s.ElementCombination));
 			Assert.All(result.Series.Where(s => s.Name == "Weight"), s => Assert.Equal(new double?[] { 7 }, s.Values));
 		}
+
+		[Fact]
+		public void TheRowsOfATableCalculationLineUpUnderItsHeadings()
+		{
+			var project = SmallModel.Build();
+			var region = new MMDimension("Region", new MMElements(new[] { new MMElement("North"), new MMElement("South"), new MMElement("East") }));
+			var product = new MMDimension("Product", new MMElements(new[] { new MMElement("Apples"), new MMElement("Pears") }));
+			project.Dimensions.Add(region);
+			project.Dimensions.Add(product);
+			IGroupNode table = project.NodeFactory.GroupNode(project);
+			table.Name = "Tables";
+			project.TopLevelNodes.Add(table);
+			table.TimeAxis = TimeAxis.None;
+			table.DimensionsAcross = new MMDimensions(new[] { region });
+			IEquationNode rate = SmallModel.Variable(project, "Rate", "3", "$");
+			IEquationNode doubled = SmallModel.Variable(project, "Doubled", "[Rate] * 2", "$");
+			doubled.MoveToGroup(table);
+			foreach (IEquationNode node in new[] { rate, doubled })
+			{
+				node.IsConstant = true;
+				node.Dimensions.Add(region);
+				node.Dimensions.Add(product);
+			}
+
+			HeadlessBuildResult result = HeadlessWorkbookBuilder.BuildWorkbook(project, Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".xlsx"), false);
+
+			Assert.Null(result.FailureReason);
+			SpreadsheetGear.IRange used = SpreadsheetGear.Factory.GetWorkbook(result.WorkbookPath).Worksheets["Tables"].UsedRange;
+			// The last heading, East, is in the right-most column used.
+			Assert.Contains("East", Enumerable.Range(0, used.RowCount).Select(r => used[r, used.ColumnCount - 1].Value as string));
+		}
 	}
 }
