@@ -112,9 +112,7 @@ Public Class TimeIntervalHelper
     ''' </summary>
     Shared Function NumberOfPeriods(startDate As Date, endDate As Date, timeUnit As timeStep) As Integer
         Select Case timeUnit
-            Case timeStep.Day
-                Return Diffs(startDate, DateAdd(DateInterval.Day, 1, endDate), timeStep.Day)
-            Case timeStep.Week, timeStep.Quarter, timeStep.Month, timeStep.Year, timeStep.SemiAnnual
+            Case timeStep.Day, timeStep.Week, timeStep.Quarter, timeStep.Month, timeStep.Year, timeStep.SemiAnnual
                 Return Diffs(startDate, DateAdd(DateInterval.Day, 1, endDate), timeUnit)
             Case Else
                 Throw New NotImplementedException(timeUnit.ToString & " is not a valid time step")
