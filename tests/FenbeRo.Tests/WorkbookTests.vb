@@ -2,6 +2,9 @@ Imports System.IO
 Imports FenbeRo
 Imports Xunit
 
+' Mono's runtime can crash when test classes load types side by side, so tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class WorkbookTests
 
     <Fact>
