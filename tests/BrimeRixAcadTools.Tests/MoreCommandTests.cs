@@ -58,26 +58,10 @@ namespace BrimeRixAcadTools.Tests
         [Fact]
         public void LayoutFromPolyline_UpdateVP_TurnsTheViewportAndNorthArrowWithTheFrame()
         {
-            // LayoutFromPolyline.Start shows a WPF message box, which Mono cannot load; the frame
-            // and viewport that Start leaves are made here, and UpdateVP realigns them.
             using (var d = new Drawing())
             {
-                var vp = new Viewport { Width = 200, Height = 100, CustomScale = 0.5 };
-                d.Add(vp, BlockTableRecord.PaperSpace);
                 var arrow = d.Block("ARROW", new Point3d(10, 10, 0));
-                var frameId = d.Block("FRAME", new Point3d(100, 50, 0));
-                using (var tr = d.Db.TransactionManager.StartTransaction())
-                {
-                    var frame = (BlockReference)tr.GetObject(frameId, OpenMode.ForWrite);
-                    frame.DynamicBlockReferencePropertyCollection.Add(new DynamicBlockReferenceProperty("Angle", System.Math.PI / 2 + 0.5));
-                    Eed.EedSet(tr, frameId, "Mitero_Frame_Layout", vp.Handle.ToString());
-                    Eed.EedSet(tr, frameId, "Mitero_Frame_H", 100.0);
-                    Eed.EedSet(tr, frameId, "Mitero_Frame_W", 200.0);
-                    Eed.EedSet(tr, frameId, "Mitero_Frame_Scale", 0.5);
-                    Eed.EedSet(tr, frameId, "Mitero_North_Arrow", arrow.Handle.ToString());
-                    LayoutFromPolyline.UpdateVP(tr, frame);
-                    tr.Commit();
-                }
+                var vp = UpdateFrame(d, arrow.Handle.ToString());
 
                 Assert.Equal(-0.5, vp.TwistAngle, 9);
                 var center = new Point3d(100, 50, 0) + new Vector3d(200, 100, 0).RotateBy(0.5, Vector3d.ZAxis);
@@ -94,25 +78,33 @@ namespace BrimeRixAcadTools.Tests
         {
             using (var d = new Drawing())
             {
-                var vp = new Viewport { Width = 200, Height = 100, CustomScale = 0.5 };
-                d.Add(vp, BlockTableRecord.PaperSpace);
-                var frameId = d.Block("FRAME", new Point3d(100, 50, 0));
-                using (var tr = d.Db.TransactionManager.StartTransaction())
-                {
-                    var frame = (BlockReference)tr.GetObject(frameId, OpenMode.ForWrite);
-                    frame.DynamicBlockReferencePropertyCollection.Add(new DynamicBlockReferenceProperty("Angle", System.Math.PI / 2 + 0.5));
-                    Eed.EedSet(tr, frameId, "Mitero_Frame_Layout", vp.Handle.ToString());
-                    Eed.EedSet(tr, frameId, "Mitero_Frame_H", 100.0);
-                    Eed.EedSet(tr, frameId, "Mitero_Frame_W", 200.0);
-                    Eed.EedSet(tr, frameId, "Mitero_Frame_Scale", 0.5);
-                    // as Start stores it when the north arrow is turned off
-                    Eed.EedSet(tr, frameId, "Mitero_North_Arrow", ObjectId.Null.Handle.ToString());
-                    LayoutFromPolyline.UpdateVP(tr, frame);
-                    tr.Commit();
-                }
+                // as Start stores it when the north arrow is turned off
+                var vp = UpdateFrame(d, ObjectId.Null.Handle.ToString());
 
                 Assert.Equal(-0.5, vp.TwistAngle, 9);
             }
+        }
+
+        // LayoutFromPolyline.Start shows a WPF message box, which Mono cannot load; the frame
+        // and viewport that Start leaves are made here, and UpdateVP realigns them.
+        private static Viewport UpdateFrame(Drawing d, string northArrowHandle)
+        {
+            var vp = new Viewport { Width = 200, Height = 100, CustomScale = 0.5 };
+            d.Add(vp, BlockTableRecord.PaperSpace);
+            var frameId = d.Block("FRAME", new Point3d(100, 50, 0));
+            using (var tr = d.Db.TransactionManager.StartTransaction())
+            {
+                var frame = (BlockReference)tr.GetObject(frameId, OpenMode.ForWrite);
+                frame.DynamicBlockReferencePropertyCollection.Add(new DynamicBlockReferenceProperty("Angle", System.Math.PI / 2 + 0.5));
+                Eed.EedSet(tr, frameId, "Mitero_Frame_Layout", vp.Handle.ToString());
+                Eed.EedSet(tr, frameId, "Mitero_Frame_H", 100.0);
+                Eed.EedSet(tr, frameId, "Mitero_Frame_W", 200.0);
+                Eed.EedSet(tr, frameId, "Mitero_Frame_Scale", 0.5);
+                Eed.EedSet(tr, frameId, "Mitero_North_Arrow", northArrowHandle);
+                LayoutFromPolyline.UpdateVP(tr, frame);
+                tr.Commit();
+            }
+            return vp;
         }
 
         [Fact]
