@@ -99,10 +99,11 @@ Partial Friend Class ScenarioInputSheets
                              ByVal scenarioNames As String(), ByVal scenarioSheets As Dictionary(Of String, IWorksheet),
                              ByVal ifFunction As Boolean)
 
+        Dim selectorAddress = inputSheet.Range(scenarioNumberAddress).Address
         For Each baseCellInRange As IRange In inputSheet.UsedRange
             ' Only non-empty numeric constants are replaced. Formulas, text, blank cells and the
             ' scenario selector itself are left as they are.
-            If baseCellInRange.HasFormula = False AndAlso baseCellInRange.Address <> inputSheet.Range(scenarioNumberAddress).Address Then
+            If baseCellInRange.HasFormula = False AndAlso baseCellInRange.Address <> selectorAddress Then
                 If baseCellInRange.Text <> "" Then
                     If IsNumeric(baseCellInRange.Value) Then
                         'copy values and formulae into this sheet from all other input sheets to give base values for all cells
