@@ -460,7 +460,7 @@ internal class MultiCellRangeParser
         {
             return baseSheet;
         }
-        return baseSheet.Cells(1, 1).Worksheet.Workbook.Worksheets[refSheetName];
+        return baseSheet.Workbook.Worksheets[refSheetName];
     }
 
     private string getSheetName(ParseTreeNode parentNode)
