@@ -106,7 +106,8 @@ namespace SpreadsheetGear
 		internal void SetRefersTo(String refersTo, ReferenceStyle style)
 		{
 			String formula = (refersTo ?? "").Trim();
-			if (formula.StartsWith("="))
+			bool startsWithEquals = formula.StartsWith("=");
+			if (startsWithEquals)
 				formula = formula.Substring(1).Trim();
 			formula = Regex.Replace(formula, Regex.Escape("[" + book.Name + "]"), "", RegexOptions.IgnoreCase);
 			if (style == ReferenceStyle.R1C1)
@@ -115,7 +116,7 @@ namespace SpreadsheetGear
 			{
 				name.RefersToFormula = formula;
 			}
-			catch (Exception) when (!(refersTo ?? "").TrimStart().StartsWith("="))
+			catch (Exception) when (!startsWithEquals)
 			{
 				// Text given without "=" that reads as no reference is a constant, as Excel keeps it.
 				name.RefersToFormula = "\"" + formula.Replace("\"", "\"\"") + "\"";
