@@ -111,14 +111,6 @@ namespace DataImportExport
                     DummyMarshal.ReleaseCOMObject(wb);
                     wb = null;
                 }
-                // Only an Excel instance created here is quit; an instance passed in by the caller
-                // is left running.
-                if (usingNewExcel && xlApp != null)
-                {
-                    xlApp.Quit();
-                    DummyMarshal.ReleaseCOMObject(xlApp);
-                    xlApp = null;
-                }
                 return dt;
             }
             catch (Exception)
@@ -132,6 +124,8 @@ namespace DataImportExport
                 if (xlApp != null)
                 {
                     xlApp.ScreenUpdating = true;
+                    // Only an Excel instance created here is quit; an instance passed in by the
+                    // caller is left running.
                     if (usingNewExcel)
                     {
                         xlApp.Quit();
