@@ -225,7 +225,7 @@ namespace ModelMaker
                 return true;
             }
 
-            if (ClipboardLinker.ClipboardLinker.ClipBoardContainsText() && Debugger.IsAttached)
+            if (Debugger.IsAttached && ClipboardLinker.ClipboardLinker.ClipBoardContainsText())
             {
                 Debugger.Break();
             }
