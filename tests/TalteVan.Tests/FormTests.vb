@@ -67,6 +67,45 @@ Public Class FormTests
         Assert.Equal({"Bolt-1", "WornNut-1"}, components.Select(Function(c) c.Name2).ToArray())
     End Sub
 
+    ''' <summary>A vault sub-assembly whose UIID the vault lacks is saved as a new file; its drawing is listed once.</summary>
+    <Fact>
+    Public Sub ExchangeDialogListsDrawingOfNewSubAssemblyOnce()
+        Dim vaults = Path.Combine(Dir, "vaults")
+        Environment.SetEnvironmentVariable("EPDM_VAULTS", vaults)
+        Dim folder = Path.Combine(vaults, "Werk", "Frames")
+        Directory.CreateDirectory(folder)
+        Dim vault As New EdmVault5()
+        vault.LoginAuto("Werk", 0)
+        Dim frame As AssemblyDoc = _app.NewDocument("asm.asmdot", 0, 0, 0)
+        frame.AddComponent5(MakePart(_app, "Pin"), 0, "", False, "", 0, 0, 0)
+        Dim framePath = Path.Combine(folder, "Frame.sldasm")
+        frame.Extension.SaveAs(framePath, 0, 1, Nothing, 0, 0)
+        vault.GetFolderFromPath(folder).AddFile(0, framePath, "", 0)
+        Dim drawing As ModelDoc2 = _app.NewDocument("drawing.drwdot", 0, 0, 0)
+        drawing.CreateDrawViewFromModelView3(framePath, "*Front", 0, 0, 0)
+        drawing.Extension.SaveAs(Path.Combine(folder, "Frame.slddrw"), 0, 1, Nothing, 0, 0)
+        vault.GetFolderFromPath(folder).AddFile(0, Path.Combine(folder, "Frame.slddrw"), "", 0)
+        frame.Extension.CustomPropertyManager("").Add2("UIID", 30, "F-1")
+        frame.Extension.SaveAs(framePath, 0, 1, Nothing, 0, 0)
+        _app.CloseDoc(framePath)
+        _app.CloseDoc(Path.Combine(folder, "Frame.slddrw"))
+        MakeAssembly(_app, framePath)
+        Dim main = Join(_app)
+        main.Settings.GlobalSettings.EpdmVaultName = "Werk"
+        Dim names As String() = Nothing
+
+        Using New DialogDriver(Function(f)
+                                   Dim dialog = TryCast(f, EPDM.PartExchangeDialog)
+                                   If dialog IsNot Nothing Then names = dialog.dgvExchanges.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("colComponentName").Value)).ToArray()
+                                   Return DialogResult.Cancel
+                               End Function)
+            main.RunPartExchangeUi()
+        End Using
+
+        Assert.Contains("Frame.sldasm", names)
+        Assert.Single(names, "Frame.slddrw")
+    End Sub
+
     ''' <summary>With a drawing active after an assembly, the part exchange answers that it works only in assemblies.</summary>
     <Fact>
     Public Sub PartExchangeRefusesDrawingActivatedAfterAssembly()

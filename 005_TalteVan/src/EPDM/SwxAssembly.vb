@@ -181,7 +181,7 @@ Namespace EPDM
 				End If
 
 				'Wenn Assembly geändert werden, alle Unterkomponenten "SaveAs"
-				If Not ExchangeDataList.Where(Function(childData) childData.Parent.Equals(childExchangeData.Id) And childData.ActionIndex <> ExchangeAction.NoChanges And childData.ActionIndex <> ExchangeAction.Locked And childData.ActionIndex <> ExchangeAction.NoUiid).Any() Then
+				If childExchangeData.ActionIndex = ExchangeAction.SaveAsGenerateNumber OrElse Not ExchangeDataList.Where(Function(childData) childData.Parent.Equals(childExchangeData.Id) And childData.ActionIndex <> ExchangeAction.NoChanges And childData.ActionIndex <> ExchangeAction.Locked And childData.ActionIndex <> ExchangeAction.NoUiid).Any() Then
 					Continue For
 				End If
 
