@@ -106,6 +106,38 @@ Public Class FormTests
         Assert.Single(names, "Frame.slddrw")
     End Sub
 
+    ''' <summary>A part saved as a new file whose taken name holds a zero-padded number in brackets gets the next number.</summary>
+    <Fact>
+    Public Sub ExchangeDialogCountsUpZeroPaddedInstanceNumber()
+        Dim vaults = Path.Combine(Dir, "vaults")
+        Environment.SetEnvironmentVariable("EPDM_VAULTS", vaults)
+        Dim folder = Path.Combine(vaults, "Depot", "Parts")
+        Dim bolt = MakePart(_app, "Bolt (01)", New Dictionary(Of String, String) From {{"UIID", "B-1"}}, folder)
+        Dim vault As New EdmVault5()
+        vault.LoginAuto("Depot", 0)
+        vault.GetFolderFromPath(folder).AddFile(0, bolt, "", 0)
+        MakePart(_app, "Bolt (01)", New Dictionary(Of String, String) From {{"UIID", "B-2"}}, folder)
+        MakeAssembly(_app, bolt)
+        Dim main = Join(_app)
+        main.Settings.GlobalSettings.EpdmVaultName = "Depot"
+        Dim newName As String = Nothing
+
+        Dim run As New Threading.Thread(Sub()
+                                            Using New DialogDriver(Function(f)
+                                                                       Dim dialog = TryCast(f, EPDM.PartExchangeDialog)
+                                                                       If dialog IsNot Nothing Then newName = CStr(dialog.dgvExchanges.Rows(1).Cells("colExchangeComponentName").Value)
+                                                                       Return DialogResult.Cancel
+                                                                   End Function)
+                                                main.RunPartExchangeUi()
+                                            End Using
+                                        End Sub) With {.IsBackground = True}
+        run.SetApartmentState(Threading.ApartmentState.STA)
+        run.Start()
+
+        Assert.True(run.Join(TimeSpan.FromSeconds(30)))
+        Assert.Equal("Bolt (2).sldprt", newName)
+    End Sub
+
     ''' <summary>With a drawing active after an assembly, the part exchange answers that it works only in assemblies.</summary>
     <Fact>
     Public Sub PartExchangeRefusesDrawingActivatedAfterAssembly()

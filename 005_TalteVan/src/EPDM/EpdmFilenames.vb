@@ -91,8 +91,9 @@ Friend Class EpdmFilenames
                 Dim ending As UShort = newFilename.IndexOf(")", StringComparison.InvariantCulture)
                 ' The text between the first brackets must parse as 0 to 65535, otherwise Convert
                 ' throws.
-                number = Convert.ToUInt16(newFilename.Substring(beginning, ending - beginning))
-                newFilename = newFilename.Replace("(" & number.ToString & ")", "(" & (number + 1).ToString & ")")
+                Dim numberText As String = newFilename.Substring(beginning, ending - beginning)
+                number = Convert.ToUInt16(numberText)
+                newFilename = newFilename.Replace("(" & numberText & ")", "(" & (number + 1).ToString & ")")
             Else
                 newFilename = Path.GetFileNameWithoutExtension(filename) & " (" & instance.ToString & ")" & Path.GetExtension(filename)
                 instance += 1
