@@ -936,6 +936,9 @@ Public Class ExcelFormatter
             dashboardSheet = DirectCast(Workbook.Worksheets("Dashboard"), Worksheet)
             For chartNum As Integer = 1 To DirectCast(dashboardSheet.ChartObjects(), IEnumerable).OfType(Of ChartObject)().Count()
                 tChartObject = DirectCast(dashboardSheet.ChartObjects(chartNum), ChartObject)
+                titleText = String.Empty
+                categoryTitleText = String.Empty
+                valueTitleText = String.Empty
 
                 ' The paste replaces title texts with the template's, so they are captured here
                 ' and restored after it.
