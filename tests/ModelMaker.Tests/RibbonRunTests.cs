@@ -99,6 +99,15 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void UnitsWindowTellsAValidUnitFromAnInvalidOne()
+		{
+			var vm = new UINext.ViewModels.UnitsDropdownVM(project, new List<IEquationNode> { SmallModel.Item(project, "Price") }) { UnitText = "kg/year" };
+			Assert.True(vm.UnitsAreValid());
+			vm.UnitText = "kg//year";
+			Assert.False(vm.UnitsAreValid());
+		}
+
+		[Fact]
 		public void CancellingThePercentQuestionClosesTheUnitsUndoStep()
 		{
 			var price = SmallModel.Item(project, "Price");

@@ -48,7 +48,7 @@ namespace UINext.ViewModels
     {
         private WeakPropertyWatcher<IEquationNode> _propertyWatcher;
         private List<string> _masterUnitList;
-        private Func<string,bool> _unitValidator;
+        private Func<string,bool> _unitValidator = unitText => Unit.ValidateUnitsNew(unitText) != null;
         public UnitNode newUnit;
         private bool? _ignoreIssues;
         private string _selectedUnit;
