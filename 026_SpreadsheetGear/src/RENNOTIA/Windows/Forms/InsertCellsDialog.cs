@@ -18,13 +18,14 @@ namespace RENNOTIA.Windows.Forms
 
 		internal override void InitEx()
 		{
-			// Layout is applied only once per dialog; ValidateStateEx follows it because the OK
-			// and Insert enabled states depend on whether layout has been applied.
+			// Layout is applied only once per dialog; ValidateStateEx follows it on every call because
+			// the options depend on the current range, and the OK and Insert enabled states depend on
+			// whether layout has been applied.
 			if (!LayoutHelper.IsLayoutApplied(this.tableLayoutPanelDirection))
 			{
 				LayoutHelper.ApplyLayout(this.tableLayoutPanelDirection);
-				ValidateStateEx();
 			}
+			ValidateStateEx();
 		}
 
 		internal override void SetEx(object sender)
