@@ -1040,11 +1040,11 @@ namespace UINext.ViewModels
                                   }
                                   var index = TopLevelNodes.IndexOf(node);
 
-                                  // Only nodes at index 3 or later are nested into their left
+                                  // Only nodes at index 4 or later are nested into their left
                                   // neighbour, so the first three top-level nodes never receive a
-                                  // sheet this way. A sheet at index 3 moves into the node at
-                                  // index 2.
-                                  if (index > 2)
+                                  // sheet this way. A sheet at index 4 moves into the node at
+                                  // index 3.
+                                  if (index > 3)
                                   {
                                       var targetNode = TopLevelNodes[index - 1];
                                       TopLevelNodes.Remove(node);
