@@ -100,6 +100,28 @@ public class ImportTests
 	}
 
 	[Fact]
+	public void DataTableImportClosesTheWorkbookWhenTheImportFails()
+	{
+		string path = Path.Combine(Path.GetTempPath(), "dti-" + Guid.NewGuid().ToString("N") + ".xlsx");
+		var book = SpreadsheetGear.Factory.GetWorkbook();
+		var cells = book.Worksheets[0].Cells;
+		// An empty header cell in B1 ends the import.
+		cells["A1"].Value = "Item"; cells["C1"].Value = "2025";
+		cells["A2"].Value = "Sales"; cells["B2"].Value = 5; cells["C2"].Value = 6;
+		book.SaveAs(path, SpreadsheetGear.FileFormat.OpenXMLWorkbook);
+
+		var xl = new Excel.Application();
+		DataTable dt = withDialogs(() => DataTableImport.ImportRangeAsDataTable(xl), form =>
+		{
+			allControls(form).OfType<ComboBox>().First(c => c.DropDownStyle == ComboBoxStyle.DropDown).Text = path;
+			allControls(form).OfType<Button>().First(b => b.Text.Replace("&", "") == "Open").PerformClick();
+		});
+
+		Assert.Null(dt);
+		Assert.Equal(0, xl.Workbooks.Count);
+	}
+
+	[Fact]
 	public void ShowDatesFormIsTrueOnlyForImportAsIs()
 	{
 		var model = new List<string> { "2024", "2025" };

@@ -22,6 +22,7 @@ namespace DataImportExport
                 usingNewExcel = true;
                 xlApp = new Application();
             }
+            Workbook wb = null;
             try
             {
                 DataTable dt = null;
@@ -38,7 +39,7 @@ namespace DataImportExport
                     return null;
 
                 xlApp.ScreenUpdating = false;
-                Workbook wb = xlApp.Workbooks.Open(filePath);
+                wb = xlApp.Workbooks.Open(filePath);
                 Worksheet ws = (Worksheet)wb.Worksheets[1]; // Assume first sheet
                 Range rng, firstCell, lastCell;
                 // Searching forward from the last cell of the sheet wraps to the first non-empty
@@ -115,6 +116,7 @@ namespace DataImportExport
             }
             catch (Exception)
             {
+                wb?.Close(false);
                 return null;
             }
             finally
