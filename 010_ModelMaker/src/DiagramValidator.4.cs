@@ -35,16 +35,16 @@ namespace ModelMaker
         private void removeBadActualsLinks(IProject diagram)
         {
             // Actuals links whose target has no parent are handled here. If the formula still
-            // names the target, the target is re-parented to this diagram and the equation is
-            // moved to Unallocated. Otherwise the link is dropped. The list is materialised
+            // names the target, the target is added to this diagram's nodes and moved to
+            // Unallocated. Otherwise the link is dropped. The list is materialised
             // because both branches change the state the Where clause reads.
             IEnumerable<IEquationNode> equationsWithGarbageLinks = diagram.EquationNodes().Where(x => x.Actuals != null && x.Actuals.Parent == null).ToList();
             foreach (IEquationNode equationNode in equationsWithGarbageLinks)
             {
                 if (formulaContainsRefTo(equationNode, equationNode.Actuals))
                 {
-                    equationNode.Actuals.Parent = diagram;
-                    equationNode.MoveToGroup(diagram.UnallocatedGroup);
+                    diagram.Nodes.Add(equationNode.Actuals);
+                    equationNode.Actuals.MoveToGroup(diagram.UnallocatedGroup);
                     continue;
                 }
                 equationNode.Actuals = null;

@@ -82,5 +82,29 @@ namespace ModelMaker.Tests
 				UIGlobals.SuppressAutoFix = autoFix;
 			}
 		}
+
+		[Fact]
+		public void ValidatorPutsAnActualsItemWithNoParentIntoUnallocated()
+		{
+			var project = SmallModel.Build();
+			IGroupNode sales = project.NodeFactory.GroupNode(project);
+			sales.Name = "Sales";
+			project.TopLevelNodes.Add(sales);
+			var revenue = SmallModel.Item(project, "Revenue");
+			revenue.MoveToGroup(sales);
+			var actuals = SmallModel.Variable(project, "Revenue Actuals", "25", "$/year");
+			revenue.EquationLocal = "[Revenue Actuals]([Price] * [Volume])";
+			revenue.Actuals = actuals;
+			// A stored model whose actuals item is in no group and not in the project.
+			actuals.Group.Children.Remove(actuals);
+			project.Nodes.Remove(actuals);
+			actuals.Parent = null;
+
+			new DiagramValidator().ValidateDiagram(project, null, ModelMakerOptions.Instance, false, false, false, true, false, false, false);
+
+			Assert.Same(sales, revenue.Group);
+			Assert.Contains(actuals, project.Nodes);
+			Assert.Same(project.UnallocatedGroup, actuals.Group);
+		}
 	}
 }
