@@ -135,7 +135,8 @@ namespace ModelMaker
 
         /// <summary>
         /// Moves the ModuleLoaded subscription from the old project to the new one so a replaced
-        /// project no longer triggers imports here.
+        /// project no longer triggers imports here; the replaced project's recovery backup is
+        /// turned off.
         /// </summary>
         private IProject _project
         {
@@ -145,6 +146,7 @@ namespace ModelMaker
                 if (_projectWithEvents != null)
                 {
                     _projectWithEvents.ModuleLoaded -= _project_ModuleLoaded;
+                    (_projectWithEvents as ModelMaker.Models.Project)?.TurnOffRecoveryBackup();
                 }
                 _projectWithEvents = value;
                 // Also runs for null, so the dimensionless unit words are reset when the project

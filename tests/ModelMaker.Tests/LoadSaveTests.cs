@@ -95,5 +95,32 @@ namespace ModelMaker.Tests
 			Assert.Equal(SmallModel.Item(fromJson, "Volume").EquationLocal, SmallModel.Item(fromObz, "Volume").EquationLocal);
 			Assert.Equal(fromJson.EquationNodes().Select(n => n.Name + "=" + n.EquationLocal), fromObz.EquationNodes().Select(n => n.Name + "=" + n.EquationLocal));
 		}
+
+		[Fact]
+		public void AProjectClosedInTheMainScreenNoLongerStartsItsRecoveryBackup()
+		{
+			bool enabled = ModelMakerOptions.RecoveryBackupEnabled;
+			int interval = ModelMakerOptions.RecoveryBackupInterval;
+			var timer = typeof(Project).GetField("_recoveryBackup", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance);
+			var path = TempFile(".obz");
+			OBZLoadSave.Save(SmallModel.Build(), path, null);
+			ModelMakerOptions.RecoveryBackupInterval = 5;
+			ModelMakerOptions.RecoveryBackupEnabled = false;
+			var opened = (Project)OBZLoadSave.LoadFromJson(path, true, true);
+			try
+			{
+				var screen = SmallModel.Screen(opened, null);
+				screen.Project = null;
+
+				ModelMakerOptions.RecoveryBackupEnabled = true;
+				Assert.Null(timer.GetValue(opened));
+			}
+			finally
+			{
+				opened.closeRecoveryBackupifExists();
+				ModelMakerOptions.RecoveryBackupEnabled = enabled;
+				ModelMakerOptions.RecoveryBackupInterval = interval;
+			}
+		}
 	}
 }

@@ -954,6 +954,12 @@ namespace ModelMaker.Models
             }
         }
 
+        public void TurnOffRecoveryBackup()
+        {
+            ModelMakerOptions.RecoveryBackupEnabledChanged -= ModelMakerOptions_RecoveryBackupEnabledChanged;
+            closeRecoveryBackupifExists();
+        }
+
         private void ModelMakerOptions_RecoveryBackupEnabledChanged()
         {
             if (ModelMakerOptions.RecoveryBackupEnabled)
