@@ -76,15 +76,20 @@ Imports System.Text
         If t Is Nothing Then Return Nothing
         If (t.Type = TokenType.FN OrElse t.Type = TokenType.FnWithArgs) AndAlso Not String.IsNullOrEmpty(t.Text) Then
             Dim name As String = t.Text.ToUpperInvariant
-            If String.IsNullOrEmpty(fnName) OrElse name = fnName Then
-                Return rootNode
+            If (String.IsNullOrEmpty(fnName) OrElse name = fnName) AndAlso rootNode.Parent.Nodes.Count > 2 Then
+                ' The call refers to the variable when its only argument is that variable.
+                Dim arg = rootNode.Parent.Nodes(2)
+                While arg.Nodes.Count = 1
+                    arg = arg.Nodes(0)
+                End While
+                If arg.Token.Type = TokenType.VARIABLE AndAlso String.Equals(arg.Token.Text, varNameWithBrackets, StringComparison.OrdinalIgnoreCase) Then
+                    Return rootNode
+                End If
             End If
         End If
         If rootNode.Nodes IsNot Nothing Then
             For Each node In rootNode.Nodes
-                ' Children are searched by function name only. The formula and variable-name
-                ' arguments play no part below this node.
-                Dim foundNode = findChildNodeWithFunctionOfName(node, fnName)
+                Dim foundNode = containsFnWithSelfRef(formula, fnName, node, varNameWithBrackets)
                 If foundNode IsNot Nothing Then
                     Return foundNode
                 End If

@@ -130,4 +130,15 @@ Public Class ParserTests
 		Assert.Empty(Parse("MAX(-[x],0)").Errors)
 	End Sub
 
+	<Fact>
+	Public Sub SelfReferenceIsABEGOrPREVIOUSVALUECallOnTheItemItself()
+		Dim formula = "[a]+BEG([Cash])*PREVIOUSVALUE([Sales])"
+		Dim tree = Parse(formula)
+		Assert.Equal("BEG", ParseTree.ContainsBEGWithSelfRef(formula, tree, "[cash]").Token.Text)
+		Assert.Null(ParseTree.ContainsBEGWithSelfRef(formula, tree, "[Sales]"))
+		Assert.Null(ParseTree.ContainsPREVIOUSVALUEWithSelfRef(formula, tree, "[Cash]"))
+		Assert.NotNull(ParseTree.ContainsPREVIOUSVALUEWithSelfRef(formula, tree, "[Sales]"))
+		Assert.Null(ParseTree.ContainsBEGWithSelfRef("BEG()", Parse("BEG()"), "[Cash]"))
+	End Sub
+
 End Class
