@@ -420,6 +420,10 @@ Public Class ParseTreeConverter
 
             Dim selectedItem As ISourceModelVariable =
               _usedFunctions.ItemByName(arrayNameWithDimensions, False)
+            If selectedItem Is Nothing Then
+                _errors.Add(New ParseError($"Cannot find {arrayNameWithDimensions} to select from", 1, baseNode))
+                Return Nothing
+            End If
             ' Every dimension of the array is counted as collapsed first. Those the lookup
             ' variable also varies by are then taken back out. E.g. array by Region and Product
             ' with a lookup by Region leaves only Product.
@@ -518,6 +522,10 @@ Public Class ParseTreeConverter
             'Try and put the names of the dimensions in
             Dim selectedVar As ISourceModelVariable =
                 _usedFunctions.ItemByName(arrayDimensionVar, False)
+            If selectedVar Is Nothing Then
+                _errors.Add(New ParseError($"Cannot find {arrayDimensionVar} to look up in", 1, baseNode))
+                Return Nothing
+            End If
             ' Without an explicit dimension, the array must have exactly one, and that one is
             ' used.
             If selectedVar.HasDimensions AndAlso selectedVar.DimensionCount = 1 Then

@@ -94,6 +94,11 @@ Public Class ParseTreeConverterTests
 
 		Assert.Throws(Of FenbeRo.CalmetoFormulaException)(Function() Convert("LOOKUP([Price],[Active],""Market"")", converter))
 		Assert.Contains("does not appear to vary by 'Market", converter.ErrorsFound.Single().Message)
+
+		' An array that is not in the model is reported as an error of the formula.
+		Assert.Throws(Of FenbeRo.CalmetoFormulaException)(Function() Convert("SELECT([Cost],1)", converter))
+		Assert.Throws(Of FenbeRo.CalmetoFormulaException)(Function() Convert("LOOKUP([Cost],[Active])", converter))
+		Assert.Equal(3, converter.ErrorsFound.Count)
 	End Sub
 
 End Class
