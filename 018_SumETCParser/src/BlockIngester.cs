@@ -302,7 +302,7 @@ public class BlockIngester
             {
                 if (cellsSeenSoFar.ContainsKey(currName))
                     continue;
-                var constantInputValues = grabConstantValuesOrFormulas(_blockToIngest.RowNumber(row), _firstTimeCol, false);
+                var constantInputValues = grabConstantValuesOrFormulas(_blockToIngest.RowNumber(row), _firstTimeCol - 1, false);
                 if (constantInputValues is null)
                 {
                     if (!string.IsNullOrEmpty(formula))

@@ -65,6 +65,18 @@ public class IngestorTests
 	}
 
 	[Fact]
+	public void AConstantPickedByINDEXKeepsEveryValueFromTheFirstTimeColumn()
+	{
+		IWorksheet s = Factory.GetWorkbook().Worksheets[0];
+		s.Name = "Calcs";
+		s.Cells["A4"].Value = "Rate"; s.Cells["C4"].Formula = "=INDEX(D4:F4,2)"; s.Cells["D4"].Value = 1; s.Cells["E4"].Value = 2; s.Cells["F4"].Value = 3;
+		RowNameReader.ProcessNamesAndUnitsForBlock(new WorksheetEither(s).TopLeftToLastCell(true), 1, 2, 4);
+		var ingester = new BlockIngester(new RangeEither(s.Cells["A4:F4"]), 1, 3, 4, 6, -1, 2, 4, new Dictionary<string, NameEither>());
+		ingester.Parse(new List<string>());
+		Assert.Equal("1,2,3", string.Join(",", (object[])ingester.ConstantInputValues["Rate"].Value));
+	}
+
+	[Fact]
 	public void APOSRowUnderAnInputIsReadBeforeAnyFormula()
 	{
 		IWorksheet s = modelSheet();
