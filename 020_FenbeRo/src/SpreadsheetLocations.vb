@@ -200,7 +200,7 @@ Friend Class SpreadsheetLocations
     Private Function getLocationByName(index As MMElements, exactMatch As Boolean) As SpreadsheetLocation
         ' The key is "" when there is no match, "~" for an empty or missing element list, and
         ' otherwise element names in dimension-name order, each followed by "|".
-        Dim aNmeOfRange As String = TextualiseElementList(index, baseDimensions, exactMatch)
+        Dim aNmeOfRange As String = storedKey(index, exactMatch)
 
         ' c.f. Excel Range object, which disallows getting Entire. Always return the whole range.
         If aNmeOfRange = "" Then
@@ -225,7 +225,18 @@ Friend Class SpreadsheetLocations
     ''' <returns>False if the location is not in the location list yet.</returns>
     Public Function ContainsLocation(elements As MMElements, exactMatch As Boolean) As Boolean Implements ISpreadsheetLocations.ContainsLocation
         If _storedLocations Is Nothing Then Return False
-        Return _storedLocations.ContainsKey(TextualiseElementList(elements, baseDimensions, exactMatch))
+        Return _storedLocations.ContainsKey(storedKey(elements, exactMatch))
+    End Function
+
+    Private Function storedKey(elements As MMElements, exactMatch As Boolean) As String
+        Dim aText As String = TextualiseElementList(elements, baseDimensions, exactMatch)
+        If exactMatch OrElse aText = "" OrElse aText = "~" OrElse _storedLocations.ContainsKey(aText) Then Return aText
+        ' A part of the subscript gives the key of the first stored location holding all of its elements.
+        Dim ownElements = elements.Where(Function(x) baseDimensions.Contains(x.Parent.Name))
+        For Each storedElements As MMElements In _excelFullAddress.Keys
+            If ownElements.All(Function(x) storedElements.Contains(x)) Then Return TextualiseElementList(storedElements, baseDimensions, True)
+        Next
+        Return aText
     End Function
 
     Public Sub UpdateLocation(location As IRange, elements As MMElements) Implements ISpreadsheetLocations.UpdateLocation

@@ -49,5 +49,20 @@ namespace ModelMaker.Tests
 
 			Assert.Equal("'South sheet'!$C$2", locations.ExcelFullAddress[south]);
 		}
+
+		[Fact]
+		public void PartOfTheSubscriptFindsTheLocationThatHoldsIt()
+		{
+			IWorkbook book = Factory.GetWorkbook();
+			var region = new MMDimension("Region", new MMElements(new[] { new MMElement("North"), new MMElement("South") }));
+			var product = new MMDimension("Product", new MMElements(new[] { new MMElement("Apples"), new MMElement("Pears") }));
+			var sales = Mock.Of<ISourceModelVariable>(v => v.Dimensions == new MMDimensions { region, product });
+			var locations = (ISpreadsheetLocations)Activator.CreateInstance(typeof(ISpreadsheetLocations).Assembly.GetType("FenbeRo.SpreadsheetLocations"), sales);
+
+			locations.StoreNewLocation(book.Worksheets[0].Cells["C2"], "Sales", new MMElements { region.Elements["North"], product.Elements["Pears"] }, false, LocationType.StandardOrClosing, TimeAxis.Primary);
+
+			Assert.Equal("$C$2", locations.Item(new MMElements { product.Elements["Pears"] }, false).Address);
+			Assert.Null(locations.Item(new MMElements { product.Elements["Apples"] }, false));
+		}
 	}
 }
