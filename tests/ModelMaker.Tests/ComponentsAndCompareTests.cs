@@ -237,5 +237,17 @@ namespace ModelMaker.Tests
 				Directory.Delete(folder, true);
 			}
 		}
+
+		[Fact]
+		public void DashboardElementNamesIgnoreCase()
+		{
+			Project project = model();
+			var region = new MMDimension("Region", new MMElements(new[] { new MMElement("North"), new MMElement("South") }));
+			project.Dimensions.Add(region);
+			IEquationNode revenue = SmallModel.Item(project, "Revenue");
+			revenue.Dimensions.Add(region);
+
+			Assert.Equal("South", MMElements.FromString(revenue, "(south)").ToString());
+		}
 	}
 }
