@@ -44,6 +44,13 @@ Public Class AddressAndNameHelperTests
     End Sub
 
     <Fact>
+    Public Sub BlueprintMonthsBecomeHalfYearlyPeriods()
+        Dim bp As New ModelBluePrint With {.timeStep = "SemiAnnually", .Duration = 36, .operationsDuration = 24}
+        Assert.Equal(6, bp.NumberOfPrimaryPeriods)
+        Assert.Equal(4, bp.NumberOfOperationsPeriods)
+    End Sub
+
+    <Fact>
     Public Sub HalfYearsAreCountedWhole()
         Assert.Equal(1, TimeIntervalHelper.NumberOfPeriods(#1/1/2020#, #9/30/2020#, timeStep.SemiAnnual))
         Assert.Equal(2, TimeIntervalHelper.NumberOfPeriods(#1/1/2020#, #3/31/2021#, timeStep.SemiAnnual))
