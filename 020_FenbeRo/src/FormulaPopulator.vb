@@ -85,7 +85,7 @@ Friend Class FormulaPopulator
 		ElseIf tFn.IsCorkscrew Then
 			privPopulateCorkscrew(tFn, fnTree, useNamedRangesIfTheyExist)
 		Else
-			privPopulateFlow(tFn, fnTree, Nothing, useNamedRangesIfTheyExist)
+			privPopulateFlow(tFn, Nothing, fnTree, useNamedRangesIfTheyExist)
 		End If
 	End Sub
 

@@ -182,5 +182,19 @@ namespace ModelMaker.Tests
 			// The last heading, East, is in the right-most column used.
 			Assert.Contains("East", Enumerable.Range(0, used.RowCount).Select(r => used[r, used.ColumnCount - 1].Value as string));
 		}
+
+		[Fact]
+		public void AFormulaInsertedIntoTheBuiltWorkbookGetsItsPrecedentRowsFilledIn()
+		{
+			var project = SmallModel.Build();
+			var revenue = ScenarioAndIngestTests.Preview(project).FunctionTree.ItemByName("Revenue").GetWhereInExcel(null, false);
+			var inserter = project.SingleFormulaInserter;
+			var doubled = inserter.ParseEqnNode(SmallModel.Variable(project, "Doubled", "[Volume] * 2", "unit/year"));
+
+			inserter.InsertFormula(doubled, revenue.Worksheet.Cells[40, 0], false, new System.Collections.Generic.List<MMElements>());
+
+			// Volume is 2 in the first period.
+			Assert.Equal(4.0, doubled.GetWhereInExcel(null, false).Value);
+		}
 	}
 }
