@@ -495,7 +495,7 @@ namespace ModelMaker
 			// half-period factor built with the flag set, and the first date of the source
 			// timeline; the first two are returned to the caller.
 			var pairEqn = new TimeCompressionFactorPair(tFromVar.Key, tToVar.Key, false, pFunctionTree.StandardTimeVariableNames());
-            string updateFormula = pairEqn.TimeCompressionFormula();
+            string updateFormula = pairEqn.TimeCompressionFormula(monthsSinceFirstReportDate, "");
             NativeVariable nv = new NativeVariable(pairEqn.Description, new Unit("counter"), updateFormula, Parser.ParserCached.ParserTreeFor(updateFormula), destGroup, null, false, false, false, false, false, null, null, false, StandardNameEnum.None, periodNumberName, null, "", null);
             nv.DoNotCheck = true;
 			nv.CreatePrimaryEquivalent = false;

@@ -148,7 +148,7 @@ Public Class TimeCompressionFactorPair
             Return "IF(NEXTVALUE([" & flowFormulaName & "]) = [" & flowFormulaName &
                             "], 0, [" & flowFormulaName & "])"
         Else
-            Return "PREVIOUSVALUE() + IF(Mod(PREVIOUSVALUE[" & monthsSinceFirstReportDateName & "], " & monthsPerPeriod & " ) = 0, 1, 0)"
+            Return "PREVIOUSVALUE() + IF(Mod(PREVIOUSVALUE([" & monthsSinceFirstReportDateName & "]), " & monthsPerPeriod & " ) = 0, 1, 0)"
         End If
     End Function
     Private Function timeCompFormulaHybridAnnual(monthsSinceFirstReportDateName As String, flowFormulaName As String) As String

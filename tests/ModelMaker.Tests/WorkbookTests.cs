@@ -196,5 +196,21 @@ namespace ModelMaker.Tests
 			// Volume is 2 in the first period.
 			Assert.Equal(4.0, doubled.GetWhereInExcel(null, false).Value);
 		}
+
+		[Fact]
+		public void AHalfYearReportOnAMonthThenQuarterTimelineGetsItsPeriodCounter()
+		{
+			var project = SmallModel.Build();
+			ITimeNode time = project.TimeNode(TimeAxis.Primary);
+			time.TimeStep = timeStep.Quarter;
+			time.NumberOfPeriods = 12;
+			project.Nodes.Add(new TimeNode { Axis = TimeAxis.Secondary, TimeStep = timeStep.Month, StartDate = new DateTime(2024, 1, 1), NumberOfPeriods = 12 });
+			project.UseHybridTimeline = true;
+			project.Reports.Single().TimeStep = timeStep.SemiAnnual;
+
+			var counter = ScenarioAndIngestTests.Preview(project).FunctionTree.ItemByName("Month then quarter to SemiAnnual period number counter");
+
+			Assert.Equal(1.0, counter.GetWhereInExcel(null, false).Value);
+		}
 	}
 }
