@@ -24,11 +24,12 @@ Public Class FormulaInserter
         End If
         ' The wrapper name is matched case-insensitively. The value must be longer than the name
         ' plus two characters before anything is stripped.
-        If v.StartsWith(wrapperFunction, True, Nothing) AndAlso v.Length > wrapperFunctionLength + 2 Then
+        Dim w As String = If(v.StartsWith("="), v.Substring(1), v)
+        If w.StartsWith(wrapperFunction, True, Nothing) AndAlso w.Length > wrapperFunctionLength + 2 Then
             ' This takes the text between the wrapper name and the last character. For example,
             ' ExcelLink("A1") has length 15, so Substring(10, 4) gives "A1" with its quotes. That
             ' then becomes =A1.
-            Dim t As String = v.Substring(wrapperFunctionLength, v.Length - wrapperFunctionLength - 1)
+            Dim t As String = w.Substring(wrapperFunctionLength, w.Length - wrapperFunctionLength - 1)
             t = t.Trim().Trim(""""c)
             t = t.Replace("``", """")
             If Not t.StartsWith("=") Then

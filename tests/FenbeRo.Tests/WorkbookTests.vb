@@ -17,6 +17,12 @@ Public Class WorkbookTests
     End Sub
 
     <Fact>
+    Public Sub WrappingAWrappedValueKeepsOneExcelLink()
+        Dim wrapped = FormulaInserter.WrapInNFunction("=IF([Sales] > 0, ""up"", ""down"")")
+        Assert.Equal(wrapped, FormulaInserter.WrapInNFunction(wrapped))
+    End Sub
+
+    <Fact>
     Public Sub CopyingLeftFormatsOnlyLeavesTheValuesBehind()
         Dim cell = WorkbookSetWithCustomFunctions.WorkBookSetFactory(True).Workbooks.Add().Worksheets(0).Cells("C1")
         cell.Value = 7
