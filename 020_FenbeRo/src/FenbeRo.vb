@@ -467,7 +467,7 @@ Public Class RowAndColFromCellRef
         If Len(lAlphaRef) > 1 Then lAscBase26 = Asc(Right(lAlphaRef, 2)) - ascCapitalA + 1 'For compatibility with xl2000 [xfd column max]
         If Len(columnAlphaRef) = 3 Then lAsc256 = Asc(Left(lAlphaRef, 1)) - ascCapitalA + 1
         If lAsc < 0 OrElse lAscBase26 < 0 OrElse lAsc256 < 0 _
-            OrElse lAsc > 25 OrElse lAscBase26 > 25 OrElse lAsc256 > 25 _
+            OrElse lAsc > 25 OrElse lAscBase26 > 26 OrElse lAsc256 > 26 _
             Then _
             Throw New ArgumentOutOfRangeException(columnAlphaRef & " is not a valid column")
         ' Letters are positional base 26 with A as 1: XFD gives 3 + 26*6 + 676*24 + 1 = 16384, AB

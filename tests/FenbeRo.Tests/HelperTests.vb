@@ -15,6 +15,12 @@ Public Class AddressAndNameHelperTests
         Assert.Throws(Of ArgumentOutOfRangeException)(Function() RowAndColFromCellRef.convertXLAlphaColReference("ABCD"))
     End Sub
 
+    <Fact>
+    Public Sub ColumnsWithZBeforeTheLastLetterAreCounted()
+        Assert.Equal(677, RowAndColFromCellRef.convertXLAlphaColReference("ZA"))
+        Assert.Equal(1353, New RowAndColFromCellRef("AZA3").Column)
+    End Sub
+
     <Theory>
     <InlineData("a b-c", "a_b_c")>
     <InlineData("1st item", "_1st_item")>
