@@ -161,7 +161,7 @@ Public Class TimeCompressionFactorPair
                     Return "IF(NEXTVALUE([" & flowFormulaName & "]) = [" & flowFormulaName &
                             "], 0, [" & flowFormulaName & "])"
                 Else
-                    Return "PREVIOUSVALUE() + IF(MOD(PREVIOUSVALUE[" & monthsSinceFirstReportDateName & "], " & monthsPerPeriod & " ) = 0, 1, 0)"
+                    Return "PREVIOUSVALUE() + IF(MOD(PREVIOUSVALUE([" & monthsSinceFirstReportDateName & "]), " & monthsPerPeriod & " ) = 0, 1, 0)"
                 End If
             Case Else
                 Throw New InvalidOperationException("Can't process a year end of " & ConvertTo.YearEndBasis.ToString)
