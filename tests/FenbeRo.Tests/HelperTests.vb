@@ -42,18 +42,13 @@ Public Class AddressAndNameHelperTests
         Assert.Throws(Of NotImplementedException)(Function() TimeIntervalHelper.MonthsPerPeriodForStep(timeStep.MonthYearHybrid))
     End Sub
 
-    <Fact>
-    Public Sub BlueprintMonthsBecomeYearlyPeriods()
-        Dim bp As New ModelBluePrint With {.timeStep = "Annually", .Duration = 36, .operationsDuration = 24}
-        Assert.Equal(3, bp.NumberOfPrimaryPeriods)
-        Assert.Equal(2, bp.NumberOfOperationsPeriods)
-    End Sub
-
-    <Fact>
-    Public Sub BlueprintMonthsBecomeHalfYearlyPeriods()
-        Dim bp As New ModelBluePrint With {.timeStep = "SemiAnnually", .Duration = 36, .operationsDuration = 24}
-        Assert.Equal(6, bp.NumberOfPrimaryPeriods)
-        Assert.Equal(4, bp.NumberOfOperationsPeriods)
+    <Theory>
+    <InlineData("Annually", 3, 2)>
+    <InlineData("SemiAnnually", 6, 4)>
+    Public Sub BlueprintMonthsBecomeYearlyPeriods(stepName As String, primaryPeriods As Integer, operationsPeriods As Integer)
+        Dim bp As New ModelBluePrint With {.timeStep = stepName, .Duration = 36, .operationsDuration = 24}
+        Assert.Equal(primaryPeriods, bp.NumberOfPrimaryPeriods)
+        Assert.Equal(operationsPeriods, bp.NumberOfOperationsPeriods)
     End Sub
 
     <Fact>
