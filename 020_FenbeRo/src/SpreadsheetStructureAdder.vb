@@ -946,7 +946,7 @@ Partial Public Class SpreadsheetStructureAdder
                 End If
 
             Else
-                pFormulaString = "=" & pSumOfStr & "SUM(" & pSumOfStr & ExcelLocationHelper.WorkbookLevelAddress(locationOfExisting.Offset(0, sizeOfStep * iColumn), pFinalCell) & ":" & locationOfExisting.Offset(0, sizeOfStep * (iColumn + 1) - 1).GetAddress(True, True, ReferenceStyle.R1C1, False, Nothing) & pSumOfStr & ")"
+                pFormulaString = "=" & pSumOfStr & "SUM(" & pSumOfStr & ExcelLocationHelper.WorkbookLevelAddress(locationOfExisting.Offset(0, sizeOfStep * iColumn), pFinalCell) & ":" & locationOfExisting.Offset(0, sizeOfStep * (iColumn + 1) - 1).GetAddress(True, True, ReferenceStyle.A1, False, Nothing) & pSumOfStr & ")"
             End If
             FormulaPutter.SetFormula(pFinalCell, pFormulaString)
             pFinalCell = pFinalCell.Offset(0, 1)
