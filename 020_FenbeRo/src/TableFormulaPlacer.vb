@@ -202,14 +202,14 @@ Friend Class TableFormulaPlacer
             Next
         End If
         Dim where = formulaToAdd.GetWhereInExcel(combinedElements, True, TimeAxis.Primary)
-        ' An item already placed is not written again, and its existing location is returned
-        ' instead of the next cell.
+        ' An item already placed is not written again; its column is left empty and the next
+        ' cell is returned as for a new item.
         If where Is Nothing Then
             formulaToAdd.InitialisePositionInExcel(targetCell, combinedElements, TimeAxis.Primary)
             _formatter.FormatAsCalculation(targetCell, formulaToAdd)
             Return targetCell.Offset(0, 1)
         Else
-            Return where
+            Return targetCell.Offset(0, 1)
         End If
     End Function
 

@@ -70,6 +70,41 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void TableFormulaSkipsTheColumnOfACombinationAlreadyPlaced()
+		{
+			// Price by region in a table section, as above; a clone of it has North placed already.
+			var project = SmallModel.Build();
+			var region = new MMDimension("Region", new MMElements(new[] { new MMElement("North"), new MMElement("South") }));
+			project.Dimensions.Add(region);
+			IGroupNode prices = project.NodeFactory.GroupNode(project);
+			prices.Name = "Prices";
+			prices.MoveToGroup(project.InputsGroup);
+			prices.DimensionsAcross = new MMDimensions { region };
+			IEquationNode priceNode = SmallModel.Item(project, "Price");
+			priceNode.Dimensions.Add(region);
+			priceNode.IsConstant = true;
+			priceNode.MoveToGroup(prices);
+			SmallModel.Item(project, "Revenue").EquationLocal = "SUM([Price]) * [Volume]";
+			var converter = ScenarioAndIngestTests.Preview(project);
+			var book = typeof(NativeModelConverter).GetField("_ssBook", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(converter);
+			var formatter = typeof(SpreadsheetStructureAdder).GetField("_formatHandler", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(book);
+			var price = converter.FunctionTree.ItemByName("Price");
+			var clone = price.LocalClone(false);
+			MMDimension dimension = price.Dimensions[0];
+			var sheet = price.GetWhereInExcel(null, false).Worksheet;
+			clone.InitialisePositionInExcel(sheet.Cells[50, 3], new MMElements(new[] { dimension.Elements[0] }), TimeAxis.Primary);
+			var placerType = typeof(SpreadsheetStructureAdder).Assembly.GetType("FenbeRo.TableFormulaPlacer");
+			var placer = Activator.CreateInstance(placerType, BindingFlags.NonPublic | BindingFlags.Instance, null, new[] { new MMDimensions { dimension }, formatter }, null);
+
+			placerType.GetMethod("PlaceFormula", BindingFlags.NonPublic | BindingFlags.Instance)
+				.Invoke(placer, new object[] { false, sheet.Cells[60, 0], clone, false, false, TimeAxis.Unknown, new System.Collections.Generic.List<MMElements>(), null });
+
+			// South goes in its own column of the row, next to where North would have gone.
+			var firstColumn = ModelMakerOptions.Instance.FirstTimeColumn - 1;
+			Assert.Equal(sheet.Cells[60, firstColumn + 1].Address, clone.GetWhereInExcel(new MMElements(new[] { dimension.Elements[1] }), true, TimeAxis.Primary).Address);
+		}
+
+		[Fact]
 		public void SecondTimelinesSectionTitleGoesOnItsOwnInputSheet()
 		{
 			// A monthly second timeline with a section of its own holding a monthly input.
