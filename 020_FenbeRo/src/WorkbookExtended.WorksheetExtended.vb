@@ -361,7 +361,7 @@ Partial Public Class WorksheetExtended
         ' An offset of -1 moves every tracked location at or below the deleted row up by one,
         ' mirroring InsertRow with a single row.
         updateRefs(RowToDelete, -1, FunctionsToUpdate)
-        updateRefs(RowToDelete, -1, OtherFunctionsToUpdate)
+        If OtherFunctionsToUpdate IsNot Nothing Then updateRefs(RowToDelete, -1, OtherFunctionsToUpdate)
         moveUsedLocalClonesAllVars(FunctionsToUpdate, OtherFunctionsToUpdate, RowToDelete, -1)
         ' Only one row is removed, so the next row moves up by exactly one.
         _nextRow -= 1

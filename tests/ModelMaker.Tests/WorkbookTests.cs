@@ -233,6 +233,21 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void DeletingARowWithNoSecondListOfVariablesMovesTheNextRowUp()
+		{
+			var converter = ScenarioAndIngestTests.Preview(SmallModel.Build());
+			var book = (SpreadsheetStructureAdder)typeof(NativeModelConverter).GetField("_ssBook", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(converter);
+			var revenue = converter.FunctionTree.ItemByName("Revenue");
+			var where = revenue.GetWhereInExcel(null, false);
+			WorksheetExtended sheet = book.Workbook.Worksheet(where.Worksheet.Name);
+			int nextRow = sheet.CurrentRowZeroBased();
+
+			sheet.DeleteRow(where.Row - 1, new SourceModelVariables { { new VariableNameAndType(revenue), revenue } }, null, true);
+
+			Assert.Equal(nextRow - 1, sheet.CurrentRowZeroBased());
+		}
+
+		[Fact]
 		public void AHalfYearReportOnAMonthThenQuarterTimelineGetsItsPeriodCounter()
 		{
 			var project = SmallModel.Build();
