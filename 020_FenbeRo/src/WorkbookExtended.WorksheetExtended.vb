@@ -292,7 +292,7 @@ Partial Public Class WorksheetExtended
             If locVarSheet Is Nothing Then
                 ' If the base variable has no sheet yet, the variable of the same name in the
                 ' other list decides the sheet. This keeps both moving together.
-                If OtherFunctionList.ContainsVariableOfName(baseVar.Name) Then
+                If OtherFunctionList IsNot Nothing AndAlso OtherFunctionList.ContainsVariableOfName(baseVar.Name) Then
                     'Want to keep these vars together - may duplicate clones - variable will clean up
                     locVarSheet = OtherFunctionList.ItemByName(baseVar.Name, False).SheetOfFirstItem(mainAxis)
                 Else

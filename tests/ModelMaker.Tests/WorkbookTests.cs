@@ -248,6 +248,22 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void InsertingARowWithNoSecondListOfVariablesMovesTheNextRowDown()
+		{
+			var converter = ScenarioAndIngestTests.Preview(SmallModel.Build());
+			var book = (SpreadsheetStructureAdder)typeof(NativeModelConverter).GetField("_ssBook", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(converter);
+			var revenue = converter.FunctionTree.ItemByName("Revenue");
+			var where = revenue.GetWhereInExcel(null, false);
+			WorksheetExtended sheet = book.Workbook.Worksheet(where.Worksheet.Name);
+			int nextRow = sheet.CurrentRowZeroBased();
+
+			// As NativeModelConverter's row anchoring inserts a row, with no second list.
+			sheet.InsertRow(where.Row, 1, converter.FunctionTree, null, true, true);
+
+			Assert.Equal(nextRow + 1, sheet.CurrentRowZeroBased());
+		}
+
+		[Fact]
 		public void AHalfYearReportOnAMonthThenQuarterTimelineGetsItsPeriodCounter()
 		{
 			var project = SmallModel.Build();
