@@ -64,6 +64,8 @@ Partial Friend Class ScenarioInputSheets
             Case LayoutOption.OneSheetPerGroup
                 For Each groupInputSheet As WorksheetExtended In _mybook.WorksheetsExtended
                     If groupInputSheet.Type = MMSheetType.InputSheet Then
+                        ' Each group sheet's formulas read the selector on their own sheet.
+                        groupInputSheet.Range(scenarioSelectorCellAddress).Value = 1
                         createInputSheets(groupInputSheet, listOfScenarios, scenarioSelectorCellAddress)
                     End If
                 Next
