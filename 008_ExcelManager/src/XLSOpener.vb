@@ -152,12 +152,13 @@ Public NotInheritable Class XLSOpener
     End Function
 
     Public Shared Function ReplaceOrigFileWithOther(origName As String, xlsmFile As String) As Boolean
-        ' The original is deleted before anything is opened. If a later step fails, no file is
-        ' left at origName.
-        If File.Exists(origName) Then File.Delete(origName)
+        ' The original is not deleted first: SaveAs writes over it only once the other file has
+        ' opened, so if a step fails the original is left at origName.
         Dim wb As Excel.Workbook
         Try
             Dim xlApp As New Excel.Application
+            ' With alerts off, SaveAs replaces the existing file without asking.
+            xlApp.DisplayAlerts = False
             wb = xlApp.Workbooks.Open(xlsmFile)
             Dim origExt As String = Path.GetExtension(origName)
             ' The match is case-sensitive, so ".XLSM" falls into the Else branch.

@@ -152,6 +152,24 @@ Public Class ExcelSideTests
     End Sub
 
     <Fact>
+    Public Sub TheOriginalIsKeptWhenItsReplacementCannotBeOpened()
+        Dim folder = NewFolder()
+        Dim book As Workbook = Nothing
+        Dim sheet = NewSheet(book)
+        sheet.Range("A1").Value = 1
+        book.SaveAs(Path.Combine(folder, "Model.xlsx"))
+        sheet.Range("A1").Value = 2
+        book.SaveAs(Path.Combine(folder, "Other.xlsm"))
+
+        Assert.False(XLSOpener.ReplaceOrigFileWithOther(Path.Combine(folder, "Model.xlsx"), Path.Combine(folder, "missing.xlsm")))
+        Assert.True(File.Exists(Path.Combine(folder, "Model.xlsx")))
+        ' A replacement that opens is still written over the original.
+        Assert.True(XLSOpener.ReplaceOrigFileWithOther(Path.Combine(folder, "Model.xlsx"), Path.Combine(folder, "Other.xlsm")))
+        Dim replaced = New Application().Workbooks.Open(Path.Combine(folder, "Model.xlsx"))
+        Assert.Equal(2.0, DirectCast(replaced.Worksheets(1), Worksheet).Range("A1").Value)
+    End Sub
+
+    <Fact>
     Public Sub OnlyTheListedSheetsAreDeleted()
         Dim book As Workbook = Nothing
         NewSheet(book)
