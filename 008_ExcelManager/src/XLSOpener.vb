@@ -155,8 +155,9 @@ Public NotInheritable Class XLSOpener
         ' The original is not deleted first: SaveAs writes over it only once the other file has
         ' opened, so if a step fails the original is left at origName.
         Dim wb As Excel.Workbook
+        Dim xlApp As Excel.Application = Nothing
         Try
-            Dim xlApp As New Excel.Application
+            xlApp = New Excel.Application
             ' With alerts off, SaveAs replaces the existing file without asking.
             xlApp.DisplayAlerts = False
             wb = xlApp.Workbooks.Open(xlsmFile)
@@ -177,6 +178,10 @@ Public NotInheritable Class XLSOpener
         Catch ex As Runtime.InteropServices.COMException
 
             Return False
+        Finally
+            ' Runs after both success and failure, so the hidden instance is always told to quit.
+            If wb IsNot Nothing Then wb.Close(False)
+            If xlApp IsNot Nothing Then xlApp.Quit()
         End Try
 
         Return True
