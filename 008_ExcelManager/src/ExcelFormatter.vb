@@ -375,7 +375,7 @@ Public Class ExcelFormatter
     Private Shared Sub tryToDeleteFile(oldName As String)
         Try
             System.IO.File.Delete(oldName)
-        Catch ex As NotSupportedException
+        Catch ex As Exception
             Telemetry.SubmitException(ex, oldName)
         End Try
     End Sub
