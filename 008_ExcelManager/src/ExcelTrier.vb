@@ -22,9 +22,15 @@ Public Class ExcelTrier
     Public Shared Function TryDeleteSheet(pSheet As NetOffice.ExcelApi.Worksheet, Optional throwIfCant As Boolean = True) As Boolean
         ' DisplayAlerts is switched off first so that Delete does not raise a confirmation
         ' prompt. throwIfCant True makes a failure to switch it off throw rather than return
-        ' False. Alerts stay off after the delete.
+        ' False. Alerts are put back as they were after the delete.
+        Dim xlApp = If(pSheet Is Nothing, Nothing, pSheet.Application)
+        Dim origDisplayAlerts = If(xlApp Is Nothing, Nothing, tryGetDisplayAlerts(xlApp))
         If hasEnoughVisibleSheets(pSheet) AndAlso trySetDisplayAlerts(pSheet.Application, False, True) Then
-            Return tryExcelAction(Sub() pSheet.Delete(), False, throwIfCant)
+            Try
+                Return tryExcelAction(Sub() pSheet.Delete(), False, throwIfCant)
+            Finally
+                trySetDisplayAlerts(xlApp, origDisplayAlerts.GetValueOrDefault(True), False)
+            End Try
         Else
             Return False
         End If
@@ -33,9 +39,15 @@ Public Class ExcelTrier
 
     Public Shared Function TryDeleteSheet(pSheet As NetOffice.ExcelApi.Chart, Optional throwIfCant As Boolean = True) As Boolean
         ' Same guard as the Worksheet overload: it needs another visible worksheet, and alerts
-        ' are turned off so the delete runs without a prompt.
+        ' are turned off so the delete runs without a prompt, then put back.
+        Dim xlApp = If(pSheet Is Nothing, Nothing, pSheet.Application)
+        Dim origDisplayAlerts = If(xlApp Is Nothing, Nothing, tryGetDisplayAlerts(xlApp))
         If hasEnoughVisibleSheets(pSheet) AndAlso trySetDisplayAlerts(pSheet.Application, False, True) Then
-            Return tryExcelAction(Sub() pSheet.Delete(), False, throwIfCant)
+            Try
+                Return tryExcelAction(Sub() pSheet.Delete(), False, throwIfCant)
+            Finally
+                trySetDisplayAlerts(xlApp, origDisplayAlerts.GetValueOrDefault(True), False)
+            End Try
         Else
             Return False
         End If

@@ -186,6 +186,17 @@ Public Class ExcelSideTests
     End Sub
 
     <Fact>
+    Public Sub DeletingASheetPutsAlertsBack()
+        Dim book As Workbook = Nothing
+        Dim sheet = NewSheet(book)
+        book.Worksheets.Add()
+
+        Assert.True(ExcelTrier.TryDeleteSheet(sheet))
+        Assert.Equal(1, book.Worksheets.Count)
+        Assert.True(book.Application.DisplayAlerts)
+    End Sub
+
+    <Fact>
     Public Sub ExcelCallsAreRetriedWhileExcelIsBusy()
         Dim calls = 0
         Assert.True(ExcelTrier.tryExcelAction(Sub()
