@@ -508,7 +508,12 @@ Public Class ParseTreeConverter
 
         'If we are given the dimension that is required, the use it to find the look up value
         If astFnArgs.Nodes.Count = 5 Then
-            dimensionSpecified = findLeafNodeOfType(astFnArgs.Nodes(4), TokenType.STRINGLITERAL).Token.Text.Trim(""""c)
+            Dim dimensionNode = findLeafNodeOfType(astFnArgs.Nodes(4), TokenType.STRINGLITERAL)
+            If dimensionNode Is Nothing Then
+                _errors.Add(New ParseError($"In {arrayDimensionVar} I cannot find the array to look up on", 1, baseNode))
+                Return Nothing
+            End If
+            dimensionSpecified = dimensionNode.Token.Text.Trim(""""c)
             firstArray = getSubscript(dimensionSpecified, arrayDimensionVar, _usedFunctions)
             If firstArray IsNot Nothing Then
                 retval.Add(dimensionSpecified)

@@ -99,6 +99,10 @@ Public Class ParseTreeConverterTests
 		Assert.Throws(Of FenbeRo.CalmetoFormulaException)(Function() Convert("SELECT([Cost],1)", converter))
 		Assert.Throws(Of FenbeRo.CalmetoFormulaException)(Function() Convert("LOOKUP([Cost],[Active])", converter))
 		Assert.Equal(3, converter.ErrorsFound.Count)
+
+		' A dimension given by a variable instead of a string literal is reported too.
+		Assert.Throws(Of FenbeRo.CalmetoFormulaException)(Function() Convert("LOOKUP([Price],[Active],[Product])", converter))
+		Assert.Equal(4, converter.ErrorsFound.Count)
 	End Sub
 
 End Class
