@@ -526,7 +526,7 @@ Public Class ParseTreeConverter
 
             'Try and put the names of the dimensions in
             Dim selectedVar As ISourceModelVariable =
-                _usedFunctions.ItemByName(arrayDimensionVar, False)
+                _usedFunctions?.ItemByName(arrayDimensionVar, False)
             If selectedVar Is Nothing Then
                 _errors.Add(New ParseError($"Cannot find {arrayDimensionVar} to look up in", 1, baseNode))
                 Return Nothing

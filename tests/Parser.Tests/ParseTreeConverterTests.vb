@@ -31,6 +31,9 @@ Public Class ParseTreeConverterTests
 		Assert.Throws(Of FenbeRo.CalmetoFormulaException)(Function() Convert("PREVIOUSVALUE([Item])", converter))
 		Assert.Equal(2, converter.ErrorsFound.Count)
 		Assert.Contains("NOT", converter.ErrorsFound(0).Message)
+
+		' Without a list of the model's items, a lookup on a single dimension cannot find its array.
+		Assert.Throws(Of FenbeRo.CalmetoFormulaException)(Function() Convert("LOOKUP([Price],[Active])", converter))
 	End Sub
 
 	''' <summary>
