@@ -575,14 +575,14 @@ namespace ModelMaker
         private static string trimCopySuffix(string fullName)
         {
             // Only the length of "_copy" (5 characters) is cut, and the suffix text is not
-            // checked. "Rate_copy" becomes "Rate". The name must be at least 5 characters long.
-            return fullName.Substring(0, fullName.Length - "_copy".Length);
+            // checked. "Rate_copy" becomes "Rate". A name shorter than 5 characters is kept whole.
+            return fullName.Length < "_copy".Length ? fullName : fullName.Substring(0, fullName.Length - "_copy".Length);
         }
 
         private static string trimPasteSuffix(string fullName)
         {
             // The same rule applies with "_paste" (6 characters). "Rate_paste" becomes "Rate".
-            return fullName.Substring(0, fullName.Length - "_paste".Length);
+            return fullName.Length < "_paste".Length ? fullName : fullName.Substring(0, fullName.Length - "_paste".Length);
         }
     }
 }

@@ -84,6 +84,21 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void ValidatorComparesOptimisationItemsWithNamesShorterThanTheSuffix()
+		{
+			var project = SmallModel.Build();
+			project.MakeOptimisationGroupIfNeeded();
+			var copy = SmallModel.Variable(project, "Cp", "[Price]", "$/unit");
+			var paste = SmallModel.Variable(project, "Ps", "5", "$/unit");
+			copy.MoveToGroup(project.OptimisationGroup);
+			paste.MoveToGroup(project.OptimisationGroup);
+
+			List<IProblem> problems = new DiagramValidator().ValidateDiagram(project, null, ModelMakerOptions.Instance, false, false, false, true, false, false, false);
+
+			Assert.Contains(problems, p => ReferenceEquals(p.Where, copy) && p.Message.EndsWith("The names don't match for Cp"));
+		}
+
+		[Fact]
 		public void ValidatorPutsAnActualsItemWithNoParentIntoUnallocated()
 		{
 			var project = SmallModel.Build();
