@@ -981,12 +981,12 @@ namespace ModelMaker
             xlBook.WorkbookSet.GetLock();
             try
             {
-                // Unlike managePlaceholders, placeholders are always converted here. Only the row
-                // clearing depends on ShowPlaceholdersInPlace.
+                // As in managePlaceholders, placeholders are converted and their rows cleared only
+                // with ShowPlaceholdersInPlace.
                 xlBook.WorkbookSet.CalculateFullRebuild();
-                xlBook.ConvertToLocalPlaceholders(FunctionTree);
                 if (ModelMakerOptions.ShowPlaceholdersInPlace)
                 {
+                    xlBook.ConvertToLocalPlaceholders(FunctionTree);
                     foreach (WorksheetExtended ws in _ssBook.Worksheets())
                         if (ws.Type == MMSheetType.InputSheet)
                             ws.ClearPlaceholderRows();
