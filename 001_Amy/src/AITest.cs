@@ -336,10 +336,9 @@ namespace Amy
 		private bool responseTooBig(string response, int responseStackSize)
 		{
 			// Continuation is asked for only while the depth is 0 to 3, so one user message makes
-			// at most five requests. Response length is counted in characters but compared against
-			// MaxResponseTokens; with a limit of 1,000, a 1,200-character reply at depth 0
-			// triggers another request.
-			return (responseStackSize <= _maxResponseStackSize && response.Length >= _amyWrapper.MaxResponseTokens);
+			// at most five requests. Only a reply that the service cut off at MaxResponseTokens
+			// (stop reason "max_tokens") triggers another request.
+			return (responseStackSize <= _maxResponseStackSize && _amyWrapper.LastResponseCode == "max_tokens");
 		}
 
 

@@ -279,8 +279,9 @@ namespace Amy
         private bool responseTooBig(string response, int responseStackSize)
         {
             if (responseStackSize > _maxResponseStackSize) { return false; }
-            // The reply's character count is compared directly with MaxResponseTokens.
-            return response.Length >= _amyWrapper.MaxResponseTokens;
+            // Only a reply that the service cut off at MaxResponseTokens (stop reason "max_tokens")
+            // is continued.
+            return _amyWrapper.LastResponseCode == "max_tokens";
         }
 
         private void processInitialScope(string transcriptText)

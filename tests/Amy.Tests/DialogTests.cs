@@ -44,6 +44,37 @@ namespace Amy.Tests
         }
 
         [Fact]
+        public void CompleteLongReplyIsNotContinued()
+        {
+            // AITest's chat with Claude: a finished reply with as many characters as the limit has tokens
+            IProject project = new ModelMaker.Models.Project();
+            AIWrapperFactory.SetAPIKey(LLMToUse.Claude, "test-key");
+            string reply = string.Join(" ", Enumerable.Repeat("[Revenue] = [Sales] * [Price].", ModelMakerOptions.ClaudeMaxTokens / 30 + 1));
+            server.AddReplies(reply);
+            int before = server.Requests.Count;
+            AITest chat = null;
+            DataGridView grid = null;
+            ModelTests.onUiThread(() =>
+            {
+                chat = new AITest(Dispatcher.CurrentDispatcher, () => project, null, s => true, AmyType.EditModel, project.LoadComponentInternal);
+                chat.Show();
+                grid = (DataGridView)chat.Controls.Find("grdConversation", true).Single();
+                chat.Controls.Find("txtMessage", true).Single().Text = "How is revenue worked out?";
+                // Mono's WinForms context posts to the thread that first made one, which may be another test's: the awaits go on on the pool
+                var context = System.Threading.SynchronizationContext.Current;
+                System.Threading.SynchronizationContext.SetSynchronizationContext(null);
+                ((Button)chat.Controls.Find("btnSubmit", true).Single()).PerformClick();
+                System.Threading.SynchronizationContext.SetSynchronizationContext(context);
+            }, 30);
+            string shown = null;
+            for (int i = 0; i < 100 && shown == null; i++) { System.Threading.Thread.Sleep(100); ModelTests.onUiThread(() => { Application.DoEvents(); shown = grid.Rows.Count > 2 ? (string)grid.Rows[2].Cells[1].Value : null; }, 30); }
+            ModelTests.onUiThread(() => chat.Dispose(), 30);
+
+            Assert.Equal(reply, shown.Trim());
+            Assert.Equal(before + 1, server.Requests.Count);
+        }
+
+        [Fact]
         public void UploadedDocumentIsAnsweredWithTheOpenAIWrapper()
         {
             string document = Path.Combine(Path.GetTempPath(), "amy-doc-" + Guid.NewGuid().ToString("N") + ".txt");
