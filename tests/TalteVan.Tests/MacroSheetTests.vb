@@ -168,6 +168,20 @@ Public Class MacroSheetTests
         Assert.Equal(0.03, DimensionValue(peg.GetModelDoc2(), "D1@Boss-Extrude1"), 6)
     End Sub
 
+    ''' <summary>A dimension row of component "Part1" reaches Part1, not Part10 that comes first in the tree.</summary>
+    <Fact>
+    Public Sub AppliesAssemblyDimensionRowToComponentNotSharingItsPrefix()
+        Dim asm = MakeAssembly(_app, MakePart(_app, "Part10"), MakePart(_app, "Part1"))
+        Join(_app)
+        Dim workbook = NewSheet("Asm", {"D1@Boss-Extrude1@Part1", "SWSELDIMENSIONS", "30", "MM"})
+        Using New DialogDriver()
+            Call New SwxSelectionHandler(workbook).SetValuesOfSelectedSwxObjects()
+        End Using
+        Dim components = CType(asm.GetComponents(True), Object()).Cast(Of Component2)().ToList()
+        Assert.Equal(0.01, DimensionValue(components(0).GetModelDoc2(), "D1@Boss-Extrude1"), 6)
+        Assert.Equal(0.03, DimensionValue(components(1).GetModelDoc2(), "D1@Boss-Extrude1"), 6)
+    End Sub
+
     ''' <summary>The steps of RefreshModel's PerformRefresh: refresh the rows, apply them, keep the input values in the model.</summary>
     <Fact>
     Public Sub RefreshAppliesSheetAndStoresInputValues()

@@ -132,10 +132,11 @@ Namespace Selection
             Dim components As Object() = swAssembly.GetComponents(False)
             Dim fullName As String = ""
             For Each component As Component2 In components
-                ' This is a substring match and the first hit wins, so "Part1" also matches
-                ' "Part10". With no match, the result is "" and componentSelectionString keeps its
-                ' incoming value.
-                If component.Name.Contains(componentName) Then
+                ' The name must match the component name, or its end after a "/", in whole
+                ' segments, optionally followed by an instance number: "Part1" matches "Part1-2"
+                ' and "Sub-1/Part1-1" but not "Part10-1". The first hit wins. With no match, the
+                ' result is "" and componentSelectionString keeps its incoming value.
+                If System.Text.RegularExpressions.Regex.IsMatch(component.Name, "(^|/)" & System.Text.RegularExpressions.Regex.Escape(componentName) & "(-\d+)?$") Then
                     fullName = component.Name2
                     componentSelectionString = component.GetSelectByIDString()
                     Exit For
