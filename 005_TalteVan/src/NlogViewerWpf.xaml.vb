@@ -406,7 +406,20 @@ Partial Public Class NlogViewerWpf
 
         End Function
 
-        Public Event CanExecuteChanged As EventHandler Implements ICommand.CanExecuteChanged
+        ''' <summary>
+        ''' Forwards to WPF's CommandManager.RequerySuggested, so the bound menu items ask CanExecute
+        ''' again after input, for example when the log has been filled or cleared meanwhile.
+        ''' </summary>
+        Public Custom Event CanExecuteChanged As EventHandler Implements ICommand.CanExecuteChanged
+            AddHandler(value As EventHandler)
+                AddHandler CommandManager.RequerySuggested, value
+            End AddHandler
+            RemoveHandler(value As EventHandler)
+                RemoveHandler CommandManager.RequerySuggested, value
+            End RemoveHandler
+            RaiseEvent(sender As Object, e As EventArgs)
+            End RaiseEvent
+        End Event
 
         '''<Summary>
         ''' <see cref="ICommand.Execute"/>
