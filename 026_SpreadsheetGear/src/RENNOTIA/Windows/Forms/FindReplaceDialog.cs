@@ -926,9 +926,25 @@ namespace RENNOTIA.Windows.Forms
 
     private bool AddAllRanges(List<SpreadsheetGear.IRange> list, SpreadsheetGear.IWorkbook workbook, bool checkLocked)
     {
-      // When single views are supported, nothing is added but the call still reports success. The
-      // resulting empty list makes Replace All report locked cells.
-      return WorkbookViewManager.IsSingleViewSupported() ? true : AddAllSheetRanges(list, workbook, checkLocked);
+      // When single views are supported, the ranges are those of the views that show the workbook,
+      // as Find Next searches them.
+      return WorkbookViewManager.IsSingleViewSupported() ? AddAllViewRanges(list, workbook, checkLocked) : AddAllSheetRanges(list, workbook, checkLocked);
+    }
+
+    // Adds the active worksheet range of each view in the active workbook set view; when workbook
+    // is not null, only of the views that show it.
+    private bool AddAllViewRanges(List<SpreadsheetGear.IRange> list, SpreadsheetGear.IWorkbook workbook, bool checkLocked)
+    {
+      WorkbookViewCollection views = UIManager.GetActiveWorkbookSetView().GetActiveWorkbookView().GetViews();
+      for (int i = 0; i < views.GetCount(); i++)
+      {
+        IWorkbookView view = views.GetItem(i);
+        SpreadsheetGear.IRange wbvRange = view.GetActiveWorksheetRange();
+        if ((workbook == null || view.GetWorkbook() == workbook) && wbvRange != null)
+          if (!AddRange(list, wbvRange, checkLocked))
+            return false;
+      }
+      return true;
     }
 
     private bool AddAllRanges(List<SpreadsheetGear.IRange> list, SpreadsheetGear.IWorkbookSet workbookSet, bool checkLocked)
@@ -943,6 +959,8 @@ namespace RENNOTIA.Windows.Forms
             return false;
         }
       }
+      else
+        return AddAllViewRanges(list, null, checkLocked);
       return true;
     }
 
