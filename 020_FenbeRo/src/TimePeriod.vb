@@ -423,7 +423,7 @@ Public Class TimePeriod
     End Function
 
     Public Overridable Function Clone() As TimePeriod
-        Return New TimePeriod(_startDate, _timeStepUnit, _endTimeValue)
+        Return New TimePeriod(_startDate, _timeStepUnit, _yearEndBasis, _endTimeValue)
     End Function
 
     ''' <summary>

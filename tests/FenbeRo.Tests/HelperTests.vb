@@ -69,6 +69,13 @@ Public Class AddressAndNameHelperTests
     End Sub
 
     <Fact>
+    Public Sub ACopyOfACalendarYearPeriodKeepsItsBasis()
+        Dim years As New TimePeriod(#1/1/2020#, timeStep.Year, PeriodEndBasis.CalendarYearEnd, #12/31/2022#)
+        Assert.Equal(years, years.Clone())
+        Assert.Equal(years.Description, years.Clone().Description)
+    End Sub
+
+    <Fact>
     Public Sub AddressIsSheetQualifiedOnlyForAnotherSheet()
         Dim book = WorkbookSetWithCustomFunctions.WorkBookSetFactory(True).Workbooks.Add()
         Dim here = book.Worksheets(0)
