@@ -378,9 +378,9 @@ Public Class TimeCompressionFactorPair
             Case PeriodEndBasis.CalendarYearEnd
                 ' Produces the last day of the year-end month, in a year chosen by comparing the
                 ' start month with the year-end month.
-                Return "EOMONTH( DATE(YEAR(" & toAnnual & ")+If(MONTH(" & toAnnual & ")>MONTH(" & monthString & "),0,-1), " & monthString & ", 1), 0)"
+                Return "EOMONTH( DATE(YEAR(" & toAnnual & ")+If(MONTH(" & toAnnual & ")>" & monthString & ",0,-1), " & monthString & ", 1), 0)"
             Case PeriodEndBasis.FinancialYearEnd
-                Return "EOMONTH( DATE(YEAR(" & toAnnual & ")+If(MONTH(" & toAnnual & ")>MONTH(" & monthString & "),0,-1), " & monthString & ", 1), 0)"
+                Return "EOMONTH( DATE(YEAR(" & toAnnual & ")+If(MONTH(" & toAnnual & ")>" & monthString & ",0,-1), " & monthString & ", 1), 0)"
             Case Else
                 ' Model-year and unknown bases fall back to the day before the start date.
                 Return toAnnual & "-1"

@@ -278,5 +278,20 @@ namespace ModelMaker.Tests
 
 			Assert.Equal(1.0, counter.GetWhereInExcel(null, false).Value);
 		}
+
+		[Fact]
+		public void ACalendarYearReportOnAMonthlyTimelineFromAprilStartsAtTheYearEndBefore()
+		{
+			var project = SmallModel.Build();
+			ITimeNode time = project.TimeNode(TimeAxis.Primary);
+			time.TimeStep = timeStep.Month;
+			time.StartDate = new DateTime(2024, 4, 1);
+			time.NumberOfPeriods = 24;
+			project.Reports.Single().YearEndBasis = PeriodEndBasis.CalendarYearEnd;
+
+			var first = ScenarioAndIngestTests.Preview(project).FunctionTree.ItemByName("Month to Year (calendar year) : first timeline date");
+
+			Assert.Equal(new DateTime(2023, 12, 31).ToOADate(), first.GetWhereInExcel(null, false).Value);
+		}
 	}
 }
