@@ -495,8 +495,8 @@ Partial Friend Class ResultLine
 
         ' Totals column T is one-based. The row total sits at zero-based T-1 and the label just
         ' left of it at T-2. With the first formula in column 10 and T = 9, the label goes at 7
-        ' and the total at 8. A negative T puts the label two columns left of the first formula.
-        Dim offsetLabel = If(fASTTotalsColumn >= 0, fASTTotalsColumn - firstFormulaCell.Column - 2, -2)
+        ' and the total at 8. A T of 0 or below puts the label two columns left of the first formula.
+        Dim offsetLabel = If(fASTTotalsColumn > 0, fASTTotalsColumn - firstFormulaCell.Column - 2, -2)
 
         Dim firstCellForAdjustedLabel = firstFormulaCell.Offset(0, offsetLabel)
 
@@ -513,7 +513,7 @@ Partial Friend Class ResultLine
             copyFormulasToLeft(firstCellForAdjustedLabel, labelColumnZeroBased)
         End If
 
-        If fASTTotalsColumn >= 0 Then
+        If fASTTotalsColumn > 0 Then
             FormulaPutter.SetFormula(firstFormulaCell.Offset(0, fASTTotalsColumn - firstFormulaCell.Column - 1), FASTItems.RowTotalFormula(locationOutOnReport, colsAcross, _
             ModelMakerOptions.Instance.FastSpacesBetweenArguments))
         End If

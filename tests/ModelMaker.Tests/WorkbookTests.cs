@@ -293,5 +293,22 @@ namespace ModelMaker.Tests
 
 			Assert.Equal(new DateTime(2023, 12, 31).ToOADate(), first.GetWhereInExcel(null, false).Value);
 		}
+
+		[Fact]
+		public void AYearlyReportOnAMonthlyTimelineWithNoTotalsColumnGetsItsLiveLabels()
+		{
+			var project = SmallModel.Build();
+			ITimeNode time = project.TimeNode(TimeAxis.Primary);
+			time.TimeStep = timeStep.Month;
+			time.NumberOfPeriods = 24;
+			ModelMakerOptions.Instance.FastTotalsColumn = 0;
+			try
+			{
+				var book = ScenarioAndIngestTests.Preview(project).Spreadsheet;
+
+				Assert.Contains("Revenue", texts(book.Worksheets["Ann"]));
+			}
+			finally { ModelMakerOptions.Instance.FastTotalsColumn = int.MinValue; }
+		}
 	}
 }
