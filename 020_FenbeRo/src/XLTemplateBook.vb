@@ -363,11 +363,7 @@ Public Class XLTemplateBook
     Public Shared Function convertToColumnLetter(ByVal colNumber As String) As String
         ' Empty text ends in ArgumentOutOfRangeException, because columnNumber returns
         ' Integer.MinValue for it.
-        Dim resultint As Integer = 0
-
-        If Not IsNumeric(colNumber) Then
-            resultint = columnNumber(colNumber)
-        End If
+        Dim resultint As Integer = columnNumber(colNumber)
 
 
         Return convertToColumnLetter(resultint)

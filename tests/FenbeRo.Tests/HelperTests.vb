@@ -21,6 +21,12 @@ Public Class AddressAndNameHelperTests
         Assert.Equal(1353, New RowAndColFromCellRef("AZA3").Column)
     End Sub
 
+    <Fact>
+    Public Sub APlainColumnNumberBecomesItsLetter()
+        Assert.Equal("E", XLTemplateBook.convertToColumnLetter("5"))
+        Assert.Equal("AB", XLTemplateBook.convertToColumnLetter("ab"))
+    End Sub
+
     <Theory>
     <InlineData("a b-c", "a_b_c")>
     <InlineData("1st item", "_1st_item")>
