@@ -40,19 +40,8 @@ namespace ModelMaker.Tests
 		[Fact]
 		public void TableInputGetsItsReviewCellOnItsOwnRow()
 		{
-			// Price by region in a table section of the inputs (Region across), with the review column on.
-			var project = SmallModel.Build();
-			var region = new MMDimension("Region", new MMElements(new[] { new MMElement("North"), new MMElement("South") }));
-			project.Dimensions.Add(region);
-			IGroupNode prices = project.NodeFactory.GroupNode(project);
-			prices.Name = "Prices";
-			prices.MoveToGroup(project.InputsGroup);
-			prices.DimensionsAcross = new MMDimensions { region };
-			IEquationNode price = SmallModel.Item(project, "Price");
-			price.Dimensions.Add(region);
-			price.IsConstant = true;
-			price.MoveToGroup(prices);
-			SmallModel.Item(project, "Revenue").EquationLocal = "SUM([Price]) * [Volume]";
+			// Price by region in a table section of the inputs, with the review column on.
+			var project = pricesInATableByRegion(out MMDimension region);
 			var options = ModelMakerOptions.Instance;
 			bool review = options.ReviewColumn;
 			options.ReviewColumn = true;
@@ -69,23 +58,29 @@ namespace ModelMaker.Tests
 			}
 		}
 
-		[Fact]
-		public void TableFormulaSkipsTheColumnOfACombinationAlreadyPlaced()
+		// Price by region in a table section of the inputs (Region across), summed into Revenue.
+		static ModelMaker.Models.Project pricesInATableByRegion(out MMDimension region)
 		{
-			// Price by region in a table section, as above; a clone of it has North placed already.
 			var project = SmallModel.Build();
-			var region = new MMDimension("Region", new MMElements(new[] { new MMElement("North"), new MMElement("South") }));
+			region = new MMDimension("Region", new MMElements(new[] { new MMElement("North"), new MMElement("South") }));
 			project.Dimensions.Add(region);
 			IGroupNode prices = project.NodeFactory.GroupNode(project);
 			prices.Name = "Prices";
 			prices.MoveToGroup(project.InputsGroup);
 			prices.DimensionsAcross = new MMDimensions { region };
-			IEquationNode priceNode = SmallModel.Item(project, "Price");
-			priceNode.Dimensions.Add(region);
-			priceNode.IsConstant = true;
-			priceNode.MoveToGroup(prices);
+			IEquationNode price = SmallModel.Item(project, "Price");
+			price.Dimensions.Add(region);
+			price.IsConstant = true;
+			price.MoveToGroup(prices);
 			SmallModel.Item(project, "Revenue").EquationLocal = "SUM([Price]) * [Volume]";
-			var converter = ScenarioAndIngestTests.Preview(project);
+			return project;
+		}
+
+		[Fact]
+		public void TableFormulaSkipsTheColumnOfACombinationAlreadyPlaced()
+		{
+			// Price by region in a table section; a clone of it has North placed already.
+			var converter = ScenarioAndIngestTests.Preview(pricesInATableByRegion(out _));
 			var book = typeof(NativeModelConverter).GetField("_ssBook", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(converter);
 			var formatter = typeof(SpreadsheetStructureAdder).GetField("_formatHandler", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(book);
 			var price = converter.FunctionTree.ItemByName("Price");
@@ -233,22 +228,7 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
-		public void DeletingARowWithNoSecondListOfVariablesMovesTheNextRowUp()
-		{
-			var converter = ScenarioAndIngestTests.Preview(SmallModel.Build());
-			var book = (SpreadsheetStructureAdder)typeof(NativeModelConverter).GetField("_ssBook", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(converter);
-			var revenue = converter.FunctionTree.ItemByName("Revenue");
-			var where = revenue.GetWhereInExcel(null, false);
-			WorksheetExtended sheet = book.Workbook.Worksheet(where.Worksheet.Name);
-			int nextRow = sheet.CurrentRowZeroBased();
-
-			sheet.DeleteRow(where.Row - 1, new SourceModelVariables { { new VariableNameAndType(revenue), revenue } }, null, true);
-
-			Assert.Equal(nextRow - 1, sheet.CurrentRowZeroBased());
-		}
-
-		[Fact]
-		public void InsertingARowWithNoSecondListOfVariablesMovesTheNextRowDown()
+		public void InsertingAndDeletingARowWithNoSecondListOfVariablesMoveTheNextRow()
 		{
 			var converter = ScenarioAndIngestTests.Preview(SmallModel.Build());
 			var book = (SpreadsheetStructureAdder)typeof(NativeModelConverter).GetField("_ssBook", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(converter);
@@ -259,8 +239,10 @@ namespace ModelMaker.Tests
 
 			// As NativeModelConverter's row anchoring inserts a row, with no second list.
 			sheet.InsertRow(where.Row, 1, converter.FunctionTree, null, true, true);
-
 			Assert.Equal(nextRow + 1, sheet.CurrentRowZeroBased());
+
+			sheet.DeleteRow(where.Row, new SourceModelVariables { { new VariableNameAndType(revenue), revenue } }, null, true);
+			Assert.Equal(nextRow, sheet.CurrentRowZeroBased());
 		}
 
 		[Fact]
