@@ -207,10 +207,8 @@ Friend Class TableFormulaPlacer
         If where Is Nothing Then
             formulaToAdd.InitialisePositionInExcel(targetCell, combinedElements, TimeAxis.Primary)
             _formatter.FormatAsCalculation(targetCell, formulaToAdd)
-            Return targetCell.Offset(0, 1)
-        Else
-            Return targetCell.Offset(0, 1)
         End If
+        Return targetCell.Offset(0, 1)
     End Function
 
 
