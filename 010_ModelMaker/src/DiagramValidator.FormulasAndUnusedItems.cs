@@ -554,8 +554,7 @@ namespace ModelMaker
             }
             if (showAlert)
             {
-                MsgBoxStyle art = MsgBoxStyle.Exclamation;
-                Messaging.ShowAlert("That formula is not valid. Please recheck.", art);
+                Messaging.ShowAlert("That formula is not valid. Please recheck.", MsgBoxStyle.Exclamation);
             }
             return false;
         }

@@ -202,8 +202,7 @@ namespace ModelMaker
         private static List<IProblem> updateInitialBalancesIfNeeded(IProject diagram)
         {
             List<IProblem> problems = new List<IProblem>();
-            IProject proj = diagram;
-            foreach (IStockNode stock in proj.Nodes.OfType<IStockNode>().ToList())
+            foreach (IStockNode stock in diagram.Nodes.OfType<IStockNode>().ToList())
             {
                 OpeningBalanceDetails balanceDetails = StockEquationHandler.GetBalanceNameFromStockFormula(stock);
 
@@ -224,7 +223,7 @@ namespace ModelMaker
                     }
                     else if (stock.InitialOpeningVariable == null || !balanceDetails.VariableNames.Contains(stock.InitialOpeningVariable.Name))
                     {
-                        stock.InitialOpeningVariable = proj.FindEqnNodeByName(balanceDetails.VariableNames.First(), false);
+                        stock.InitialOpeningVariable = diagram.FindEqnNodeByName(balanceDetails.VariableNames.First(), false);
                     }
                     continue;
                 }

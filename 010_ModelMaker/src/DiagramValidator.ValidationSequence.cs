@@ -36,10 +36,6 @@ namespace ModelMaker
 
             if (Diagram == null) throw new ArgumentNullException(nameof(Diagram));
 
-            // localIM and Diagram refer to the same project. Both names are used below without any
-            // difference in meaning.
-            var localIM = Diagram;
-
             // A direct cast throws if diagramHandler is some other type. A null handler passes
             // through as null and is handled just below.
             var schematicHandler = (ISchematicReportHandler)diagramHandler;
@@ -52,7 +48,7 @@ namespace ModelMaker
 
             // The time units are taken once, from the primary axis as it stands before any fix.
             // The units check and the blank-unit fix near the end both reuse this value.
-            var timeUnits = Unit.TimeUnits(localIM.TimeNode(TimeAxis.Primary));
+            var timeUnits = Unit.TimeUnits(Diagram.TimeNode(TimeAxis.Primary));
 
             List<IProblem> result = new List<IProblem>();
 
@@ -253,7 +249,7 @@ namespace ModelMaker
             if (ModelMakerOptions.Instance.ScenariosForAllInputs)
             {
                 WaitForm.SetProgressValueAndMessage(progress, "Adding scenarios for any inputs that don't have them...");
-                localIM.AddScenariosToInputs(false, false, ModelMakerOptions.Instance.InputSheetLayout != LayoutOption.OneSheetPerElementKeyDimension, new List<string> { "1", "2", "3" }, "Active Scenario");
+                Diagram.AddScenariosToInputs(false, false, ModelMakerOptions.Instance.InputSheetLayout != LayoutOption.OneSheetPerElementKeyDimension, new List<string> { "1", "2", "3" }, "Active Scenario");
                 progress++;
             }
 
@@ -421,7 +417,7 @@ namespace ModelMaker
                     return result;
                 }
                 WaitForm.SetProgressValueAndMessage(progress, "Moving optimisation nodes to the right place...");
-                moveAllOptimisationNodesToOptGroup(localIM);
+                moveAllOptimisationNodesToOptGroup(Diagram);
                 progress++;
             }
 
@@ -486,7 +482,7 @@ namespace ModelMaker
                 return result;
             }
 
-            var bad = autoMergeXAndPos(localIM);
+            var bad = autoMergeXAndPos(Diagram);
             result.AddRange(bad);
             progress++;
 
@@ -596,7 +592,7 @@ namespace ModelMaker
             }
 
             WaitForm.SetProgressValueAndMessage(progress, "Checking for table inputs with the wrong dimensions...");
-            result.AddRange(tableSectionsWithWrongDimensions(localIM));
+            result.AddRange(tableSectionsWithWrongDimensions(Diagram));
             progress++;
 
             if (WaitForm.CancellationRequested)
@@ -607,7 +603,7 @@ namespace ModelMaker
             }
 
             WaitForm.SetProgressValueAndMessage(progress, "Checking for variances between Calmeto and Excel...");
-            result.AddRange(varyingFunctions(localIM));
+            result.AddRange(varyingFunctions(Diagram));
             progress++;
 
             if (WaitForm.CancellationRequested)
@@ -631,7 +627,7 @@ namespace ModelMaker
             WaitForm.SetProgressValueAndMessage(progress, "Updating counterflow arrows...");
             // Counterflows are updated before the report links are tidied, so the second pass of
             // report-link scrubbing sees the final link set.
-            updateAllCounterflows(localIM);
+            updateAllCounterflows(Diagram);
             progress++;
 
             if (WaitForm.CancellationRequested)
@@ -737,7 +733,7 @@ namespace ModelMaker
             // all the link changes above, so that anything which reads them afterwards does not
             // rely on stale caches. The list copy keeps the loop independent of changes to the
             // node collection.
-            foreach (var cen in localIM.Nodes.OfType<IStockNode>().ToList())
+            foreach (var cen in Diagram.Nodes.OfType<IStockNode>().ToList())
             {
                 cen.InFlows = null;
                 cen.OutFlows = null;
@@ -811,9 +807,9 @@ namespace ModelMaker
             WaitForm.SetProgressValue(progress);
             // This warning is raised when the financial year end month is not the last month of a
             // model period. It is attached to the standard financial year end month node.
-            if (!financialYearEndMonthValid(localIM))
+            if (!financialYearEndMonthValid(Diagram))
             {
-                result.Add(new Problem(Severity.Warning, localIM.FindStandardNode(StandardNameEnum.FinancialYearFunction, true, false), "Since you have report(s) on a financial year basis, the financial year end month must be the last month in one of the model periods"));
+                result.Add(new Problem(Severity.Warning, Diagram.FindStandardNode(StandardNameEnum.FinancialYearFunction, true, false), "Since you have report(s) on a financial year basis, the financial year end month must be the last month in one of the model periods"));
             }
             progress += 2;
 
@@ -980,7 +976,7 @@ namespace ModelMaker
             }
 
             WaitForm.SetProgressValueAndMessage(progress, "Checking corkscrews refer to opening values...");
-            result.AddRange(checkForBalancesThatDontUseBEG(localIM));
+            result.AddRange(checkForBalancesThatDontUseBEG(Diagram));
 
             if (WaitForm.CancellationRequested)
             {
@@ -1001,7 +997,7 @@ namespace ModelMaker
             }
 
             WaitForm.SetProgressValueAndMessage(progress, "Checking for BEG functions that are applied to non-balances...");
-            result.AddRange(checkForBEGAppliedToNonBalances(localIM));
+            result.AddRange(checkForBEGAppliedToNonBalances(Diagram));
             progress++;
 
             if (WaitForm.CancellationRequested)
@@ -1013,7 +1009,7 @@ namespace ModelMaker
 
             WaitForm.SetProgressValueAndMessage(progress, "Checking for balances on Time sheet...");
             // Any balance on the time sheet stops validation, with the problems found so far.
-            var timeSheetProblems = checkTimeSheetForBalances(localIM);
+            var timeSheetProblems = checkTimeSheetForBalances(Diagram);
             if (timeSheetProblems.Any())
             {
                 result.AddRange(timeSheetProblems);
@@ -1032,10 +1028,10 @@ namespace ModelMaker
 
             WaitForm.SetProgressValueAndMessage(progress, "Checking for non standard balance formulas...");
             // Placeholders are left out of the non-standard balance formula warnings.
-            var nonStandardBalanceFormulaNodes = localIM.Nodes.OfType<IStockNode>().Where(x => !x.IsPlaceholder && x.NonStandardBalanceFormula);
+            var nonStandardBalanceFormulaNodes = Diagram.Nodes.OfType<IStockNode>().Where(x => !x.IsPlaceholder && x.NonStandardBalanceFormula);
             if (nonStandardBalanceFormulaNodes.Any())
             {
-                result.AddRange(warnAboutNonStandardFormulas(nonStandardBalanceFormulaNodes, localIM));
+                result.AddRange(warnAboutNonStandardFormulas(nonStandardBalanceFormulaNodes, Diagram));
             }
 
             if (WaitForm.CancellationRequested)
@@ -1066,7 +1062,7 @@ namespace ModelMaker
                                 // The wait form is hidden while the prompt is shown, and it is
                                 // shown again on both the cancel path and the continue path.
                                 WaitForm.SetWaitFormVisible(false);
-                                if (Messaging.ShowAlertAllowHideAlways(UserMessageType.ItemsOnUnallocated, "", localIM) == MsgBoxResult.Cancel)
+                                if (Messaging.ShowAlertAllowHideAlways(UserMessageType.ItemsOnUnallocated, "", Diagram) == MsgBoxResult.Cancel)
                                 {
                                     result.Add(new Problem(Severity.RegularError, unallocated.FirstOrDefault(), "Unallocated",
                                         "There are still some items in the unallocated group.", "style"));
@@ -1091,7 +1087,7 @@ namespace ModelMaker
             }
 
             WaitForm.SetProgressValueAndMessage(progress, "Checking for table inputs that aren't constant...");
-            result.AddRange(tableInputsThatArentConstant(localIM, WorkedOutConstancy));
+            result.AddRange(tableInputsThatArentConstant(Diagram, WorkedOutConstancy));
             progress++;
 
             if (WaitForm.CancellationRequested)
@@ -1102,7 +1098,7 @@ namespace ModelMaker
             }
 
             WaitForm.SetProgressValueAndMessage(progress, "Checking alerts and checks...");
-            result.AddRange(checkAlertInWrongPlace(localIM));
+            result.AddRange(checkAlertInWrongPlace(Diagram));
             progress++;
 
             if (WaitForm.CancellationRequested)
@@ -1144,7 +1140,7 @@ namespace ModelMaker
             WaitForm.SetProgressValueAndMessage(progress, "Refreshing node colours...");
             // Node colours are refreshed from the current equation nodes rather than the snapshot,
             // so nodes added late are included.
-            updateAllNodeColours(localIM.EquationNodes());
+            updateAllNodeColours(Diagram.EquationNodes());
 
             Telemetry.SubmitLog("Finished diagram validation");
             WaitForm.CloseWaitForm();
