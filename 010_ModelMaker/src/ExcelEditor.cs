@@ -753,7 +753,7 @@ namespace ModelMaker
             // Type 8 is the one sheet DeleteOpenboxSheets keeps and clears. Its content is copied
             // to A1 of that existing sheet rather than moving a new sheet in. When no such sheet
             // was kept (shtPBI null), it is moved like any other.
-            if ( !(sheetTypeEnum == null) && (int)sheetTypeEnum == 8 && !(shtPBI is null))
+            if ( !(sheetTypeEnum == null) && (int)sheetTypeEnum == (int)MMSheetType.PowerBISheet && !(shtPBI is null))
             {
                 usedRange =
                     ExcelTrier.tryExcelFunction(
@@ -814,7 +814,7 @@ namespace ModelMaker
                             int? sheetType =
                                 GetInteger(ExcelTrier.tryExcelFunction(delegate { return sht.CustomProperties[1].Value; }, false, false));
 
-                            if (!(sheetType == null) && (int)sheetType == 8) {
+                            if (!(sheetType == null) && (int)sheetType == (int)MMSheetType.PowerBISheet) {
                                 shtPBI = sht;
                                 range = ExcelTrier.tryExcelFunction(
                                         delegate { return sht.Cells; }, false, false) as Range;

@@ -265,7 +265,7 @@ namespace ModelMaker
 		{
 			get
 			{
-				return (int)_yearEndBasis == 1002;
+				return _yearEndBasis == PeriodEndBasis.FinancialYearEnd;
 			}
 		}
 
