@@ -721,7 +721,7 @@ namespace ModelMaker
                     {
                         // The new group is created at the container's parent level and then moved
                         // under the current group. That is how the nested chain is built.
-                        var newChild = (IGroupNode)NodeFactory.Instance.GroupNode(containerGroup.Parent);
+                        var newChild = NodeFactory.Instance.GroupNode(containerGroup.Parent);
                         newChild.Name = list[i];
                         newChild.MoveToGroup(currGroup);
                         currGroup = newChild;
@@ -743,7 +743,7 @@ namespace ModelMaker
         {
             // A new input goes to the Inputs group if one exists, otherwise to Unallocated.
             // Callers may move it further into a section.
-            var newInput = (IEquationNode) handler.AddVariable();
+            var newInput = handler.AddVariable();
             newInput.IsConstant = isConstant;
             newInput.Name = itemName;
             var inputsGroup = project.InputsGroup;
@@ -915,7 +915,7 @@ namespace ModelMaker
             }
             else
             {
-                itemExists.AddMultipleInputValue(elements, (object)value.Value);
+                itemExists.AddMultipleInputValue(elements, value.Value);
             }
         }
 
@@ -1150,7 +1150,7 @@ namespace ModelMaker
                 {
                     // Errors go in a group under the new container, or under Unallocated when no
                     // formulas created a container.
-                    var errorGroup = (IGroupNode)handler.AddGroup(containerGroupVariable ?? project.UnallocatedGroup);
+                    var errorGroup = handler.AddGroup(containerGroupVariable ?? project.UnallocatedGroup);
                     errorGroup.Name = "Errors";
                     foreach (IngestionError pError in blockIngester.ErrorList)
                     {
@@ -1292,7 +1292,7 @@ namespace ModelMaker
                 {
                     //Might be a scenario with array of constants for example
                     if (isSimpleValue)
-                        itemExists.AddMultipleInputValue(elemsStuff, (object)value);
+                        itemExists.AddMultipleInputValue(elemsStuff, value);
                     else
                         addSeriesValues(itemExists, elemsStuff, value as List<object>, itemExists.TimeAxis);
                 }
@@ -1678,7 +1678,7 @@ namespace ModelMaker
                 }
                 foreach (var bVar in oldVars)
                 {
-                    var tName = ((IEquationNode)bVar).Name;
+                    var tName = bVar.Name;
                     bVar.Name = tName.Substring(0, tName.Length - posLength);
                 }
             }

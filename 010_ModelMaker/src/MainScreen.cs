@@ -1453,12 +1453,12 @@ namespace ModelMaker
             // ToList because nodes are removed from the collection being read.
             foreach (var oldTimeNode in project.Nodes.OfType<ITimeNode>().ToList())
             {
-                project.Nodes.Remove((INode)oldTimeNode);
+                project.Nodes.Remove(oldTimeNode);
             }
 
             foreach (var timeNode in timeNodes.Values)
             {
-                project.Nodes.Add((INode)timeNode);
+                project.Nodes.Add(timeNode);
             }
 
             project.UseHybridTimeline = useHybridTimeline;
@@ -1893,7 +1893,7 @@ namespace ModelMaker
             if (timeNodes == null || timeNodes.Count == 0)
             {
                 ITimeNode newTimeNode = new TimeNode();
-                _project.Nodes.Add((INode)newTimeNode);
+                _project.Nodes.Add(newTimeNode);
                 return new Dictionary<TimeAxis, ITimeNode> { { TimeAxis.Primary, newTimeNode } };
             }
 
@@ -1902,7 +1902,7 @@ namespace ModelMaker
             {
                 if (result.ContainsKey(timeNode.Axis))
                 {
-                    diag.Nodes.Remove((INode)timeNode);
+                    diag.Nodes.Remove(timeNode);
                 }
                 else
                 {

@@ -285,7 +285,7 @@ namespace ModelMaker
                     // It's prob true in other cases too.
                     return;
                 }
-                ((INode)openingBalToRemove).Parent.RemoveNode(openingBalToRemove, true, true);
+                openingBalToRemove.Parent.RemoveNode(openingBalToRemove, true, true);
 
                 // The kept stock's opening variable is removed first and then replaced with the
                 // incoming stock's. Merging into a non-stock that is neither a placeholder nor an
@@ -498,7 +498,7 @@ namespace ModelMaker
                 {
                     if (initialBalToDelete.Parent != null)
                     {
-                        initialBalToDelete.Parent.RemoveNode((INode)initialBalToDelete, true);
+                        initialBalToDelete.Parent.RemoveNode(initialBalToDelete, true);
                     }
                 }
             }
