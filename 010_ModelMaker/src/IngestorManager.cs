@@ -442,12 +442,11 @@ namespace ModelMaker
 
                 
                 Dictionary<string, List<SheetRowRef>> duplicateNames = new Dictionary<string, List<SheetRowRef>>();
-                RangeEither pRangeFaster = pRange;
                
 
                 // duplicateNames is replaced by the out value, so the empty dictionary above is
                 // never kept.
-                bool bIngested = IngestEither(pRangeFaster, optionsToUse, names, _mainUI.Project, _mainUI.SchematicReportHandler, containerName, out duplicateNames);
+                bool bIngested = IngestEither(pRange, optionsToUse, names, _mainUI.Project, _mainUI.SchematicReportHandler, containerName, out duplicateNames);
                 
                 DuplicateNames = duplicateNames;
 
@@ -827,8 +826,7 @@ namespace ModelMaker
                     name = name.Substring(0, name.Length - 4);
                 }
 
-                var project2 = project;
-                var itemExists = project2.FindEqnNodeByName(name, false);
+                var itemExists = project.FindEqnNodeByName(name, false);
                 if (itemExists == null)
                 {
                     addedItems = true;
@@ -1528,10 +1526,9 @@ namespace ModelMaker
                 }
                 else
                 {
-                    var project2 = project;
                     // The merged node is renamed and tracked only when the name is free, so that
                     // two nodes never share it.
-                    if (project2.FindEqnNodeByName(tFormula.Name, false) == null)
+                    if (project.FindEqnNodeByName(tFormula.Name, false) == null)
                     {
                         addedVariables.Remove(newVariable);
                         addedVariables.Add(mergedNode);
