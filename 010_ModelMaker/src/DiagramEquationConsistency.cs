@@ -22,10 +22,10 @@ namespace ModelMaker
         /// </summary>
         private static bool ListContainsIgnoreCase(List<string> pList, string pTest, bool treatOpeningBalancesAsBalanceLinks)
         {
-            var tUppy = checkTrimBEG(pTest.ToUpper(), treatOpeningBalancesAsBalanceLinks);
+            var testUpper = checkTrimBEG(pTest.ToUpper(), treatOpeningBalancesAsBalanceLinks);
             foreach (var tOne in pList)
             {
-                if (((checkTrimBEG(tOne.ToUpper(), treatOpeningBalancesAsBalanceLinks) ?? "") == (tUppy ?? "")))
+                if (((checkTrimBEG(tOne.ToUpper(), treatOpeningBalancesAsBalanceLinks) ?? "") == (testUpper ?? "")))
                     return true;
             }
 

@@ -1197,11 +1197,11 @@ namespace ModelMaker
         {
             {
                 List<IProblem> viewResults;
-                var unused = ModelMakerOptions.Instance;
+                var options = ModelMakerOptions.Instance;
                 var ignorelist = varsWithConstantsToIgnore;
                 using (FormulaConstancy.Use(validator.WorkedOutConstancy))
                 {
-                    viewResults = CalcBlockHandler.CalculateModel(Project, _schematicReportHandler, contentsPageHandler, unused, ref ignorelist, true);
+                    viewResults = CalcBlockHandler.CalculateModel(Project, _schematicReportHandler, contentsPageHandler, options, ref ignorelist, true);
                 }
                 varsWithConstantsToIgnore = ignorelist;
 

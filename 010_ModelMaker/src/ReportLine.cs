@@ -715,14 +715,14 @@ namespace ModelMaker
 				{
 					// Evaluated before the sign and name change, because HasPreferredName compares
 					// against UnNegatedName, which is derived from the new Name.
-					var updatepreferrednamebecausenohaspreffeneamename = !HasPreferredName;
+					var updatePreferredName = !HasPreferredName;
 					// The sign flip is taken from the text itself. The node always stores the
 					// unnegated name, and the row re-applies the sign on read.
 					SwitchSignForReport = value.IsNameNegated();
 					AssociatedSchematicNode.Name = value.GetUnnegatedName();
 					// A row without its own label keeps PreferredName following the name. The
 					// PreferredName setter ignores this call while updatingName is set.
-					if (updatepreferrednamebecausenohaspreffeneamename) PreferredName = value;
+					if (updatePreferredName) PreferredName = value;
 				}
 				// Cleared even when unlinked, so the row no longer counts as default-named.
 				HasDefaultName = false;

@@ -469,11 +469,11 @@ namespace ModelMaker
             // Column 1 is the number format column.
             if (e.ColumnIndex == 1)
             {
-                string ffgetiSelection = (string)e.FormattedValue;
-                if (!inputNumberFormatValid(ffgetiSelection))
+                string numberFormat = (string)e.FormattedValue;
+                if (!inputNumberFormatValid(numberFormat))
                 {
                     e.Cancel = true; // stop default commit so editor doesn't exit early
-                    _ = Messaging.ShowAlert("'" + ffgetiSelection + "' is not a valid number format");
+                    _ = Messaging.ShowAlert("'" + numberFormat + "' is not a valid number format");
                 }
             }
         }
