@@ -844,7 +844,7 @@ namespace ModelMaker
             var numberOfPeriods = calculateRequiredPeriods(operationalYears, constructionMonths, startDate, finCloseDate, primaryTimeNode);
             // Each period becomes a column, so when the count is above this limit the alert says
             // the model would not fit in Excel.
-            if (numberOfPeriods > 16350)
+            if (numberOfPeriods > GlobalConstants.GMaxColumnsExcel2007)
             {
                 Messaging.ShowAlert("This model will need " + numberOfPeriods + " columns, which is more than are available in Excel. Please check the inputs and try again.");
                 return;

@@ -1450,7 +1450,7 @@ namespace ModelMaker
         {
             // Names up to 30 characters are kept, which stays within Excel's 31-character
             // sheet-name limit.
-            if (Strings.Len(longName) < 31)
+            if (Strings.Len(longName) < GlobalConstants.GMaxSheetNameLength)
                 return longName;
             string shortName = Strings.Left(longName, 30);
             int renameCounter = 1;

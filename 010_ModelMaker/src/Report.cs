@@ -437,9 +437,9 @@ namespace ModelMaker
             {
                 return wholeName;
             }
-            if (wholeName.Length > 31)
+            if (wholeName.Length > MaxNameLength)
             {
-                int allowedFirstPartLength = 31 - pSuffix.Length;
+                int allowedFirstPartLength = MaxNameLength - pSuffix.Length;
                 return pFirstPart.Substring(0, allowedFirstPartLength) + pSuffix;
 
             }
