@@ -91,7 +91,7 @@ namespace ModelMaker.Issues
 			Range newRowInformation;
 			// End(xlDown) from a heading with only empty cells below stops at the sheet's last
 			// row, so a row past 1,000,000 means the log holds no issues yet.
-			if (lastCell.Row > 1000000)
+			if (lastCell.Row > FenbeRo.GlobalConstants.GMaxRowsExcel2007)
 			{
 				// looks like new workbook, put first issue immediately below headings.
 				newRowInformation = whereIssuesLog.Offset(1);

@@ -99,7 +99,7 @@ namespace ModelMaker.Models
             {
                 caselist = ssModel.Names["ScenarioPointer"].RefersToRange;
                 // A pointer this far down is treated as not placed.
-                if (caselist.Row > 1000000)
+                if (caselist.Row > GlobalConstants.GMaxRowsExcel2007)
                 {
                     return new List<string>();
                 }
@@ -3015,7 +3015,7 @@ namespace ModelMaker.Models
                     res.Add(ftext.Trim());
                 }
                 currCol += 1;
-            } while (fin == false && currCol < 16350);
+            } while (fin == false && currCol < GlobalConstants.GMaxColumnsExcel2007);
 
             return res;
         }
