@@ -398,13 +398,13 @@ namespace ModelMaker.UDFs
 		{
 			ParseTree equbnTree = ParserCached.ParserTreeFor(sourceModelVariable.EquationOBXInternal);
 			return _nameValidator.GetValidNameFor(sourceModelVariable.Name) + "(" + indexVariable + ") = " +
-				   _formulaTranslator.AddFormulaForExpression((ParseNode)equbnTree, indexVariable, _cChecker);
+				   _formulaTranslator.AddFormulaForExpression(equbnTree, indexVariable, _cChecker);
 		}
 
 		private string addFormulaForConstant(IEquationNode sourceModelVariable)
 		{
 			ParseTree equbnTree = ParserCached.ParserTreeFor(sourceModelVariable.EquationOBXInternal);
-			return _nameValidator.GetValidNameFor(sourceModelVariable.Name) + " = " + _formulaTranslator.AddFormulaForExpression((ParseNode)equbnTree, _cChecker);
+			return _nameValidator.GetValidNameFor(sourceModelVariable.Name) + " = " + _formulaTranslator.AddFormulaForExpression(equbnTree, _cChecker);
 		}
 
 		/// <summary>
