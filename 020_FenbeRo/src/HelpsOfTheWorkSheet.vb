@@ -149,8 +149,7 @@ Public Class CommandManagerInterceptCopy
             _lastRangeCopied = range
             'need to grab Range because Pasting into VBA writes two rows into R3:34 because of usedRange of Application.Selection so look to the last copied Range not the paste target
 
-            Dim zalranexCmd = MyBase.CreateCommandCopy(range)
-            Return zalranexCmd
+            Return MyBase.CreateCommandCopy(range)
 
         Finally
             range.WorkbookSet.ReleaseLock()

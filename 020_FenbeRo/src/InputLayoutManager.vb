@@ -538,8 +538,7 @@ Friend Class InputLayoutManager
         ' when none matches, or when the matching formula uses no other formula.
         Dim varSelDependent As ISourceModelVariable = _formulasNotReportLines.SingleOrDefault(Function(x) x.Name = scenarioSelectorDependentName)
         If varSelDependent IsNot Nothing AndAlso varSelDependent.UsedFunctions.Any Then
-            Dim xx1 As KeyValuePair(Of VariableNameAndType, ISourceModelVariable) = varSelDependent.UsedFunctions.First
-            Dim lastRow As Integer = xx1.Value.LastRowInExcel
+            Dim lastRow As Integer = varSelDependent.UsedFunctions.First.Value.LastRowInExcel
             ' The selector goes one row below the last row of the first formula that the
             ' dependent formula uses. The cursor then moves to the row after the selector.
             Dim rInsert As SpreadsheetGear.IRange = sheetToPopulate.Cells(lastRow + 1, 0)

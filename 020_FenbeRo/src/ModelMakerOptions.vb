@@ -353,8 +353,7 @@ Public Class ModelMakerOptions
     ''' call, even when a value is stored.
     ''' </summary>
     Private Shared Function getSharedSetting(settingName As String, defaultValue As String) As String
-        Dim value As String = GetSetting("ModelMaker", "Options", settingName, defaultValue)
-        Return value
+        Return GetSetting("ModelMaker", "Options", settingName, defaultValue)
     End Function
 
     ''' <summary>

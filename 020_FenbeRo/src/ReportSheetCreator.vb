@@ -217,8 +217,7 @@ Friend Class ReportSheetCreator
         If tElementComb Is Nothing OrElse Not tElementComb.Any Then
             Return "Report (" & TimeIntervalHelper.AsString(pTimeStep, True) & ")"
         Else
-            Dim returnval As String = "Report (" & tElementComb.ToString & ", " & TimeIntervalHelper.AsString(pTimeStep, True) & ")"
-            Return returnval
+            Return "Report (" & tElementComb.ToString & ", " & TimeIntervalHelper.AsString(pTimeStep, True) & ")"
         End If
     End Function
 

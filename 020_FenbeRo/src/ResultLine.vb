@@ -611,8 +611,7 @@ Partial Friend Class ResultLine
         ElseIf location.Column = 0 Then
             Return location
         Else
-            Dim labelNameCell = location.Offset(0, -1)
-            Return labelNameCell
+            Return location.Offset(0, -1)
         End If
 
     End Function

@@ -233,8 +233,7 @@ Partial Public Class SpreadsheetStructureAdder
             If _myOptions.InputSheetLayout = LayoutOption.OneSheetForConstantsOneForSeries Then
                 Throw New NotImplementedException()
             End If
-            Dim pCount As Integer = 0
-            Return pCount
+            Return 0
         End Get
     End Property
 
