@@ -404,11 +404,11 @@ Public Class FormulaInserter
                 ' missing.
                 Dim RepCreator As New ReportCreator(_ssPopulator, contentsPagerHandler, _functionTree, options, baseTimePeriod, timeCompressionFunctions, _timeLines.Item(TimeAxis.Primary))
                 RepCreator.AddReportsToWorkBook(reportList, baseTimePeriod)
-                Dim sumOfAluminaToBeCopiedAcross As List(Of IRange) = RepCreator.SumOfAboveToBeCopiedAcross
-                If sumOfAluminaToBeCopiedAcross IsNot Nothing Then
+                Dim sumOfAboveToBeCopiedAcross As List(Of IRange) = RepCreator.SumOfAboveToBeCopiedAcross
+                If sumOfAboveToBeCopiedAcross IsNot Nothing Then
                     ' Sum-of-above rows are copied along the primary time axis only, after all
                     ' reports are added.
-                    _ssPopulator.CopyAcrossSheet(sumOfAluminaToBeCopiedAcross, TimeAxis.Primary) 'Do it here to 
+                    _ssPopulator.CopyAcrossSheet(sumOfAboveToBeCopiedAcross, TimeAxis.Primary) 'Do it here to 
                     'leave population in one place assuming SC-B for inputs is similar in format
                 End If
             Case Else

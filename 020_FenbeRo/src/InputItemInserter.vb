@@ -93,7 +93,7 @@ Friend Class InputItemInserter
         Dim ws As WorksheetExtended = inputsheet
         Dim lastScenarioInputCol As Integer = FirstScenarioInputColumn(ws.Workbook)
         Dim formulaTemplate As String
-        Dim nratCellFor1stPeriod As SpreadsheetGear.IRange
+        Dim diffCellFor1stPeriod As SpreadsheetGear.IRange
         Dim targetColumn As Integer = wbFirstdiff.Column
         If wbFirstdiff Is Nothing Then Throw New InvalidOperationException("Could not find the first difference cell")
         Dim template As String = wbFirstdiff.FormulaR1C1
@@ -210,11 +210,11 @@ Friend Class InputItemInserter
 
 
             'Copy the difftemplate formula to the column this input is for
-            nratCellFor1stPeriod = ws.Cells(thisRowInExcel - 1, targetColumn)
+            diffCellFor1stPeriod = ws.Cells(thisRowInExcel - 1, targetColumn)
             ' Copies only into a different row of the same column. Copying the template cell onto
             ' itself is skipped.
-            If wbFirstdiff IsNot Nothing AndAlso wbFirstdiff.Address <> nratCellFor1stPeriod.Address Then
-                wbFirstdiff.Copy(nratCellFor1stPeriod)
+            If wbFirstdiff IsNot Nothing AndAlso wbFirstdiff.Address <> diffCellFor1stPeriod.Address Then
+                wbFirstdiff.Copy(diffCellFor1stPeriod)
             End If
             Review.insertReviewColumnIfNeeded(.Cells(thisRowInExcel - 1, 0), inputdetails, subscriptElements)
         End With

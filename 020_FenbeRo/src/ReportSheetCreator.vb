@@ -27,24 +27,24 @@ Friend Class ReportSheetCreator
     ''' <returns>A dictionary of report sheets</returns>
     ''' <remarks></remarks>
     Public Function ReportSheetLinks() As ReportSheets
-        Dim RterReport As ReportSheets
+        Dim returnSheets As ReportSheets
         ' Any layout other than OneSheet gets one sheet per report.
         Select Case _myOptions.ResultSheetLayout
             Case LayoutOption.OneSheet
-                RterReport = reportSheetLinksOneSheetAllReports()
+                returnSheets = reportSheetLinksOneSheetAllReports()
             Case Else
-                RterReport = reportSheetLinksOneSheetPerReport()
+                returnSheets = reportSheetLinksOneSheetPerReport()
         End Select
 
         ' Sheets are moved only after all of them exist, so every report sheet ends up ahead of
         ' the input sheet.
         If reportsAtStart Then
-            moveReportSheetsToStart(_ssBook, RterReport)
+            moveReportSheetsToStart(_ssBook, returnSheets)
         End If
 
-        deleteReportTableSheetIfNotNeeded(_ssBook, RterReport.Keys.ToList)
+        deleteReportTableSheetIfNotNeeded(_ssBook, returnSheets.Keys.ToList)
 
-        Return RterReport
+        Return returnSheets
 
     End Function
 
