@@ -150,7 +150,7 @@ Class Parser
                                        0, _
                                        token.StartPos, _
                                        token.StartPos, _
-                                       CType(token.EndPos - token.StartPos, Integer)))
+                                       token.EndPos - token.StartPos))
       ' Returning here skips the update below, so the root's range is not taken from a failed
       ' Start node.
       Return
@@ -177,7 +177,7 @@ Class Parser
                                        0, _
                                        token.StartPos, _
                                        token.StartPos, _
-                                       CType(token.EndPos - token.StartPos, Integer)))
+                                       token.EndPos - token.StartPos))
       ' This error pattern repeats throughout the class. The wrong token is still added as a
       ' terminal and the error is recorded. The rule then stops without updating its parent's
       ' range, and the caller carries on parsing.
@@ -195,7 +195,7 @@ Class Parser
                                        0, _
                                        token.StartPos, _
                                        token.StartPos, _
-                                       CType(token.EndPos - token.StartPos, Integer)))
+                                       token.EndPos - token.StartPos))
       Return
     End If
 
@@ -234,7 +234,7 @@ Class Parser
                                        0, _
                                        token.StartPos, _
                                        token.StartPos, _
-                                       CType(token.EndPos - token.StartPos, Integer)))
+                                       token.EndPos - token.StartPos))
       Return
     End If
 
@@ -268,7 +268,7 @@ Class Parser
                                          0, _
                                          token.StartPos, _
                                          token.StartPos, _
-                                         CType(token.EndPos - token.StartPos, Integer)))
+                                         token.EndPos - token.StartPos))
         Return
       End If
     End If
@@ -297,7 +297,7 @@ Class Parser
                                            0, _
                                            token.StartPos, _
                                            token.StartPos, _
-                                           CType(token.EndPos - token.StartPos, Integer)))
+                                           token.EndPos - token.StartPos))
           Return
         End If
       Case TokenType.DECIMALINTEGERLITERAL
@@ -317,7 +317,7 @@ Class Parser
                                                    0, _
                                                    lookAheadToken.StartPos, _
                                                    lookAheadToken.StartPos, _
-                                                   CType(lookAheadToken.EndPos - lookAheadToken.StartPos, Integer)))
+                                                   lookAheadToken.EndPos - lookAheadToken.StartPos))
     End Select
 
     parent.Token.UpdateRange(node.Token)
@@ -342,7 +342,7 @@ Class Parser
                                        0, _
                                        token.StartPos, _
                                        token.StartPos, _
-                                       CType(token.EndPos - token.StartPos, Integer)))
+                                       token.EndPos - token.StartPos))
       Return
     End If
 
@@ -359,7 +359,7 @@ Class Parser
                                        0, _
                                        token.StartPos, _
                                        token.StartPos, _
-                                       CType(token.EndPos - token.StartPos, Integer)))
+                                       token.EndPos - token.StartPos))
       Return
     End If
 
@@ -393,7 +393,7 @@ Class Parser
                                          0, _
                                          token.StartPos, _
                                          token.StartPos, _
-                                         CType(token.EndPos - token.StartPos, Integer)))
+                                         token.EndPos - token.StartPos))
         Return
       End If
 
@@ -438,7 +438,7 @@ Class Parser
                                              0, _
                                              token.StartPos, _
                                              token.StartPos, _
-                                             CType(token.EndPos - token.StartPos, Integer)))
+                                             token.EndPos - token.StartPos))
             Return
           End If
         Case TokenType.SLASH
@@ -453,7 +453,7 @@ Class Parser
                                              0, _
                                              token.StartPos, _
                                              token.StartPos, _
-                                             CType(token.EndPos - token.StartPos, Integer)))
+                                             token.EndPos - token.StartPos))
             Return
           End If
         Case Else : m_tree.Errors.Add(New ParseError("Unexpected token '" & lookAheadToken.Text.Replace("\n", "") & "' found.", _
@@ -461,7 +461,7 @@ Class Parser
                                                      0, _
                                                      lookAheadToken.StartPos, _
                                                      lookAheadToken.StartPos, _
-                                                     CType(lookAheadToken.EndPos - lookAheadToken.StartPos, Integer)))
+                                                     lookAheadToken.EndPos - lookAheadToken.StartPos))
       End Select
 
       ' Every operator needs a right operand, so for "2*" the error comes from the operand rule.
@@ -506,7 +506,7 @@ Class Parser
                                              0, _
                                              token.StartPos, _
                                              token.StartPos, _
-                                             CType(token.EndPos - token.StartPos, Integer)))
+                                             token.EndPos - token.StartPos))
             Return
           End If
         Case TokenType.MINUS
@@ -521,7 +521,7 @@ Class Parser
                                              0, _
                                              token.StartPos, _
                                              token.StartPos, _
-                                             CType(token.EndPos - token.StartPos, Integer)))
+                                             token.EndPos - token.StartPos))
             Return
           End If
         Case Else : m_tree.Errors.Add(New ParseError("Unexpected token '" & lookAheadToken.Text.Replace("\n", "") & "' found.", _
@@ -529,7 +529,7 @@ Class Parser
                                                      0, _
                                                      lookAheadToken.StartPos, _
                                                      lookAheadToken.StartPos, _
-                                                     CType(lookAheadToken.EndPos - lookAheadToken.StartPos, Integer)))
+                                                     lookAheadToken.EndPos - lookAheadToken.StartPos))
       End Select
 
       ' This loop consumes a "-" as binary before any operand rule sees it. Only a minus where an
@@ -570,7 +570,7 @@ Class Parser
                                          0, _
                                          token.StartPos, _
                                          token.StartPos, _
-                                         CType(token.EndPos - token.StartPos, Integer)))
+                                         token.EndPos - token.StartPos))
         Return
       End If
 
@@ -621,7 +621,7 @@ Class Parser
                                              0, _
                                              token.StartPos, _
                                              token.StartPos, _
-                                             CType(token.EndPos - token.StartPos, Integer)))
+                                             token.EndPos - token.StartPos))
             Return
           End If
         Case TokenType.LESSEQUAL
@@ -636,7 +636,7 @@ Class Parser
                                              0, _
                                              token.StartPos, _
                                              token.StartPos, _
-                                             CType(token.EndPos - token.StartPos, Integer)))
+                                             token.EndPos - token.StartPos))
             Return
           End If
         Case TokenType.GREATERTHAN
@@ -651,7 +651,7 @@ Class Parser
                                              0, _
                                              token.StartPos, _
                                              token.StartPos, _
-                                             CType(token.EndPos - token.StartPos, Integer)))
+                                             token.EndPos - token.StartPos))
             Return
           End If
         Case TokenType.GREATEREQUAL
@@ -666,7 +666,7 @@ Class Parser
                                              0, _
                                              token.StartPos, _
                                              token.StartPos, _
-                                             CType(token.EndPos - token.StartPos, Integer)))
+                                             token.EndPos - token.StartPos))
             Return
           End If
         Case Else : m_tree.Errors.Add(New ParseError("Unexpected token '" & lookAheadToken.Text.Replace("\n", "") & "' found.", _
@@ -674,7 +674,7 @@ Class Parser
                                                      0, _
                                                      lookAheadToken.StartPos, _
                                                      lookAheadToken.StartPos, _
-                                                     CType(lookAheadToken.EndPos - lookAheadToken.StartPos, Integer)))
+                                                     lookAheadToken.EndPos - lookAheadToken.StartPos))
       End Select
 
       ParseConcatEpression(node)
@@ -715,7 +715,7 @@ Class Parser
                                              0, _
                                              token.StartPos, _
                                              token.StartPos, _
-                                             CType(token.EndPos - token.StartPos, Integer)))
+                                             token.EndPos - token.StartPos))
             Return
           End If
 
@@ -731,7 +731,7 @@ Class Parser
                                              0, _
                                              token.StartPos, _
                                              token.StartPos, _
-                                             CType(token.EndPos - token.StartPos, Integer)))
+                                             token.EndPos - token.StartPos))
             Return
           End If
 
@@ -740,7 +740,7 @@ Class Parser
                                                      0, _
                                                      lookAheadToken.StartPos, _
                                                      lookAheadToken.StartPos, _
-                                                     CType(lookAheadToken.EndPos - lookAheadToken.StartPos, Integer)))
+                                                     lookAheadToken.EndPos - lookAheadToken.StartPos))
       End Select
 
       ParseRelationalExpression(node)
@@ -778,7 +778,7 @@ Class Parser
                                            0, _
                                            token.StartPos, _
                                            token.StartPos, _
-                                           CType(token.EndPos - token.StartPos, Integer)))
+                                           token.EndPos - token.StartPos))
           Return
         End If
 
@@ -798,7 +798,7 @@ Class Parser
                                              0, _
                                              token.StartPos, _
                                              token.StartPos, _
-                                             CType(token.EndPos - token.StartPos, Integer)))
+                                             token.EndPos - token.StartPos))
             Return
           End If
         End If
@@ -814,7 +814,7 @@ Class Parser
                                            0, _
                                            token.StartPos, _
                                            token.StartPos, _
-                                           CType(token.EndPos - token.StartPos, Integer)))
+                                           token.EndPos - token.StartPos))
           Return
         End If
 
@@ -832,7 +832,7 @@ Class Parser
                                              0, _
                                              token.StartPos, _
                                              token.StartPos, _
-                                             CType(token.EndPos - token.StartPos, Integer)))
+                                             token.EndPos - token.StartPos))
             Return
           End If
         End If
@@ -848,7 +848,7 @@ Class Parser
                                            0, _
                                            token.StartPos, _
                                            token.StartPos, _
-                                           CType(token.EndPos - token.StartPos, Integer)))
+                                           token.EndPos - token.StartPos))
           Return
         End If
       Case TokenType.BOOLEANLITERAL
@@ -863,7 +863,7 @@ Class Parser
                                            0, _
                                            token.StartPos, _
                                            token.StartPos, _
-                                           CType(token.EndPos - token.StartPos, Integer)))
+                                           token.EndPos - token.StartPos))
           Return
         End If
       Case Else : m_tree.Errors.Add(New ParseError("Unexpected token '" & lookAheadToken.Text.Replace("\n", "") & "' found.", _
@@ -871,7 +871,7 @@ Class Parser
                                                    0, _
                                                    lookAheadToken.StartPos, _
                                                    lookAheadToken.StartPos, _
-                                                   CType(lookAheadToken.EndPos - lookAheadToken.StartPos, Integer)))
+                                                   lookAheadToken.EndPos - lookAheadToken.StartPos))
     End Select
 
     parent.Token.UpdateRange(node.Token)
@@ -915,7 +915,7 @@ Class Parser
                                          0, _
                                          token.StartPos, _
                                          token.StartPos, _
-                                         CType(token.EndPos - token.StartPos, Integer)))
+                                         token.EndPos - token.StartPos))
         Return
       End If
 
