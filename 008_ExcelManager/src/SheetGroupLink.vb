@@ -184,7 +184,7 @@ Public Class SheetGroupLink
         Finally
             ' Runs on both returns above, including the early one.
             If MMtimeAxisProperty IsNot Nothing Then
-                DirectCast(MMtimeAxisProperty, IDisposable).Dispose()
+                MMtimeAxisProperty.Dispose()
             End If
         End Try
     End Function

@@ -225,7 +225,7 @@ Friend Class InputItemInserter
             inputsheet.SkipRows(_spacingBetweenInputs + 1)
         End If
 
-        Return CInt(inputsheet.CurrentRowZeroBased - startRowInExcel)
+        Return inputsheet.CurrentRowZeroBased - startRowInExcel
     End Function
 
     Private Function shouldMakeScenarioInputThisColumn(range As SpreadsheetGear.IRange) As Boolean
@@ -319,7 +319,7 @@ Friend Class InputItemInserter
         End If
 
         inputsheet.SkipRows(_spacingBetweenInputs)
-        Return CInt(inputsheet.CurrentRowZeroBased - startRow)
+        Return inputsheet.CurrentRowZeroBased - startRow
     End Function
 
     Friend Sub PopulateTableInput(inputSheet As WorksheetExtended, inputDetails As ISourceModelVariable, formatter As Formatter, useNamedRangesIfExist As Boolean)
@@ -385,7 +385,7 @@ Friend Class InputItemInserter
         End If
         inputSheet.SkipRows(_spacingBetweenInputs)
 
-        Return CInt(inputSheet.CurrentRowZeroBased - startRow)
+        Return inputSheet.CurrentRowZeroBased - startRow
     End Function
 
     ''' <summary>Insert the input starting in tStartRow</summary>
@@ -480,7 +480,7 @@ Friend Class InputItemInserter
             inputSheet.SkipRows(_spacingBetweenInputs + 1)
         End If
 
-        Return CInt(inputSheet.CurrentRowZeroBased() - startRowInExcel)
+        Return inputSheet.CurrentRowZeroBased() - startRowInExcel
     End Function
 
     Private Sub applyValidationRules(whereFirstCellInExcel As SpreadsheetGear.IRange, validValues As List(Of String))

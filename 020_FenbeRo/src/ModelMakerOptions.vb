@@ -2033,9 +2033,9 @@ Public Class ModelMakerOptions
     ''' 0, so an unset colour is black. Alpha is not stored.
     ''' </summary>
     Private Function getColorSetting(baseColorName As String) As SpreadsheetGear.Color
-        Dim r As Integer = getSharedSetting($"{baseColorName}_R", CInt(0))
-        Dim g As Integer = getSharedSetting($"{baseColorName}_G", CInt(0))
-        Dim b As Integer = getSharedSetting($"{baseColorName}_B", CInt(0))
+        Dim r As Integer = getSharedSetting($"{baseColorName}_R", 0)
+        Dim g As Integer = getSharedSetting($"{baseColorName}_G", 0)
+        Dim b As Integer = getSharedSetting($"{baseColorName}_B", 0)
         Return SpreadsheetGear.Color.FromArgb(r, g, b)
     End Function
 

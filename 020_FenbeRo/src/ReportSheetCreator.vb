@@ -75,7 +75,7 @@ Friend Class ReportSheetCreator
 
     Private Sub moveReportSheetBefore(ByVal tReportSheet As KeyValuePair(Of IReport, Dictionary(Of MMElements, WorksheetExtended)), ByVal whereInputSheet As WorksheetExtended)
         For Each s In tReportSheet.Value.Values
-            CType(s.UnderlyingSheet, SpreadsheetGear.ISheet).MoveBefore(CType(whereInputSheet.UnderlyingSheet, SpreadsheetGear.ISheet))
+            s.UnderlyingSheet.MoveBefore(whereInputSheet.UnderlyingSheet)
         Next
     End Sub
 

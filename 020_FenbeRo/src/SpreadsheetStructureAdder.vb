@@ -928,8 +928,8 @@ Partial Public Class SpreadsheetStructureAdder
         Dim pFinalCell As IRange = pCurrentCell
         Dim pRow As Long = locationOfExisting.Row
         Dim pColumn As Long = locationOfExisting.Column
-        Dim pSheetName As String = DirectCast(locationOfExisting.Worksheet, ISheet).Name
-        Dim sameSheet As Boolean = sheet.Name = DirectCast(locationOfExisting.Worksheet, ISheet).Name
+        Dim pSheetName As String = locationOfExisting.Worksheet.Name
+        Dim sameSheet As Boolean = sheet.Name = locationOfExisting.Worksheet.Name
         Dim pSumOfStr As String = ""
         If _myOptions.FastSpacesBetweenArguments Then
             pSumOfStr = " "

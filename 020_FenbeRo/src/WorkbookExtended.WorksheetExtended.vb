@@ -870,7 +870,7 @@ Partial Public Class WorksheetExtended
 
     Public ReadOnly Property Factory As IFactory Implements IFactoryChild.Factory
         Get
-            Return DirectCast(_underlyingSheet, IFactoryChild).Factory
+            Return _underlyingSheet.Factory
         End Get
     End Property
 
