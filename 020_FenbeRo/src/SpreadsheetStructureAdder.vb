@@ -296,7 +296,7 @@ Partial Public Class SpreadsheetStructureAdder
     ''' </summary>
     Public ReadOnly Property LastRow() As Integer
         Get
-            Return 1000000
+            Return GlobalConstants.GMaxRowsExcel2007
         End Get
     End Property
     Public ReadOnly Property FileName() As String

@@ -225,7 +225,7 @@ Partial Public Class WorksheetExtended
             Dim lastPossibleRowWithFormula = Me.lastCellWithFormula(DontHideToLeftOf)
             ' Columns are hidden only when the last formula column is below 16350, so a sheet
             ' using nearly every column is left alone.
-            If lastPossibleRowWithFormula.Column < 16350 Then _
+            If lastPossibleRowWithFormula.Column < GlobalConstants.GMaxColumnsExcel2007 Then _
                 Me.Cells(1, lastPossibleRowWithFormula.Column + 2, 1048575, 16383).EntireColumn.Hidden = True
         End If
     End Sub
@@ -390,7 +390,7 @@ Partial Public Class WorksheetExtended
                 Case "Results" : MMSheetType = FenbeRo.MMSheetType.ResultsSheet
             End Select
         End If
-        _maxRows = 1000000
+        _maxRows = GlobalConstants.GMaxRowsExcel2007
         ' The FirstRow name is matched without regard to case. When present, it overrides
         ' FirstInputFunctionRow.
         firstRowName = nameOfGivenName("FirstRow", _underlyingSheet.Names)

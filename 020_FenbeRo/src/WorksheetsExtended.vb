@@ -201,7 +201,7 @@ Public Class WorksheetsExtended
         Do While containsName(_shortenedSheetNames, pName, False)
             pSN = pSN + 1
             pstring = pSN
-            pName = Left(pCleanName, 31 - (Len(pstring) + 1)) & "_" & pSN
+            pName = Left(pCleanName, GlobalConstants.GMaxSheetNameLength - (Len(pstring) + 1)) & "_" & pSN
         Loop
         ' The long name is the key, so asking twice for the same long name throws
         ' ArgumentException.

@@ -68,7 +68,7 @@ Public Class namedRangeHelper
             Dim aNmeWithElems As String = combineBaseNameElemsTypeAndAxis(aNameWithoutIllegals, elems, locationType, axis)
             ' The INames overload cuts the name to 255 characters and adds "_1", "_2"... until
             ' the name is unused in the workbook.
-            If aNmeWithElems.Length > 255 Then
+            If aNmeWithElems.Length > GlobalConstants.GMaxNamedRangeNameLength Then
                 returnedString = trimOverlongName(aNmeWithElems, existingNames)
             Else
                 returnedString = aNmeWithElems
@@ -128,11 +128,11 @@ Public Class namedRangeHelper
     ''' original characters, and "_10" keeps 252, so the result is always 255 long.
     ''' </summary>
     Private Shared Function trimOverlongName(ByVal nameWithElems As String, existingNames As List(Of String)) As String
-        If nameWithElems.Length <= 255 Then
+        If nameWithElems.Length <= GlobalConstants.GMaxNamedRangeNameLength Then
             Return nameWithElems
         End If
         ' Excel has a 255 character limit on name length.
-        Dim aTrimmedString As String = nameWithElems.Substring(0, 255) 'should create a new string of 255 characters, beginning with the first element
+        Dim aTrimmedString As String = nameWithElems.Substring(0, GlobalConstants.GMaxNamedRangeNameLength) 'should create a new string of 255 characters, beginning with the first element
         'Now add a number to that to ensure uniqueness
         If existingNames.Contains(aTrimmedString) Then
             Dim counter As Integer = 0
@@ -141,7 +141,7 @@ Public Class namedRangeHelper
                 counter = counter + 1
                 asNumString = counter.ToString
                 ' trim the name down a bit so that there is room for the counter suffix
-                aTrimmedString = aTrimmedString.Substring(0, 255 - asNumString.Length - 1) & "_" & asNumString
+                aTrimmedString = aTrimmedString.Substring(0, GlobalConstants.GMaxNamedRangeNameLength - asNumString.Length - 1) & "_" & asNumString
             Loop While existingNames.Contains(aTrimmedString)
         End If
         Return aTrimmedString
@@ -151,7 +151,7 @@ Public Class namedRangeHelper
     ''' characters or Substring throws.
     ''' </summary>
     Private Shared Function trimOverlongName(ByVal nameWithElems As String, existingNames As INames) As String
-        Dim aTrimmedString = nameWithElems.Substring(0, 255) 'should create a new string of 255 characters, beginning with the first element
+        Dim aTrimmedString = nameWithElems.Substring(0, GlobalConstants.GMaxNamedRangeNameLength) 'should create a new string of 255 characters, beginning with the first element
         'Now add a number to that to ensure uniqueness
         If containsName(existingNames, aTrimmedString) Then
             Dim counter As Integer = 0
@@ -160,7 +160,7 @@ Public Class namedRangeHelper
                 counter = counter + 1
                 asNumString = counter.ToString
                 ' trim the name down a bit so that there is room for the counter suffix
-                aTrimmedString = aTrimmedString.Substring(0, 255 - asNumString.Length - 1) & "_" & asNumString
+                aTrimmedString = aTrimmedString.Substring(0, GlobalConstants.GMaxNamedRangeNameLength - asNumString.Length - 1) & "_" & asNumString
             Loop While containsName(existingNames, aTrimmedString)
         End If
         Return aTrimmedString
