@@ -61,13 +61,13 @@ Public Class SGManager
         Dim invisibleSpacer As IRange = pSheet.Cells(lastUsedRow, lastUsedColumn)
 
         ' Hide rows beyond the last used row
-        If hideRows AndAlso invisibleSpacer.Row < 1000000 Then
+        If hideRows AndAlso invisibleSpacer.Row < GlobalConstants.GMaxRowsExcel2007 Then
             ' EntireRow returns whole row
             pSheet.Range("A" & invisibleSpacer.Row + 3 & ":XFD1048576").EntireRow.Hidden = True
         End If
 
         ' Hide columns beyond the last used column
-        If hideColumns AndAlso invisibleSpacer.Column < 16350 Then
+        If hideColumns AndAlso invisibleSpacer.Column < GlobalConstants.GMaxColumnsExcel2007 Then
             ' Zero-based column + 1 is the first column after the spacer. EntireColumn widens the
             ' selection to full height.
             pSheet.Cells(1, invisibleSpacer.Column + 1, 1048575, 16383).EntireColumn.Hidden = True
@@ -200,7 +200,7 @@ Public Class SGManager
                 Dim invisibleSpacer As IRange = lastUsedCell.Cells(lastUsedRow, lastUsedColumn)
 
                 ' Delete rows beyond the last used row
-                If invisibleSpacer.Row < 1000000 Then
+                If invisibleSpacer.Row < GlobalConstants.GMaxRowsExcel2007 Then
                     ' With F10, Row is 9, so deletion starts at "A11", the row directly below,
                     ' leaving no blank rows.
                     Dim RowsToDelete As IRange = pSheet.Range("A" & invisibleSpacer.Row + 2 & ":XFD1048576").EntireRow
@@ -229,7 +229,7 @@ Public Class SGManager
                     Dim invisibleSpacer As IRange = lastUsedCell.Cells(lastUsedRow, lastUsedColumn)
 
                     ' Delete rows beyond the last used row
-                    If invisibleSpacer.Row < 1000000 Then
+                    If invisibleSpacer.Row < GlobalConstants.GMaxRowsExcel2007 Then
                         Dim RowsToDelete As IRange = pSheet.Range("A" & invisibleSpacer.Row + 2 & ":XFD1048576").EntireRow
                         RowsToDelete.ClearFormats()
                         RowsToDelete.Delete()
