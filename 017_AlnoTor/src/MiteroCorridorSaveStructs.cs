@@ -18,8 +18,7 @@ namespace AlnoTor
         [return: MarshalAs(UnmanagedType.U1)]
         public override bool CanConvert(Type objectType)
         {
-            bool result;
-            result = objectType == typeof(Point3d);
+            bool result = objectType == typeof(Point3d);
             GC.KeepAlive(this);
             return result;
         }
@@ -27,25 +26,16 @@ namespace AlnoTor
         public override object ReadJson(JsonReader reader, Type objectType,
             object existingValue, JsonSerializer serializer)
         {
-            JObject jObject;
-            Point3d point3d;
-            double num;
-            double val;
             // A missing or non-numeric property makes the double cast throw, so partial points are
             // never produced.
-            jObject = JObject.Load(reader);
-            double val2 = (double)jObject["X"];
-            val = (double)jObject["Y"];
-            num = (double)jObject["Z"];
-            point3d = new Point3d(val2, val, num);
-            return point3d;
+            JObject jObject = JObject.Load(reader);
+            return new Point3d((double)jObject["X"], (double)jObject["Y"], (double)jObject["Z"]);
         }
 
         public override void WriteJson(JsonWriter writer, object value,
             JsonSerializer serializer)
         {
-            Point3d point3d;
-            point3d = (Point3d)value;
+            Point3d point3d = (Point3d)value;
             writer.WriteStartObject();
             writer.WritePropertyName("X");
             writer.WriteValue(point3d.X);
@@ -71,8 +61,7 @@ namespace AlnoTor
             string name) : this()
         {
             this.m_material = material;
-            ObjectId objectId = geometryId;
-            this.m_geometryId = objectId;
+            this.m_geometryId = geometryId;
             this.m_propertySet = propSet;
             this.m_name = name;
         }
@@ -105,13 +94,10 @@ namespace AlnoTor
             this.m_isClosed = false;
             this.m_layer = "0";
             this.m_material = "ByLayer";
-            string empty = string.Empty;
-            this.m_propertySet = empty;
-            empty = string.Empty;
-            this.m_name = empty;
+            this.m_propertySet = string.Empty;
+            this.m_name = string.Empty;
             this.m_color = 256;
-            ObjectId @null = ObjectId.Null;
-            this.m_geometryId = @null;
+            this.m_geometryId = ObjectId.Null;
             GC.KeepAlive(this);
         }
 

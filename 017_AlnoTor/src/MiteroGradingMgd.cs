@@ -58,14 +58,9 @@ namespace AlnoTor
             bool flag = Init(idx);
             if (flag && ruleCount >= 0)
             {
-                int num;
-                List<MiteroGradingRuleMgd> ptr = m_rules;
-                if (ruleCount < ptr.Count)
+                if (ruleCount < m_rules.Count)
                 {
-                    ptr = m_rules;
-                    List<MiteroGradingRuleMgd> ptr2 = ptr;
-                    num = m_rules.Count - ruleCount;
-                    ptr2.RemoveRange(ruleCount, num);
+                    m_rules.RemoveRange(ruleCount, m_rules.Count - ruleCount);
                 }
             }
             GC.KeepAlive(this);
@@ -383,17 +378,15 @@ namespace AlnoTor
         public unsafe bool Erase(ulong subIndex,
             [param:MarshalAs(UnmanagedType.U1)] bool incReactor)
         {
-            bool flag;
             // The native call's int result counts as success only when it is positive.
-            flag = NativeMethods.EraseGrading((MiteroDbGrading*)(UnmanagedObject), subIndex, incReactor) > 0;
-            if (flag)
+            bool erased = NativeMethods.EraseGrading((MiteroDbGrading*)(UnmanagedObject), subIndex, incReactor) > 0;
+            if (erased)
             {
-                int num2;
-                num2 = NativeMethods.GetIdx((MiteroDbGrading*)(UnmanagedObject));
+                int idx = NativeMethods.GetIdx((MiteroDbGrading*)(UnmanagedObject));
                 GC.KeepAlive(this);
-                Init(num2);
+                Init(idx);
             }
-            return flag;
+            return erased;
         }
 
         protected List<MiteroGradingRuleMgd> Rules

@@ -27,26 +27,20 @@ namespace AlnoTor
         public static unsafe bool redraw(int idx, int color, int idxrule, int coloridx,
             MiteroGradingMgd kbGrading)
         {
-            bool result;
             MiteroDbGrading* pGrading = (MiteroDbGrading*)(kbGrading.UnmanagedObject);
-            result = NativeMethods.RedrawTransient(idx, color, idxrule, coloridx, pGrading) != 0;
-            return result;
+            return NativeMethods.RedrawTransient(idx, color, idxrule, coloridx, pGrading) != 0;
         }
 
         [return: MarshalAs(UnmanagedType.U1)]
         public static bool destroy(int idx)
         {
-            bool result;
-            result = NativeMethods.DestroyTransient((int)(idx)) != 0;
-            return result;
+            return NativeMethods.DestroyTransient(idx) != 0;
         }
 
         [return: MarshalAs(UnmanagedType.U1)]
         public static bool destroyAll()
         {
-            bool result;
-            result = NativeMethods.DestroyAllTransients() != 0;
-            return result;
+            return NativeMethods.DestroyAllTransients() != 0;
         }
     }
 }

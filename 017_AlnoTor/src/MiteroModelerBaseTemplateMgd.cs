@@ -25,8 +25,7 @@ namespace AlnoTor
         {
             this.m_templateType = type;
             this.m_parent = parent;
-            string name = string.Empty;
-            this.m_name = name;
+            this.m_name = string.Empty;
             this.m_id = -1;
             this.m_hOffset = 0;
             this.m_vOffset = 0;

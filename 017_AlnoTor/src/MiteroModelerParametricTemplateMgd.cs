@@ -30,17 +30,12 @@ namespace AlnoTor
             base(parent, MiteroTemplateType.Parametric)
         {
             this.m_parametricTemplateType = type;
-            string empty = string.Empty;
-            this.m_layer = empty;
-            empty = string.Empty;
-            this.m_material = empty;
-            empty = string.Empty;
-            this.m_propertySet = empty;
+            this.m_layer = string.Empty;
+            this.m_material = string.Empty;
+            this.m_propertySet = string.Empty;
             this.m_color = 256;
-            empty = string.Empty;
-            this.m_hTarget = empty;
-            empty = string.Empty;
-            this.m_vTarget = empty;
+            this.m_hTarget = string.Empty;
+            this.m_vTarget = string.Empty;
             this.m_useTargets = false;
         }
 
@@ -168,16 +163,13 @@ namespace AlnoTor
             // reference itself.
             DisposableWrapper disposableWrapper = db;
             ObjectId result;
-            ObjectId targetId;
             if (disposableWrapper == null)
             {
-                targetId = ObjectId.Null;
-                result = targetId;
+                result = ObjectId.Null;
                 GC.KeepAlive(this);
                 return result;
             }
-            targetId = NativeMethods.FindTargetId(this.m_hTarget, db);
-            result = targetId;
+            result = NativeMethods.FindTargetId(this.m_hTarget, db);
             GC.KeepAlive(this);
             return result;
         }
@@ -187,18 +179,15 @@ namespace AlnoTor
         /// </summary>
         public ObjectId VTargetId(Database db)
         {
-            DisposableWrapper disposableWrapper5 = db;
+            DisposableWrapper disposableWrapper = db;
             ObjectId result;
-            ObjectId targetId;
-            if (disposableWrapper5 == null)
+            if (disposableWrapper == null)
             {
-                targetId = ObjectId.Null;
-                result = targetId;
+                result = ObjectId.Null;
                 GC.KeepAlive(this);
                 return result;
             }
-            targetId = NativeMethods.FindTargetId(this.m_vTarget, db);
-            result = targetId;
+            result = NativeMethods.FindTargetId(this.m_vTarget, db);
             GC.KeepAlive(this);
             return result;
         }

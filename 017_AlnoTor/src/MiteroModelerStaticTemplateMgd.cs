@@ -18,11 +18,9 @@ namespace AlnoTor
             // An index of -1 means no base point or connection point has been chosen yet, and both
             // points sit at the origin.
             this.BasePointIndex = -1;
-            Point3d origin = Point3d.Origin;
-            this.BasePoint = origin;
+            this.BasePoint = Point3d.Origin;
             this.ConnectionPointIndex = -1;
-            Point3d origin2 = Point3d.Origin;
-            this.ConnectionPoint = origin2;
+            this.ConnectionPoint = Point3d.Origin;
             GC.KeepAlive(this);
         }
 
