@@ -278,7 +278,7 @@ public class BlockIngester
                     // then indexes a null array.
                     if (columnInputValues is null && !string.IsNullOrEmpty(formula))
                     {
-                        _constantInputValuesOrFormulas.Add(currName, new ConstantInput((object)formula, _fIngester.ExcelSource));
+                        _constantInputValuesOrFormulas.Add(currName, new ConstantInput(formula, _fIngester.ExcelSource));
                         addFoundName(cellsSeenSoFar, currName, _blockToIngest.RowNumber(row));
                     }
                     // Each column becomes its own constant named "name(heading)"; a key already
@@ -307,7 +307,7 @@ public class BlockIngester
                 {
                     if (!string.IsNullOrEmpty(formula))
                     {
-                        _constantInputValuesOrFormulas.Add(currName, new ConstantInput((object)formula, _fIngester.ExcelSource));
+                        _constantInputValuesOrFormulas.Add(currName, new ConstantInput(formula, _fIngester.ExcelSource));
                         addFoundName(cellsSeenSoFar, currName, _blockToIngest.RowNumber(row));
                     }
                 }
@@ -573,7 +573,7 @@ public class BlockIngester
     private IEnumerable<string> appendColumnElementHeadings(string itemName, int colHeadingsRow, int firstCol)
     {
         var selRng = _blockToIngest.Worksheet.Cells(colHeadingsRow, firstCol);
-        var ret1 = new List<string>();
+        var elementNames = new List<string>();
         string baseName = itemName.Trim();
         // A blank name gives an empty list, not null, so the caller's null check does not fire for
         // it.
@@ -590,17 +590,17 @@ public class BlockIngester
             }
             else if (baseName.EndsWith(")"))
             {
-                ret1.Add(baseName.Trim(')') + "," + testCell.Value.ToString() + ")");
+                elementNames.Add(baseName.Trim(')') + "," + testCell.Value.ToString() + ")");
             }
             else
             {
-                ret1.Add(baseName + "(" + testCell.Value.ToString() + ")");
+                elementNames.Add(baseName + "(" + testCell.Value.ToString() + ")");
             }
             i += 1;
         }
         while (!blankFoundInRow);
 
-        return ret1;
+        return elementNames;
     }
 
     private bool userWantsToUseForAllArrayElements(string varName)

@@ -28,7 +28,7 @@ using NetOffice.ExcelApi.Enums;
 			{
 				if (_fromXL)
 				{
-					return new WorksheetEither((NetOffice.ExcelApi.Worksheet?)ExcelTrier.tryExcelFunction(() => (object)_baseXLRange!.Worksheet));
+					return new WorksheetEither((NetOffice.ExcelApi.Worksheet?)ExcelTrier.tryExcelFunction(() => _baseXLRange!.Worksheet));
 				}
 				else
 				{
@@ -44,7 +44,7 @@ using NetOffice.ExcelApi.Enums;
 		{
 			if (_fromXL)
 			{
-				NetOffice.ExcelApi.Worksheet? w = (NetOffice.ExcelApi.Worksheet?)ExcelTrier.tryExcelFunction(() => (object)_baseXLRange!.Worksheet);
+				NetOffice.ExcelApi.Worksheet? w = (NetOffice.ExcelApi.Worksheet?)ExcelTrier.tryExcelFunction(() => _baseXLRange!.Worksheet);
 				// The sheet is null when the guarded COM call failed. In that case the failure is
 				// reported and nothing is shown.
 				if (w == null)
@@ -116,7 +116,7 @@ using NetOffice.ExcelApi.Enums;
 				{
 					try
 					{
-						return ExcelTrier.tryExcelFunction(() => (object)_baseXLRange!.Value);
+						return ExcelTrier.tryExcelFunction(() => _baseXLRange!.Value);
 					}
 					catch (System.Runtime.InteropServices.SEHException err)
 					{
@@ -204,7 +204,7 @@ using NetOffice.ExcelApi.Enums;
 			{
 				if (_fromXL)
 				{
-					return (NetOffice.ExcelApi.PivotTable?)ExcelTrier.tryExcelFunction(() => (object)_baseXLRange!.PivotTable);
+					return (NetOffice.ExcelApi.PivotTable?)ExcelTrier.tryExcelFunction(() => _baseXLRange!.PivotTable);
 				}
 				else
 				{
@@ -413,7 +413,7 @@ using NetOffice.ExcelApi.Enums;
 			{
 				// Resize turns the corner pair into a size. Example: (2,3) to (4,5) gives 3 rows
 				// by 3 columns, starting at the cell (2,3).
-				return new RangeEither(ExcelTrier.TryGetRange(() => _baseXLRange!.Cells[row, column]).Resize((object)(row1 - row + 1), (object)(column1 - column + 1)));
+				return new RangeEither(ExcelTrier.TryGetRange(() => _baseXLRange!.Cells[row, column]).Resize(row1 - row + 1, column1 - column + 1));
 			}
 			else
 			{
@@ -430,7 +430,7 @@ using NetOffice.ExcelApi.Enums;
 		{
 			// Resizing the start cell to the row span before taking EntireRow makes the result
 			// cover topRow through bottomRow. Example: rows 3 to 5 gives 3 whole rows.
-			return ExcelTrier.TryGetRange(() => pRange.Cells[topRow, 1].Resize((object)(bottomRow - topRow + 1)).EntireRow);
+			return ExcelTrier.TryGetRange(() => pRange.Cells[topRow, 1].Resize(bottomRow - topRow + 1).EntireRow);
 		}
 		public RangeEither? RowNumber(int pRowNumber)
 		{
@@ -573,7 +573,7 @@ using NetOffice.ExcelApi.Enums;
 		/// </summary>
 		private static int? maxLastColOneRow(NetOffice.ExcelApi.Range pRange, bool formattedCellCountsAsUsed)
 		{
-			var lastColInRow = ExcelTrier.tryExcelFunction(() => (object)pRange.EntireRow!.Cells![1, 16380].End(XlDirection.xlToLeft)) as NetOffice.ExcelApi.Range;
+			var lastColInRow = ExcelTrier.tryExcelFunction(() => pRange.EntireRow!.Cells![1, 16380].End(XlDirection.xlToLeft)) as NetOffice.ExcelApi.Range;
 			if (formattedCellCountsAsUsed)
 			{
 				do
@@ -758,9 +758,9 @@ using NetOffice.ExcelApi.Enums;
 			}
 			for (int i = 1; i < baseXLRange.Row; i++)
 			{
-				if (baseXLRange.Offset((object)-i,(object)(0))!.Value == null)
+				if (baseXLRange.Offset(-i,0)!.Value == null)
 				{
-					return new RangeEither(baseXLRange.Offset((object)-i, (object)0));
+					return new RangeEither(baseXLRange.Offset(-i, 0));
 				}
 			}
 			return null;
@@ -777,9 +777,9 @@ using NetOffice.ExcelApi.Enums;
 			}
 			for (int i = 1; i < 1000000 - baseXLRange.Row; i++)
 			{
-				if (baseXLRange.Offset((object)i, (object)0)!.Value == null)
+				if (baseXLRange.Offset(i, 0)!.Value == null)
 				{
-					return new RangeEither(baseXLRange.Offset((object)i, (object)0));
+					return new RangeEither(baseXLRange.Offset(i, 0));
 				}
 			}
 			return null;
@@ -788,7 +788,7 @@ using NetOffice.ExcelApi.Enums;
 		{
 			if (_fromXL)
 			{
-				return new RangeEither(ExcelTrier.TryGetRange(() => _baseXLRange!.Offset((object)row, (object)col)));
+				return new RangeEither(ExcelTrier.TryGetRange(() => _baseXLRange!.Offset(row, col)));
 			}
 			else
 			{
@@ -915,7 +915,7 @@ using NetOffice.ExcelApi.Enums;
 			{
 				if (_fromXL)
 				{
-					return ExcelTrier.tryExcelFunction(() => (object)_baseXLRange!.ColumnWidth);
+					return ExcelTrier.tryExcelFunction(() => _baseXLRange!.ColumnWidth);
 				}
 				else
 				{
