@@ -1503,8 +1503,8 @@ namespace BrateLix.Engine
 
             // The balance is created from the old node before that node is removed, so it can take
             // the old node's place.
-            IStockNode tnodeNew = project.AddNewBalance((INode)tnode);
-            project.RemoveNode((INode)tnode, true, false);
+            IStockNode tnodeNew = project.AddNewBalance(tnode);
+            project.RemoveNode(tnode, true, false);
             tnodeNew.Name = nodeName;
             // Units and report lines are read from the removed node, which remains readable as a
             // plain object.
@@ -1529,7 +1529,7 @@ namespace BrateLix.Engine
             IGroupNode parent = tnode.Group;
             string equation = tnode.EquationOBXInternal;
 
-            project.RemoveNode((INode)tnode, true, false);
+            project.RemoveNode(tnode, true, false);
             IEquationNode tnodeNew = project.AddNewVariable();
             tnodeNew.Name = nodeName;
             tnodeNew.EquationOBXInternal = equation;

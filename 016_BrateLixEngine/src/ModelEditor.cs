@@ -351,7 +351,7 @@ namespace BrateLix.Engine
         /// </summary>
         private static Dictionary<string, string> DescribeReports(IProject project)
         {
-            CopyFormulasCommand text = new CopyFormulasCommand(project);
+            CopyFormulasCommand copy = new CopyFormulasCommand(project);
             Dictionary<string, string> result = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 
             foreach (IReport report in project.Reports)
@@ -364,7 +364,7 @@ namespace BrateLix.Engine
                 string body;
                 // A report whose text cannot be produced is recorded as null, which still takes
                 // part in the comparison.
-                try { body = text.ReportText(report); }
+                try { body = copy.ReportText(report); }
                 catch (Exception) { body = null; }
                 result[report.Title] = body;
             }

@@ -534,13 +534,13 @@ namespace BrateLix.Engine
                 var node = p.Where as IEquationNode;
                 if (node != null)
                 {
-                    List<ProblemDto> list2;
-                    if (!problemsByNode.TryGetValue(node, out list2))
+                    List<ProblemDto> nodeProblems;
+                    if (!problemsByNode.TryGetValue(node, out nodeProblems))
                     {
-                        list2 = new List<ProblemDto>();
-                        problemsByNode[node] = list2;
+                        nodeProblems = new List<ProblemDto>();
+                        problemsByNode[node] = nodeProblems;
                     }
-                    list2.Add(dto);
+                    nodeProblems.Add(dto);
                 }
 
                 list.Add(dto);
