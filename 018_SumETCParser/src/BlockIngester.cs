@@ -114,7 +114,7 @@ public class BlockIngester
         int firstTimeColumn = firstColumn + 1;
         // The column count runs from the column after the constant column to the last used column
         // of the row.
-        int noOfColumns = (int)pChangedRow.Cells(1, firstTimeColumn).NumberOfLastColumn + 1 - firstTimeColumn;
+        int noOfColumns = pChangedRow.Cells(1, firstTimeColumn).NumberOfLastColumn + 1 - firstTimeColumn;
         return grabConstantValuesOrFormulasTimeBased(pChangedRow, firstColumn, 1, noOfColumns);
     }
 
