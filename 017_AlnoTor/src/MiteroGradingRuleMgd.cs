@@ -73,8 +73,7 @@ namespace AlnoTor
             [param: MarshalAs(UnmanagedType.U1)] bool autoDelete) :
             base(unmgdRule, autoDelete, false)
         {
-            MiteroDbGradingRule* pPtr = (MiteroDbGradingRule*)(UnmanagedObject);
-            Init(pPtr);
+            Init((MiteroDbGradingRule*)(UnmanagedObject));
             // Keeps this wrapper reachable until Init has finished using the native pointer.
             GC.KeepAlive(this);
         }
