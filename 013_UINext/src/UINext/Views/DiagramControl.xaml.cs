@@ -148,7 +148,7 @@ namespace UINext.Views
         edgeCopies.Add(edge, copy.AddEdge(nodeCopies[edge.Source], nodeCopies[edge.Target]));
       LayoutOptions options = new LayoutOptions()
       {
-        LayerSeparation = 58.0,
+        LayerSeparation = DiagramControl.LayerSeparation,
         Orientation = orientation
       };
       await System.Threading.Tasks.Task.Run((Action) (() => this._layoutEngine.Layout(copy, options, token)), token);
@@ -254,12 +254,12 @@ namespace UINext.Views
         foreach (DiagramNode diagramNode in graph.Nodes.Where<DiagramNode>((Func<DiagramNode, bool>) (n => !n.IsVisible)))
           ((DiagramEquationNodeViewModel) diagramNode.Tag).AwaitingFirstLayout = true;
         // Connector bridges are only drawn when there are at most 300 visible edges.
-        this._binder.Bridging = graph.VisibleEdges.Count<DiagramEdge>() <= 300;
+        this._binder.Bridging = graph.VisibleEdges.Count<DiagramEdge>() <= DiagramControl.MaximumConnectorsWithBridges;
         this._binder.UpdateNodes(graph);
         // Node sizes are only known once their content has been rendered, so layout repeats up to
         // three times. After the first pass, a pass in which no node changed size by a pixel or
         // more ends the loop early.
-        for (int pass = 0; pass < 3; ++pass)
+        for (int pass = 0; pass < DiagramControl.MaximumLayoutPasses; ++pass)
         {
           // Yield so newly created node content can load and measure before sizes are read;
           // cancellation is checked after each wait.
@@ -306,8 +306,8 @@ namespace UINext.Views
       // Does nothing before the surface has a size, which avoids dividing by zero.
       if (scrollInfo == null || list.Count == 0 || this.DiagramSurface.ActualWidth <= 0.0 || this.DiagramSurface.ActualHeight <= 0.0)
         return;
-      Point topLeft = new Point(list.Min<DiagramNode>((Func<DiagramNode, double>) (n => n.X)) - 20.0, list.Min<DiagramNode>((Func<DiagramNode, double>) (n => n.Y)) - 20.0);
-      Point bottomRight = new Point(list.Max<DiagramNode>((Func<DiagramNode, double>) (n => n.X + n.Width)) + 20.0, list.Max<DiagramNode>((Func<DiagramNode, double>) (n => n.Y + n.Height)) + 20.0);
+      Point topLeft = new Point(list.Min<DiagramNode>((Func<DiagramNode, double>) (n => n.X)) - DiagramControl.FitMargin, list.Min<DiagramNode>((Func<DiagramNode, double>) (n => n.Y)) - DiagramControl.FitMargin);
+      Point bottomRight = new Point(list.Max<DiagramNode>((Func<DiagramNode, double>) (n => n.X + n.Width)) + DiagramControl.FitMargin, list.Max<DiagramNode>((Func<DiagramNode, double>) (n => n.Y + n.Height)) + DiagramControl.FitMargin);
       Rect rectangle = new Rect(topLeft, bottomRight);
       double zoom = Math.Min(1.0, Math.Min(this.DiagramSurface.ActualWidth / rectangle.Width, this.DiagramSurface.ActualHeight / rectangle.Height));
       this.SetDiagramZoom(zoom);
@@ -479,7 +479,7 @@ namespace UINext.Views
       double num1 = scrollInfo.HorizontalOffset;
       double verticalOffset = scrollInfo.VerticalOffset;
       Point position = e.GetPosition((IInputElement) this.DiagramSurface);
-      double num2 = currentZoom * (e.Delta > 0 ? 1.2 : 1.0 / 1.2);
+      double num2 = currentZoom * (e.Delta > 0 ? DiagramControl.WheelZoomStep : 1.0 / DiagramControl.WheelZoomStep);
       this.SetDiagramZoom(Math.Max(0.01, Math.Min(10.0, num2)));
       double num3 = scrollInfo.CurrentZoom / currentZoom;
       scrollInfo.PanTo(new Point((position.X + num1) * num3 - position.X, (position.Y + verticalOffset) * num3 - position.Y));
