@@ -63,7 +63,7 @@ namespace UINext.Views
     #endregion
 
     #region Public Properties
-    public static readonly DependencyProperty ZoomProperty = DependencyProperty.Register("Zoom", typeof (double), typeof (DiagramControl), (PropertyMetadata) new FrameworkPropertyMetadata(1.0, new PropertyChangedCallback(DiagramControl.Zoom_OnChanged)));
+    public static readonly DependencyProperty ZoomProperty = DependencyProperty.Register("Zoom", typeof (double), typeof (DiagramControl), new FrameworkPropertyMetadata(1.0, new PropertyChangedCallback(DiagramControl.Zoom_OnChanged)));
 
     public double Zoom
     {
@@ -73,7 +73,7 @@ namespace UINext.Views
       }
       set
       {
-        this.SetValue(DiagramControl.ZoomProperty, (object) value);
+        this.SetValue(DiagramControl.ZoomProperty, value);
       }
     }
     #endregion
@@ -151,7 +151,7 @@ namespace UINext.Views
         LayerSeparation = DiagramControl.LayerSeparation,
         Orientation = orientation
       };
-      await System.Threading.Tasks.Task.Run((Action) (() => this._layoutEngine.Layout(copy, options, token)), token);
+      await System.Threading.Tasks.Task.Run(() => this._layoutEngine.Layout(copy, options, token), token);
       // Checked again after the worker returns, so a layout cancelled late never overwrites
       // positions from a newer one.
       token.ThrowIfCancellationRequested();
@@ -192,10 +192,10 @@ namespace UINext.Views
     /// </summary>
     private void ClearThemeBackground()
     {
-      System.Windows.Shapes.Rectangle controlTemplatePart = DiagramControl.GetControlTemplatePart<System.Windows.Shapes.Rectangle>((FrameworkElement) this.DiagramSurface, "PART_Background");
+      System.Windows.Shapes.Rectangle controlTemplatePart = DiagramControl.GetControlTemplatePart<System.Windows.Shapes.Rectangle>(this.DiagramSurface, "PART_Background");
       if (controlTemplatePart == null)
         return;
-      controlTemplatePart.Fill = (System.Windows.Media.Brush) Brushes.Transparent;
+      controlTemplatePart.Fill = Brushes.Transparent;
     }
 
     /// <summary>
@@ -243,7 +243,7 @@ namespace UINext.Views
       DiagramGraph graph = diagramViewModel.Graph;
       try
       {
-        DiagramNode focalGraphNode = (DiagramNode) null;
+        DiagramNode focalGraphNode = null;
         // The focal node's position before layout, used to shift the view by the distance the node
         // moved.
         Point focalNodeWas = new Point();
@@ -251,7 +251,7 @@ namespace UINext.Views
           focalNodeWas = new Point(focalGraphNode.X, focalGraphNode.Y);
         // Hidden nodes are flagged so their size changes are ignored until a layout has placed
         // them; RevealNodes clears the flag for the nodes that are now visible.
-        foreach (DiagramNode diagramNode in graph.Nodes.Where<DiagramNode>((Func<DiagramNode, bool>) (n => !n.IsVisible)))
+        foreach (DiagramNode diagramNode in graph.Nodes.Where<DiagramNode>(n => !n.IsVisible))
           ((DiagramEquationNodeViewModel) diagramNode.Tag).AwaitingFirstLayout = true;
         // Connector bridges are only drawn when there are at most 300 visible edges.
         this._binder.Bridging = graph.VisibleEdges.Count<DiagramEdge>() <= DiagramControl.MaximumConnectorsWithBridges;
@@ -290,7 +290,7 @@ namespace UINext.Views
         // Only the owning call clears the field, so a finishing stale layout never drops the newer
         // layout's token.
         if (this._layoutInProgress == cancellation)
-          this._layoutInProgress = (CancellationTokenSource) null;
+          this._layoutInProgress = null;
       }
     }
 
@@ -306,8 +306,8 @@ namespace UINext.Views
       // Does nothing before the surface has a size, which avoids dividing by zero.
       if (scrollInfo == null || list.Count == 0 || this.DiagramSurface.ActualWidth <= 0.0 || this.DiagramSurface.ActualHeight <= 0.0)
         return;
-      Point topLeft = new Point(list.Min<DiagramNode>((Func<DiagramNode, double>) (n => n.X)) - DiagramControl.FitMargin, list.Min<DiagramNode>((Func<DiagramNode, double>) (n => n.Y)) - DiagramControl.FitMargin);
-      Point bottomRight = new Point(list.Max<DiagramNode>((Func<DiagramNode, double>) (n => n.X + n.Width)) + DiagramControl.FitMargin, list.Max<DiagramNode>((Func<DiagramNode, double>) (n => n.Y + n.Height)) + DiagramControl.FitMargin);
+      Point topLeft = new Point(list.Min<DiagramNode>(n => n.X) - DiagramControl.FitMargin, list.Min<DiagramNode>(n => n.Y) - DiagramControl.FitMargin);
+      Point bottomRight = new Point(list.Max<DiagramNode>(n => n.X + n.Width) + DiagramControl.FitMargin, list.Max<DiagramNode>(n => n.Y + n.Height) + DiagramControl.FitMargin);
       Rect rectangle = new Rect(topLeft, bottomRight);
       double zoom = Math.Min(1.0, Math.Min(this.DiagramSurface.ActualWidth / rectangle.Width, this.DiagramSurface.ActualHeight / rectangle.Height));
       this.SetDiagramZoom(zoom);
@@ -345,7 +345,7 @@ namespace UINext.Views
     /// </summary>
     private void Application_OnEquationFormulaChanged(EquationFormulaChangedMessage message)
     {
-      Validator.Validate((object) message, nameof (message));
+      Validator.Validate(message, nameof (message));
       try
       {
         if (!this.IsLoaded)
@@ -416,51 +416,51 @@ namespace UINext.Views
       await this.UpdateDiagramAsync(diagramViewModel: this.DataContext as DiagramViewModel);
       // Registered only after the first refresh, so earlier formula messages are ignored until the
       // timestamp has been set.
-      Messenger.Default.Register<EquationFormulaChangedMessage>((object) this, true, new Action<EquationFormulaChangedMessage>(this.Application_OnEquationFormulaChanged));
+      Messenger.Default.Register<EquationFormulaChangedMessage>(this, true, new Action<EquationFormulaChangedMessage>(this.Application_OnEquationFormulaChanged));
     }
 
     private void DiagramControl_OnUnloaded(object sender, RoutedEventArgs e)
     {
       this._layoutInProgress?.Cancel();
-      Messenger.Default.Unregister<EquationFormulaChangedMessage>((object) this, new Action<EquationFormulaChangedMessage>(this.Application_OnEquationFormulaChanged));
+      Messenger.Default.Unregister<EquationFormulaChangedMessage>(this, new Action<EquationFormulaChangedMessage>(this.Application_OnEquationFormulaChanged));
     }
 
     private async void DiagramViewModel_OnGraphRefreshed(object sender, EventArgs e)
     {
       Validator.Validate(sender, nameof (sender));
-      Validator.Validate((object) e, nameof (e));
-      await this.UpdateGraphLayoutAsync(viewport: DiagramControl.ViewportAfterLayout.Fit, focalNode: (DiagramEquationNodeViewModel) null);
+      Validator.Validate(e, nameof (e));
+      await this.UpdateGraphLayoutAsync(viewport: DiagramControl.ViewportAfterLayout.Fit, focalNode: null);
     }
 
     private async void DiagramViewModel_OnLayoutOrientationChanged(object sender, EventArgs e)
     {
       Validator.Validate(sender, nameof (sender));
-      Validator.Validate((object) e, nameof (e));
+      Validator.Validate(e, nameof (e));
       // Orientation changes centre on the most connected selected node, or the most connected node
       // overall when nothing is selected.
-      Func<DiagramEquationNodeViewModel, int> selector = (Func<DiagramEquationNodeViewModel, int>) (n => n.UnderlyingEquationNodeViewModel.Model.Precedents.Count + n.UnderlyingEquationNodeViewModel.Model.Dependents.Count);
-      DiagramEquationNodeViewModel node = ((DiagramViewModel) this.DataContext).Nodes.Where<DiagramEquationNodeViewModel>((Func<DiagramEquationNodeViewModel, bool>) (n => n.UnderlyingEquationNodeViewModel.Selected)).OrderByDescending<DiagramEquationNodeViewModel, int>(selector).FirstOrDefault<DiagramEquationNodeViewModel>() ?? ((DiagramViewModel) this.DataContext).Nodes.OrderByDescending<DiagramEquationNodeViewModel, int>(selector).FirstOrDefault<DiagramEquationNodeViewModel>();
+      Func<DiagramEquationNodeViewModel, int> selector = n => n.UnderlyingEquationNodeViewModel.Model.Precedents.Count + n.UnderlyingEquationNodeViewModel.Model.Dependents.Count;
+      DiagramEquationNodeViewModel node = ((DiagramViewModel) this.DataContext).Nodes.Where<DiagramEquationNodeViewModel>(n => n.UnderlyingEquationNodeViewModel.Selected).OrderByDescending<DiagramEquationNodeViewModel, int>(selector).FirstOrDefault<DiagramEquationNodeViewModel>() ?? ((DiagramViewModel) this.DataContext).Nodes.OrderByDescending<DiagramEquationNodeViewModel, int>(selector).FirstOrDefault<DiagramEquationNodeViewModel>();
       await this.UpdateGraphLayoutAsync(viewport: DiagramControl.ViewportAfterLayout.CentreOnNode, focalNode: node);
     }
 
     private async void DiagramViewModel_OnNodeIsFilteredOutChanged(object sender, DiagramEquationNodeViewModel e)
     {
       Validator.Validate(sender, nameof (sender));
-      Validator.Validate((object) e, nameof (e));
-      await this.UpdateGraphLayoutAsync(viewport: DiagramControl.ViewportAfterLayout.Fit, focalNode: (DiagramEquationNodeViewModel) null);
+      Validator.Validate(e, nameof (e));
+      await this.UpdateGraphLayoutAsync(viewport: DiagramControl.ViewportAfterLayout.Fit, focalNode: null);
     }
 
     private async void DiagramViewModel_OnReferencedNodesCollapsed(object sender, DiagramEquationNodeFoldingEventArgs e)
     {
       Validator.Validate(sender, nameof (sender));
-      Validator.Validate((object) e, nameof (e));
+      Validator.Validate(e, nameof (e));
       await this.UpdateGraphLayoutAsync(viewport: DiagramControl.ViewportAfterLayout.KeepNodeInPlace, focalNode: e.Node);
     }
 
     private async void DiagramViewModel_OnReferencedNodesExpanded(object sender, DiagramEquationNodeFoldingEventArgs e)
     {
       Validator.Validate(sender, nameof (sender));
-      Validator.Validate((object) e, nameof (e));
+      Validator.Validate(e, nameof (e));
       await this.UpdateGraphLayoutAsync(viewport: DiagramControl.ViewportAfterLayout.KeepNodeInPlace, focalNode: e.Node);
     }
 
@@ -478,7 +478,7 @@ namespace UINext.Views
       double currentZoom = scrollInfo.CurrentZoom;
       double num1 = scrollInfo.HorizontalOffset;
       double verticalOffset = scrollInfo.VerticalOffset;
-      Point position = e.GetPosition((IInputElement) this.DiagramSurface);
+      Point position = e.GetPosition(this.DiagramSurface);
       double num2 = currentZoom * (e.Delta > 0 ? DiagramControl.WheelZoomStep : 1.0 / DiagramControl.WheelZoomStep);
       this.SetDiagramZoom(Math.Max(0.01, Math.Min(10.0, num2)));
       double num3 = scrollInfo.CurrentZoom / currentZoom;
@@ -518,7 +518,7 @@ namespace UINext.Views
         // The flag is cleared before the layout starts, so size changes during the layout can
         // queue a new one once it ends.
         this._relayoutScheduled = false;
-        await this.UpdateGraphLayoutAsync(viewport: DiagramControl.ViewportAfterLayout.Keep, focalNode: (DiagramEquationNodeViewModel) null);
+        await this.UpdateGraphLayoutAsync(viewport: DiagramControl.ViewportAfterLayout.Keep, focalNode: null);
       }), DispatcherPriority.Background);
     }
 
@@ -552,7 +552,7 @@ namespace UINext.Views
       BindingExpression bindingExpression = ((ComboBox) sender).GetBindingExpression(ComboBox.TextProperty);
       if (bindingExpression == null)
         return;
-      ((BindingExpressionBase) bindingExpression).UpdateSource();
+      bindingExpression.UpdateSource();
       this.DiagramSurface.Focus();
     }
 
@@ -561,7 +561,7 @@ namespace UINext.Views
       if (e.Key != Key.Escape && e.Key != Key.Return && e.Key != Key.Return || !(sender is ComboBox comboBox))
         return;
       BindingExpression bindingExpression = comboBox.GetBindingExpression(ComboBox.TextProperty);
-      TextBox controlTemplatePart = DiagramControl.GetControlTemplatePart<TextBox>((FrameworkElement) comboBox, "PART_EditableTextBox");
+      TextBox controlTemplatePart = DiagramControl.GetControlTemplatePart<TextBox>(comboBox, "PART_EditableTextBox");
       if (e.Key == Key.Return || e.Key == Key.Return)
       {
         if (bindingExpression != null && bindingExpression.IsDirty)
@@ -599,7 +599,7 @@ namespace UINext.Views
       BindingExpression bindingExpression = comboBox.GetBindingExpression(ComboBox.TextProperty);
       if (bindingExpression == null || !bindingExpression.IsDirty)
         return;
-      ((BindingExpressionBase) bindingExpression).UpdateTarget();
+      bindingExpression.UpdateTarget();
     }
 
     private void ZoomComboBox_OnSelectionChanged(
@@ -625,7 +625,7 @@ namespace UINext.Views
     {
       IScrollInfo scrollInfo = this._binder.ScrollInfo;
       if (scrollInfo != null)
-        scrollInfo.ZoomPan((IZoomParameter) new ZoomPositionParameter()
+        scrollInfo.ZoomPan(new ZoomPositionParameter()
         {
           ZoomCommand = ZoomCommand.Zoom,
           ZoomTo = new double?(zoom)
@@ -653,24 +653,24 @@ namespace UINext.Views
     /// </summary>
     private static T GetControlTemplatePart<T>(FrameworkElement parentElement, string templatePartName) where T : FrameworkElement
     {
-      Validator.Validate((object) parentElement, nameof (parentElement));
+      Validator.Validate(parentElement, nameof (parentElement));
       Validator.Validate(templatePartName, nameof (templatePartName));
       if (parentElement.Name == templatePartName && parentElement.GetType() == typeof (T))
         return (T) parentElement;
-      int childrenCount = VisualTreeHelper.GetChildrenCount((DependencyObject) parentElement);
+      int childrenCount = VisualTreeHelper.GetChildrenCount(parentElement);
       for (int childIndex = 0; childIndex < childrenCount; ++childIndex)
       {
-        FrameworkElement child = VisualTreeHelper.GetChild((DependencyObject) parentElement, childIndex) as FrameworkElement;
+        FrameworkElement child = VisualTreeHelper.GetChild(parentElement, childIndex) as FrameworkElement;
         if (child != null && child.Name == templatePartName && child.GetType() == typeof (T))
           return (T) child;
       }
       for (int childIndex = 0; childIndex < childrenCount; ++childIndex)
       {
-        FrameworkElement child = VisualTreeHelper.GetChild((DependencyObject) parentElement, childIndex) as FrameworkElement;
+        FrameworkElement child = VisualTreeHelper.GetChild(parentElement, childIndex) as FrameworkElement;
         if (child != null)
         {
           T controlTemplatePart = DiagramControl.GetControlTemplatePart<T>(child, templatePartName);
-          if ((object) controlTemplatePart != null)
+          if (controlTemplatePart != null)
             return controlTemplatePart;
         }
       }
