@@ -206,24 +206,24 @@ namespace UINext.Views
     /// </summary>
     private int MeasureNodes(DiagramGraph graph)
     {
-      int num = 0;
+      int changedNodes = 0;
       foreach (DiagramNode node in graph.VisibleNodes)
       {
         FrameworkElement content;
         if (this._nodeContent.TryGetValue((DiagramEquationNodeViewModel) node.Tag, out content))
         {
           content.Measure(new Size(double.PositiveInfinity, double.PositiveInfinity));
-          double val1 = Math.Ceiling(content.DesiredSize.Width);
-          double val1_1 = Math.Ceiling(content.DesiredSize.Height);
-          if (val1 > 0.0 && val1_1 > 0.0 && (Math.Abs(val1 - node.Width) >= 1.0 || Math.Abs(val1_1 - node.Height) >= 1.0))
+          double width = Math.Ceiling(content.DesiredSize.Width);
+          double height = Math.Ceiling(content.DesiredSize.Height);
+          if (width > 0.0 && height > 0.0 && (Math.Abs(width - node.Width) >= 1.0 || Math.Abs(height - node.Height) >= 1.0))
           {
-            node.Width = val1;
-            node.Height = val1_1;
-            ++num;
+            node.Width = width;
+            node.Height = height;
+            ++changedNodes;
           }
         }
       }
-      return num;
+      return changedNodes;
     }
 
     /// <summary>
@@ -232,8 +232,7 @@ namespace UINext.Views
     /// </summary>
     private async System.Threading.Tasks.Task UpdateGraphLayoutAsync(DiagramControl.ViewportAfterLayout viewport, DiagramEquationNodeViewModel focalNode)
     {
-      object dataContext = this.DataContext;
-      DiagramViewModel diagramViewModel = dataContext as DiagramViewModel;
+      DiagramViewModel diagramViewModel = this.DataContext as DiagramViewModel;
       if (diagramViewModel == null)
         return;
       this._layoutInProgress?.Cancel();
@@ -476,13 +475,13 @@ namespace UINext.Views
       if (scrollInfo == null || Keyboard.Modifiers != ModifierKeys.Control)
         return;
       double currentZoom = scrollInfo.CurrentZoom;
-      double num1 = scrollInfo.HorizontalOffset;
+      double horizontalOffset = scrollInfo.HorizontalOffset;
       double verticalOffset = scrollInfo.VerticalOffset;
       Point position = e.GetPosition(this.DiagramSurface);
-      double num2 = currentZoom * (e.Delta > 0 ? DiagramControl.WheelZoomStep : 1.0 / DiagramControl.WheelZoomStep);
-      this.SetDiagramZoom(Math.Max(0.01, Math.Min(10.0, num2)));
-      double num3 = scrollInfo.CurrentZoom / currentZoom;
-      scrollInfo.PanTo(new Point((position.X + num1) * num3 - position.X, (position.Y + verticalOffset) * num3 - position.Y));
+      double requestedZoom = currentZoom * (e.Delta > 0 ? DiagramControl.WheelZoomStep : 1.0 / DiagramControl.WheelZoomStep);
+      this.SetDiagramZoom(Math.Max(0.01, Math.Min(10.0, requestedZoom)));
+      double zoomRatio = scrollInfo.CurrentZoom / currentZoom;
+      scrollInfo.PanTo(new Point((position.X + horizontalOffset) * zoomRatio - position.X, (position.Y + verticalOffset) * zoomRatio - position.Y));
       e.Handled = true;
     }
 
@@ -510,7 +509,7 @@ namespace UINext.Views
     {
       if (!this.IsLoaded || this._layoutInProgress != null || this._relayoutScheduled)
         return;
-      if (!(this.DataContext is DiagramViewModel dataContext) || !(((FrameworkElement) sender).DataContext is DiagramEquationNodeViewModel dataContext2) || (dataContext2.AwaitingFirstLayout || !dataContext.Graph.TryGetNode(dataContext2, out DiagramNode node)) || (Math.Abs(Math.Ceiling(e.NewSize.Width) - node.Width) < 1.0 && Math.Abs(Math.Ceiling(e.NewSize.Height) - node.Height) < 1.0))
+      if (!(this.DataContext is DiagramViewModel diagramViewModel) || !(((FrameworkElement) sender).DataContext is DiagramEquationNodeViewModel nodeViewModel) || (nodeViewModel.AwaitingFirstLayout || !diagramViewModel.Graph.TryGetNode(nodeViewModel, out DiagramNode node)) || (Math.Abs(Math.Ceiling(e.NewSize.Width) - node.Width) < 1.0 && Math.Abs(Math.Ceiling(e.NewSize.Height) - node.Height) < 1.0))
         return;
       this._relayoutScheduled = true;
       this.Dispatcher.InvokeAsync((Func<System.Threading.Tasks.Task>) (async () =>
@@ -529,7 +528,7 @@ namespace UINext.Views
     private void NodeContent_OnUnloaded(object sender, RoutedEventArgs e)
     {
       FrameworkElement frameworkElement = (FrameworkElement) sender;
-      if (!(frameworkElement.DataContext is DiagramEquationNodeViewModel key) || !this._nodeContent.TryGetValue(key, out FrameworkElement frameworkElement1) || frameworkElement1 != frameworkElement)
+      if (!(frameworkElement.DataContext is DiagramEquationNodeViewModel key) || !this._nodeContent.TryGetValue(key, out FrameworkElement storedElement) || storedElement != frameworkElement)
         return;
       this._nodeContent.Remove(key);
     }
