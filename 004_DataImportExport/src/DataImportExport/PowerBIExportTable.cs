@@ -184,8 +184,8 @@ namespace DataImportExport
 				// Row numbering starts at 1 because row 0 holds the titles.
 				num = insertValuesPowerBIOneTimeline(destinationSheet, staticValues, separatedTables, singleValueColumn, dictionary, list, num, lastColumnForVariesBy, TimeAxis.Primary, primaryDates, "", timeHeadings);
 				// With no timeline filter, base-time items are written first and then items on
-				// axis -2, continuing from the row the first pass ended on.
-				num = insertValuesPowerBIOneTimeline(destinationSheet, staticValues, separatedTables, singleValueColumn, dictionary, list, num, lastColumnForVariesBy, (TimeAxis)(-2), primaryDates, "", timeHeadings);
+				// the Report axis, continuing from the row the first pass ended on.
+				num = insertValuesPowerBIOneTimeline(destinationSheet, staticValues, separatedTables, singleValueColumn, dictionary, list, num, lastColumnForVariesBy, TimeAxis.Report, primaryDates, "", timeHeadings);
 			}
 			else
 			{
@@ -221,10 +221,7 @@ namespace DataImportExport
 		{
 			var dictionary = new Dictionary<TimeAxis, DateTime[]>();
 			dictionary.Add(TimeAxis.Primary, pbiDatesOneAxis(varsToInsert, TimeAxis.Primary));
-			unchecked
-			{
-				dictionary.Add((TimeAxis)(-2), pbiDatesOneAxis(varsToInsert, (TimeAxis)(-2)));
-			}
+			dictionary.Add(TimeAxis.Report, pbiDatesOneAxis(varsToInsert, TimeAxis.Report));
 			return dictionary;
 		}
 
@@ -855,11 +852,11 @@ namespace DataImportExport
 			{
 				get
 				{
-					// Lines of compressed reports belong to axis -2, so they are written in that
+					// Lines of compressed reports belong to the Report axis, so they are written in that
 					// timeline pass and read from the report's own link cells.
 					if (ParentReport.IsCompressed)
 					{
-						return unchecked((TimeAxis)(-2));
+						return TimeAxis.Report;
 					}
 					return TimeAxis.Primary;
 				}
@@ -911,7 +908,7 @@ namespace DataImportExport
 
 			private bool useBaseReport()
 			{
-				return MainAxis != (TimeAxis)(-2);
+				return MainAxis != TimeAxis.Report;
 			}
 
 			protected internal IReport ParentReport { get; private set; }
