@@ -31,11 +31,10 @@ namespace DataImportExport
 			{
 				array = new object[1, 2];
 				array[0, 0] = range.Value;
-				string text = "='";
 				IWorksheet worksheet = range.Worksheet;
 				// Builds an absolute link such as ='Sheet 1'!$B$5, so the exported cell stays
 				// linked to the model when static values are not chosen.
-				array[0, 1] = text + worksheet.Name + "'!" + range.GetAddress(true, true, ReferenceStyle.A1, false, null);
+				array[0, 1] = "='" + worksheet.Name + "'!" + range.GetAddress(true, true, ReferenceStyle.A1, false, null);
 			}
 			else
 			{
@@ -44,9 +43,8 @@ namespace DataImportExport
 				for (int i = 0; i < columnCnt; i++)
 				{
 					array[i, 0] = range.Offset(0, i).Value;
-					string text2 = "='";
 					IWorksheet worksheet = range.Offset(0, i).Worksheet;
-					array[i, 1] = text2 + worksheet.Name + "'!" + range.Offset(0, i).GetAddress(true, true, ReferenceStyle.A1, false, null);
+					array[i, 1] = "='" + worksheet.Name + "'!" + range.Offset(0, i).GetAddress(true, true, ReferenceStyle.A1, false, null);
 				}
 			}
 			return array;
@@ -62,8 +60,7 @@ namespace DataImportExport
 			{
 				throw new ArgumentNullException("varsToInsert");
 			}
-			PowerBIFormat powerBIFormat2 = powerBIFormat;
-			switch (powerBIFormat2)
+			switch (powerBIFormat)
 			{
 				case PowerBIFormat.StandardTable:
 					return insertVarInfoStandardPowerBIFormat(destinationSheet, varsToInsert, reports, reportsOnly, staticValues, separatedTables, singleValueColumn, singleVariesByColumn, timelinesToInclude);
