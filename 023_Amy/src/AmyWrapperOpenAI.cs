@@ -111,7 +111,7 @@ namespace Amy
         public override string FewShotExamples(string examplesForWhat)
         {
             //for now it's just components
-            return ShowFewShotComponentExamplesAndGetResponse(examplesForWhat, 0, 3);
+            return ShowFewShotComponentExamplesAndGetResponse(examplesForWhat, 0, _noOfComponentNeighbours);
 
         }
 
