@@ -82,7 +82,6 @@ namespace UISupport
             // Default painting runs first; the border and inner frame below are drawn over the
             // finished control, otherwise the base paint would cover them.
             base.WndProc(ref m);
-            IntPtr value;
             switch (m.Msg)
             {
                 case WM_PAINT:
@@ -120,10 +119,9 @@ namespace UISupport
                         backBrush = CreateSolidBrush(ColorTranslator.ToWin32(BackColor));
                         backBrushColor = BackColor;
                     }
-                    value = backBrush;
                     // Setting Result after base.WndProc replaces whatever brush the default
                     // handler returned, so the combo box's own background wins.
-                    m.Result = value;
+                    m.Result = backBrush;
                     break;
             }
         }
