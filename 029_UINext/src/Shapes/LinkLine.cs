@@ -70,7 +70,7 @@ namespace UINext.Shapes
         public static readonly DependencyProperty ArrowFilledProperty =
             DependencyProperty.Register(nameof(ArrowFilled), typeof(bool),
                         typeof(LinkLine),
-                        new FrameworkPropertyMetadata((bool)true,
+                        new FrameworkPropertyMetadata(true,
                             FrameworkPropertyMetadataOptions.AffectsMeasure));
 
         public double X1
