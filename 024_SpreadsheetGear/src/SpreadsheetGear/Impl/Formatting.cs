@@ -935,7 +935,7 @@ namespace SpreadsheetGear
 				var v = Find(range);
 				if (v == null || v.ValidationConstraint.ExplicitListValues == null)
 					return true;
-				String text = ((IRange)range)[0, 0].Text;
+				String text = range[0, 0].Text;
 				return text.Length == 0 || v.ValidationConstraint.ExplicitListValues.Contains(text);
 			}
 		}

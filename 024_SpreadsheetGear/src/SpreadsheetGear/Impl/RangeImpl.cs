@@ -1145,7 +1145,7 @@ namespace SpreadsheetGear
 
 		public IEnumerator GetEnumerator()
 		{
-			return range.AreaList.Select(a => (IRange)range.Sheet.Area(a)).GetEnumerator();
+			return range.AreaList.Select(a => range.Sheet.Area(a)).GetEnumerator();
 		}
 	}
 }
