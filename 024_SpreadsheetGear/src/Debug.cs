@@ -53,8 +53,7 @@ internal class Debug
 
 	internal static String StackTrace()
 	{
-		var x = new StackTrace(1, true);
-		return x.ToString();
+		return new StackTrace(1, true).ToString();
 	}
 
 	#endregion
