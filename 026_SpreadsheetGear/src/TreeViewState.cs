@@ -135,7 +135,7 @@ internal class TreeViewState
 			this.WriteNodes(xmlDocument, xmlDocument, this.nodeStates.GetRange(0, Math.Min(1, this.nodeStates.Count)));
 			// Only the first top-level element is written. The state holds several roots only when
 			// multiple root nodes were expanded or selected, so the extras are dropped.
-			return result = xmlDocument.DocumentElement.OuterXml;
+			return xmlDocument.DocumentElement.OuterXml;
 		}
 		catch (Exception)
 		{
