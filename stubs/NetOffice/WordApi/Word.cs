@@ -16,13 +16,13 @@ namespace NetOffice.WordApi
 
 		public void Quit(object saveChanges = null, object originalFormat = null, object routeDocument = null)
 		{
-			foreach (var d in Documents.Open_.ToList()) d.Close();
+			foreach (var d in Documents.OpenDocuments.ToList()) d.Close();
 		}
 	}
 
 	public class Documents : COMObject
 	{
-		internal readonly List<Document> Open_ = new List<Document>();
+		internal readonly List<Document> OpenDocuments = new List<Document>();
 
 		/// <summary>Reads the document's text; the file is not kept open, so nothing is ever written back.</summary>
 		public Document Open(object fileName, object confirmConversions = null, object readOnly = null)
@@ -33,7 +33,7 @@ namespace NetOffice.WordApi
 				// Word ends every paragraph with a carriage return in Range.Text.
 				var text = body == null ? "" : string.Concat(body.Descendants<W.Paragraph>().Select(p => p.InnerText + "\r"));
 				var d = new Document(this, new Range(text));
-				Open_.Add(d);
+				OpenDocuments.Add(d);
 				return d;
 			}
 		}
@@ -51,7 +51,7 @@ namespace NetOffice.WordApi
 
 		public Range Content { get; }
 
-		public void Close(object saveChanges = null, object originalFormat = null, object routeDocument = null) => _owner.Open_.Remove(this);
+		public void Close(object saveChanges = null, object originalFormat = null, object routeDocument = null) => _owner.OpenDocuments.Remove(this);
 	}
 
 	public class Range : COMObject
