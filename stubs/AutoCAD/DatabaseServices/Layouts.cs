@@ -79,7 +79,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public ObjectId CreateLayout(string name)
         {
             var db = Db; var bt = (BlockTable)db.BlockTableId.Target;
-            var n = bt.Cast<ObjectId>().Count(i => ((BlockTableRecord)i.Target).Name.StartsWith("*Paper_Space"));
+            var n = bt.Cast<ObjectId>().Count(i => ((BlockTableRecord)i.Target).Name.StartsWith(BlockTableRecord.PaperSpace));
             var btr = bt.Add(new BlockTableRecord { Name = BlockTableRecord.PaperSpace + (n - 1) });
             var l = new Layout { LayoutName = name, TabOrder = Layouts.Count };
             var id = Layouts.SetAt(name, l); l.BlockTableRecordId = btr; ((BlockTableRecord)btr.Target).LayoutId = id;
