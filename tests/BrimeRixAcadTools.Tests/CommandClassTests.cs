@@ -18,7 +18,7 @@ using Application = Autodesk.AutoCAD.ApplicationServices.Application;
 
 namespace BrimeRixAcadTools.Tests
 {
-    /// <summary>The commands whose classes came with issue 18, each run through its class as MyCommands starts it (behind the licence check).</summary>
+    /// <summary>Licensed commands that draw, label, count or edit (offsets, slopes, elevations, legends, draw order, layouts, spreadsheet properties, wipeouts, layer selection), each run through its class as MyCommands starts it (behind the licence check).</summary>
     public class CommandClassTests
     {
         private static ObjectId Layer(Drawing d, string name)
