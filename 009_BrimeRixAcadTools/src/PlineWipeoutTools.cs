@@ -70,8 +70,8 @@ namespace BrimeRix.Acad.Tools
                 {
                     using (var tr = acDatab.TransactionManager.StartTransaction())
                     {
-                        var blockTable10 = tr.GetObject(acDatab.BlockTableId, OpenMode.ForRead) as BlockTable;
-                        var spaceBlockTableRecord11 = tr.GetObject(blockTable10[BlockTableRecord.ModelSpace],
+                        var blockTable = tr.GetObject(acDatab.BlockTableId, OpenMode.ForRead) as BlockTable;
+                        var modelSpace = tr.GetObject(blockTable[BlockTableRecord.ModelSpace],
                                                           OpenMode.ForWrite) as BlockTableRecord;
                         if (!ExtractPlDataInternal(tr, selectionResult))
                         {
@@ -93,7 +93,7 @@ namespace BrimeRix.Acad.Tools
                             return false;
                         }
 
-                        if (!SelectStartEnd(tr, spaceBlockTableRecord11))
+                        if (!SelectStartEnd(tr, modelSpace))
                         {
                             // Disposing without Commit rolls back the temporary curves and
                             // polylines made during the region pick.
@@ -105,11 +105,11 @@ namespace BrimeRix.Acad.Tools
                         // Frames must be built before Wipeout, since Wipeout only reads
                         // framePointsCol.
                         MakeBoxAroundLine();
-                        Wipeout(tr, spaceBlockTableRecord11);
+                        Wipeout(tr, modelSpace);
 
                         // Runs after the wipeouts are appended so the selected curves are drawn
                         // above the new masks.
-                        ChangeDrawOrder(tr, spaceBlockTableRecord11); // Change drawing order to uncover the mirrorline
+                        ChangeDrawOrder(tr, modelSpace); // Change drawing order to uncover the mirrorline
 
                         tr.Commit();
                     }
