@@ -307,7 +307,7 @@ namespace BrimeRix.Acad.Tools
                         // of 20 gives 0.05, shown as "5%" and "1:20".
                         double deltaZ = _elevPoints[i + 1].Z - _elevPoints[i].Z;
                         pointModel.Length = Math.Round(_elevPoints[i + 1].Distance - _elevPoints[i].Distance, _mySettings.Settings.Precision).ToString();
-                        double frontGrade = CalculateSlopeGrade3D((double)(_elevPoints[i + 1].Distance - _elevPoints[i].Distance), deltaZ);
+                        double frontGrade = CalculateSlopeGrade3D(_elevPoints[i + 1].Distance - _elevPoints[i].Distance, deltaZ);
                         pointModel.GA = GradeToString(frontGrade);
                         pointModel.SA = GradeToSlope(frontGrade);
                     }
