@@ -409,8 +409,7 @@ namespace BrimeRix.Acad.Tools
         {
             // Returns the id of a temporary Polyline3d between stations startST and endST,
             // tessellated using the stored mid-ordinate distance.
-            ObjectId objIdP = MyCommands.mitero_autocadgrading(obj.ObjectId, 0, 0, 0, startST, endST, _mySettings.Settings.midOrdDist);
-            return objIdP;
+            return MyCommands.mitero_autocadgrading(obj.ObjectId, 0, 0, 0, startST, endST, _mySettings.Settings.midOrdDist);
         }
 
         /// <summary>

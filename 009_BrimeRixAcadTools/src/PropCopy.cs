@@ -86,8 +86,7 @@ namespace BrimeRix.Acad.Tools
             // "\P" is the paragraph break in multiline text contents, so each paragraph gives its
             // own number.
             string[] delim = { "\\P" };
-            string[] lines = original.Split(delim, StringSplitOptions.None);
-            return lines;
+            return original.Split(delim, StringSplitOptions.None);
         }
 
         public void PrintSum(Database CurDb, double Sum)
