@@ -28,7 +28,7 @@ Public NotInheritable Class MacroSheetMain
     Private _userUi As Form
     Private _adminUi As ExcelAdmin
     Private _swApp As SldWorks
-    Private _activeDocumentType As swDocumentTypes_e = CType(0, swDocumentTypes_e)
+    Private _activeDocumentType As swDocumentTypes_e = swDocumentTypes_e.swDocNONE
     Private _clickedAdminMode As Boolean
     Private _epdmPartExchanger As EpdmPartExchanger
     Private _solidWorksWindow As Win32Window
@@ -152,7 +152,7 @@ Public NotInheritable Class MacroSheetMain
         Else
             ' 0 marks "no document open". The exchange methods test against swDocASSEMBLY, so they
             ' reject this case.
-            ActiveDocumentType = CType(0, swDocumentTypes_e)
+            ActiveDocumentType = swDocumentTypes_e.swDocNONE
         End If
 
         Return doc
