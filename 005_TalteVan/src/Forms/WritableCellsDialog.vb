@@ -1,5 +1,6 @@
 Imports SpreadsheetGear
 Imports SpreadsheetGear.Windows.Forms
+Imports TalteVan.SwxCommon
 
 Namespace Forms
 ''' <summary>
@@ -28,8 +29,8 @@ Public Class WritableCellsDialog
         With _aWorkbookView.ActiveWorkbook
             .WorkbookSet.GetLock()
             Try
-                While .Worksheets(4).Range("A" & counter).Value <> ""
-                    lbxCells.Items.Add(.Worksheets(4).Range("A" & counter).Value)
+                While .Worksheets(SwxCustomProperties.InputCellsSheetIndex).Range("A" & counter).Value <> ""
+                    lbxCells.Items.Add(.Worksheets(SwxCustomProperties.InputCellsSheetIndex).Range("A" & counter).Value)
                     counter += 1
                 End While
             Catch ex As Exception
@@ -91,13 +92,13 @@ Public Class WritableCellsDialog
         Dim Counter = 2
         With _aWorkbookView.ActiveWorkbook
             .WorkbookSet.GetLock()
-            While .Worksheets(4).Range("A" & Counter).Value <> ""
-                .Worksheets(4).Range("A" & Counter).Value = ""
+            While .Worksheets(SwxCustomProperties.InputCellsSheetIndex).Range("A" & Counter).Value <> ""
+                .Worksheets(SwxCustomProperties.InputCellsSheetIndex).Range("A" & Counter).Value = ""
                 Counter += 1
             End While
 
             For i = 0 To lbxCells.Items.Count - 1
-                .Worksheets(4).Range("A" & i + 2).Value = lbxCells.Items(i)
+                .Worksheets(SwxCustomProperties.InputCellsSheetIndex).Range("A" & i + 2).Value = lbxCells.Items(i)
             Next
 
             .WorkbookSet.ReleaseLock()
