@@ -271,7 +271,7 @@ Public NotInheritable Class MacroSheetMain
         Dim warnings As swFileSaveWarning_e
 
         'assign properties to new file
-        Dim ret As Boolean = ext.SaveAs(copyPath, CInt(swSaveAsVersion_e.swSaveAsCurrentVersion), CInt(swSaveAsOptions_e.swSaveAsOptions_Silent), Nothing, errors, warnings)
+        Dim ret As Boolean = ext.SaveAs(copyPath, swSaveAsVersion_e.swSaveAsCurrentVersion, swSaveAsOptions_e.swSaveAsOptions_Silent, Nothing, errors, warnings)
         If Not ret Then
             MacroSheetLog.WriteLogMessage(My.Resources.Languages.Language.Warning_MasterAssemblyCouldntBeCopied, LogLevel.Warn, 0, Nothing)
             Return
@@ -294,7 +294,7 @@ Public NotInheritable Class MacroSheetMain
             Dim newSheetPath As String = System.IO.Path.Combine(dpsmsMsPath, newName & ".msf")
             fileInfoOldSheet.CopyTo(newSheetPath, True)
             SwxCustomProperties.WriteProperty(doc, "DPSMS_TYPE", newName) 'change type to new master part assembly
-            doc.Save3(CInt(swSaveAsOptions_e.swSaveAsOptions_Silent), errors, warnings)
+            doc.Save3(swSaveAsOptions_e.swSaveAsOptions_Silent, errors, warnings)
         Else
             MacroSheetLog.WriteLogMessage(My.Resources.Languages.Language.Info_NoMatchingMacroSheetForThisFile, LogLevel.Info, 0, Nothing)
         End If
