@@ -3,7 +3,7 @@ Imports FenbeRo
 Imports NetOffice.ExcelApi
 
 ''' <summary>
-''' Excel-side jobs of the first commit run on the Excel stand-in (stubs/NetOffice).
+''' Excel-side jobs of the parts, run on the Excel stand-in (stubs/NetOffice).
 ''' </summary>
 Public Class ExcelStandInJobTests
 

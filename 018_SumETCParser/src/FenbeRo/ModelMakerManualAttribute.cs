@@ -4,7 +4,7 @@ namespace FenbeRo
 {
     /// <summary>
     /// Marks code that the ModelMaker manual describes. MultiCellRangeParser imports it with
-    /// "using static"; nothing in the first commit reads a member of it.
+    /// "using static"; no code reads a member of it.
     /// </summary>
     [AttributeUsage(AttributeTargets.All, AllowMultiple = true)]
     public class ModelMakerManualAttribute : Attribute
