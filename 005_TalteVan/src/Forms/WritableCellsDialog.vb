@@ -55,10 +55,12 @@ Public Class WritableCellsDialog
                 _aWorkbookView.ActiveWorkbook.Worksheets(0).Cells(adressString).Interior.Color = Colors.LawnGreen
             Else
                 'Remove Cell
-                lbxCells.Items.Remove(lbxCells.SelectedItem)
-                ' This clears the fill of the active cell, not the removed entry. The two match
-                ' because clicking an entry selects its cell.
-                _aWorkbookView.ActiveWorkbook.Worksheets(0).Cells(adressString).Interior.Color = Colors.Transparent
+                If lbxCells.SelectedItem IsNot Nothing Then
+                    Dim removedAddress = lbxCells.SelectedItem.ToString()
+                    lbxCells.Items.Remove(lbxCells.SelectedItem)
+                    ' This clears the fill of the removed entry's cell.
+                    _aWorkbookView.ActiveWorkbook.Worksheets(0).Cells(removedAddress).Interior.Color = Colors.Transparent
+                End If
             End If
         Else
             MessageBox.Show(My.Resources.Languages.Language.Info_SwitchToInputTable,
