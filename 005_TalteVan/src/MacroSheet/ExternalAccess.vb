@@ -9,15 +9,21 @@ Public Class ExternalAccess
         If ui IsNot Nothing Then
             ' The lock is held across the writes and the save. Keys are cell addresses on the
             ' first worksheet.
-            ui.AdminWb.GetLock()
-            For Each kvp As KeyValuePair(Of String, String) In cellsAndValues
-                ui.AdminWb.ActiveWorkbook.Worksheets(0).Range(kvp.Key).Value = kvp.Value
-            Next
-            ui.AdminWb.ActiveWorkbook.Save()
-            ui.AdminWb.ReleaseLock()
-            ' The form's test action runs only after the values are saved.
-            ui.tsbTest.PerformClick()
-            ui.Close()
+            Try
+                ui.AdminWb.GetLock()
+                Try
+                    For Each kvp As KeyValuePair(Of String, String) In cellsAndValues
+                        ui.AdminWb.ActiveWorkbook.Worksheets(0).Range(kvp.Key).Value = kvp.Value
+                    Next
+                    ui.AdminWb.ActiveWorkbook.Save()
+                Finally
+                    ui.AdminWb.ReleaseLock()
+                End Try
+                ' The form's test action runs only after the values are saved.
+                ui.tsbTest.PerformClick()
+            Finally
+                ui.Close()
+            End Try
         End If
     End Sub
 
