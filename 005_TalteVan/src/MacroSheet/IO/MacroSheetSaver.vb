@@ -31,8 +31,7 @@ Friend NotInheritable Class MacroSheetSaver
         If msCompName.Length = 0 Then
             Return MacroSheetSaveInfo.HasToSaveAsNewMasterSheet
         Else
-            ' This comparison ignores case, whereas GetSaveInfoForClosingMacroSheet compares
-            ' case-sensitively.
+            ' This comparison ignores case, as does the one in GetSaveInfoForClosingMacroSheet.
             If String.Compare(msCompName, swxRootComp.Name2, True) = 0 Then
                 Return MacroSheetSaveInfo.SaveMacroSheetCentral
             Else
@@ -58,9 +57,8 @@ Friend NotInheritable Class MacroSheetSaver
             If msCompName.Length = 0 Then
                 msaveState = MacroSheetSaveInfo.HasToSaveAsNewMasterSheet
             Else
-                ' This comparison is case-sensitive, so names differing only in case report
-                ' DontSaveBeforeClosing.
-                If msCompName = swxRootComp.Name2 Then
+                ' This comparison ignores case, matching GetMacroSheetSaveInfo.
+                If String.Compare(msCompName, swxRootComp.Name2, True) = 0 Then
                     ' IsModified is read under the workbook set lock. The lock is released before
                     ' any return.
                     adminWorkbook.ActiveWorkbook.WorkbookSet.GetLock()
@@ -93,8 +91,11 @@ Friend NotInheritable Class MacroSheetSaver
         ' Fall 2: Der aktuell geöffneten SolidWorks-Datei z.B.: "xy.SldPrt" ist aber kein Excel File zugewiesen 
         ' oder eine neue Excel-Datei soll erzeugt werden
         adminWorkbook.ActiveWorkbook.WorkbookSet.GetLock()
-        adminWorkbook.ActiveWorkbook.Save()
-        adminWorkbook.ActiveWorkbook.WorkbookSet.ReleaseLock()
+        Try
+            adminWorkbook.ActiveWorkbook.Save()
+        Finally
+            adminWorkbook.ActiveWorkbook.WorkbookSet.ReleaseLock()
+        End Try
         ' Component names are written to the model only after the workbook save returns.
         WriteComponentNamesInSwxProperties()
     End Sub
