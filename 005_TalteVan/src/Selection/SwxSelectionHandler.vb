@@ -115,7 +115,10 @@ Namespace Selection
                     ' When endRow has no exact row, the end is the entry before the first higher
                     ' row number. For rows 2, 4 and 7 with startRow 2 and endRow 5, this gives
                     ' indexes 0 to 1.
-                    If dataRow.RowNumber > endRow And startRow <> endRow Then secondIndex = allMacroSheetDataRows.IndexOf(dataRow) - 1
+                    If dataRow.RowNumber > endRow And startRow <> endRow Then
+                        secondIndex = allMacroSheetDataRows.IndexOf(dataRow) - 1
+                        If secondIndex = -1 Then Exit For
+                    End If
                 End If
                 If firstIndex > -1 And secondIndex > -1 Then Exit For
             Next
