@@ -97,7 +97,7 @@ Namespace SwxObjectDataSetters
                 _swAssembly.ReplaceComponents(data.ObjectValue, String.Empty, False, True)
             Else
                 MacroSheetLog.WriteLogMessage(
-                    String.Format("Fehler bei Replace: Komponente konnte nicht selektiert werden.", data.ObjectName),
+                    String.Format("Fehler bei Replace: Komponente {0} konnte nicht selektiert werden.", data.ObjectName),
                     NLog.LogLevel.Error, data.RowNumber)
             End If
         End Sub
@@ -120,7 +120,7 @@ Namespace SwxObjectDataSetters
             Try
                 SwxObjectDataSetterHelper.SetSwxFeatureData(data)
             Catch ex As Exception
-
+                MacroSheetLog.WriteLogMessage(ex.Message, NLog.LogLevel.Error, data.RowNumber)
             End Try
         End Sub
 
