@@ -42,7 +42,7 @@ Namespace SwxObjectDataSetters
                     ' Direct Dimension.Parameter(X).SetValue3 only works for values in METER or in Radians
                     newValueString = CStr(CType(data.ObjectValue, Double) / 1000.0)
             End Select
-            If dim1 Is Nothing Then
+            If dim1 Is Nothing OrElse (newValueString IsNot Nothing AndAlso newValueString.Length = 0) Then
                 MacroSheetLog.WriteLogMessage(My.Resources.Languages.Language.Error_DrivenDimensionCouldNotBeWritten,
                                               NLog.LogLevel.Error, data.RowNumber)
             Else
@@ -121,9 +121,16 @@ Namespace SwxObjectDataSetters
         ''' <param name="data">Datenobjekt (Zeile) aus Makro-Übersicht</param>
         Public Shared Sub SetSwxPropertyData(data As MacroSheetDataRow)
             ' The property name is the text before the first "@", for example "Material@Part1"
-            ' gives "Material". Without an "@", InStr returns 0 and Left is called with -1, which
-            ' throws.
-            Dim propName As String = Left(data.ObjectName, InStr(data.ObjectName, "@") - 1)
+            ' gives "Material". Without an "@", InStr returns 0 and the row is logged as an
+            ' error.
+            Dim atPos As Integer = InStr(data.ObjectName, "@")
+            If atPos = 0 Then
+                MacroSheetLog.WriteLogMessage(
+                    String.Format(My.Resources.Languages.Language.Error_PropertyCouldNotBeWritten, data.ObjectName),
+                    NLog.LogLevel.Error, data.RowNumber)
+                Return
+            End If
+            Dim propName As String = Left(data.ObjectName, atPos - 1)
             Dim cusPropertyMgr As SolidWorks.Interop.sldworks.CustomPropertyManager  'Property Manager
 
             ' Select in SolidWorks
