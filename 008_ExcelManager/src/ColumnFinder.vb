@@ -23,8 +23,9 @@ Partial Public Class ColumnFinder
     Dim currentCol As Integer
     For row = 0 To rangeToScan.Rows.Count - 1
       ' From an empty column A this lands on the row's first filled cell; a fully empty row lands
-      ' on the sheet's last column and is still counted.
+      ' on the sheet's last column and is skipped.
       currentCol = rangeToScan.Cells(row + 1, 1).End(XlDirection.xlToRight).Column
+      If rangeToScan.Cells(row + 1, currentCol).Value Is Nothing AndAlso rangeToScan.Cells(row + 1, 1).Value Is Nothing Then Continue For
       If columnCounters.ContainsKey(currentCol) Then
         columnCounters(currentCol) += 1
       Else
