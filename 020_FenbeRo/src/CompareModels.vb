@@ -290,6 +290,7 @@ Public NotInheritable Class CompareModels
                     f2 = secondInput.ConstantValue(axis, el)
                     If Not f1 = f2 Then Return False
                 Catch ex As Exception
+                    Return False
                 End Try
             Next el
             Return True
@@ -299,7 +300,7 @@ Public NotInheritable Class CompareModels
                 f2 = secondInput.ConstantValue(axis, Nothing)
                 Return f1 = f2
             Catch ex As Exception
-                Return True
+                Return False
             End Try
         End If
 
