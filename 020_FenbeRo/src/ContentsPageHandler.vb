@@ -191,6 +191,8 @@ Public NotInheritable Class ContentsPageHandler
         If destCell Is Nothing Then Throw New ArgumentNullException("destCell")
         If report Is Nothing Then Throw New ArgumentNullException("report")
         Dim key As ReportElems = New ReportElems(report, sheetElems)
+        Dim existing = reportNamedRanges.FirstOrDefault(Function(x) x.Key.Report Is report AndAlso Object.Equals(x.Key.Elems, sheetElems))
+        If existing.Value IsNot Nothing Then Return existing.Value
         ' The key is recorded against the report so insertToCForReport can later find every
         ' element set of this report.
         Dim found As IName = parent.Names.Add(TOCPrefixReport & reportRangeName(report, sheetElems), "=" & ExcelLocationHelper.WorkbookLevelAddress(destCell, Nothing, True, True))
@@ -384,7 +386,7 @@ Public NotInheritable Class ContentsPageHandler
                 Else
                     textPrefix = numberPrefix & friendlyReportTitle(report) & " (" & kvp.Key.Elems.AsCommaSeparatedList & ")"
                 End If
-                reportNamedCell.Formula = "=HYPERLINK(""#" + reportName.Name & """,""" & textPrefix & """)"
+                reportNamedCell.Formula = "=HYPERLINK(""#" + reportName.Name & """,""" & textPrefix.Replace("""", """""") & """)"
                 rowInNavSheet += 1
             End If
         Next
