@@ -184,9 +184,8 @@ Friend Class FASTFormulaPlacer
         If _fastHandler.SevenRowBalances Then startOfRow = addOpeningBalanceAndFlags(startOfRow, formulaToAdd, mainAxis, pElemComb)
         Dim nextRow = MyBase.addCorkscrewFormulaOpeningTogether(formulaToAdd, startOfRow, mainAxis, pElemComb, sheetRepeatElements)
         ' When signs are switched, the row returned comes from the sign switch handler, which
-        ' is given startOfRow (the row below the opening balance rows), not nextRow from the
-        ' base corkscrew.
-        If formulaToAdd.SwitchSignForReport Then Return placeSignSwitchlines(formulaToAdd, startOfRow, mainAxis, pElemComb, sheetRepeatElements)
+        ' is given nextRow from the base corkscrew.
+        If formulaToAdd.SwitchSignForReport Then Return placeSignSwitchlines(formulaToAdd, nextRow, mainAxis, pElemComb, sheetRepeatElements)
         Return nextRow
     End Function
 
