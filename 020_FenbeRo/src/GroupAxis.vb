@@ -52,8 +52,8 @@ Public Class GroupAxis
     End Sub
 
     ''' <summary>
-    ''' Instances match on the group's fully qualified name, axis and elements, as the hash does. No
-    ''' elements and an empty set of elements match each other.
+    ''' Instances match on the group's fully qualified name, axis and elements; the hash uses only
+    ''' the name and axis. No elements and an empty set of elements match each other.
     ''' </summary>
     Public Overrides Function Equals(obj As Object) As Boolean
         Dim p As GroupAxis = TryCast(obj, GroupAxis)
@@ -70,12 +70,7 @@ Public Class GroupAxis
 
 
     Public Overrides Function GetHashCode() As Integer
-        Dim basis As Integer = Group.GetHashCode() Xor Axis.GetHashCode
-        If Elements Is Nothing Then
-            Return basis
-        Else
-            Return basis Xor Elements.GetHashCode
-        End If
+        Return If(Group.FullyQualifiedName, String.Empty).GetHashCode() Xor Axis.GetHashCode
     End Function
 
 End Class
