@@ -150,7 +150,7 @@ Public NotInheritable Class MMDimensions
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        If Count = 0 Then Return MyBase.GetHashCode
+        If Count = 0 Then Return 0
         Dim hash As Integer
         For Each [dim] In Items
             ' XOR does not depend on order, which matches Equals ignoring order.
