@@ -133,10 +133,11 @@ Public Class MMElementDate
         End Set
     End Property
     ''' <summary>
-    ''' Unlike the setter, undo and redo do not raise PropertyChanged.
+    ''' Like the setter, undo and redo raise PropertyChanged.
     ''' </summary>
     Private Sub UndoRedoDateValue(state As Date)
         _dateValue = state
+        RaisePropertyChanged("DateValue")
     End Sub
 End Class
 
@@ -172,10 +173,11 @@ Public Class MMElementNumeric
         End Set
     End Property
     ''' <summary>
-    ''' Unlike the setter, undo and redo do not raise PropertyChanged.
+    ''' Like the setter, undo and redo raise PropertyChanged.
     ''' </summary>
     Private Sub UndoRedoNumericValue(state As Integer)
         _numericValue = state
+        RaisePropertyChanged("NumericValue")
     End Sub
 End Class
 
