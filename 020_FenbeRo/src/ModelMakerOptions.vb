@@ -629,6 +629,7 @@ Public Class ModelMakerOptions
                     attemptCount += 1
                     wb = tSet.Workbooks.Open(templateName)
                 Catch ex As IOException
+                    _MostRecentTemplateIssue = ex.Message
                     System.Threading.Thread.Sleep(pauseBetweenAttempts) 'busy holding locks, go away for a bit
                 Catch ex As Exception
                     Telemetry.SubmitIssue($"Couldn't load the template because {ex.Message}", Nothing)
