@@ -45,7 +45,7 @@ Friend Class PastePlaintextClipboardContentsCommand
                 destinationWorkbook.Close()
                 Return True
             Catch ex As Exception
-
+                Return False
             Finally
                 destinationWorkbookSet.ReleaseLock()
 
@@ -54,7 +54,7 @@ Friend Class PastePlaintextClipboardContentsCommand
             Return True
         Catch ex As Exception
             ' Reached only if reading the clipboard, encoding or creating the set throws; later
-            ' failures still return True.
+            ' failures return False from the inner handler.
             Return False
         End Try
     End Function
