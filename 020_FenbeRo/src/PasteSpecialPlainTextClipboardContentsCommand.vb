@@ -59,11 +59,12 @@ Class PasteSpecialPlainTextClipboardContentsCommand
 
                 aCSVWorkbook.Close()
             Catch ex As Exception
+                Return False
             Finally
                 If aWorkbookSet IsNot Nothing Then aWorkbookSet.ReleaseLock()
             End Try
-            ' Failures inside the inner block are swallowed, so True is also returned after
-            ' them. Only a failure reading or encoding the clipboard text returns False.
+            ' Failures inside the inner block return False, as does a failure reading or
+            ' encoding the clipboard text.
             Return True
         Catch ex As Exception
             Return False
