@@ -224,7 +224,7 @@ Friend Class ReportCreator
         'display the title first if there are two sheets for this report
         If noOfReportsPerSheet(resultSheet) > 1 Then
             Dim compressedName As String = tReport.Title.ToUpper()
-            If compressedName.Contains("base") Then compressedName = compressedName.Replace(" base", "")
+            If compressedName.EndsWith(" BASE") Then compressedName = compressedName.Replace(" BASE", "")
             titleCell = resultSheet.Cells(resultSheet.CurrentRowZeroBased, 0)
             titleCell.Value = compressedName
             With titleCell
