@@ -21,6 +21,7 @@ Partial Friend Class ScenarioInputSheets
         ' Calculation stays manual while sheets are copied and formulas written, so the workbook
         ' does not recalculate after each change. The caller's setting is put back at the end.
         _mybook.WorkbookSet.Calculation = Calculation.Manual
+        Try
 
         Dim inputSheet As WorksheetExtended
         Select Case _inputSheetLayout
@@ -73,7 +74,9 @@ Partial Friend Class ScenarioInputSheets
                 Throw New NotImplementedException
         End Select
 
+        Finally
         _mybook.WorkbookSet.Calculation = calcValueBC
+        End Try
     End Sub
 
     Private Sub createInputSheets(ByVal baseInputSheet As WorksheetExtended, ByVal listOfScenarios As String(),
