@@ -1299,8 +1299,8 @@ Public MustInherit Class SourceModelVariable
             Return New List(Of MMElements)
         End If
 
-        ' The cache is filled on first use. The Dimensions setter clears it, so it is rebuilt
-        ' after the dimensions change.
+        ' The cache is filled on first use. The Dimensions setter and Translate clear it, so it
+        ' is rebuilt after the dimensions change.
         If _myElementCombinations Is Nothing Then CalculateTotalCombinationsAcrossAllDimensions(Dimensions)
         If containsAll Is Nothing OrElse Not containsAll.Any Then
             elmComb = _myElementCombinations
@@ -1312,7 +1312,7 @@ Public MustInherit Class SourceModelVariable
     End Function
     ''' <summary>
     ''' This reads 1 until ElementCombinations has filled the cache, and again after Dimensions is
-    ''' reset, even for a dimensioned variable.
+    ''' reset or Translate runs, even for a dimensioned variable.
     ''' </summary>
     Public ReadOnly Property TotalCombinationsAcrossAllDimensions As Integer _
     Implements ISourceModelVariable.TotalCombinationsAcrossAllDimensions
@@ -1449,6 +1449,7 @@ Public MustInherit Class SourceModelVariable
         ' This must follow the translation, because the translator may change the dimensions
         ' during translation.
         _dimensions = pObjectLink.Dimensions
+        _myElementCombinations = Nothing
 
         _nonConstantTerminalChildren = pObjectLink.NonConstantTerminalChildren
         ' List of names of parent functions of any variableType's level functions which contains a non-numeric terminal
