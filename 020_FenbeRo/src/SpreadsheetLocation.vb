@@ -72,6 +72,7 @@ Class SpreadsheetLocation
             Return
         Catch ex As Exception
             Telemetry.SubmitException(ex, Nothing)
+            Throw
         End Try
 
         aRange.Visible = visibleName
