@@ -71,8 +71,8 @@ Public Class StyleApplier
 	''' <returns></returns>
 	Public Shared Function IsValidNamedNumberFormat(pFormat As String) As Boolean
 		Dim namedFormat As NamedNumberFormat = NamedNumberFormat.General
-		' Any integer text also parses here, because IsDefined is not checked.
-		Return [Enum].TryParse(pFormat, namedFormat)
+		' IsDefined is needed because TryParse also succeeds for integer text that names no member.
+		Return [Enum].TryParse(pFormat, namedFormat) AndAlso [Enum].IsDefined(GetType(NamedNumberFormat), namedFormat)
 	End Function
 
 
@@ -106,8 +106,9 @@ Public Class StyleApplier
 	''' <remarks></remarks>
 	Public Sub New(TemplateBook As IWorkbook)
 		If TemplateBook Is Nothing Then Throw New ArgumentNullException("TemplateBook")
-		' Each construction adds a scratch workbook to the template's workbook set. testSheet is
-		' shared, so the latest construction wins.
+		' Each construction adds a scratch workbook to the template's workbook set and closes the
+		' previous one. testSheet is shared, so the latest construction wins.
+		If testSheet IsNot Nothing Then testSheet.Workbook.Close()
 		testSheet = TemplateBook.WorkbookSet.Workbooks.Add.Worksheets(0)
 
 		' _StylesOK only records whether a lookup threw. If one throws, the style fields before it
