@@ -42,8 +42,9 @@ Public Class WorksheetsExtended
     End Property
 
     ''' <summary>
-    ''' The lookup tables are built only on the first call, while _sheetGroupTableCalculations is
-    ''' Nothing. Sheets added, removed or retyped later are not reflected in them.
+    ''' The lookup tables are built on the first call and again after a Remove, while
+    ''' _sheetGroupTableCalculations is Nothing. Sheets added or retyped in between are not
+    ''' reflected in them.
     ''' </summary>
     Private Sub checkSetSheetGroupLists(groups As MMGroups)
         With groups
@@ -143,6 +144,7 @@ Public Class WorksheetsExtended
             If sht.FullName.ToUpper = pUpperName Then
                 sht.Delete()
                 _sheets.Remove(sht)
+                _sheetGroupTableCalculations = Nothing
                 Exit Sub
             End If
         Next
@@ -154,6 +156,7 @@ Public Class WorksheetsExtended
     Public Sub Remove(SheetToRemove As WorksheetExtended)
         SheetToRemove.Delete()
         _sheets.Remove(SheetToRemove)
+        _sheetGroupTableCalculations = Nothing
     End Sub
 
     Public ReadOnly Property Count As Integer Implements SpreadsheetGear.IWorksheets.Count
