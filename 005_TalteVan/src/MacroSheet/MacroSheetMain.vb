@@ -242,7 +242,7 @@ Public NotInheritable Class MacroSheetMain
             Dim topLevelComponent As Component2 = Me.GetActiveModelDoc().ConfigurationManager.ActiveConfiguration.GetRootComponent3(True)
             ' A master assembly's root component may not be exchanged. An empty DPSMS_COMPNAME
             ' disables this check.
-            If masterPartName.Length > 0 And masterPartName = topLevelComponent.Name2 Then
+            If masterPartName.Length > 0 And String.Compare(masterPartName, topLevelComponent.Name2, True) = 0 Then
                 MessageBox.Show(My.Resources.Languages.Language.Error_CantExchangeMasterParts, My.Resources.Languages.Language.Error_CantExchangeMasterParts_Header, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Else
                 _epdmPartExchanger = New EpdmPartExchanger(_settings)
@@ -318,7 +318,7 @@ Public NotInheritable Class MacroSheetMain
         If _activeDocumentType = swDocumentTypes_e.swDocASSEMBLY Then
             Dim masterPartName As String = SwxCustomProperties.GetMacroSheetProperty("DPSMS_COMPNAME")
             Dim topLevelComponent As Component2 = Me.GetActiveModelDoc().ConfigurationManager.ActiveConfiguration.GetRootComponent3(True)
-            If masterPartName.Length > 0 And masterPartName = topLevelComponent.Name2 Then
+            If masterPartName.Length > 0 And String.Compare(masterPartName, topLevelComponent.Name2, True) = 0 Then
                 MacroSheetLog.WriteLogMessage(My.Resources.Languages.Language.Error_CantExchangeMasterParts, LogLevel.Warn, 0, Nothing)
             Else
                 _epdmPartExchanger = New EpdmPartExchanger(_settings)
