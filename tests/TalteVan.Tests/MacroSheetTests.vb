@@ -228,4 +228,25 @@ Public Class MacroSheetTests
         End Using
         Assert.Equal({"B2", "C4", ""}, {"A2", "A3", "A4"}.Select(Function(c) CStr(workbook.Worksheets(4).Range(c).Value) & "").ToArray())
     End Sub
+
+    ''' <summary>Removing an entry chosen by keyboard clears the fill of that entry's cell, not the fill of the active cell.</summary>
+    <Fact>
+    Public Sub WritableCellsDialogClearsFillOfRemovedEntry()
+        OpenPart("Tab")
+        Join(_app)
+        Dim workbook = NewSheet("Tab")
+        workbook.Worksheets(4).Range("A2").Value = "B2"
+        Dim cells = workbook.Worksheets(0).Cells
+        cells("B2").Interior.Color = Colors.LawnGreen
+        cells("C4").Interior.Color = Colors.LawnGreen
+        Using view As New WorkbookView With {.ActiveWorkbook = workbook}, dialog As New WritableCellsDialog(view)
+            dialog.Show()
+            Application.DoEvents()
+            cells("C4").Select()
+            dialog.lbxCells.SelectedIndex = 0
+            dialog.btnRemoveCell.PerformClick()
+        End Using
+        Assert.NotEqual(Colors.LawnGreen, cells("B2").Interior.Color)
+        Assert.Equal(Colors.LawnGreen, cells("C4").Interior.Color)
+    End Sub
 End Class
