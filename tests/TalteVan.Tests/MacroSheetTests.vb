@@ -213,6 +213,18 @@ Public Class MacroSheetTests
         Assert.Equal("18", CStr(saved.Worksheets(0).Range("B2").Value))
     End Sub
 
+    ''' <summary>A changed sheet of its master model is offered for saving on closing, also when the stored component name differs in letter case only.</summary>
+    <Fact>
+    Public Sub ClosingOffersToSaveChangedSheetOfMasterNamedInOtherCase()
+        Dim part = OpenPart("Flange")
+        Join(_app)
+        SwxCommon.SwxCustomProperties.WriteProperty(part, "DPSMS_COMPNAME", "FLANGE")
+        Using view As New WorkbookView With {.ActiveWorkbook = NewSheet("Flange")}
+            view.ActiveWorkbook.Worksheets(0).Range("B2").Value = 1
+            Assert.Equal(MacroSheetSaveInfo.MacroSheetWasModified, MacroSheetSaver.GetSaveInfoForClosingMacroSheet(view))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub WritableCellsDialogStoresChosenInputCells()
         OpenPart("Clip")
