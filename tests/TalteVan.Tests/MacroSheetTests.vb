@@ -213,6 +213,19 @@ Public Class MacroSheetTests
         Assert.Equal("18", CStr(saved.Worksheets(0).Range("B2").Value))
     End Sub
 
+    ''' <summary>A key that is no cell address fails the call, and the hidden admin window is closed all the same, so the admin window can be opened again.</summary>
+    <Fact>
+    Public Sub WriteValuesToMacroSheetWithBadAddressClosesAdminWindow()
+        Dim part = OpenPart("Lid")
+        Dim main = Join(_app)
+        NewSheet("Lid", {"D1@Boss-Extrude1", "SWSELDIMENSIONS", "=Eingabe!B2", "MM"}).Save()
+        SwxCommon.SwxCustomProperties.WriteProperty(part, "DPSMS_TYPE", "Lid")
+        Using New DialogDriver()
+            Assert.ThrowsAny(Of Exception)(Sub() main.WriteValuesToMacroSheet(New Dictionary(Of String, String) From {{"no cell", "18"}}))
+        End Using
+        Assert.Empty(Application.OpenForms.OfType(Of ExcelAdmin)())
+    End Sub
+
     ''' <summary>A changed sheet of its master model is offered for saving on closing, also when the stored component name differs in letter case only.</summary>
     <Fact>
     Public Sub ClosingOffersToSaveChangedSheetOfMasterNamedInOtherCase()
