@@ -103,6 +103,28 @@ namespace ModelMaker.Tests
 			}
 		}
 
+		[Fact]
+		public void ScenarioInputSheetsPutTheCalculationModeBackWhenTheLayoutIsNotSupported()
+		{
+			var converter = Preview(SmallModel.Build());
+			var options = ModelMakerOptions.Instance;
+			var layout = options.InputSheetLayout;
+			options.InputSheetLayout = LayoutOption.OneSheetPerElementKeyDimension;
+			try
+			{
+				object field(string name) => typeof(NativeModelConverter).GetField(name, System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(converter);
+				IWorkbookSet set = converter.Spreadsheet.WorkbookSet;
+				set.Calculation = Calculation.Automatic;
+				Assert.Throws<NotImplementedException>(() => ((SpreadsheetStructureAdder)field("_ssBook")).AddScenarioInputSheets("$A$1", 2, (MMGroups)field("_myGroups")));
+
+				Assert.Equal(Calculation.Automatic, set.Calculation);
+			}
+			finally
+			{
+				options.InputSheetLayout = layout;
+			}
+		}
+
 		// A block in the template's columns: Price (constant), Volume (series) and Revenue (formula).
 		private static IWorksheet changedBlock(out string address)
 		{
