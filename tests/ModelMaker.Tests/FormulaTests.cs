@@ -30,6 +30,22 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void CombinationsReadBeforeTranslationFollowTheDimensionsItAdds()
+		{
+			var region = new MMDimension("Region", new MMElements(new[] { new MMElement("North"), new MMElement("South") }));
+			var product = new MMDimension("Product", new MMElements(new[] { new MMElement("Apples"), new MMElement("Pears") }));
+			const string formula = "ELEMENTNAME(\"Product\")";
+			var label = new NativeVariable("Label", null, formula, Parser.ParserCached.ParserTreeFor(formula), new MMGroup("Labels", "", false, false, false, null, false), null, false, false, false, false, false, null, null, false, StandardNameEnum.None, "Period number", new MMDimensions { region, product });
+			label.Dimensions = new MMDimensions { region };
+			Assert.Equal(2, label.ElementCombinations().Count);
+
+			// The formula expands Product, so translation gives Label both dimensions.
+			Assert.True(label.Translate());
+			Assert.Equal(2, label.Dimensions.Count);
+			Assert.Equal(4, label.ElementCombinations().Count);
+		}
+
+		[Fact]
 		public void FunctionWithTooFewArgumentsIsReportedAgainstItsItem()
 		{
 			const string formula = "ROUND([Price])";
