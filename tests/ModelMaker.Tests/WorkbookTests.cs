@@ -246,6 +246,21 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void ARemovedSheetIsNoLongerTheSheetOfItsGroup()
+		{
+			var converter = ScenarioAndIngestTests.Preview(SmallModel.Build());
+			object field(string name) => typeof(NativeModelConverter).GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(converter);
+			IWorkbookExtended book = ((SpreadsheetStructureAdder)field("_ssBook")).Workbook;
+			var groups = (MMGroups)field("_myGroups");
+			WorksheetExtended sheet = book.SheetAssociatedWithGroup(groups.DefaultGroup, MMSheetType.CalculationSheet, null, groups);
+			Assert.NotNull(sheet);
+
+			book.WorksheetsExtended.Remove(sheet);
+
+			Assert.NotSame(sheet, book.SheetAssociatedWithGroup(groups.DefaultGroup, MMSheetType.CalculationSheet, null, groups));
+		}
+
+		[Fact]
 		public void AHalfYearReportOnAMonthThenQuarterTimelineGetsItsPeriodCounter()
 		{
 			var project = SmallModel.Build();
