@@ -79,6 +79,14 @@ Public Class WorkbookTests
         Assert.False(ModelMakerOptions.IsTemplateOK(Path.Combine(Path.GetTempPath(), "no such template.xlsx")))
     End Sub
 
+    <Fact>
+    Public Sub CheckingTheTemplateAgainKeepsOneScratchWorkbook()
+        Dim template = ModelMakerOptions.Instance.TemplateBook
+        Assert.True(template.IsOK)
+        ' The template and the scratch workbook of the latest style check.
+        Assert.Equal(2, template.WorkbookSet.Workbooks.Count)
+    End Sub
+
     Private Shared Function shippedTemplate() As String
         Return Path.Combine(Path.GetDirectoryName(New Uri(GetType(ModelMakerOptions).Assembly.CodeBase).LocalPath), "Templates", ModelMakerOptions.DefaultExcelTemplateName)
     End Function
