@@ -125,6 +125,14 @@ Public Class DimensionsAndElementsTests
     End Sub
 
     <Fact>
+    Public Sub GroupAxisOfOneElementIsOneKeyWhateverTheCaseOfItsDimension()
+        Dim sales As New MMGroup("Sales", "", False, False, False, Nothing, False)
+        Dim north As New GroupAxis(sales, TimeAxis.Primary, New MMElements From {New MMElement("North", New MMDimension("Region"))})
+        Dim northAgain As New GroupAxis(sales, TimeAxis.Primary, New MMElements From {New MMElement("North", New MMDimension("REGION"))})
+        Assert.Single(New HashSet(Of GroupAxis) From {north, northAgain})
+    End Sub
+
+    <Fact>
     Public Sub DimensionsOfOneNameAreOneKey()
         Dim dims As New HashSet(Of MMDimension) From {New MMDimension("Region"), New MMDimension("REGION")}
         Assert.Equal(1, dims.Count)
