@@ -139,6 +139,11 @@ Public Class DimensionsAndElementsTests
     End Sub
 
     <Fact>
+    Public Sub EmptyDimensionListsAreOneKey()
+        Assert.Single(New HashSet(Of MMDimensions) From {New MMDimensions, New MMDimensions})
+    End Sub
+
+    <Fact>
     Public Sub DimensionCanReturnToSegments()
         Dim region As New MMDimension("Region") With {.AlternativesOrSegments = SubscriptTreatmentType.Alternatives}
         region.AlternativesOrSegments = SubscriptTreatmentType.Segments
