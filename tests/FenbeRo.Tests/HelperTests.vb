@@ -151,6 +151,29 @@ Public Class DimensionsAndElementsTests
     End Sub
 
     <Fact>
+    Public Sub UndoAndRedoOfAnElementsValueTellBoundViews()
+        Dim history = ModelMaker.UndoManager.Instance
+        ModelMaker.UndoManager.Instance = New ModelMaker.UndoManager()
+        Try
+            Dim year As New MMElementNumeric(2024, New MMDimensionNumeric("Year"))
+            Dim day As New MMElementDate(#1/1/2024#, New MMDimension("Day"))
+            year.NumericValue = 2025
+            day.DateValue = #1/2/2024#
+            Dim changed As New List(Of String)
+            AddHandler year.PropertyChanged, Sub(s, e) changed.Add(e.PropertyName)
+            AddHandler day.PropertyChanged, Sub(s, e) changed.Add(e.PropertyName)
+            ModelMaker.UndoManager.Instance.Undo()
+            ModelMaker.UndoManager.Instance.Undo()
+            ModelMaker.UndoManager.Instance.Redo()
+            Assert.Equal(2025, year.NumericValue)
+            Assert.Equal(#1/1/2024#, day.DateValue)
+            Assert.Equal({"DateValue", "NumericValue", "NumericValue"}, changed)
+        Finally
+            ModelMaker.UndoManager.Instance = history
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub MistypedNumericRangeIsAnInvalidElement()
         Assert.Throws(Of CalmetoElementInvalidException)(Function() MMElements.GetInstanceIfElementsValid({"2020:2O25"}, New MMDimensionNumeric("Year")))
     End Sub
