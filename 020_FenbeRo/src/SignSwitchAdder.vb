@@ -124,6 +124,8 @@ Class SignSwitchAdder
                 ' For example, 12 combinations over 3 repeat elements gives 4 rows, and 10 over 4
                 ' gives 2.
                 If sheetRepeatElements.Any Then numberOfCorkscrewRows /= sheetRepeatElements.Count
+                ' Balance rows kept together lie SpacingBetweenFormulae rows apart.
+                If funcToAdd.IsBalance Then numberOfCorkscrewRows *= 1 + ModelMakerOptions.Instance.SpacingBetweenFormulae
             End If
         Else
             numberOfCorkscrewRows = 1
