@@ -158,6 +158,45 @@ namespace ModelMaker.Tests
 		}
 
 		[Fact]
+		public void EachSignSwitchedBalanceOfABlockWithSpacedRowsShowsItsOwnNegativeOnTheReport()
+		{
+			// Cash by region, its balance rows kept together one row apart, shown negated on the report.
+			var project = SmallModel.Build();
+			var region = new MMDimension("Region", new MMElements(new[] { new MMElement("North"), new MMElement("South") }));
+			project.Dimensions.Add(region);
+			SmallModel.Item(project, "Cash").Dimensions.Add(region);
+			SmallModel.Item(project, "Opening Cash").Dimensions.Add(region);
+			IReport report = project.Reports.First();
+			var cash = (ReportLine)project.NodeFactory.ReportLine(SmallModel.Item(project, "Cash"), report);
+			report.AddLine(cash);
+			cash.SwitchSignForReport = true;
+			var options = ModelMakerOptions.Instance;
+			bool together = options.OpeningBalancesTogether;
+			int spacing = options.SpacingBetweenFormulae;
+			HeadlessBuildResult result;
+			try
+			{
+				options.OpeningBalancesTogether = true;
+				options.SpacingBetweenFormulae = 1;
+				result = HeadlessWorkbookBuilder.BuildWorkbook(project, Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".xlsx"), false);
+			}
+			finally
+			{
+				options.OpeningBalancesTogether = together;
+				options.SpacingBetweenFormulae = spacing;
+			}
+
+			Assert.Null(result.FailureReason);
+			SpreadsheetGear.IRange used = SpreadsheetGear.Factory.GetWorkbook(result.WorkbookPath).Worksheets[report.Title].UsedRange;
+			var cashRows = Enumerable.Range(0, used.RowCount)
+				.Select(r => Enumerable.Range(0, used.ColumnCount).Select(c => used[r, c].Value).ToList())
+				.Where(row => row.Any(v => (v as string)?.StartsWith("Cash") == true)).ToList();
+			// Cash closes at 120 in the first period in both regions.
+			Assert.Equal(2, cashRows.Count);
+			Assert.All(cashRows, row => Assert.Contains(-120.0, row));
+		}
+
+		[Fact]
 		public void ATableInputWithNoneOfTheAcrossArraysGetsOneCellPerRow()
 		{
 			var project = SmallModel.Build();
