@@ -104,6 +104,13 @@ Public Class ExcelSideTests
 
         Assert.Equal(2, finder.LabelColumn)
         Assert.Equal(3, finder.UnitsColumn)
+
+        ' Blank rows below the block, more of them than filled rows, cast no vote.
+        Dim withBlankRows As New ColumnFinder(sheet.Range("B3:F10"))
+        withBlankRows.GuessColumns()
+
+        Assert.Equal(2, withBlankRows.LabelColumn)
+        Assert.Equal(3, withBlankRows.UnitsColumn)
     End Sub
 
     Private Shared Function NewFolder() As String
