@@ -121,6 +121,28 @@ namespace ModelMaker.Tests
 			sheet.UsedRange.Cast<SpreadsheetGear.IRange>().Select(c => c.Value as string).Where(v => v != null).ToArray();
 
 		[Fact]
+		public void TheContentsPageLinksAReportOnceEvenWithQuotesInItsTitle()
+		{
+			var project = SmallModel.Build();
+			IReport report = project.Reports.Single();
+			report.Title = "The \"Main\" report";
+			var converter = ScenarioAndIngestTests.Preview(project);
+			var book = (SpreadsheetStructureAdder)typeof(NativeModelConverter).GetField("_ssBook", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(converter);
+			// The shipped template has no contents sheet: one is added with the two names it needs.
+			SpreadsheetGear.IWorksheet contents = book.Workbook.UnderlyingBook.Worksheets.Add();
+			book.Workbook.Names.Add("TOCFirstLine", "=" + contents.Name + "!$B$3");
+			book.Workbook.Names.Add("ReportBarFormat", "=" + contents.Name + "!$A$1");
+			var handler = new ContentsPageHandler();
+			SpreadsheetGear.IRange title = book.Workbook.UnderlyingBook.Worksheets[report.Title].Cells["A1"];
+			handler.AddReportName(book.Workbook, report, null, title);
+			handler.AddReportName(book.Workbook, report, null, title);
+
+			Assert.NotNull(handler.AddNavigationSheet(book, new[] { report }, new MMGroups(), true, 4));
+
+			Assert.Equal(new[] { report.Title }, texts(contents).Where(t => t.Contains("Main")));
+		}
+
+		[Fact]
 		public void ACounterIsBuiltOnEachSheetOfAGroupRepeatedByElement()
 		{
 			var project = SmallModel.Build();
