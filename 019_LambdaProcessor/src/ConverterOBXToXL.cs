@@ -24,8 +24,7 @@ namespace LambdaProcessor
             }
             else
             {
-                var tempStr = convertOBXFnStringToXLString(obxFn.OBXEquation, validFnName);
-                finalFunctionText = tempStr;
+                finalFunctionText = convertOBXFnStringToXLString(obxFn.OBXEquation, validFnName);
             }
 
             return new FunctionXL(validFnName, obxFn.ParameterNames.ConvertAll(x => ValidNameMaker.ValidName(x)), finalFunctionText);

@@ -90,11 +90,7 @@ namespace LambdaProcessor
             // A cell formula that is not a string turns into null before parsing.
             var formula = range.Formula as string;
             // Cell functions are all given the name "LAMBDA", because a cell has no defined name.
-            var fn = parseNameFunction(formula);
-            if (fn == null)
-                return null;
-
-            return fn;
+            return parseNameFunction(formula);
         }
 
         private static List<FunctionXL> ReadLambdaFunctions(Names names)
