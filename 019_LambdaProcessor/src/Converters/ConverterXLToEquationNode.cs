@@ -28,7 +28,7 @@ namespace LambdaProcessor.Converters
         {
             if (parsedText.ChildNodes.Any())
             {
-                var letText = isLetFunction(parsedText, name);
+                var letText = letResultText(parsedText, name);
                 if (!string.IsNullOrEmpty(letText))
                     return letText;
 
@@ -68,7 +68,7 @@ namespace LambdaProcessor.Converters
             return parsedText.Token.Text;
         }
 
-        private static string isLetFunction(ParseTreeNode parsedText, string name)
+        private static string letResultText(ParseTreeNode parsedText, string name)
         {
             // XLParser 1.6.1 knows LET as a built-in function; other versions read it as a UDF.
             if (ExcelFormulaParser.Type(parsedText) != "UDFunctionCall" && !parsedText.IsBuiltinFunction())
