@@ -26,20 +26,20 @@ namespace Dashboards
             }
             // The second child of a function-call node holds its argument list; anything else
             // means the formula is not a call of the expected shape.
-            var childNodes = udfNode?.ChildNodes[1];
-            var udfNodeType = ExcelFormulaParser.Type(childNodes);
+            var arguments = udfNode?.ChildNodes[1];
+            var udfNodeType = ExcelFormulaParser.Type(arguments);
             if (udfNodeType != "Arguments")
             {
-                throw new InvalidOperationException(ExcelFormulaParser.Type(childNodes).ToString());
+                throw new InvalidOperationException(ExcelFormulaParser.Type(arguments).ToString());
             }
             // The line item name is taken literally from the first argument's first token, with no
             // evaluation, so only literal arguments resolve correctly.
-            LineItemName = getUltimateToken(childNodes.ChildNodes[0]).Trim('"');
-            if (childNodes.ChildNodes.Count > 1)
+            LineItemName = getUltimateToken(arguments.ChildNodes[0]).Trim('"');
+            if (arguments.ChildNodes.Count > 1)
             {
                 // The element part is joined with a dot, and characters not allowed in a name
                 // become underscores, e.g. "Revenue" and "US East" give "Revenue.US_East".
-                NamedRangeEquiv = LineItemName + @"." + namedRangeHelper.ReplaceInvalidNameCharsWithUnderscore(getUltimateToken(childNodes.ChildNodes[1]).Trim('"'));
+                NamedRangeEquiv = LineItemName + @"." + namedRangeHelper.ReplaceInvalidNameCharsWithUnderscore(getUltimateToken(arguments.ChildNodes[1]).Trim('"'));
             }
             else
             {
@@ -68,8 +68,8 @@ namespace Dashboards
 
             LineItemName = evaluateOBXValuesArg(arguments.ChildNodes[0], cell);
 
-            var toColEquation = proj.FindEqnNodeByName(LineItemName, false);
-            if (toColEquation == null)
+            var lineItemNode = proj.FindEqnNodeByName(LineItemName, false);
+            if (lineItemNode == null)
             {
                 // An unknown line item leaves ArrayElements and NamedRangeEquiv null, so callers
                 // must accept a partly filled link.
@@ -77,17 +77,17 @@ namespace Dashboards
             }
             if (arguments.ChildNodes.Count > 1)
             {
-                ArrayElements = tryGetElementsFromString(toColEquation, arguments.ChildNodes[1], cell);
+                ArrayElements = tryGetElementsFromString(lineItemNode, arguments.ChildNodes[1], cell);
             }
             if (ArrayElements == null)
             {
-                NamedRangeEquiv = toColEquation.ExcelNameName;
+                NamedRangeEquiv = lineItemNode.ExcelNameName;
             }
             else
             {
                 // The named range for a specific array element comes from ExcelNameNames keyed by
                 // the parsed elements; with no usable elements the whole line item's name is used.
-                NamedRangeEquiv = toColEquation.ExcelNameNames[ArrayElements];
+                NamedRangeEquiv = lineItemNode.ExcelNameNames[ArrayElements];
             }
         }
         private static string evaluateOBXValuesArg(ParseTreeNode args, Range cell)
@@ -168,10 +168,10 @@ namespace Dashboards
 
             // Unlike the Range constructor, a null result is not checked here and NamedRangeEquiv
             // is never set; the null node is passed on to element parsing.
-            var toColEquation = proj.FindEqnNodeByName(LineItemName, false);
+            var lineItemNode = proj.FindEqnNodeByName(LineItemName, false);
             if (arguments.ChildNodes.Count > 1)
             {
-                ArrayElements = tryGetElementsFromString(toColEquation, arguments.ChildNodes[1], cell);
+                ArrayElements = tryGetElementsFromString(lineItemNode, arguments.ChildNodes[1], cell);
             }
         }
 
