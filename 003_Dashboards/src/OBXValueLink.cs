@@ -96,11 +96,11 @@ namespace Dashboards
             string name = ExcelFormulaParser.Print(args);
             var sheet = cell.Worksheet;
             var book = sheet.Parent as Workbook;
-            ((_Workbook)book).Activate();
-            ((_Worksheet)sheet).Activate();
+            book.Activate();
+            sheet.Activate();
             // Evaluate resolves unqualified references against the active sheet, so the cell's
             // workbook and sheet are activated first; skipping that would read the wrong sheet.
-            var result = ((_Application)cell.Application).Evaluate(name);
+            var result = cell.Application.Evaluate(name);
             return result.ToString();
         }
         private static string evaluateOBXValuesArg(ParseTreeNode args, IRange cell)
