@@ -97,14 +97,14 @@ namespace ComponentSuggester
         /// Keeps the items from the first phrase's list that appear in every phrase's list. A
         /// repeated phrase makes Add throw on the duplicate key.
         /// </summary>
-        private static List<IComponentLibraryItem> suggestMatchAll(ComponentIndex t, IList<string> phrases)
+        private static List<IComponentLibraryItem> suggestMatchAll(ComponentIndex currentIndex, IList<string> phrases)
         {
             if (phrases == null || phrases.Count == 0) return new List<IComponentLibraryItem>();
 
             var allMatches = new Dictionary<string, List<IComponentLibraryItem>>();
             foreach (var phrase in phrases)
             {
-                allMatches.Add(phrase, privSuggest(t, phrase));
+                allMatches.Add(phrase, privSuggest(currentIndex, phrase));
             }
 
             // The copy is filtered while the original first list is iterated, so removing items
@@ -128,12 +128,12 @@ namespace ComponentSuggester
         /// <summary>
         /// Unites the matches in first-seen order, with no duplicates.
         /// </summary>
-        private static List<IComponentLibraryItem> suggestMatchAny(ComponentIndex t, IList<string> phrases)
+        private static List<IComponentLibraryItem> suggestMatchAny(ComponentIndex currentIndex, IList<string> phrases)
         {
             var suggestions = new List<IComponentLibraryItem>();
             foreach (var phrase in phrases)
             {
-                var matches = privSuggest(t, phrase);
+                var matches = privSuggest(currentIndex, phrase);
                 if (matches != null)
                 {
                     foreach (var suggestion in matches)
@@ -150,12 +150,12 @@ namespace ComponentSuggester
         /// Lookup is case-insensitive only because keys are stored upper-cased; a null phrase
         /// throws.
         /// </summary>
-        private static List<IComponentLibraryItem> privSuggest(ComponentIndex t, string phrase)
+        private static List<IComponentLibraryItem> privSuggest(ComponentIndex currentIndex, string phrase)
         {
             // This returns the stored list itself, so a caller that changes it changes the index.
-            if (t.ContainsKey(phrase.ToUpper()))
+            if (currentIndex.ContainsKey(phrase.ToUpper()))
             {
-                return t[phrase.ToUpper()];
+                return currentIndex[phrase.ToUpper()];
             }
             return new List<IComponentLibraryItem>();
         }
