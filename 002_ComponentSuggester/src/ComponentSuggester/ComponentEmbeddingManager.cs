@@ -179,8 +179,7 @@ namespace ComponentSuggester
 
             if (distances.Any())
             {
-                var closestComponents = distances.OrderByDescending(kvp => kvp.Value).Take(numberOfNeighbors).Select(kvp => kvp.Key).ToList();
-                return closestComponents;
+                return distances.OrderByDescending(kvp => kvp.Value).Take(numberOfNeighbors).Select(kvp => kvp.Key).ToList();
             }
 
             return new List<string>();
