@@ -386,8 +386,7 @@ namespace Amy
 			_amyWrapper.AppendUserInput(docText, true);
 			_amyWrapper.AppendResponse("Thanks. I'm reviewing that now.");
 			grdConversation.Rows.Add(new object[] { res.Amy, "Thanks. I'm reviewing that now." });
-			var addResponseToGridTask = addResponseToGrid("Please summarize the document for me.", false, new System.Text.StringBuilder());
-			await addResponseToGridTask;
+			await addResponseToGrid("Please summarize the document for me.", false, new System.Text.StringBuilder());
 		}
 
 		private void updateGrdConversationUser(string text)

@@ -73,8 +73,7 @@ namespace Amy
         {
             var ret = new List<string>();
 
-            var temp = names.Matches(formulaBasedOnExamples);
-            foreach (object match in temp)
+            foreach (object match in names.Matches(formulaBasedOnExamples))
             {
                 // Each match is a bracketed name such as "[Revenue]", so stripping the brackets
                 // gives "Revenue". The comparison with existing lines is exact and case-sensitive.

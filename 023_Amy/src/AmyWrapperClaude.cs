@@ -420,7 +420,7 @@ namespace Amy
             {
                 // The closing half of the prompt; the caller places the list of unused items
                 // between the Before and After texts.
-                var fmt = "Items that go on a report are key outputs, like NPV or other financial metrics.\n" +
+                return "Items that go on a report are key outputs, like NPV or other financial metrics.\n" +
                     "Items to be merged are those that are duplicates of something else already in the model. For example, an unused item called [Feedstock cost per kg] should be merged with an item called [Feedstock unit cost]. \n" +
                     "It's important to note that only items which represent the same thing should be merged. Just because one item is part of another, or contributes to another, does not mean they should be merged.\n" +
                     "For example, [Feedstock cost per kg] and [Feedstock unit cost] should be merged, but [Feedstock cost per kg] and [Feedstock per kg] should not be merged. Similarly, [Total revenue] and [Revenue] should be merged but [Gross revenue] and [Net revenue] should not be.\n" +
@@ -428,7 +428,6 @@ namespace Amy
                     "Please create two lists: the first list of items to go on a report and the second list of items to be merged (including what to merge with). Anything not on either list will be deleted.\n" +
                     "Here is an example of what I want to see:\n" +
                     "**Items to go on a report**\n[NPV]\n[Minimum net cash]\n\n**Items to be merged**\n[Feedstock per kg] <> [Feedstock unit cost]\n";
-                return fmt;
             }
         }
     }

@@ -50,8 +50,7 @@ namespace Amy
             try
             {
                 // Arguments arrive as JSON text with string values only; parsing depends on that.
-                var args = JsonConvert.DeserializeObject<Dictionary<string, string>>(Arguments.ToString());
-                return args;
+                return JsonConvert.DeserializeObject<Dictionary<string, string>>(Arguments.ToString());
             }
             catch (Exception)
             {
