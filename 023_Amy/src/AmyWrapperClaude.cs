@@ -368,7 +368,7 @@ namespace Amy
                 // expression lines.
                 if (!node.IsInput && !node.IsPlaceholder)
                 {
-                    sb.AppendLine("[" + ((INode)node).Name + "] = " + node.EquationOBXInternal);
+                    sb.AppendLine("[" + node.Name + "] = " + node.EquationOBXInternal);
                 }
             }
             
