@@ -31,11 +31,11 @@ namespace Amy
                 foreach (var pair in TextConverter.ListOfReportLinesAndMeanings(proj, true, true))
                 {
                     var reportLineName = pair.Key;
-                    var reportlines = amyWrapper.GetRelevantSummary(reportLineName);
-                    string refinedRelevantSummaries = amyWrapper.FewShotComponents($"Here is a summary of requirements:\n{reportlines}\n\n" +
+                    var relevantSummary = amyWrapper.GetRelevantSummary(reportLineName);
+                    string examples = amyWrapper.FewShotComponents($"Here is a summary of requirements:\n{relevantSummary}\n\n" +
                         $"The task is to write a formula for {reportLineName}, which means {pair.Value}."
                         , 0d, 3);
-                    addFormulasOneReportLineAmy2(amyWrapper,proj, reportLineName, refinedRelevantSummaries, updateText, addFormulasModel, 0);
+                    addFormulasOneReportLineAmy2(amyWrapper,proj, reportLineName, examples, updateText, addFormulasModel, 0);
                 }
             }
             catch (Exception)

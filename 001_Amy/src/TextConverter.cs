@@ -97,8 +97,8 @@ namespace Amy
         public static Dictionary<string, string> WorkbookToCSVFolder(Workbook workbook)
         {
             var dictCSV = new Dictionary<string, string>();
-            string directoryPath = workbook.FullName;
-            var directory = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(directoryPath), System.IO.Path.GetFileNameWithoutExtension(directoryPath) + "_CSVs");
+            string workbookPath = workbook.FullName;
+            var directory = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(workbookPath), System.IO.Path.GetFileNameWithoutExtension(workbookPath) + "_CSVs");
             System.IO.Directory.CreateDirectory(directory);
             foreach (Worksheet worksheet in workbook.Sheets)
             {

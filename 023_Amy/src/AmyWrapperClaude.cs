@@ -89,11 +89,11 @@ namespace Amy
         /// </summary>
         public override string PreviousResponse()
         {
-            var lastResponse = _messages.Where(m => m.Role == "assistant").ToList();
+            var assistantMessages = _messages.Where(m => m.Role == "assistant").ToList();
 
-            if (lastResponse.Any())
+            if (assistantMessages.Any())
             {
-                return lastResponse.Last().Content;
+                return assistantMessages.Last().Content;
             }
 
             return "";

@@ -359,8 +359,8 @@ namespace Amy
             // still asked without examples.
             if (ComponentSuggester.ComponentEmbeddingManager.ComponentsScanned)
             {
-                List<string>? ok = ComponentSuggester.ComponentEmbeddingManager.FindNearestComponents(userRequirementText, minSimilarity, noOfNeighbours);
-                if (ok.Any())
+                List<string>? componentIds = ComponentSuggester.ComponentEmbeddingManager.FindNearestComponents(userRequirementText, minSimilarity, noOfNeighbours);
+                if (componentIds.Any())
                 {
                     //build up a bit of context to provide the AI - we do this each time we run so we don't keep holdng the components
                     //in memory. There are a LOT so this is much more efficient
@@ -369,9 +369,9 @@ namespace Amy
                     // that return null are skipped, so the text can promise more examples than
                     // follow.
                     sb.AppendLine($"Here are {noOfNeighbours} examples of how to respond to similar requirements.\n");
-                    for (int l = 0; l < ok.Count; l++)
+                    for (int l = 0; l < componentIds.Count; l++)
                     {
-                        IProject? project =  LoadComponent(ok[l]);
+                        IProject? project =  LoadComponent(componentIds[l]);
                         if (project is not null)
                         {
                             // Numbering follows the search order, so a skipped null load leaves a
