@@ -73,7 +73,7 @@ namespace ModelMaker
             if (recordingUndoables) {
                 // The new state is null because a cleared list holds nothing. Redo clears again
                 // instead of restoring a state.
-                Undoable<IEnumerable<T>> undoItemRemoval = new Undoable<IEnumerable<T>> (
+                Undoable<IEnumerable<T>> undoItemsClear = new Undoable<IEnumerable<T>> (
                     nameof (ClearItems), 
                     (oldState) => {
                           UndoClearItems (oldState);
@@ -83,7 +83,7 @@ namespace ModelMaker
                     }, 
                     oldValues, 
                     null);
-                UndoManager.Instance.Add (undoItemRemoval);
+                UndoManager.Instance.Add (undoItemsClear);
             }
         }
 
