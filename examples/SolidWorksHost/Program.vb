@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Windows.Forms
 Imports SolidWorks.Interop.sldworks
+Imports SolidWorks.Interop.swconst
 Imports SolidWorks.Interop.swpublished
 Imports TalteVan.Forms
 Imports TalteVan.MacroSheet
@@ -21,7 +22,7 @@ Module Program
         Dim part As ModelDoc2 = app.NewDocument("part.prtdot", 0, 0, 0)
         part.AddFeature("Boss-Extrude1", "Extrusion").AddDimension("D1", 0.01)
         Directory.CreateDirectory(dir)
-        part.Extension.SaveAs(Path.Combine(dir, "Bracket.sldprt"), 0, 1, Nothing, 0, 0)
+        part.Extension.SaveAs(Path.Combine(dir, "Bracket.sldprt"), swSaveAsVersion_e.swSaveAsCurrentVersion, swSaveAsOptions_e.swSaveAsOptions_Silent, Nothing, 0, 0)
 
         ' As SolidWorks loads an add-in: the class registered for it (assembly and class name), connected.
         CType(Activator.CreateInstance("TalteVan", "TalteVan.SwAddin").Unwrap(), ISwAddin).ConnectToSW(app, 1)
@@ -65,7 +66,7 @@ Module Program
             Dim asm As AssemblyDoc = app.NewDocument("asm.asmdot", 0, 0, 0)
             asm.AddComponent5(part.GetPathName(), 0, "", False, "", 0, 0, 0)
             asm.AddComponent5(MakeBolt(app, Path.Combine(dir, "OldBolt.sldprt")), 0, "", False, "", 0, 0, 0)
-            asm.Extension.SaveAs(Path.Combine(dir, "Frame.sldasm"), 0, 1, Nothing, 0, 0)
+            asm.Extension.SaveAs(Path.Combine(dir, "Frame.sldasm"), swSaveAsVersion_e.swSaveAsCurrentVersion, swSaveAsOptions_e.swSaveAsOptions_Silent, Nothing, 0, 0)
             main.Settings.GlobalSettings.EpdmVaultName = "Tresor"
             ClickMenu(app, "PDM Teiletausch@MacroSheet")
             For Each component As Component2 In CType(asm.GetComponents(True), Object())
@@ -77,7 +78,7 @@ Module Program
         End If
 
         Dim d1 As Dimension = part.Parameter("D1@Boss-Extrude1")
-        Console.WriteLine("D1@Boss-Extrude1 = {0} mm", d1.GetSystemValue3(1, Nothing)(0) * 1000)
+        Console.WriteLine("D1@Boss-Extrude1 = {0} mm", d1.GetSystemValue3(swInConfigurationOpts_e.swThisConfiguration, Nothing)(0) * 1000)
         Console.WriteLine("DPSMS_TYPE = {0}, DPSMS_VAL_B2 = {1}", TalteVan.SwxCommon.SwxCustomProperties.GetPropertyValueFromModel(part, "DPSMS_TYPE"),
                           TalteVan.SwxCommon.SwxCustomProperties.GetPropertyValueFromModel(part, "DPSMS_VAL_B2"))
     End Sub
@@ -94,9 +95,9 @@ Module Program
     Private Function MakeBolt(app As SldWorks, filePath As String) As String
         Dim bolt As ModelDoc2 = app.NewDocument("part.prtdot", 0, 0, 0)
         bolt.AddFeature("Boss-Extrude1", "Extrusion").AddDimension("D1", 0.008)
-        bolt.Extension.CustomPropertyManager("").Add2("UIID", 30, "B-1")
+        bolt.Extension.CustomPropertyManager("").Add2("UIID", swCustomInfoType_e.swCustomInfoText, "B-1")
         Directory.CreateDirectory(Path.GetDirectoryName(filePath))
-        bolt.Extension.SaveAs(filePath, 0, 1, Nothing, 0, 0)
+        bolt.Extension.SaveAs(filePath, swSaveAsVersion_e.swSaveAsCurrentVersion, swSaveAsOptions_e.swSaveAsOptions_Silent, Nothing, 0, 0)
         app.CloseDoc(filePath)
         Return filePath
     End Function
