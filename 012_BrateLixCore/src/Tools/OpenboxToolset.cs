@@ -64,7 +64,7 @@ namespace BrateLix.Core.Tools
                 .AddArrayParameter("names", "string", "Exact item names to fetch; takes precedence over section.", required: false)
                 .AddParameter("section", "string", "Section path to fetch all items from; ignored when names is given.", required: false)
                 .AddEnumParameter("detail", new[] { "names", "summary", "full" }, "Level of item detail to include.", required: false, defaultValue: "full")
-                .AddIntegerParameter("limit", "Maximum number of items to return.", required: false, defaultValue: 200, minimum: 1, maximum: 1000)
+                .AddIntegerParameter("limit", "Maximum number of items to return.", required: false, defaultValue: Paging.DefaultLimit, minimum: 1, maximum: Paging.MaxLimit)
                 .AddIntegerParameter("offset", "Number of items to skip before paging.", required: false, defaultValue: 0, minimum: 0)
                 .Build());
 
@@ -82,7 +82,7 @@ namespace BrateLix.Core.Tools
                 .AddBooleanParameter("inputs_only", "With ultimate upstream, keep only items whose kind contains 'input'.", required: false, defaultValue: false)
                 .AddEnumParameter("format", new[] { "json", "text" }, "text: one line per item with its neighbours, grouped by level; much smaller than json and easier to read. json: structured levels.", required: false, defaultValue: "json")
                 .AddArrayParameter("exclude_kinds", "string", "Kinds to drop from the walk, e.g. flag, built_in_time, date, constant. Dropped items are neither listed nor expanded.", required: false)
-                .AddIntegerParameter("max_nodes", "Cap on items returned per direction; the walk stops there, truncated is set and frontier names where to continue from.", required: false, defaultValue: 500, minimum: 1, maximum: 5000)
+                .AddIntegerParameter("max_nodes", "Cap on items returned per direction; the walk stops there, truncated is set and frontier names where to continue from.", required: false, defaultValue: Handlers.TraceHandler.DefaultMaxNodes, minimum: 1, maximum: Handlers.TraceHandler.MaxMaxNodes)
                 .Build());
 
             registry.Register(new ToolBuilder(

@@ -19,7 +19,7 @@ namespace BrateLix.Core.Tools.Handlers
             List<string> names = Args.OptionalStringList(args, "names");
             string section = Args.OptionalString(args, "section", null);
             string detail = Args.OptionalString(args, "detail", "full");
-            int limit = Args.OptionalInt(args, "limit", 200);
+            int limit = Args.OptionalInt(args, "limit", Paging.DefaultLimit);
             int offset = Args.OptionalInt(args, "offset", 0);
 
             bool hasNames = names != null && names.Count > 0;
