@@ -142,9 +142,7 @@ Public Class WorksheetsExtended
         Dim pUpperName As String = FullSheetName.ToUpper
         For Each sht In _sheets
             If sht.FullName.ToUpper = pUpperName Then
-                sht.Delete()
-                _sheets.Remove(sht)
-                _sheetGroupTableCalculations = Nothing
+                Remove(sht)
                 Exit Sub
             End If
         Next
