@@ -51,7 +51,6 @@ Friend Class PastePlaintextClipboardContentsCommand
 
             End Try
 
-            Return True
         Catch ex As Exception
             ' Reached only if reading the clipboard, encoding or creating the set throws; later
             ' failures return False from the inner handler.
